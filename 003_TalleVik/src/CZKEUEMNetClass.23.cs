@@ -1,0 +1,403 @@
+using System;
+using System.IO;
+using System.Runtime.InteropServices;
+using System.Text;
+
+namespace TalleVik
+{
+    public partial class CZKEUEMNetClass
+    {
+        private int Z_DelSsrUData(string pin, int smsId)
+        {
+            ushort num = 74;
+            TUData tudata = default(TUData);
+            if (!Connected)
+            {
+                return -1;
+            }
+            if (UserBuffer == null || UserBufferLen == 0)
+            {
+                Z_ReadUserInfo();
+            }
+            byte[] array = new byte[24];
+            Array.Copy(Encoding.Default.GetBytes(pin), array, pin.Length);
+            SSR_TUser ssr_TUser = SSR_SearchPIN2(UserBuffer, UserSize, array);
+            if (ssr_TUser == null) { return 0; }
+            tudata.PIN = ssr_TUser.PIN;
+            tudata.SMSID = (ushort)smsId;
+            byte[] array2 = new byte[Marshal.SizeOf(tudata)];
+            Array.Copy(RawSerialize(tudata), array2, Marshal.SizeOf(tudata));
+            int num2 = myInterface.SendCmd(ref num, array2, 0, Marshal.SizeOf(tudata), 4000 + WaitTimeForACommand);
+            if (num == 2001)
+            {
+                if (num2 == 2)
+                {
+                    return 0;
+                }
+            }
+            if (num != 2000) { return -2; }
+            return 1;
+        }
+
+        public bool GetRelayPrivilege_Spa(int dwMachineNumber, int dwEnrollNumber, ref int EnableRelay1, ref int EnableRelay2)
+        {
+            int enable1 = 0;
+            int enable2 = 0;
+            EnableRelay1 = 0;
+            EnableRelay2 = 0;
+            m_LastError = Z_GetRelayPrivilege(dwEnrollNumber, ref enable1, ref enable2);
+            if (m_LastError != 1)
+                return false;
+            EnableRelay1 = enable1;
+            EnableRelay2 = enable2;
+            return true;
+        }
+
+        private int Z_GetRelayPrivilege(int aUserID, ref int nEnable1, ref int nEnable2)
+        {
+            ushort nOutLen = 1724;
+            TRelayPrivilege trelayPrivilege = new TRelayPrivilege();
+            byte[] array = new byte[Marshal.SizeOf(trelayPrivilege) + 2];
+            if (!Connected)
+            {
+                return -1;
+            }
+            byte[] bytes = BitConverter.GetBytes(aUserID);
+            Array.Copy(bytes, array, bytes.Length);
+            myInterface.SendCmd(ref nOutLen, array, array.Length, array.Length, WaitTimeForACommand);
+            if (nOutLen != 2000)
+                return -2;
+            trelayPrivilege = (TRelayPrivilege)RawDeserialize(array, 0, typeof(TRelayPrivilege));
+            if (trelayPrivilege.Privilege == 1)
+                nEnable1 = 1;
+            if (trelayPrivilege.Privilege == 2)
+                nEnable2 = 1;
+            return 1;
+        }
+
+        public bool SetRelayPrivilege_Spa(int dwMachineNumber, int dwEnrollNumber, int EnableRelay1, int EnableRelay2)
+        {
+            if (EnableRelay1 > 1 || EnableRelay1 < 0 || EnableRelay2 > 1 || EnableRelay2 < 0)
+            {
+                m_LastError = 4;
+                return false;
+            }
+            m_LastError = Z_SetRelayPrivilege(dwEnrollNumber, EnableRelay1, EnableRelay2);
+            if (m_LastError == 1)
+            {
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_SetRelayPrivilege(int aUserID, int nEnable1, int nEnable2)
+        {
+            ushort nOutLen = 1725;
+            int privilege = (nEnable1 > 0) ? 1 : 2;
+            TRelayPrivilege trelayPrivilege = new TRelayPrivilege();
+            if (!Connected)
+            {
+                return -1;
+            }
+            trelayPrivilege.UserID = (uint)aUserID;
+            trelayPrivilege.Privilege = (byte)privilege;
+            byte[] array = new byte[Marshal.SizeOf(trelayPrivilege)];
+            byte[] source = RawSerialize(trelayPrivilege);
+            Array.Copy(source, array, Marshal.SizeOf(trelayPrivilege));
+            myInterface.SendCmd(ref nOutLen, array, Marshal.SizeOf(trelayPrivilege), Marshal.SizeOf(trelayPrivilege), WaitTimeForACommand);
+            if (nOutLen != 2000)
+                return -2;
+            return 1;
+        }
+
+        public bool DelRelayPrivilege_Spa(int dwMachineNumber, int dwEnrollNumber)
+        {
+            this.m_LastError = Z_DelRelayPrivilege(dwEnrollNumber);
+            if (this.m_LastError == 1)
+            {
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_DelRelayPrivilege(int adwEnrollNumber)
+        {
+            ushort nOutLen = 1726;
+            byte[] value = new byte[5];
+            if (!Connected)
+            {
+                return -1;
+            }
+            byte[] bytes = BitConverter.GetBytes(adwEnrollNumber);
+            Array.Copy(bytes, value, bytes.Length);
+            myInterface.SendCmd(ref nOutLen, value, value.Length, value.Length, 3000 + WaitTimeForACommand);
+            if (nOutLen != 2000)
+                return -2;
+            return 1;
+        }
+
+        public bool SSR_StartEnrollEx_Spa(string UserID, int FingerID)
+        {
+            if (UserID.Trim() == "" || FingerID < 0 || FingerID > 10)
+            {
+                m_LastError = 4;
+                return false;
+            }
+            if (!Connected)
+            {
+                m_LastError = -1;
+            }
+            else
+            {
+                m_LastError = Z_SSR_StartEnrollEx(UserID, FingerID);
+            }
+            if (m_LastError == 1)
+            {
+                m_NeedRefresh = true;
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_SSR_StartEnrollEx(string aPIN, int aFingerID)
+        {
+            if (!Connected)
+            {
+                return -1;
+            }
+            ushort num = 61;
+            byte[] array = new byte[30];
+            int num2 = 24;
+            Array.Copy(Encoding.Default.GetBytes(aPIN), array, aPIN.Length);
+            Array.Copy(BitConverter.GetBytes(aFingerID), 0, array, 24, aFingerID.ToString().Length);
+            int num3 = myInterface.SendCmd(ref num, array, 30, num2 + 1, WaitTimeForACommand);
+            if (num == 2000)
+            {
+                return 1;
+            }
+            return num3;
+        }
+
+        public bool ClearAccessConfig_Spa(int dwMachineNumber)
+        {
+            this.m_LastError = Z_ClearAccessConfig();
+            if (this.m_LastError == 1)
+            {
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_ClearAccessConfig()
+        {
+            ushort nOutLen = 47;
+            if (!Connected)
+            {
+                return -1;
+            }
+            myInterface.SendCmd(ref nOutLen, null, 0, 0, WaitTimeForACommand);
+            if (nOutLen == 2000)
+                return 1;
+            return -2;
+        }
+
+        public bool GetNightFlag_Spa(int dwMachineNumber, int dwEnrollNumber, ref int NightFlag)
+        {
+            int flag = 0;
+            NightFlag = 0;
+            m_LastError = Z_GetNightFlag(dwEnrollNumber, ref flag);
+            if (m_LastError != 1)
+                return false;
+            NightFlag = flag;
+            return true;
+        }
+
+        private int Z_GetNightFlag(int aUserID, ref int nightFlag)
+        {
+            ushort nOutLen = 1760;
+            TNightFlag tnightFlag = new TNightFlag();
+            byte[] array = new byte[Marshal.SizeOf(tnightFlag) + 2];
+            if (!Connected)
+            {
+                return -1;
+            }
+            byte[] bytes = BitConverter.GetBytes(aUserID);
+            Array.Copy(bytes, array, bytes.Length);
+            myInterface.SendCmd(ref nOutLen, array, array.Length, array.Length, WaitTimeForACommand);
+            if (nOutLen != 2000)
+                return -2;
+            tnightFlag = (TNightFlag)RawDeserialize(array, 0, typeof(TNightFlag));
+            if (tnightFlag.Flag == 1)
+                nightFlag = 1;
+            return 1;
+        }
+
+        public bool SetNightFlag_Spa(int dwMachineNumber, int dwEnrollNumber, int NightFlag)
+        {
+            if (dwEnrollNumber < 0 || NightFlag > 256 || NightFlag < 0)
+            {
+                m_LastError = 4;
+                return false;
+            }
+            m_LastError = Z_SetNightFlag(dwEnrollNumber, NightFlag);
+            if (m_LastError == 1)
+            {
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_SetNightFlag(int aPIN, int aFlag)
+        {
+            ushort nOutLen = 1761;
+            int num = 0;
+            TNightFlag t = new TNightFlag();
+            if (!Connected)
+            {
+                return -1;
+            }
+            num = aFlag;
+            t.UserID = (uint)aPIN;
+            TNightFlag tnightFlag = t;
+            tnightFlag.Flag = (byte)num;
+            byte[] array = new byte[Marshal.SizeOf(tnightFlag)];
+            Array.Copy(RawSerialize(t), array, Marshal.SizeOf(t));
+            myInterface.SendCmd(ref nOutLen, array, Marshal.SizeOf(t), Marshal.SizeOf(t), WaitTimeForACommand);
+            if (nOutLen != 2000)
+            {
+                return -2;
+            }
+            return 1;
+        }
+
+        public bool SSR_ReadPhoto_Spa(int dwMachineNumber, string SavePath, string PhotoName)
+        {
+            if (PhotoName.Trim() == "" || SavePath.Trim() == "")
+            {
+                m_LastError = 4;
+                return false;
+            }
+            m_LastError = Z_ReadPhoto(PhotoName, SavePath);
+            return m_LastError == 1;
+        }
+
+        private int Z_ReadPhoto(string aFileName, string sSavePath)
+        {
+            ushort num = 1600;
+            byte[] array = new byte[MAXSIZE];
+            int num2 = 0;
+            if (!Connected)
+            {
+                return -1;
+            }
+            if (array == null)
+            {
+                return -4;
+            }
+            Array.Copy(Encoding.Default.GetBytes(aFileName), array, aFileName.Length);
+            num2 = myInterface.ZEMBPRO_READDATA(ref num, array, MAXSIZE, aFileName.Length + 1, BlockSize, 2000 + WaitTimeFor1KData);
+            if (num != 2000)
+            {
+                return -2;
+            }
+            if (num2 < 0 || num2 > array.Length - 1)
+            {
+                return -2;
+            }
+            string path = sSavePath + aFileName;
+            string fullBase = Path.GetFullPath(sSavePath.Length == 0 ? "." + Path.DirectorySeparatorChar : sSavePath);
+            string fullPath = Path.GetFullPath(path);
+            if (!fullPath.StartsWith(fullBase, StringComparison.OrdinalIgnoreCase))
+            {
+                return -2;
+            }
+            FileStream fileStream = new FileStream(path, FileMode.OpenOrCreate);
+            if (fileStream == null)
+            {
+                return -2;
+            }
+            fileStream.Write(array, 1, num2);
+            fileStream.Close();
+            return 1;
+        }
+
+        public bool SSR_SendPhoto_Spa(int dwMachineNumber, string PhotoName)
+        {
+            if (PhotoName.Trim() == "")
+            {
+                m_LastError = 4;
+                return false;
+            }
+            m_LastError = Z_SendPhoto(PhotoName);
+            return m_LastError == 1;
+        }
+
+        private int Z_SendPhoto(string aPIN)
+        {
+            ushort num = 110;
+            byte[] pathName = new byte[40];
+            byte[] array = new byte[1048576];
+            int num2 = 0;
+            FileStream fileStream;
+            if (aPIN.Trim() == "")
+            {
+                return 4;
+            }
+            if (!Connected)
+            {
+                return -1;
+            }
+            if (!aPIN.Contains("\\"))
+            {
+                Array.Copy(Encoding.Default.GetBytes(aPIN), 0, pathName, 4, aPIN.Length);
+            }
+            else
+            {
+                aPIN = aPIN.Replace("\\", "");
+                Array.Copy(Encoding.Default.GetBytes(aPIN), 0, pathName, 4, aPIN.Length);
+            }
+            if (array == null)
+            {
+                return -4;
+            }
+            fileStream = new FileStream(aPIN, FileMode.Open);
+            if (fileStream == null)
+            {
+                return -2;
+            }
+            num2 = int.Parse(fileStream.Length.ToString());
+            fileStream.Seek(0L, SeekOrigin.Begin);
+            fileStream.Read(array, 1, (int)fileStream.Length);
+            myInterface.ZEMBPRO_SENDCMDDATA(ref num, array, num2, pathName, aPIN.Length + 4 + 1, 4 * WaitTimeForACommand);
+            fileStream.Close();
+            if (num != 2000)
+            {
+                return -2;
+            }
+            return 1;
+        }
+
+        public bool ClearUserPhoto_Spa(int dwMachineNumber)
+        {
+            this.m_LastError = Z_ClearUserPhoto();
+            if (this.m_LastError == 1)
+            {
+                return true;
+            }
+            return false;
+        }
+
+        private int Z_ClearUserPhoto()
+        {
+            ushort nOutLen = 1764;
+            if (!Connected)
+            {
+                return -1;
+            }
+            int num = myInterface.SendCmd(ref nOutLen, null, 0, 0, WaitTimeForACommand);
+            if (nOutLen != 2000)
+                return -2;
+            return 1;
+        }
+    }
+}
