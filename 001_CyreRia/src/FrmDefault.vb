@@ -104,4 +104,8 @@ Public Class FrmDefault
             MsgBox(NacitatZIni("FSA", "24", "Spojenie s databázou zlyhalo.", 100, 2, ""))
         End If
     End Sub
+
+    Private Sub ButVisiblePass_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButVisiblePass.Click
+        TextPrHeslo.PasswordChar = If(TextPrHeslo.PasswordChar = ChrW(0), ChrW(42), ChrW(0))
+    End Sub
 End Class

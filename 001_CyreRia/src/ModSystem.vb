@@ -27,6 +27,22 @@ Module ModSystem
     Public Declare Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
     Public Sub erro(ByVal errMsg As String, ByVal plac As String)
+        Try
+            Dim timeStamp As DateTime = DateTime.Now
+            Dim strPomXlog As String = plac
+            Dim intPomZlog As Integer = strPomXlog.LastIndexOf("at ")
+            strMenoLogSuboru = strCestaLog & "log_" & DateTime.Now.Date.ToString("ddMMyyyy") & ".txt"
+            If Not IO.File.Exists(strMenoLogSuboru) Then
+                My.Computer.FileSystem.WriteAllText(strMenoLogSuboru, "", False)
+            End If
+            If intPomZlog > 0 Then
+                strPomXlog = errMsg & vbCrLf & strPomXlog.Substring(intPomZlog) & vbCrLf
+            Else
+                strPomXlog = errMsg & vbCrLf
+            End If
+            My.Computer.FileSystem.WriteAllText(strMenoLogSuboru, timeStamp & " :" & strPomXlog, True)
+        Catch ex As Exception
+        End Try
     End Sub
 
     Public Sub UlozitDoIni(ByVal strSekcia As String, ByVal strNazov As String, ByVal strHodnota As String, ByVal bytCisloIniSuboru As Byte, ByVal strCestaKSuboru As String)

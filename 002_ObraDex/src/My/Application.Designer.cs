@@ -12,8 +12,7 @@ namespace ObraDex.My {
     internal class MyApplication : Microsoft.VisualBasic.ApplicationServices.ConsoleApplicationBase
     {
         [DebuggerNonUserCode()]
-        public MyApplication() : 
-                base(Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+        public MyApplication()
         {
         }
     }
@@ -28,6 +27,12 @@ namespace ObraDex.My {
         public MyComputer()
         {
         }
+    }
+}
+namespace ObraDex.My {
+    internal static class MyProject
+    {
+        internal static MyComputer Computer { get; } = new MyComputer();
     }
 }
 namespace ObraDex.My {

@@ -21,6 +21,11 @@ namespace ObraDex.My
             }
         }
     }
+
+    internal sealed class MySettings : global::System.Configuration.ApplicationSettingsBase
+    {
+        internal static MySettings Default { get; } = (MySettings)Synchronized(new MySettings());
+    }
 }
 
 namespace ObraDex.My.Resources

@@ -1,0 +1,151 @@
+/* Stand-in for the Windows API functions that CyreRia and ObraDex call (kernel32.dll's
+ * GetPrivateProfileStringA / WritePrivateProfileStringA and advapi32.dll's SetServiceStatus),
+ * reached under Mono through a dllmap in each program's App.config. The profile functions
+ * read and write real INI files; "\" in a path is taken as "/". SetServiceStatus belongs to
+ * the service manager, which this machine lacks: it only answers success. */
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <strings.h>
+#include <ctype.h>
+
+#define LINE_MAX_LEN 4096
+
+static void map_path(const char *in, char *out, size_t size)
+{
+    size_t i;
+    for (i = 0; in[i] && i + 1 < size; i++)
+        out[i] = in[i] == '\\' ? '/' : in[i];
+    out[i] = 0;
+}
+
+static char *trim(char *s)
+{
+    char *end;
+    while (isspace((unsigned char)*s))
+        s++;
+    end = s + strlen(s);
+    while (end > s && isspace((unsigned char)end[-1]))
+        *--end = 0;
+    return s;
+}
+
+/* On "[name]" returns 1 and points *name at the name. */
+static int section_line(char *line, char **name)
+{
+    char *s = trim(line), *close;
+    if (*s != '[' || !(close = strchr(s, ']')))
+        return 0;
+    *close = 0;
+    *name = trim(s + 1);
+    return 1;
+}
+
+/* On "key=value" returns 1 and splits the line. */
+static int key_line(char *line, char **key, char **value)
+{
+    char *s = trim(line), *eq = strchr(s, '=');
+    if (!eq || *s == ';')
+        return 0;
+    *eq = 0;
+    *key = trim(s);
+    *value = trim(eq + 1);
+    return 1;
+}
+
+/* Copies what fits into the buffer and returns the count of characters copied: strings reach
+ * here as UTF-8, where a character may take more than one byte. */
+static int copy_out(const char *value, char *ret, int size)
+{
+    int n = (int)strlen(value), i, chars = 0;
+    if (size <= 0)
+        return 0;
+    if (n > size - 1)
+        for (n = size - 1; n > 0 && (value[n] & 0xC0) == 0x80; n--)
+            ;
+    memcpy(ret, value, n);
+    ret[n] = 0;
+    for (i = 0; i < n; i++)
+        chars += (value[i] & 0xC0) != 0x80;
+    return chars;
+}
+
+int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
+                             char *ret, int size, const char *file)
+{
+    char path[LINE_MAX_LEN], line[LINE_MAX_LEN], *name, *k, *v;
+    int in_section = 0, n;
+    FILE *f;
+
+    map_path(file ? file : "", path, sizeof path);
+    f = fopen(path, "r");
+    while (f && fgets(line, sizeof line, f)) {
+        if (section_line(line, &name))
+            in_section = strcasecmp(name, app) == 0;
+        else if (in_section && key_line(line, &k, &v) && strcasecmp(k, key) == 0) {
+            n = (int)strlen(v);
+            if (n >= 2 && (v[0] == '"' || v[0] == '\'') && v[n - 1] == v[0]) {
+                v[n - 1] = 0;
+                v++;
+            }
+            fclose(f);
+            return copy_out(v, ret, size);
+        }
+    }
+    if (f)
+        fclose(f);
+    snprintf(line, sizeof line, "%s", def ? def : "");
+    n = (int)strlen(line);
+    while (n > 0 && line[n - 1] == ' ')
+        line[--n] = 0;
+    return copy_out(line, ret, size);
+}
+
+int WritePrivateProfileStringA(const char *app, const char *key, const char *value, const char *file)
+{
+    char path[LINE_MAX_LEN], line[LINE_MAX_LEN], copy[LINE_MAX_LEN], *name, *k, *v;
+    char *out = NULL;
+    size_t len = 0;
+    int in_section = 0, found_section = 0, done = 0;
+    FILE *f, *mem = open_memstream(&out, &len);
+
+    map_path(file, path, sizeof path);
+    f = fopen(path, "r");
+    while (f && fgets(line, sizeof line, f)) {
+        strcpy(copy, line);
+        if (section_line(copy, &name)) {
+            if (in_section && !done) {
+                fprintf(mem, "%s=%s\n", key, value);
+                done = 1;
+            }
+            in_section = strcasecmp(name, app) == 0;
+            found_section |= in_section;
+        } else if (in_section && !done && key_line(copy, &k, &v) && strcasecmp(k, key) == 0) {
+            fprintf(mem, "%s=%s\n", key, value);
+            done = 1;
+            continue;
+        }
+        fputs(line, mem);
+        if (line[strlen(line) - 1] != '\n')
+            fputc('\n', mem);
+    }
+    if (f)
+        fclose(f);
+    if (!found_section)
+        fprintf(mem, "[%s]\n", app);
+    if (!done)
+        fprintf(mem, "%s=%s\n", key, value);
+    fclose(mem);
+    f = fopen(path, "w");
+    if (f) {
+        fwrite(out, 1, len, f);
+        fclose(f);
+    }
+    free(out);
+    return f != NULL;
+}
+
+int SetServiceStatus(void *handle, void *status)
+{
+    return 1;
+}
