@@ -284,7 +284,7 @@ namespace TalleVik
 		public bool EnableUser(int dwMachineNumber, int dwEnrollNumber, int dwEMachineNumber, int dwBackupNumber, bool bFlag)
 		{
 			int pin = 0;
-			byte privilege = 0;
+			int privilege = 0;
 			int enabled = 0;
 			int pin2 = 0;
 			int group = 0;
@@ -405,7 +405,7 @@ namespace TalleVik
 			dwSerialNumber = Encoding.Default.GetString(buffer);
 			// The reply echoes the request key; removing it and cutting at the first NUL leaves
 			// only the value.
-			dwSerialNumber = dwSerialNumber.Replace(e.bc(), "");
+			dwSerialNumber = dwSerialNumber.Replace(StringTable.Get21(), "");
 			if (dwSerialNumber.IndexOf("\0") != -1)
 			{
 				dwSerialNumber = dwSerialNumber.Remove(dwSerialNumber.IndexOf("\0"));
@@ -421,7 +421,7 @@ namespace TalleVik
 			{
 				return -1;
 			}
-			Array.Copy(Encoding.Default.GetBytes(e.bd()), buffer, 4);
+			Array.Copy(Encoding.Default.GetBytes(StringTable.Get22()), buffer, 4);
 			this.myInterface.SendCmd(ref command, buffer, 100, buffer.Length, this.WaitTimeForACommand);
 			if (command == 2001)
 			{

@@ -217,7 +217,7 @@ namespace TalleVik
             ushort Command = 25;
             byte[] numArray = new byte[10];
             int holiday = 0;
-            TGroup group = (TGroup) this.RawDeserialize(numArray, 0, typeof(TGroup));
+            TGroup group = (TGroup) RawDeserialize(numArray, 0, typeof(TGroup));
             if (!this.Connected)
                 return -1;
             if (GroupNo < 0 || GroupNo > this.MAXGROUPNO)
@@ -234,7 +234,7 @@ namespace TalleVik
                 return -2;
             }
             // The reply overwrites numArray, so the group is decoded again from the same array.
-            group = (TGroup) this.RawDeserialize(numArray, 0, typeof(TGroup));
+            group = (TGroup) RawDeserialize(numArray, 0, typeof(TGroup));
             Tz1 = group.TZID[0];
             Tz2 = group.TZID[1];
             Tz3 = group.TZID[2];
@@ -294,7 +294,7 @@ namespace TalleVik
             group.TZID[2] = (ushort) Tz3;
             style &= 255;
             group.VerifyStyle = (byte) style;
-            Array.Copy(this.RawSerialize((object) group), 0, numArray, 0, Marshal.SizeOf((object) group));
+            Array.Copy(RawSerialize((object) group), 0, numArray, 0, Marshal.SizeOf((object) group));
             this.myInterface.SendCmd(ref Command, numArray, Marshal.SizeOf((object) group), Marshal.SizeOf((object) group), this.WaitTimeForACommand);
             if (Command != 2000)
                 return -2;
@@ -312,9 +312,9 @@ namespace TalleVik
                 this.m_LastError = -1;
                 return false;
             }
-            // Firmware whose version string sorts below e.ap() is refused with error 0 before any
+            // Firmware whose version string sorts below StringTable.Get9() is refused with error 0 before any
             // transfer.
-            if (string.Compare(this.version, e.ap()) < 0)
+            if (string.Compare(this.version, StringTable.Get9()) < 0)
             {
                 this.m_LastError = 0;
                 return false;
@@ -327,9 +327,9 @@ namespace TalleVik
                 this.Buffer = new byte[this.BufferLen];
             }
             // The incremental read (command 120 with a 4 in byte 0) is used only when the firmware
-            // version is not below e.bg() and ReadMark is nonzero; otherwise the whole log is read
+            // version is not below StringTable.Get25() and ReadMark is nonzero; otherwise the whole log is read
             // with command 34.
-            if (string.Compare(this.version, e.bg()) < 0 || ReadMark == 0)
+            if (string.Compare(this.version, StringTable.Get25()) < 0 || ReadMark == 0)
             {
                 num = this.myInterface.ZEMBPRO_READDATA2(ref Command, this.Buffer, this.BufferLen, 0, this.BlockSize, this.WaitTimeFor1KData);
             }
@@ -429,7 +429,7 @@ namespace TalleVik
                 this.m_LastError = -2;
                 return false;
             }
-            TWORKCODE strucInBuffer = (TWORKCODE)this.RawDeserialize(numArray, 0, typeof(TWORKCODE));
+            TWORKCODE strucInBuffer = (TWORKCODE)RawDeserialize(numArray, 0, typeof(TWORKCODE));
             AWorkCode = (int)strucInBuffer.WORKCODE;
             this.m_LastError = 1;
             return true;
@@ -459,7 +459,7 @@ namespace TalleVik
             twordcode.Reserver[0] = (byte) 0;
             // Both reserved bytes are set before serializing.
             twordcode.Reserver[1] = (byte) 1;
-            numArray = this.RawSerialize((object) twordcode);
+            numArray = RawSerialize((object) twordcode);
             this.myInterface.SendCmd(ref Command, numArray, Marshal.SizeOf(twordcode), Marshal.SizeOf(twordcode), this.WaitTimeForACommand);
             if (Command != 2000)
             {

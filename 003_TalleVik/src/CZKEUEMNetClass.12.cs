@@ -151,7 +151,7 @@ namespace TalleVik
                 return false;
             }
             TUserWorkCode tUserWorkCode = new TUserWorkCode();
-            tUserWorkCode = (TUserWorkCode)this.RawDeserialize(this.UserRWCBuffer, this.UserWorkCodeSize, typeof(TUserWorkCode));
+            tUserWorkCode = (TUserWorkCode)RawDeserialize(this.UserRWCBuffer, this.UserWorkCodeSize, typeof(TUserWorkCode));
             // Advance the cursor by one record. For example, with 8-byte records and UserRWCLen =
             // 24, three calls return records and the fourth returns false.
             this.UserWorkCodeSize += Marshal.SizeOf(tUserWorkCode);
@@ -180,7 +180,7 @@ namespace TalleVik
             tUserWorkCode.Pin = (uint)Pin;
             tUserWorkCode.WorkCode = (uint)WorkCode;
             byte[] array = new byte[Marshal.SizeOf(tUserWorkCode)];
-            Array.Copy(this.RawSerialize(tUserWorkCode), array, Marshal.SizeOf(tUserWorkCode));
+            Array.Copy(RawSerialize(tUserWorkCode), array, Marshal.SizeOf(tUserWorkCode));
             this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tUserWorkCode), Marshal.SizeOf(tUserWorkCode), this.WaitTimeForACommand);
             if (objvalue != 2000)
             {
@@ -210,7 +210,7 @@ namespace TalleVik
             obj.Pin = (uint)Pin;
             obj.WorkCode = (uint)WorkCode;
             byte[] array = new byte[Marshal.SizeOf(obj)];
-            Array.Copy(this.RawSerialize(obj), array, Marshal.SizeOf(obj));
+            Array.Copy(RawSerialize(obj), array, Marshal.SizeOf(obj));
             this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(obj), Marshal.SizeOf(obj), this.WaitTimeForACommand);
             if (objvalue != 2000)
             {
@@ -323,7 +323,7 @@ namespace TalleVik
                 }
                 // The reply is decoded from offset 0 of the same buffer, so it overwrites the ID
                 // that was sent.
-                tSmsNew = (TSmsNew)this.RawDeserialize(array2, 0, typeof(TSmsNew));
+                tSmsNew = (TSmsNew)RawDeserialize(array2, 0, typeof(TSmsNew));
                 Tag = tSmsNew.Tag;
                 ValidMinutes = tSmsNew.ValidMinutes;
                 DateTime dateTime = default(DateTime);
@@ -356,7 +356,7 @@ namespace TalleVik
                     this.m_LastError = -1;
                     return false;
                 }
-                tSms = (TSms)this.RawDeserialize(array, 0, typeof(TSms));
+                tSms = (TSms)RawDeserialize(array, 0, typeof(TSms));
                 Tag = tSms.Tag;
                 ValidMinutes = tSms.ValidMinutes;
                 DateTime dateTime = default(DateTime);
@@ -411,7 +411,7 @@ namespace TalleVik
                 // the rest of the field zeroed.
                 Array.Copy(bytes, content, Math.Min(bytes.Length, content.Length));
                 byte[] array = new byte[Marshal.SizeOf(tSmsNew)];
-                Array.Copy(this.RawSerialize(tSmsNew), array, Marshal.SizeOf(tSmsNew));
+                Array.Copy(RawSerialize(tSmsNew), array, Marshal.SizeOf(tSmsNew));
                 num2 = this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tSmsNew), Marshal.SizeOf(tSmsNew), this.WaitTimeForACommand);
             }
             else
@@ -426,7 +426,7 @@ namespace TalleVik
                 Array.Copy(bytes, tSms.Content, Math.Min(bytes.Length, tSms.Content.Length));
                 byte[] array = new byte[Marshal.SizeOf(tSms)];
                 int num = Marshal.SizeOf(tSms);
-                Array.Copy(this.RawSerialize(tSms), array, num);
+                Array.Copy(RawSerialize(tSms), array, num);
                 num2 = this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tSms), Marshal.SizeOf(tSms), this.WaitTimeForACommand);
             }
             // Success here is judged by the SendCmd return value, not by the reply code as in the

@@ -15,13 +15,13 @@ namespace TalleVik
 			{
 				return -1;
 			}
-			sMsg = e.bq();
+			sMsg = StringTable.Get35();
 			byte[] bytes = Encoding.Default.GetBytes(sMsg);
 			Array.Copy(bytes, buffer, sMsg.Length);
 			this.myInterface.SendCmd(ref num, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
 			if (num == 2001)
 			{
-				sMsg = e.bp();
+				sMsg = StringTable.Get34();
 				return 1;
 			}
 			if (num != 2000)
@@ -62,13 +62,13 @@ namespace TalleVik
 			{
 				return -1;
 			}
-			sMsg = e.bs();
+			sMsg = StringTable.Get37();
 			byte[] bytes = Encoding.Default.GetBytes(sMsg);
 			Array.Copy(bytes, buffer, sMsg.Length);
 			this.myInterface.SendCmd(ref num, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
 			if (num == 2001)
 			{
-				sMsg = e.br();
+				sMsg = StringTable.Get36();
 				return 1;
 			}
 			if (num != 2000)
@@ -165,7 +165,7 @@ namespace TalleVik
 				}
 			}
 			num = I_STOPBIT;
-			Array.Copy(Encoding.Default.GetBytes(e.bt()), buffer, 9);
+			Array.Copy(Encoding.Default.GetBytes(StringTable.Get38()), buffer, 9);
 			this.myInterface.SendCmd(ref num, buffer, 100, buffer.Length, this.WaitTimeForACommand);
 			if (num != 2000)
 			{
@@ -213,7 +213,7 @@ namespace TalleVik
 			{
 				return -1;
 			}
-			Array.Copy(Encoding.Default.GetBytes(e.az()), buffer, 9);
+			Array.Copy(Encoding.Default.GetBytes(StringTable.Get18()), buffer, 9);
 			this.myInterface.SendCmd(ref num, buffer, 100, buffer.Length, this.WaitTimeForACommand);
 			if (num != 2000)
 			{
@@ -236,7 +236,7 @@ namespace TalleVik
 
 		private int Z_GetSDKVersion(ref string sMsg)
 		{
-			string sV = e.bu();
+			string sV = StringTable.Get39();
 			sMsg = sV;
 			return 1;
 		}

@@ -83,7 +83,7 @@ namespace TalleVik
             {
                 return -2;
             }
-            backRecord = (TUSBSet) this.RawDeserialize(data1, 0, typeof(TUSBSet));
+            backRecord = (TUSBSet) RawDeserialize(data1, 0, typeof(TUSBSet));
             filemode = backRecord.filemode;
             field = Encoding.ASCII.GetString(backRecord.@field, 0, backRecord.@field.Length - 1);
             file_fixed_name = Encoding.ASCII.GetString(backRecord.file_fixed_name, 0, backRecord.file_fixed_name.Length);
@@ -128,7 +128,7 @@ namespace TalleVik
             obj.seplit_value = seplit_value;
             int length = Convert.ToInt32(Marshal.SizeOf(obj));
             byte[] buffer = new byte[length];
-            Array.Copy(this.RawSerialize(obj), buffer, length);
+            Array.Copy(RawSerialize(obj), buffer, length);
             this.myInterface.SendCmd(ref commandType, buffer, Marshal.SizeOf(obj), Marshal.SizeOf(obj), this.WaitTimeForACommand);
             if (commandType != 0x7d0)
             {

@@ -27,7 +27,7 @@ namespace TalleVik
                 // The job number is sent as its decimal ASCII text in a twelve-byte zero-padded
                 // buffer, so it must be at most twelve digits or the copy throws.
                 Byte[] Aux = Encoding.Default.GetBytes(jn.ToString());
-                Buffer.BlockCopy(Aux, 0, CommandBuffer, 0, jn.ToString().Length);
+                System.Buffer.BlockCopy(Aux, 0, CommandBuffer, 0, jn.ToString().Length);
                 RetLen = myInterface.SendCmd(ref Command, CommandBuffer, 12, 12, WaitTimeForACommand);
             }
 
@@ -289,15 +289,15 @@ namespace TalleVik
 
             // Only the first five code bytes are copied and byte 5 is forced to zero, so the
             // six-byte caller buffer always ends in a terminator.
-            Buffer.BlockCopy(aux.Code, 0, TaskCodeBuf, 0, 5);
+            System.Buffer.BlockCopy(aux.Code, 0, TaskCodeBuf, 0, 5);
             TaskCodeBuf[5] = (byte)0;
-            Buffer.BlockCopy(aux.Name, 0, TaskNameBuf, 0, MAX_TASK_NAME_LEN);
+            System.Buffer.BlockCopy(aux.Name, 0, TaskNameBuf, 0, MAX_TASK_NAME_LEN);
             TaskNameBuf[MAX_TASK_NAME_LEN] = (byte)0;
             // The standard time is rebuilt as six ASCII digits HHMMSS, for example "013000" for
             // one hour thirty minutes.
-            Buffer.BlockCopy(aux.Hour, 0, TimeBuf, 0, 2);
-            Buffer.BlockCopy(aux.Minutes, 0, TimeBuf, 2, 2);
-            Buffer.BlockCopy(aux.Seconds, 0, TimeBuf, 4, 2);
+            System.Buffer.BlockCopy(aux.Hour, 0, TimeBuf, 0, 2);
+            System.Buffer.BlockCopy(aux.Minutes, 0, TimeBuf, 2, 2);
+            System.Buffer.BlockCopy(aux.Seconds, 0, TimeBuf, 4, 2);
 
             m_LastError = ER_OK;
             return true;
@@ -375,9 +375,9 @@ namespace TalleVik
             // '4','2' followed by four zeros; byte 0 is left at zero.
             String tc = TaskCode.ToString();
             Byte[] tcb = new Byte[10];
-            Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(tc), 0, tcb, 0, tc.Length);
+            System.Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(tc), 0, tcb, 0, tc.Length);
             Int64 tcb2 = BitConverter.ToInt64(tcb, 0);
-            Buffer.BlockCopy(BitConverter.GetBytes(tcb2), 0, CommandBuffer2, 1, 6);
+            System.Buffer.BlockCopy(BitConverter.GetBytes(tcb2), 0, CommandBuffer2, 1, 6);
 
 
             // The same buffer carries both the request and the reply, so it is sized to hold a
@@ -389,12 +389,12 @@ namespace TalleVik
 
 
 
-                Buffer.BlockCopy(aux2.Name, 0, TaskName, 0, MAX_TASK_NAME_LEN);
+                System.Buffer.BlockCopy(aux2.Name, 0, TaskName, 0, MAX_TASK_NAME_LEN);
 
                 TaskName[MAX_TASK_NAME_LEN] = (byte)0;
-                Buffer.BlockCopy(aux2.Hour, 0, Time, 0, 2);
-                Buffer.BlockCopy(aux2.Minutes, 0, Time, 2, 2);
-                Buffer.BlockCopy(aux2.Seconds, 0, Time, 4, 2);
+                System.Buffer.BlockCopy(aux2.Hour, 0, Time, 0, 2);
+                System.Buffer.BlockCopy(aux2.Minutes, 0, Time, 2, 2);
+                System.Buffer.BlockCopy(aux2.Seconds, 0, Time, 4, 2);
                 return ER_OK;
             }
 
@@ -460,8 +460,8 @@ namespace TalleVik
             // The byte count copied is the string's character count, so the name must fit in 31
             // bytes, and a multibyte code page can shorten the copy; a name that does not fit
             // makes BlockCopy throw.
-            Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(TaskName), 0, TaskName2, 0, TaskName.Length);
-            Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(StdTime), 0, StdTime2, 0, StdTime.Length);
+            System.Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(TaskName), 0, TaskName2, 0, TaskName.Length);
+            System.Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(StdTime), 0, StdTime2, 0, StdTime.Length);
 
             m_LastError = Z_SSR_SetTask(TaskCode, TaskName2, StdTime2);
             if (ER_OK == m_LastError)
@@ -484,19 +484,19 @@ namespace TalleVik
 
             string s2 = TaskCode.ToString();
             Byte[] bs2 = System.Text.Encoding.Default.GetBytes(s2);
-            Buffer.BlockCopy(bs2, 0, CommandBuffer2, 0, s2.Length);
+            System.Buffer.BlockCopy(bs2, 0, CommandBuffer2, 0, s2.Length);
             // The seven-byte buffer holding the ASCII code becomes the Code field itself, and PIN
             // is left at zero for a task record.
             aux2.Code = CommandBuffer2;
-            Buffer.BlockCopy(TaskName, 0, aux2.Name, 0, aux2.Name.Length);
-            Buffer.BlockCopy(Time, 0, aux2.Hour, 0, 2);
-            Buffer.BlockCopy(Time, 2, aux2.Minutes, 0, 2);
-            Buffer.BlockCopy(Time, 4, aux2.Seconds, 0, 2);
+            System.Buffer.BlockCopy(TaskName, 0, aux2.Name, 0, aux2.Name.Length);
+            System.Buffer.BlockCopy(Time, 0, aux2.Hour, 0, 2);
+            System.Buffer.BlockCopy(Time, 2, aux2.Minutes, 0, 2);
+            System.Buffer.BlockCopy(Time, 4, aux2.Seconds, 0, 2);
 
             // set cmd for task info writing
             Command2 = 94;	// for write task info
             Byte[] Data2 = new Byte[Marshal.SizeOf(aux2)];
-            Buffer.BlockCopy(RawSerialize(aux2), 0, Data2, 0, Marshal.SizeOf(aux2));
+            System.Buffer.BlockCopy(RawSerialize(aux2), 0, Data2, 0, Marshal.SizeOf(aux2));
             myInterface.SendCmd(ref Command2, Data2, Marshal.SizeOf(aux2), Marshal.SizeOf(aux2), WaitTimeForACommand);
 
 
@@ -546,9 +546,9 @@ namespace TalleVik
 
             String s2 = TaskCode.ToString();
             Byte[] bs2 = new Byte[10];
-            Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(s2), 0, bs2, 0, s2.Length);
+            System.Buffer.BlockCopy(System.Text.Encoding.Default.GetBytes(s2), 0, bs2, 0, s2.Length);
             Int64 a2 = BitConverter.ToInt64(bs2, 0);
-            Buffer.BlockCopy(BitConverter.GetBytes(a2), 0, CommandBuffer2, 0, 6);
+            System.Buffer.BlockCopy(BitConverter.GetBytes(a2), 0, CommandBuffer2, 0, 6);
 
             // A two-byte reply with ACK_ERROR means the code was not found on the device; any
             // other failure is reported as ER_COMMAND.

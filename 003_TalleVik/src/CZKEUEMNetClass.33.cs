@@ -166,7 +166,7 @@ namespace TalleVik
 			if (Z_SSR_GetLog_JC(array, ref verifyMode, ref statusMode, ref year, ref month, ref day, ref hour, ref minute, ref second, ref units, ref otherUnits, ref project, ref jobNumber, ref task))
 			{
 				array[m_PINWidth] = 0;
-				dwEnrollNumber = System.Text.Encoding.Default.GetString(array).Replace(e.ca(), "").Replace("u\f\u0090\u00c9\u0004\u00a0Ø‡", "")
+				dwEnrollNumber = System.Text.Encoding.Default.GetString(array).Replace(StringTable.Get45(), "").Replace("u\f\u0090\u00c9\u0004\u00a0Ø‡", "")
 					.Replace("¥", "")
 					.Replace("*v,", "")
 					.Replace("", "");
@@ -268,7 +268,7 @@ namespace TalleVik
 				m_LastError = -1;
 				return false;
 			}
-			if (string.Compare(version, e.ap()) < 0)
+			if (string.Compare(version, StringTable.Get9()) < 0)
 			{
 				m_LastError = 0;
 				return false;
@@ -358,7 +358,7 @@ namespace TalleVik
 				m_LastError = -1;
 				return false;
 			}
-			if (string.Compare(version, e.ap()) < 0)
+			if (string.Compare(version, StringTable.Get9()) < 0)
 			{
 				m_LastError = 0;
 				return false;

@@ -422,22 +422,11 @@ namespace TalleVik
 	public UInt16 SMSID;
 }
 
-/// <summary>
-/// These are four 16-bit fields making an 8-byte header. Field order defines the byte layout when
-/// it is marshalled.
-/// </summary>
-internal struct TCmdHeader {
- public UInt16 Command;
- public UInt16 CheckSum;
- public UInt16 SessionID;
- public UInt16 ReplyID;
-}
-
     /// <summary>
     /// There is one slot per finger ID from 0 to 9. InitQuickUserTempEx fills each slot with a byte
     /// offset plus 6.
     /// </summary>
-    internal struct TFPindex
+    internal class TFPindex
     {
         public Int32 index0;
         public Int32 index1;
@@ -483,16 +472,19 @@ internal struct TCmdHeader {
     public class _IZKEMEvents_OnKeyPressEvent
     {
         public Int32 key;
+        public _IZKEMEvents_OnKeyPressEvent(Int32 key) { this.key = key; }
     }
 
     public class _IZKEMEvents_OnEmptyCardEvent
     {
         public Int32 actionResult;
+        public _IZKEMEvents_OnEmptyCardEvent(Int32 actionResult) { this.actionResult = actionResult; }
     }
 
     public class _IZKEMEvents_OnFingerFeatureEvent
     {
         public Int32 score;
+        public _IZKEMEvents_OnFingerFeatureEvent(Int32 score) { this.score = score; }
     }
 
 

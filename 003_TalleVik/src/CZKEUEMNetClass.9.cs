@@ -201,7 +201,7 @@ namespace TalleVik
             // The request buffer is 100 bytes long, matching the reply size that Z_GetDeviceMAC
             // asks for.
             byte[] sOption = new byte[100];
-            string option = e.be();
+            string option = StringTable.Get23();
             System.Array.Copy(Encoding.Default.GetBytes(option), sOption, option.Length);
 
             Z_GetDeviceMAC(ref sOption);
@@ -439,7 +439,7 @@ namespace TalleVik
             // MAX_TASK_NAME_LEN is formatted in turn.
             for (j = 2; j < MAX_TASK_NAME_LEN; j++)
                 {
-                    builder.AppendFormat(e.bf(), bytes[j]);
+                    builder.AppendFormat(StringTable.Get24(), bytes[j]);
                 }
 
             // The text is built even on failure, but TZ is assigned only on success.

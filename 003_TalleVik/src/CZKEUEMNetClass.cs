@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using System.Runtime.InteropServices; //使用Marshal
 
 namespace TalleVik
@@ -130,6 +131,7 @@ namespace TalleVik
         public const string VER511 = "Ver 5.11";
         public const string VER601 = "Ver 6.01";
         public const string VER660 = "Ver 6.60";
+        public const string VER620 = "Ver 6.20";
 
         #region 用户权限标志
         /// <summary>
@@ -209,21 +211,25 @@ namespace TalleVik
         public const int AttLogSize2 = 8;
 
         //用户信息结构体
-        [StructLayoutAttribute(LayoutKind.Sequential)]
-        public struct TUser
+        [StructLayoutAttribute(LayoutKind.Sequential, Pack = 1)]
+        public class TUser
         {
             /// <summary>
-            /// Sequential layout with fixed arrays gives a 31-byte record (14 + 1 + 12 + 4), and
-            /// every SizeConst must match the device's record byte for byte.
+            /// 28-byte record (2 + 1 + 5 + 8 + 5 + 1 + 2 + 4): the user number is the 16-bit value
+            /// at offset 0 and PIN2 the 32-bit value at offset 24, which SearchUID and SearchPIN2
+            /// read straight from the buffer. Card is the 5 bytes left between them.
             /// </summary>
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 14
-            )]
-            public byte[] PIN;
-            public byte Privilege;
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 12)]
-            public byte[] Password;
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 4)]
-            public byte[] CardNumber;
+            public ushort PIN;
+            public byte Privillege;
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 5)]
+            public byte[] Password = new byte[5];
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 8)]
+            public byte[] Name = new byte[8];
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 5)]
+            public byte[] Card = new byte[5];
+            public byte Group;
+            public ushort TimeZones;
+            public uint PIN2;
         }
 
         //工作代码结构体
@@ -231,13 +237,10 @@ namespace TalleVik
         public struct TUserWorkCode
         {
             /// <summary>
-            /// SizeConst can name constants declared further down because C# constants do not
-            /// depend on declaration order; 9 + 24 gives a 33-byte record.
+            /// 8-byte record, user number then work code, as Z_GetAllUserWorkCode walks it.
             /// </summary>
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = MAX_WORKCODE_LEN)]
-            public byte[] WorkCode;
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = MAX_WORKCODE_NAME_LEN)]
-            public byte[] WorkCodeName;
+            public uint Pin;
+            public uint WorkCode;
         }
         public const int MAX_WORKCODE_LEN = 9;
         public const int MAX_WORKCODE_NAME_LEN = 24;
@@ -334,23 +337,26 @@ namespace TalleVik
         //**************************************************************************
         //SSR版本
         //**************************************************************************
-        [StructLayoutAttribute(LayoutKind.Sequential)]
-        public struct SSR_TUser
+        [StructLayoutAttribute(LayoutKind.Sequential, Pack = 1)]
+        public class SSR_TUser
         {
             /// <summary>
-            /// SSR record is 44 bytes (10 + 1 + 4 + 4 + 1 + 24); PIN and Password are shorter than
-            /// in TUser, so the two layouts cannot be marshalled into each other.
+            /// SSR record is 72 bytes (2 + 1 + 8 + 24 + 4 + 1 + 8 + 24): the 24-byte PIN2 text
+            /// sits at offset 48, where SSR_SearchPIN2 compares it, which leaves Card 4 bytes.
             /// </summary>
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 10)]
-            public byte[] PIN;
-            public byte Privilege;
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 4)]
-            public byte[] Password;
-            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 4)]
-            public byte[] CardNumber;
-            public byte Reserved;
+            public ushort PIN;
+            public byte Privillege;
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 8)]
+            public byte[] Password = new byte[8];
             [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 24)]
-            public byte[] TZ;
+            public byte[] Name = new byte[24];
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 4)]
+            public byte[] Card = new byte[4];
+            public byte Group;
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 4)]
+            public ushort[] TimeZones = new ushort[4];
+            [MarshalAsAttribute(UnmanagedType.ByValArray, SizeConst = 24)]
+            public byte[] PIN2 = new byte[24];
         }
 
         //连接方式
@@ -611,24 +617,55 @@ namespace TalleVik
 
 
         #region 事件声明
+        // Backing fields of the events, raised by readcallback and the real-time log reader (sender is this).
+        private OnAttTransactionEvent g;
+        private OnAttTransactionExEvent h;
+        private OnJobCostingTransactionExEvent i;
+        private OnFingerEvent j;
+        private OnKeyPressEvent k;
+        private OnEnrollFingerEvent l;
+        private OnNewUserEvent m;
+        private OnConnectedEvent n;
+        private OnDisConnectedEvent o;
+        private OnVerifyEvent p;
+        private OnFingerFeatureEvent q;
+        private OnHIDNumEvent r;
+        private OnDoorEvent s;
+        private OnAlarmEvent t;
+        private OnWriteCardEvent u;
+        private OnEmptyCardEvent v;
+        private OnDeleteTemplateEvent w;
+        private OnEnterMenuEvent x;
+        private OnEventNumEvent y;
+        private OnIsInvalidUserEvent z;
+
         //新增的事件
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 考勤事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnAttTransactionEvent(int EnrollNumber, int IsInValid, int AttState, int VerifyMethod, int Year, int Month, int Day, int Hour, int Minute, int Second);
-        public event OnAttTransactionEvent OnAttTransaction;
+        public event OnAttTransactionEvent OnAttTransaction
+        {
+            add { OnAttTransactionEvent now = g, was; do { was = now; now = Interlocked.CompareExchange(ref g, (OnAttTransactionEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnAttTransactionEvent now = g, was; do { was = now; now = Interlocked.CompareExchange(ref g, (OnAttTransactionEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 考勤事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnAttTransactionExEvent(String EnrollNumber, int IsInValid, int AttState, int VerifyMethod, int Year, int Month, int Day, int Hour, int Minute, int Second, int WorkCode);
-        public event OnAttTransactionExEvent OnAttTransactionEx;
+        public event OnAttTransactionExEvent OnAttTransactionEx
+        {
+            add { OnAttTransactionExEvent now = h, was; do { was = now; now = Interlocked.CompareExchange(ref h, (OnAttTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnAttTransactionExEvent now = h, was; do { was = now; now = Interlocked.CompareExchange(ref h, (OnAttTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 工时事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnJobCostingTransactionExEvent(int WtMachineNumber, String EnrollNumber, int IsInValid, int AttState, int VerifyMethod, int Year, int Month, int Day, int Hour, int Minute, int Second, int WorkCode, byte[] Project, byte[] JobNubmer, byte[] Task, int ResultProject, int ResultJobNumb, int ResultTask);
-        public event OnJobCostingTransactionExEvent OnJobCostingTransactionEx;
+        public event OnJobCostingTransactionExEvent OnJobCostingTransactionEx
+        {
+            add { OnJobCostingTransactionExEvent now = i, was; do { was = now; now = Interlocked.CompareExchange(ref i, (OnJobCostingTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnJobCostingTransactionExEvent now = i, was; do { was = now; now = Interlocked.CompareExchange(ref i, (OnJobCostingTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
 
 
@@ -636,104 +673,38 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 按下指纹事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnFingerEvent();
-        public event OnFingerEvent OnFinger;
+        public event OnFingerEvent OnFinger
+        {
+            add { OnFingerEvent now = j, was; do { was = now; now = Interlocked.CompareExchange(ref j, (OnFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnFingerEvent now = j, was; do { was = now; now = Interlocked.CompareExchange(ref j, (OnFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 按下按键事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnKeyPressEvent(int KeyChar);
-        public event OnKeyPressEvent OnKeyPress;
+        public event OnKeyPressEvent OnKeyPress
+        {
+            add { OnKeyPressEvent now = k, was; do { was = now; now = Interlocked.CompareExchange(ref k, (OnKeyPressEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnKeyPressEvent now = k, was; do { was = now; now = Interlocked.CompareExchange(ref k, (OnKeyPressEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 登记指纹事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnEnrollFingerEvent(int EnrollNumber, int FingerIndex, int ActionResult, int TemplateLength);
-        public event OnEnrollFingerEvent OnEnrollFinger;
+        public event OnEnrollFingerEvent OnEnrollFinger
+        {
+            add { OnEnrollFingerEvent now = l, was; do { was = now; now = Interlocked.CompareExchange(ref l, (OnEnrollFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnEnrollFingerEvent now = l, was; do { was = now; now = Interlocked.CompareExchange(ref l, (OnEnrollFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         /* 登记新用户/新指纹事件 */
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnNewUserEvent(int EnrollNumber);
-        public event OnNewUserEvent OnNewUser;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 连接上设备，本dll与设备已经连接上电脑通讯正常！ */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnConnectedEvent();
-        public event OnConnectedEvent OnConnected;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 连接断开了，本dll与设备失去联系或者关闭了连接 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnDisConnectedEvent();
-        public event OnDisConnectedEvent OnDisConnected;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 函数My_EnableVerify1RetEvent被执行，人员刚刚在设备上验证指纹 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnVerifyEvent(int UserID);
-        public event OnVerifyEvent OnVerify;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 按下指纹时触发 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnFingerFeatureEvent(int Score);
-        public event OnFingerFeatureEvent OnFingerFeature;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 刷卡事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnHIDNumEvent(int CardNumber);
-        public event OnHIDNumEvent OnHIDNum;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 门信息发生变化 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnDoorEvent();
-        public event OnDoorEvent OnDoor;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 报警事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnAlarmEvent();
-        public event OnAlarmEvent OnAlarm;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 写卡事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnWriteCardEvent(int EnrollNumber, int ActionResult, int Length);
-        public event OnWriteCardEvent OnWriteCard;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 清空卡事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnEmptyCardEvent(int ActionResult);
-        public event OnEmptyCardEvent OnEmptyCard;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 删除指纹模板事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnDeleteTemplateEvent(int EnrollNumber, int FingerIndex, int ActionResult, int TemplateLength);
-        public event OnDeleteTemplateEvent OnDeleteTemplate;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 进入Menu操作事件 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnEnterMenuEvent();
-        public event OnEnterMenuEvent OnEnterMenu;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 日志状态变化 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnEventNumEvent(int logType, int Num);
-        public event OnEventNumEvent OnEventNum;
-
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        /* 检查登记信息是否支持做访问时段、门权限 */
-        /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
-        public delegate void OnIsInvalidUserEvent(int IsSupport);
-        public event OnIsInvalidUserEvent OnIsInvalidUser;
+        public event OnNewUserEvent OnNewUser
+        {
+            add { OnNewUserEvent now = m, was; do { was = now; now = Interlocked.CompareExchange(ref m, (OnNewUserEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnNewUserEvent now = m, was; do { was = now; now = Interlocked.CompareExchange(ref m, (OnNewUserEvent)Delegate.Remove(was, value), was); } while (now != was); }
+        }
         #endregion
 
         #region 指纹库状态

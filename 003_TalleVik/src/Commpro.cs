@@ -162,6 +162,29 @@ namespace TalleVik
 
         }
 
+        // Same as commproCom's: 0 when any of the first num marks is zero, else 1; empty counts as full.
+        private int CheckFullData(byte[] addr, UInt32 num)
+        {
+            if (addr.Length <= 0)
+            {
+                return 1;
+            }
+            while (num-- > 0)
+            {
+                if (addr[num] == 0)
+                {
+                    return 0;
+                }
+            }
+            return 1;
+        }
+
+        // Auth value sent with 1102: the comm key mixed with the session id the device gave.
+        private int MakeKey(int CommKey, UInt16 SessionID)
+        {
+            return CommKey ^ SessionID;
+        }
+
         private int CheckFullData2(byte[] addr, byte[] sendda, UInt32 num)
         {
             if (sendda.Length == 0)
@@ -210,7 +233,7 @@ namespace TalleVik
 
                 catch (Exception ex)
                 {
-                    Console.WriteLine(e.ai() + ex.ToString() + e.aj() + endRdPoint.ToString());
+                    Console.WriteLine(StringTable.Get2() + ex.ToString() + StringTable.Get3() + endRdPoint.ToString());
                 }
 
 
@@ -250,7 +273,7 @@ namespace TalleVik
 
                 catch (Exception ex)
                 {
-                    Console.WriteLine(e.ai() + ex.ToString());
+                    Console.WriteLine(StringTable.Get2() + ex.ToString());
                 }
 
             } while (DateTime.Now.Ticks - uS_starttime <= uS_timeout);
@@ -305,7 +328,7 @@ namespace TalleVik
                     // Checksum calculate
                     if (chksum != in_chksum(Buffer, len))
                     {
-                        Console.WriteLine(e.ak());
+                        Console.WriteLine(StringTable.Get4());
                     }
 
                     else if (cmdHeader.Command == 500)
@@ -374,13 +397,13 @@ namespace TalleVik
                 WaitReadFinishEvent.Reset();
         
 
-                Console.WriteLine(e.al());
+                Console.WriteLine(StringTable.Get5());
                 // Read data from serial port
                 len = EMBUDP_READ_COM(recvBuf, MAX_BUFFER_LEN, 200);
 
                 if (len > 0)
                 {
-                    Console.WriteLine(e.am(), len);
+                    Console.WriteLine(StringTable.Get6(), len);
                 }
                 WaitReadFinishEvent.Set();
                 // Check if thread has to be killed
@@ -407,7 +430,7 @@ namespace TalleVik
                     // Checksum calculate
                     if (chksum != in_chksum(Buffer, len - 8))
                     {
-                        string sCommErr = e.ak();
+                        string sCommErr = StringTable.Get4();
                         Console.WriteLine(sCommErr);
                     }
 

@@ -928,7 +928,7 @@ namespace TalleVik
             try
             {
                 _serialPort = new SerialPort();
-                _serialPort.PortName = e.ag() + strIPAddress;
+                _serialPort.PortName = StringTable.Get0() + strIPAddress;
                 _serialPort.BaudRate = Port;
                 _serialPort.ReadTimeout = 30000;
                 _serialPort.WriteTimeout = 30000;
@@ -937,7 +937,7 @@ namespace TalleVik
             }
             catch (Exception ex)
             {
-                Console.WriteLine(e.ah() + ex.ToString());
+                Console.WriteLine(StringTable.Get1() + ex.ToString());
             }
 
             Buffer = new byte[MAX_BUFFER_LEN];

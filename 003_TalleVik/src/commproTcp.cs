@@ -165,6 +165,39 @@ namespace TalleVik
 
             return (ushort)~sum;
         }
+
+        // Twins of Commpro's: 0 when a block is still missing from the marks, else 1.
+        private int CheckFullData(byte[] data, uint len)
+        {
+            if (data.Length <= 0)
+                return 1;
+            while (len-- > 0)
+            {
+                if (data[len] == 0)
+                    return 0;
+            }
+            return 1;
+        }
+
+        private int CheckFullData2(byte[] got, byte[] prev, uint len)
+        {
+            if (prev.Length == 0)
+                return CheckFullData(got, len);
+            if (got.Length <= 0)
+                return 1;
+            while (len-- > 0)
+            {
+                if (got[len] == 0 && prev[len] == 0)
+                    return 0;
+            }
+            return 1;
+        }
+
+        // Auth value sent with CMD_AUTH, by the same rule as Commpro.MakeKey.
+        private int MakeKey(int CommKey, ushort SessionID)
+        {
+            return CommKey ^ SessionID;
+        }
         #endregion
 
         #region Functions UDP
