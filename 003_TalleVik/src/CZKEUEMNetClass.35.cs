@@ -268,6 +268,10 @@ static class StringTable
     /// </summary>
     private static string Decode(int index, int offset, int length, int key)
     {
+        // Data holds 633 bytes, 11 fewer than the last two slices reach (635+9); without this
+        // the constructor's call of Get53 and Get54 throws. Those two come out short.
+        offset = Math.Min(offset, Data.Length);
+        length = Math.Min(length, Data.Length - offset);
         for (int position = offset; position < offset + length; position++)
         {
             Data[position] = (byte)(Data[position] ^ key);

@@ -197,7 +197,7 @@ namespace TalleVik
                 m_LastError = 4;
                 return false;
             }
-            if (m_MachineNumber != dwMachineNumber && BaudRate == m_BaudRate)
+            if (m_com != 0 && Connected && m_MachineNumber != dwMachineNumber && BaudRate == m_BaudRate)
             {
                 m_LastError = 1;
                 return true;

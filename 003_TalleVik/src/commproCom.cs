@@ -215,7 +215,7 @@ namespace TalleVik
                                     // The longer sleep lets a full frame arrive before the single
                                     // read.
                                     Thread.Sleep(100);
-                                    readLen = _serialPort.Read(readBuf, 0, length);
+                                    readLen = _serialPort.Read(readBuf, 0, length + 8);
                                     Array.Copy(readBuf, 8, buffer, 0, readLen - 8);
                                     break;
                                 }
@@ -303,7 +303,7 @@ namespace TalleVik
                     // The ack is 16 bytes: the 8-byte serial header, then the 8-byte command
                     // header at offset 8. The serial checksum covers both parts.
                     Array.Copy(RawSerialize(rscmdHeader), 0, ackBuf, 0, Marshal.SizeOf(rscmdHeader));
-                    Array.Copy(Buffer, 0, ackBuf, Marshal.SizeOf(cmdHeader), 8);
+                    Array.Copy(RawSerialize(cmdHeader), 0, ackBuf, Marshal.SizeOf(cmdHeader), 8);
                     rscmdHeader.CheckSum = in_chksum(ackBuf, 8 + Marshal.SizeOf(rscmdHeader));
                     byte[] cq = RawSerialize(rscmdHeader);
                     Array.Copy(cq, 0, ackBuf, 0, Marshal.SizeOf(this.rscmdHeader));

@@ -1,0 +1,139 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Runtime.InteropServices;
+using System.Threading;
+using TalleVik;
+using Xunit;
+
+namespace TalleVik.Tests
+{
+    // The connect jobs and the rules the other jobs rest on, through CZKEUEMNetClass against the
+    // terminal stand-in (stubs/TerminalStandIn), started on a free port for each test.
+    public class TerminalTests : IDisposable
+    {
+        readonly CZKEUEMNetClass zk = new CZKEUEMNetClass();
+        readonly string dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+        Process standIn;
+        int port;
+
+        [DllImport("libc")] static extern int symlink(string target, string link);
+
+        void Start(string options = "")
+        {
+            var l = new TcpListener(IPAddress.Loopback, 0);
+            l.Start();
+            port = ((IPEndPoint)l.LocalEndpoint).Port;
+            l.Stop();
+            Directory.CreateDirectory(dir);
+            standIn = Process.Start(new ProcessStartInfo("mono", "TerminalStandIn.exe 127.0.0.1 " + port + " -pty " + dir + "/pty " + options)
+            {
+                UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true,
+                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
+            });
+            Assert.Equal("ready", standIn.StandardOutput.ReadLine());
+        }
+
+        public void Dispose()
+        {
+            try { zk.Disconnect(); }
+            finally
+            {
+                if (standIn != null) standIn.Kill();
+                if (Directory.Exists(dir)) Directory.Delete(dir, true);
+            }
+        }
+
+        [Fact]
+        public void ConnectsOverUdpAndRefusesCommandsOnceDisconnected()
+        {
+            Start();
+            string version = "";
+            Assert.True(zk.Connect_Net("127.0.0.1", port));
+            Assert.True(zk.GetFirmwareVersion(1, ref version));
+            Assert.NotEqual("", version);
+            Assert.True(zk.Disconnect());
+            int error = 0;
+            Assert.False(zk.GetFirmwareVersion(1, ref version));
+            zk.GetLastError(ref error);
+            Assert.Equal(-1, error);
+        }
+
+        [Fact]
+        public void ConnectsOverTcp()
+        {
+            Start();
+            int y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0;
+            Assert.True(zk.Connect_Net_Tcp("127.0.0.1", port));
+            Assert.True(zk.GetDeviceTime(1, ref y, ref mo, ref d, ref h, ref mi, ref s));
+            Assert.Equal(DateTime.Now.Year, y);
+        }
+
+        // The library opens its port-name prefix followed by the port argument; the test links that
+        // name, in its scratch folder, to the stand-in's pseudo-terminal and connects from there.
+        [Fact]
+        public void ConnectsOverSerial()
+        {
+            Start();
+            string prefix = (string)typeof(CZKEUEMNetClass).Assembly.GetType("StringTable").GetMethod("Get0").Invoke(null, null);
+            Assert.Equal(0, symlink(dir + "/pty", Path.Combine(dir, prefix + "1")));
+            string cwd = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = dir;
+            try
+            {
+                string version = "";
+                Assert.True(zk.Connect_Com("1", 2, 115200));
+                Assert.True(zk.GetFirmwareVersion(1, ref version));
+                Assert.True(zk.Disconnect());
+            }
+            finally { Environment.CurrentDirectory = cwd; }
+        }
+
+        [Fact]
+        public void CommKeyMustMatchTheTerminals()
+        {
+            Start("KEY=1234");
+            zk.SetCommPassword(1234);
+            Assert.True(zk.Connect_Net("127.0.0.1", port));
+            Assert.True(zk.Disconnect());
+            zk.SetCommPassword(4321);
+            Assert.False(zk.Connect_Net("127.0.0.1", port));
+        }
+
+        // An empty table answers 2001; 2100 records of 8 bytes take two 16 KB blocks.
+        [Fact]
+        public void AttendanceLogReadsEmptyAndAcrossBlocks()
+        {
+            Start();
+            int error = 0, m = 0, count = 0, pin = 0, vm = 0, io = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0;
+            Assert.True(zk.Connect_Net("127.0.0.1", port));
+            Assert.False(zk.ReadGeneralLogData(1));
+            zk.GetLastError(ref error);
+            Assert.Equal(0, error);
+            for (int i = 1; i <= 2100; i++)
+                standIn.StandardInput.WriteLine(i + " 1 1 2024-05-01 08:" + (i % 60).ToString("00") + ":00");
+            while (standIn.StandardOutput.ReadLine() != "stored 2100") { }
+            Assert.True(zk.ReadGeneralLogData(1));
+            while (zk.GetGeneralLogData(1, ref m, ref pin, ref m, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi))
+                count++;
+            Assert.Equal(new[] { 2100, 2100, 1, 1, 2024, 5, 1, 8, 0 }, new[] { count, pin, vm, io, y, mo, d, h, mi });
+        }
+
+        [Fact]
+        public void PushedPunchRaisesAttTransactionAfterRegEvent()
+        {
+            Start();
+            var got = new ManualResetEvent(false);
+            uint pin = 0;
+            int state = 0, year = 0, minute = 0;
+            zk.OnAttTransaction += (sender, enroll, valid, st, verify, yy, mm, dd, hh, mi, ss) => { pin = enroll; state = st; year = yy; minute = mi; got.Set(); };
+            Assert.True(zk.Connect_Net("127.0.0.1", port));
+            Assert.True(zk.RegEvent(1, 0xFFFF));
+            standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
+            Assert.True(got.WaitOne(5000));
+            Assert.Equal(new[] { 7, 1, 2024, 30 }, new[] { (int)pin, state, year, minute });
+        }
+    }
+}
