@@ -94,7 +94,7 @@ namespace TerminalStandIn
         }
     }
 
-    static class Terminal
+    static partial class Terminal
     {
         public const int Chunk = 1024;
         const string Firmware = "Ver 6.60 Stand-in";
@@ -132,6 +132,19 @@ namespace TerminalStandIn
                 Reply(s, r, 2000); } },
             { 119, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(Pjw(s.WriteData == null ? new byte[0] : s.WriteData.ToArray(), s.Udp))) },
         };
+
+        /// <summary>What 14 empties, by the table byte it names.</summary>
+        static readonly Dictionary<byte, Action> Clearers = new Dictionary<byte, Action>();
+
+        // Each group of commands adds its handlers, tables and clearers in a file of its own.
+        static partial void RegisterDevice();
+        static partial void RegisterUsers();
+        static partial void RegisterLogs();
+        static partial void RegisterMessages();
+        static partial void RegisterAccess();
+        static partial void RegisterFiles();
+        static partial void RegisterShortKeys();
+        static partial void RegisterJobCosting();
 
         /// <summary>Tables a bulk read (1503) can wrap, by the wrapped command; each gets the
         /// request's 8 parameter bytes and gives null when it is empty.</summary>
@@ -387,6 +400,8 @@ namespace TerminalStandIn
 
         static void Main(string[] args)
         {
+            RegisterDevice(); RegisterUsers(); RegisterLogs(); RegisterMessages();
+            RegisterAccess(); RegisterFiles(); RegisterShortKeys(); RegisterJobCosting();
             var plain = new List<string>();
             string link = null;
             for (int i = 0; i < args.Length; i++)
