@@ -12,39 +12,9 @@ namespace TalleVik.Tests
 {
     // The connect jobs and the rules the other jobs rest on, through CZKEUEMNetClass against the
     // terminal stand-in (stubs/TerminalStandIn), started on a free port for each test.
-    public class TerminalTests : IDisposable
+    public class TerminalTests : StandInTest
     {
-        readonly CZKEUEMNetClass zk = new CZKEUEMNetClass();
-        readonly string dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-        Process standIn;
-        int port;
-
         [DllImport("libc")] static extern int symlink(string target, string link);
-
-        void Start(string options = "")
-        {
-            var l = new TcpListener(IPAddress.Loopback, 0);
-            l.Start();
-            port = ((IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            Directory.CreateDirectory(dir);
-            standIn = Process.Start(new ProcessStartInfo("mono", "TerminalStandIn.exe 127.0.0.1 " + port + " -pty " + dir + "/pty " + options)
-            {
-                UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true,
-                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
-            });
-            Assert.Equal("ready", standIn.StandardOutput.ReadLine());
-        }
-
-        public void Dispose()
-        {
-            try { zk.Disconnect(); }
-            finally
-            {
-                if (standIn != null) standIn.Kill();
-                if (Directory.Exists(dir)) Directory.Delete(dir, true);
-            }
-        }
 
         [Fact]
         public void ConnectsOverUdpAndRefusesCommandsOnceDisconnected()
