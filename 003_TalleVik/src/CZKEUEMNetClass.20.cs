@@ -546,12 +546,12 @@ namespace TalleVik
             }
             else
             {
-                Name = System.Text.Encoding.Default.GetString(NameBuf).Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "").Replace("*v,", "").Replace("", "");
+                Name = System.Text.Encoding.Default.GetString(NameBuf).Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "").Replace("*v,", "");
                 if (Name.IndexOf("\0") != -1)
                 {
                     Name = Name.Remove(Name.IndexOf("\0"));
                 }
-                Name = Name.Replace("", "").Replace("\u0005èxþÿÿÿ\nräu\nräu,\u0090\u0001\u0010", "");
+                Name = Name.Replace("\u0005èxþÿÿÿ\nräu\nräu,\u0090\u0001\u0010", "");
                 return true;
             }
         }

@@ -6,7 +6,7 @@ namespace TalleVik
 {
     public partial class CZKEUEMNetClass
     {
-        private const string NewShortKeyVersion = "<unreadable>";
+        private const string NewShortKeyVersion = "Ver 6.20";
 
         private int Z_SSR_SetShortKey(int iKeyID, int iFunType, int iStatusCode, string sStatusName, int iAutochange, string sShortKeyParameter)
         {
@@ -93,15 +93,14 @@ namespace TalleVik
                 return (int)Return.DB_DATAARRAYERROR;
             nCount = (pnUpLoadSize - 4) / Marshal.SizeOf(TempShortKey);
 
-            // The first four bytes are overwritten with the value 4 before the record at offset 0
-            // is deserialized.
-            Array.Copy(BitConverter.GetBytes(4), ShortKeyData, 4);
-            TempShortKey = (TShortKey)RawDeserialize(ShortKeyData, 0, typeof(TShortKey));
-
-            // Checking happens before anything is written, so a conflicting key leaves the device
-            // table unchanged and returns DB_PARAERROR.
-            if (clashCheck(TempShortKey, ShortKeyTable, nCount))
-                return (int)Return.DB_PARAERROR;
+            // Checking happens before anything is written, so a key that conflicts with any record
+            // of the table leaves the device table unchanged and returns DB_PARAERROR.
+            for (int i = 0; i < nCount; i++)
+            {
+                TempShortKey = (TShortKey)RawDeserialize(ShortKeyData, 4 + i * Marshal.SizeOf(TempShortKey), typeof(TShortKey));
+                if (clashCheck(TempShortKey, ShortKeyTable, 1))
+                    return (int)Return.DB_PARAERROR;
+            }
 
             // Only one record's worth of bytes is sent, whatever length RawSerialize returns.
             byte[] bypData = new byte[Marshal.SizeOf(TempShortKey)];
@@ -184,11 +183,12 @@ namespace TalleVik
                 return (int)Return.DB_DATAARRAYERROR;
             nCount = (pnUpLoadSize - 4) / Marshal.SizeOf(TempShortKey);
 
-            Array.Copy(BitConverter.GetBytes(4), ShortKeyData, 4);
-            TempShortKey = (TOldShortKey)RawDeserialize(ShortKeyData, 0, typeof(TOldShortKey));
-
-            if (clashCheckOld(TempShortKey, ShortKeyTable, nCount))
-                return (int)Return.DB_PARAERROR;
+            for (int i = 0; i < nCount; i++)
+            {
+                TempShortKey = (TOldShortKey)RawDeserialize(ShortKeyData, 4 + i * Marshal.SizeOf(TempShortKey), typeof(TOldShortKey));
+                if (clashCheckOld(TempShortKey, ShortKeyTable, 1))
+                    return (int)Return.DB_PARAERROR;
+            }
 
             byte[] bypData = new byte[Marshal.SizeOf(TempShortKey)];
             Array.Copy(RawSerialize(ShortKeyTable), bypData, Marshal.SizeOf(TempShortKey));

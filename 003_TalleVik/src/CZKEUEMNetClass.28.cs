@@ -78,7 +78,6 @@ namespace TalleVik
 				ShortKeyFun = ShortKeyFun.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
 				ShortKeyFun = ShortKeyFun.Replace("¥", "");
 				ShortKeyFun = ShortKeyFun.Replace("*v,", "");
-				ShortKeyFun = ShortKeyFun.Replace("", "");
 				if (ShortKeyFun.IndexOf('\0') != -1) {
 					ShortKeyFun = ShortKeyFun.Remove(ShortKeyFun.IndexOf('\0'));
 				}
@@ -130,7 +129,6 @@ namespace TalleVik
                 ShortKeyFun = ShortKeyFun.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
                 ShortKeyFun = ShortKeyFun.Replace("¥", "");
                 ShortKeyFun = ShortKeyFun.Replace("*v,", "");
-                ShortKeyFun = ShortKeyFun.Replace("", "");
 				if (ShortKeyFun.IndexOf('\0') != -1) {
                     ShortKeyFun = ShortKeyFun.Remove(ShortKeyFun.IndexOf('\0'));
 				}
@@ -296,7 +294,6 @@ namespace TalleVik
                 StateName = StateName.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
                 StateName = StateName.Replace("¥", "");
                 StateName = StateName.Replace("*v,", "");
-                StateName = StateName.Replace("", "");
 
                 if (StateName.IndexOf('\0') != -1)
                 {
@@ -440,7 +437,7 @@ namespace TalleVik
 
 			byte[] WorkPack = RawSerialize(Work);
 
-			Array.Copy(WorkPack, 0, DataPack, 8, (Marshal.SizeOf(Work) - 4));
+			Array.Copy(WorkPack, 0, DataPack, 8, Marshal.SizeOf(Work));
 
 			CMD = 3020;
 
