@@ -528,8 +528,8 @@ namespace TalleVik
             {
                 int temp = PIN;
                 Array.Copy(BitConverter.GetBytes(temp), idwPIN2, 4);
-                // UsrGrp is used here to carry the PIN into the request. After success it holds
-                // the PIN masked to its low byte, not a value read back from the terminal.
+                // UsrGrp is used here to carry the PIN into the request; after success it holds
+                // the group byte the terminal replied with.
                 UsrGrp = SSR_GetPIN1(idwPIN2);
             }
             else
@@ -547,7 +547,7 @@ namespace TalleVik
                 m_LastError = -2;
                 return false;
             }
-            UsrGrp = 255 & UsrGrp;
+            UsrGrp = buffer[0];
             m_LastError = 1;
             return true;
         }
