@@ -64,17 +64,17 @@ namespace TalleVik
             Array.Copy(Encoding.Default.GetBytes(StartDate), StartDateStr, StartDate.Length);
             Array.Copy(System.Text.Encoding.Default.GetBytes(FinishDate), FinishDateStr, FinishDate.Length);
 
-            // "2015-08-18" gives Year 2015, Month 8 and Day 18. The low 16 bits of Start then hold
-            // Month << 8 | Day, which is 0x0812.
+            // "2015-08-18" gives Year 2015, Month 8 and Day 18, packed as the getters decode them
+            // (year - 2000 from bit 25, month from bit 21, day from bit 16, time 0).
             Year = (uint)((StartDateStr[0] - '0') * 1000 + (StartDateStr[1] - '0') * 100 + (StartDateStr[2] - '0') * 10 + (StartDateStr[3] - '0'));
             Month = (uint)(((StartDateStr[5] - '0') * 10) + (StartDateStr[6] - '0'));
             Day = (uint)(((StartDateStr[8] - '0') * 10) + (StartDateStr[9] - '0'));
-            Start = ((Year & 0xFFFF) << I_FunVoice) | ((Month & 0xFF) << 8) | (Day & 0xFF);
+            Start = ((Year % 100) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice);
 
             Year = (uint)((FinishDateStr[0] - '0') * 1000 + (FinishDateStr[1] - '0') * 100 + (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0'));
             Month = (uint)(((FinishDateStr[5] - '0') * 10) + (FinishDateStr[6] - '0'));
             Day = (uint)(((FinishDateStr[8] - '0') * 10) + (FinishDateStr[9] - '0'));
-            Finish = ((Year & 0xFFFF) << I_FunVoice) | ((Month & 0xFF) << 8) | (Day & 0xFF);
+            Finish = ((Year % 100) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice);
 
             // Slot 1 is passed, and Z_SetUserHoliday turns it into 0.
             if (Z_SetUserHoliday(UserNo, (int)Start, (int)Finish, 1))
@@ -108,12 +108,12 @@ namespace TalleVik
             iYear = (StartDateStr[0] - '0') * 1000 + (StartDateStr[1] - '0') * 100 + (StartDateStr[2] - '0') * 10 + (StartDateStr[3] - '0');
             iMon = ((StartDateStr[5] - '0') * 10) + (StartDateStr[6] - '0');
             iDay = ((StartDateStr[8] - '0') * 10) + (StartDateStr[9] - '0');
-            iStart = ((iYear & 0xFFFF) << I_FunVoice) | ((iMon & 0xFF) << 8) | (iDay & 0xFF);
+            iStart = ((iYear % 100) << I_VThreshold) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << I_FunVoice);
 
             iYear = (FinishDateStr[0] - '0') * 1000 + (FinishDateStr[1] - '0') * 100 + (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0');
             iMon = ((FinishDateStr[5] - '0') * 10) + (FinishDateStr[6] - '0');
             iDay = ((FinishDateStr[8] - '0') * 10) + (FinishDateStr[9] - '0');
-            iFinish = ((iYear & 0xFFFF) << I_FunVoice) | ((iMon & 0xFF) << 8) | (iDay & 0xFF);
+            iFinish = ((iYear % 100) << I_VThreshold) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << I_FunVoice);
 
             if (Z_SetUserHoliday(UserNo, (int)iStart, (int)iFinish, 1))
             {
@@ -423,13 +423,9 @@ namespace TalleVik
                     Second = Finish & 31;
 
                     FinishDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", Year, Month, Day, Hour, Minute, Second);
-                    // The caller receives the counter value, and then the counter advances and
-                    // wraps to 0 after 23.
+                    // The caller receives the 1-based number of the slot just read; Z_GetUserHoliday
+                    // has already advanced the counter to the next slot.
                     HolidayIndex=this.HolidayIndex;
-                    if (this.HolidayIndex > 23)
-                        this.HolidayIndex = 0;
-                    else
-                        this.HolidayIndex = this.HolidayIndex + 1;
                 }
                 // This returns true even for an empty slot. In that case StartDate, FinishDate and
                 // HolidayIndex keep whatever the caller passed in, whereas GetUserHoliday_Spa
@@ -474,13 +470,8 @@ namespace TalleVik
                     iSec = iFinish & 31;
 
                     FinishDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", iYear, iMon, iDay, iHour, iMin, iSec);
-                    // The wrap limit here is 24, so the counter can reach 25 before going back to
-                    // 0.
+                    // The 1-based number of the slot just read; the counter is already advanced.
                     HolidayIndex = this.HolidayIndex;
-                    if (this.HolidayIndex > 24)
-                        this.HolidayIndex = 0;
-                    else
-                        this.HolidayIndex = this.HolidayIndex + 1;
                 }
                 // For an empty slot the ref outputs are left as the caller passed them.
                 m_LastError = (int)CZKEMClass.ZK_ERRORE_CodeFromSDK.RUNNING_OK;
@@ -558,7 +549,7 @@ namespace TalleVik
                 n = 0;
                 // Finish values begin at byte 100 and go into bytes 8 to 11 of the scratch buffer,
                 // where TUserHolidayEx_Aux keeps Finish.
-                for (i = 100; i < size + 190; i += 4)
+                for (i = 100; i < 196; i += 4)
                 {
                     buff[8] = HolidayBuf[i];
                     buff[9] = HolidayBuf[i + 1];

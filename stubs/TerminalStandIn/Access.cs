@@ -20,6 +20,7 @@ namespace TerminalStandIn
         static readonly Dictionary<uint, byte> Relays = new Dictionary<uint, byte>();
         static readonly Dictionary<uint, byte> NightFlags = new Dictionary<uint, byte>();
         static readonly Dictionary<uint, byte[]> Tickets = new Dictionary<uint, byte[]>();    // TEticketing
+        static readonly Dictionary<int, byte[]> UserHolidays = new Dictionary<int, byte[]>(); // int32 PIN, 24 starts, 24 finishes
 
         /// <summary>Answers with the stored bytes, or 2001 when nothing is stored.</summary>
         static void Give(Session s, ushort r, byte[] data)
@@ -98,6 +99,29 @@ namespace TerminalStandIn
             Handlers[1726] = (s, r, d) => Reply(s, r, Relays.Remove(BitConverter.ToUInt32(d, 0)) ? 2000 : 2001);
             Handlers[1761] = (s, r, d) => { NightFlags[BitConverter.ToUInt32(d, 0)] = d[4]; Reply(s, r, 2000); };
             Handlers[1760] = (s, r, d) => Give(s, r, Byte4(NightFlags, BitConverter.ToUInt32(d, 0)));
+
+            // User holidays. 1720: a TUserHoliday (PIN, start, finish, slot 0-23). 1721: a short
+            // request only asks whether the user has any, a long one is answered with the user's
+            // 24 starts and finishes. 1722: PIN and 1-based slot, 0 for all. 1723: all users.
+            Handlers[1720] = (s, r, d) => {
+                int slot = Int(d, 12);
+                if (slot < 0 || slot > 23) { Reply(s, r, 2001); return; }
+                byte[] h = Find(UserHolidays, Int(d, 0)) ?? Slice(d, 0, 4).Concat(new byte[192]).ToArray();
+                Array.Copy(d, 4, h, 4 + 4 * slot, 4);
+                Array.Copy(d, 8, h, 100 + 4 * slot, 4);
+                UserHolidays[Int(d, 0)] = h;
+                Reply(s, r, 2000); };
+            Handlers[1721] = (s, r, d) => {
+                byte[] h = Find(UserHolidays, Int(d.Concat(new byte[4]).ToArray(), 0));
+                if (h == null || d.Length > 16) Give(s, r, h); else Reply(s, r, 2000); };
+            Handlers[1722] = (s, r, d) => {
+                byte[] h = Find(UserHolidays, Int(d, 0));
+                int slot = Int(d, 4) - 1;
+                if (h == null || slot > 23) { Reply(s, r, 2001); return; }
+                if (slot < 0) UserHolidays.Remove(Int(d, 0));
+                else { Array.Clear(h, 4 + 4 * slot, 4); Array.Clear(h, 100 + 4 * slot, 4); }
+                Reply(s, r, 2000); };
+            Handlers[1723] = (s, r, d) => { UserHolidays.Clear(); Reply(s, r, 2000); };
 
             // E-tickets: a TEticketing (u32 user first) each; 1730 reads them all as a table.
             Handlers[1728] = (s, r, d) => { Tickets[BitConverter.ToUInt32(d, 0)] = Slice(d, 0, 32); Reply(s, r, 2000); };

@@ -65,6 +65,41 @@ namespace TalleVik.Tests
         }
 
         [Fact]
+        public void UserHolidaysAreSetWalkedDeletedAndCleared()
+        {
+            Connect();
+            string start = "", finish = "";
+            int index = 0;
+            Assert.True(zk.SetUserHolidayEx_Spa(1, 101, "2024-05-01 08:00:00", "2024-05-03 17:30:20", 1));
+            Assert.True(zk.SSR_SetUserHolidayEx_Spa(1, 101, "2024-06-01 00:00:00", "2024-06-02 12:00:00", 2));
+            Assert.True(zk.ReadUserHoliday_Spa(1, 101));
+            Assert.True(zk.GetUserHolidayEx_Spa(1, 101, ref start, ref finish, ref index));
+            Assert.Equal("1 2024-05-01 08:00:00 2024-05-03 17:30:20", index + " " + start + " " + finish);
+            Assert.True(zk.SSR_GetUserHolidayEx_Spa(1, 101, ref start, ref finish, ref index));
+            Assert.Equal("2 2024-06-01 00:00:00 2024-06-02 12:00:00", index + " " + start + " " + finish);
+
+            Assert.True(zk.SetUserHoliday_Spa(1, 102, "2024-07-01", "2024-07-02"));
+            Assert.True(zk.SSR_SetUserHoliday_Spa(1, 103, "2025-12-24", "2025-12-26"));
+            Assert.True(zk.ReadUserHoliday_Spa(1, 102));
+            Assert.True(zk.GetUserHoliday_Spa(1, 102, ref start, ref finish));
+            Assert.Equal("2024-07-01 00:00:00 2024-07-02 00:00:00", start + " " + finish);
+            Assert.True(zk.SSR_ReadUserHoliday_Spa(1, 103));
+            Assert.True(zk.SSR_GetUserHoliday_Spa(1, 103, ref start, ref finish));
+            Assert.Equal("2025-12-24 00:00:00 2025-12-26 00:00:00", start + " " + finish);
+
+            Assert.True(zk.DeleteUserHolidayEx_Spa(1, 101, 1));
+            Assert.True(zk.ReadUserHoliday_Spa(1, 101));
+            Assert.True(zk.GetUserHoliday_Spa(1, 101, ref start, ref finish));
+            Assert.Equal("", start + finish);
+            Assert.True(zk.DeleteUserHoliday_Spa(1, 101));
+            Assert.False(zk.ReadUserHoliday_Spa(1, 101));
+            Assert.True(zk.ClearUserHoliday_Spa(1));
+            Assert.False(zk.SSR_ReadUserHoliday_Spa(1, 102));
+            Assert.False(zk.SetUserHolidayEx_Spa(1, 101, "2024-05-01 08:00:00", "2024-05-03 17:30:20", 25));
+            Assert.Equal(4, Error());
+        }
+
+        [Fact]
         public void RelayPrivilegeAndNightFlagRoundTrip()
         {
             Connect();
