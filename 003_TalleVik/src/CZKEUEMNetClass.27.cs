@@ -360,6 +360,9 @@ namespace TalleVik
             {
                 // Formats as "yyyy-MM-dd HH:mm:ss" with zero-padded fields; the year is not
                 // padded. Success is judged by m_LastError, which Z_GetLog is expected to set.
+                dwEnrollNumber = enrollNumber;
+                dwVerifyMode = verifyMode;
+                dwInOutMode = inOutMode;
                 TimeStr = year + "-" + month.ToString("D2") + "-" + day.ToString("D2") + " " + hour.ToString("D2") + ":" + minute.ToString("D2") + ":" + sec.ToString("D2");
                 return true;
             }

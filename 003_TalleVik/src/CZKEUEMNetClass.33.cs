@@ -168,8 +168,7 @@ namespace TalleVik
 				array[m_PINWidth] = 0;
 				dwEnrollNumber = System.Text.Encoding.Default.GetString(array).Replace(StringTable.Get45(), "").Replace("u\f\u0090\u00c9\u0004\u00a0Ø‡", "")
 					.Replace("¥", "")
-					.Replace("*v,", "")
-					.Replace("", "");
+					.Replace("*v,", "");
 				if (dwEnrollNumber.IndexOf("\0") != -1)
 				{
 					dwEnrollNumber = dwEnrollNumber.Remove(dwEnrollNumber.IndexOf("\0"));
@@ -304,8 +303,7 @@ namespace TalleVik
 			ALogBuffer = 0;
 			ALogSize = 0;
 			OLogSizeEx = System.BitConverter.ToInt32(Buffer, 0);
-			int offset = 4;
-			System.Array.Copy(System.BitConverter.GetBytes(offset), Buffer, 4);
+			OLogBufferEx = 4;
 			cOLogBufferEx = OLogBufferEx;
 			m_LastError = 1;
 			return true;

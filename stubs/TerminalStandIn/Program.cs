@@ -12,6 +12,7 @@
 //   PIN state verifymode yyyy-MM-dd HH:mm:ss
 // is a punch: it is stored as an attendance record and pushed as a real-time event (command 500,
 // type 1) to every client that registered for it; it answers "stored N" (N records in all).
+// A line whose first word is in Inputs (Logs.cs) is handled there instead.
 // Later commands are added to Handlers (by command number) and to Tables (by the command that a
 // bulk read wraps).
 using System;
@@ -427,8 +428,13 @@ namespace TerminalStandIn
             }
             Console.WriteLine("ready");
             string line;
+            Action<string[]> input;
             while ((line = Console.ReadLine()) != null)
-                if (line.Trim() != "") Punch(line);
+            {
+                string[] w = line.Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
+                if (w.Length > 0 && Inputs.TryGetValue(w[0], out input)) input(w);
+                else if (w.Length > 0) Punch(line);
+            }
             // Started without input (in the background): keep serving.
             Thread.Sleep(Timeout.Infinite);
         }

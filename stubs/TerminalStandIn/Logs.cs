@@ -1,0 +1,107 @@
+// Stand-in for the fingerprint attendance terminal (see Program.cs): its attendance log, its
+// operation log and the real-time events it pushes. The attendance records come from the punch
+// lines on standard input; the table they are read in follows the terminal's options: ExtendFmt=1
+// gives 16-byte records with a work code, ATTLOG=ssr 34-byte records with a string ID, ATTLOG=jc
+// 58-byte job-costing records, else the 8-byte records as stored. Clearing a log or deleting
+// records adds an operation record (operation = the command, first parameter = records removed).
+// A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
+// (decimal) to every client that registered for it.
+using System;
+using System.Collections.Generic;
+using System.IO;
+
+namespace TerminalStandIn
+{
+    static partial class Terminal
+    {
+        // Operation records: u16 admin, u8 operation, u32 packed time, u16 parameters[4].
+        static readonly List<byte[]> OpLogs = new List<byte[]>();
+
+        /// <summary>Lines of standard input by their first word; any other line is a punch.</summary>
+        static readonly Dictionary<string, Action<string[]>> Inputs = new Dictionary<string, Action<string[]>>();
+
+        static partial void RegisterLogs()
+        {
+            Tables[13] = p => AttTable();
+            Tables[34] = p => Table(OpLogs);
+            Handlers[15] = (s, r, d) => { Reply(s, r, 2000); ClearAtt(15, AttLogs.Count); };
+            Handlers[160] = (s, r, d) => {
+                if (d.Length < 4) { Reply(s, r, 2001); return; }
+                uint before = BitConverter.ToUInt32(d, 0);
+                ClearAtt(160, AttLogs.RemoveAll(a => BitConverter.ToUInt32(a, 4) < before));
+                Reply(s, r, 2000); };
+            Handlers[33] = (s, r, d) => { int n = OpLogs.Count; OpLogs.Clear(); AddOp(33, n); Reply(s, r, 2000); };
+            // 2012: operation records of a time range, u32 from and to at 4 and 8, as 38-byte records
+            // (u16 admin, 24-byte ID, u32 time, u16 parameters[4]).
+            Handlers[2012] = (s, r, d) => {
+                uint from = d.Length >= 12 ? BitConverter.ToUInt32(d, 4) : 0, to = d.Length >= 12 ? BitConverter.ToUInt32(d, 8) : 0;
+                var recs = new List<byte[]>();
+                foreach (byte[] o in OpLogs)
+                {
+                    uint t = BitConverter.ToUInt32(o, 3);
+                    if (t < from || t > to) continue;
+                    byte[] x = new byte[38];
+                    Array.Copy(o, 0, x, 0, 2);
+                    Array.Copy(o, 3, x, 26, 12);
+                    recs.Add(x);
+                }
+                byte[] table = Table(recs);
+                if (table == null) Reply(s, r, 2001); else s.SendData(r, table); };
+            Clearers[1] = () => ClearAtt(14, AttLogs.Count);
+            Clearers[4] = () => OpLogs.Clear();
+            Inputs["event"] = w => {
+                ushort type;
+                byte[] data = new byte[w.Length - 2];
+                if (w.Length < 2 || !ushort.TryParse(w[1], out type)) { Console.WriteLine("expected: event TYPE byte..."); return; }
+                for (int i = 0; i < data.Length; i++) data[i] = byte.Parse(w[i + 2]);
+                lock (Lock)
+                    foreach (Session s in Sessions)
+                        if (s.Authed && (s.EventMask & type) != 0) s.Send(500, type, ++s.EventSeq, data);
+                Console.WriteLine("pushed " + type);
+            };
+        }
+
+        static void ClearAtt(int cmd, int removed)
+        {
+            if (cmd != 160) AttLogs.Clear();
+            AddOp(cmd, removed);
+        }
+
+        static void AddOp(int cmd, int removed)
+        {
+            byte[] o = new byte[15];
+            o[2] = (byte)cmd;
+            BitConverter.GetBytes(EncodeTime(DateTime.Now)).CopyTo(o, 3);
+            BitConverter.GetBytes((ushort)removed).CopyTo(o, 7);
+            OpLogs.Add(o);
+        }
+
+        /// <summary>The attendance records in the layout the options name (see the top).</summary>
+        static byte[] AttTable()
+        {
+            string ext, form;
+            Options.TryGetValue("ATTLOG", out form);
+            if (!(Options.TryGetValue("ExtendFmt", out ext) && ext == "1") && form == null) return Table(AttLogs);
+            var recs = new List<byte[]>();
+            foreach (byte[] a in AttLogs)
+            {
+                byte status = (byte)(a[2] >> 5 & 7), verified = (byte)(a[2] >> 3 & 3);
+                var m = new MemoryStream();
+                if (form == null) m.Write(a, 0, 2);
+                else
+                {
+                    byte[] id = new byte[24];
+                    byte[] pin = System.Text.Encoding.ASCII.GetBytes(BitConverter.ToUInt16(a, 0).ToString());
+                    pin.CopyTo(id, 0);
+                    m.Write(id, 0, 24);
+                }
+                m.WriteByte(verified);
+                m.WriteByte(status);
+                m.Write(a, 4, 4);
+                m.Write(new byte[form == "jc" ? 28 : form == null ? 8 : 4], 0, form == "jc" ? 28 : form == null ? 8 : 4);
+                recs.Add(m.ToArray());
+            }
+            return Table(recs);
+        }
+    }
+}
