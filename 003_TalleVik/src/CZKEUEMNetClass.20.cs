@@ -82,9 +82,8 @@ namespace TalleVik
             {
                 return -2;
             }
-            Array.Copy(BitConverter.GetBytes(4), ReadRTLogBuf, 4);
-            Array.Copy(ReadRTLogBuf, GetRTLogStartAddr, retSize);
-            GetRTLogLoopAddr = GetRTLogStartAddr;
+            Array.Copy(ReadRTLogBuf, 4, GetRTLogStartAddr, 0, retSize - 4);
+            GetRTLogLoopAddr = 0;
             this.RTLogSize = BitConverter.ToInt32(ReadRTLogBuf, 0);
             if (this.RTLogSize > 0)
             {
@@ -111,11 +110,10 @@ namespace TalleVik
                 switch (uiEventType)
                 {
                     case 1:
-                        if (m_IsTFTMachine == 1)
+                        if (Is_TFTMachine == 1)
                         {
                             Array.Copy(DataBuffer, Tmp, 24);
-                            Array.Copy(BitConverter.GetBytes(32), DataBuffer, 32);
-                            Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                            sizeTFT = BitConverter.ToInt32(DataBuffer, 32);
                             tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
                             if (h != null)
                             {
@@ -394,38 +392,36 @@ namespace TalleVik
             {
                 return -1;
             }
-            if (RTLogSize == 0 || null == GetRTLogLoopAddr || null == GetRTLogStartAddr)
+            if (RTLogSize == 0 || null == GetRTLogStartAddr)
             {
                 return 0;
             }
-            Array.Copy(BitConverter.GetBytes(RTLogSize), GetRTLogStartAddr, RTLogSize.ToString().Length);
-            if (GetRTLogLoopAddr.Length >= GetRTLogStartAddr.Length)
+            if (GetRTLogLoopAddr >= RTLogSize)
             {
                 return 0;
             }
             if (Is_TFTMachine == 1)
             {
                 logSize = Marshal.SizeOf(tftRtLog);
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(tftRtLog), logSize);
+                tftRtLog = (TTFTRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TTFTRTLog));
                 eventType = tftRtLog.EventType;
                 Array.Copy(tftRtLog.Data, data, TFTRTLOGSIZE);
-                Array.Copy(BitConverter.GetBytes(Marshal.SizeOf(tftRtLog)), GetRTLogLoopAddr, Marshal.SizeOf(tftRtLog));
+                GetRTLogLoopAddr += logSize;
                 return 1;
             }
             if (IsNewRTStru == 1)
             {
                 logSize = Marshal.SizeOf(newRtLog);
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(newRtLog), logSize);
+                newRtLog = (TNewRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TNewRTLog));
                 eventType = newRtLog.EventType;
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(newRtLog), logSize);
-                Array.Copy(BitConverter.GetBytes(logSize), GetRTLogLoopAddr, logSize);
+                GetRTLogLoopAddr += logSize;
                 return 1;
             }
             logSize = Marshal.SizeOf(rtLog);
-            Array.Copy(GetRTLogLoopAddr, RawSerialize(rtLog), logSize);
+            rtLog = (TRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TRTLog));
             eventType = rtLog.EventType;
             Array.Copy(rtLog.Data, data, RTLOGSIZE);
-            Array.Copy(BitConverter.GetBytes(logSize), GetRTLogLoopAddr, logSize);
+            GetRTLogLoopAddr += logSize;
             return 1;
         }
 

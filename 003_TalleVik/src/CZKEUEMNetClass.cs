@@ -576,12 +576,11 @@ namespace TalleVik
         private int RTLOGSIZE = 16;
         private int TFTRTLOGSIZE = 32;
         /// <summary>
-        /// Fixed 8-byte command blocks sent as is; the start and loop blocks differ only in the
-        /// first byte, and their length must stay 8.
+        /// The records ReadRTLog received and the offset of the next one GetRTLog returns.
         /// </summary>
-        private byte[] GetRTLogStartAddr = new byte[] { 84, 0x10, 0, 0, 0x08, 0, 0, 0 };
-        private byte[] GetRTLogLoopAddr = new byte[] { 85, 0x10, 0, 0, 0x08, 0, 0, 0 };
-        private byte[] ReadRTLogBuf = new byte[256];
+        private byte[] GetRTLogStartAddr;
+        private int GetRTLogLoopAddr;
+        private byte[] ReadRTLogBuf;
         //实时日志大小（字节）
         private int RTLogSize = 0;
         #endregion

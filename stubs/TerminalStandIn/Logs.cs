@@ -5,7 +5,7 @@
 // 58-byte job-costing records, else the 8-byte records as stored. Clearing a log or deleting
 // records adds an operation record (operation = the command, first parameter = records removed).
 // A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
-// (decimal) to every client that registered for it.
+// (decimal) to every client that registered for it and keeps it for each client's polled read (90).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -16,6 +16,8 @@ namespace TerminalStandIn
     {
         // Operation records: u16 admin, u8 operation, u32 packed time, u16 parameters[4].
         static readonly List<byte[]> OpLogs = new List<byte[]>();
+        // Events not yet read with 90, by client.
+        static readonly Dictionary<Session, List<byte[]>> RtLogs = new Dictionary<Session, List<byte[]>>();
 
         /// <summary>Lines of standard input by their first word; any other line is a punch.</summary>
         static readonly Dictionary<string, Action<string[]>> Inputs = new Dictionary<string, Action<string[]>>();
@@ -47,16 +49,34 @@ namespace TerminalStandIn
                 }
                 byte[] table = Table(recs);
                 if (table == null) Reply(s, r, 2001); else s.SendData(r, table); };
+            // 90: the events since the last 90, as u32 byte count then the records (int32 type,
+            // then 36 payload bytes on a terminal of fingerprint version 10, else 14), as many as fit.
+            Handlers[90] = (s, r, d) => {
+                List<byte[]> q;
+                var recs = new List<byte[]>();
+                if (RtLogs.TryGetValue(s, out q))
+                    while (q.Count > 0 && (recs.Count + 1) * q[0].Length <= 1000) { recs.Add(q[0]); q.RemoveAt(0); }
+                Reply(s, r, 2000, Table(recs) ?? new byte[4]); };
             Clearers[1] = () => ClearAtt(14, AttLogs.Count);
             Clearers[4] = () => OpLogs.Clear();
             Inputs["event"] = w => {
-                ushort type;
-                byte[] data = new byte[w.Length - 2];
-                if (w.Length < 2 || !ushort.TryParse(w[1], out type)) { Console.WriteLine("expected: event TYPE byte..."); return; }
-                for (int i = 0; i < data.Length; i++) data[i] = byte.Parse(w[i + 2]);
+                ushort type = 0;
+                byte[] data = new byte[Math.Max(0, w.Length - 2)];
+                bool ok = w.Length >= 2 && ushort.TryParse(w[1], out type);
+                for (int i = 0; ok && i < data.Length; i++) ok = byte.TryParse(w[i + 2], out data[i]);
+                if (!ok) { Console.WriteLine("expected: event TYPE byte..."); return; }
+                string fp;
+                byte[] rec = new byte[Options.TryGetValue("~ZKFPVersion", out fp) && fp.Contains("10") ? 40 : 18];
+                BitConverter.GetBytes((int)type).CopyTo(rec, 0);
+                Array.Copy(data, 0, rec, 4, Math.Min(data.Length, rec.Length - 4));
                 lock (Lock)
                     foreach (Session s in Sessions)
-                        if (s.Authed && (s.EventMask & type) != 0) s.Send(500, type, ++s.EventSeq, data);
+                    {
+                        if (!s.Authed) continue;
+                        if ((s.EventMask & type) != 0) s.Send(500, type, ++s.EventSeq, data);
+                        if (!RtLogs.ContainsKey(s)) RtLogs[s] = new List<byte[]>();
+                        RtLogs[s].Add(rec);
+                    }
                 Console.WriteLine("pushed " + type);
             };
         }

@@ -48,9 +48,9 @@ namespace TalleVik.Tests
             Assert.False(zk.ReadGeneralLogData(1));
         }
 
-        // A time that is not one is refused before anything is sent; nothing is read unconnected.
+        // Nothing is read or cleared unconnected; a time that is not one is refused before anything is sent.
         [Fact]
-        public void AttendanceLogRefusesBadTimesAndNeedsAConnection()
+        public void LogsAndEventsNeedAConnectionAndDeletionATime()
         {
             int pin = 0, vm = 0, io = 0;
             string time = "";
@@ -59,6 +59,12 @@ namespace TalleVik.Tests
             Assert.False(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
             Assert.Equal(-1, Error());
             Assert.False(zk.ClearGLog(1));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.ClearSLog(1));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.RegEvent(1, 1));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.ReadRTLog(1));
             Assert.Equal(-1, Error());
             Assert.False(zk.SSR_DelLogByTime_Spa("2024-13-01 00:00:00"));
             Assert.Equal(4, Error());
@@ -131,9 +137,85 @@ namespace TalleVik.Tests
             Assert.True(zk.ReadSuperLogData(1));
             Assert.True(zk.GetSuperLogData2(1, ref tm, ref admin, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s));
             Assert.Equal(new[] { 33, 1 }, new[] { op, p1 });
-            zk.Disconnect();
-            Assert.False(zk.ClearSLog(1));
-            Assert.Equal(-1, Error());
+        }
+
+        readonly List<string> got = new List<string>();
+
+        void Got(string e) { lock (got) { got.Add(e); Monitor.PulseAll(got); } }
+
+        void Push(int type, params int[] bytes) { standIn.StandardInput.WriteLine("event " + type + " " + string.Join(" ", bytes)); }
+
+        void WaitFor(int n) { lock (got) while (got.Count < n) Assert.True(Monitor.Wait(got, 5000)); }
+
+        [Fact]
+        public void PushedEventsRaiseTheirHandlersWithTheirFields()
+        {
+            Connect();
+            zk.OnAttTransactionEx += (o, pin, valid, state, verify, y, mo, d, h, mi, s, wc) => Got("att " + pin + " " + valid + " " + state + " " + verify + " " + wc);
+            zk.OnFinger += o => Got("finger");
+            zk.OnNewUser += (o, pin, enroll, machine, backup) => Got("newuser " + pin + " " + backup[0] + " " + machine[0] + " " + enroll[0]);
+            zk.OnEnrollFinger += (o, pin, finger, result, len, tmp) => Got("enroll " + pin + " " + finger + " " + result + " " + len);
+            zk.OnKeyPress += (o, e) => Got("key " + e.key);
+            zk.OnVerify += (o, id, state) => Got("verify " + id);
+            zk.OnFingerFeature += (o, e) => Got("feature " + e.score);
+            zk.OnDoor += (o, e) => Got("door " + e.eventType);
+            zk.OnAlarm += (o, e) => Got("alarm " + e.alarmType);
+            zk.OnIsInvalidUser += (o, pin, rest) => Got("invalid " + pin + " " + rest[0] + " " + rest[1]);
+            zk.OnHIDNum += (o, e) => Got("hid " + e.cardNumber);
+            zk.OnWriteCard += (o, e) => Got("write " + e.enrollNumber + " " + e.actionResult + " " + e.length);
+            zk.OnEmptyCard += (o, e) => Got("empty " + e.actionResult);
+            zk.OnDeleteTemplate += (o, pin, finger) => Got("delete " + pin + " " + finger);
+            zk.OnEnterMenu += (o, id) => Got("menu " + id);
+            zk.OnEventNum += (o, n) => Got("eventnum " + n);
+            Assert.True(zk.RegEvent(1, 0xFFFF));
+            Punch("7 1 2 2024-05-01 08:30:00");
+            WaitFor(1);
+            Push(2);
+            Push(4, 42, 0, 3, 1, 2, 3, 4, 5, 65, 66, 67, 68, 69, 70, 71, 72);
+            Push(8, 0, 0, 0, 2, 9, 0, 6);
+            Push(16, 5);
+            Push(128, 42, 0, 0, 0);
+            Push(256, 80);
+            Push(512, 53, 0, 0, 0);
+            Push(512, 54, 0, 0, 0, 2, 0, 0, 0);
+            Push(512, 58, 0, 0, 0);
+            Push(600, 9, 0, 1, 2);
+            Push(1024, 57, 48, 0, 0);
+            Push(2048, 0, 0, 0, 2, 9, 0);
+            Push(4096, 1, 0);
+            Push(8192, 9, 0, 0, 0, 3);
+            Push(16384, 77, 69, 78, 85, 48, 48, 48, 48, 49);
+            Push(32768, 7, 0, 0, 0);
+            WaitFor(17);
+            Assert.Equal(new[] { "att 7 1 1 2 0", "finger", "newuser 42 3 1 65", "enroll 9 6 0 512", "key 5", "verify 42", "feature 80",
+                "door 53", "door 2", "alarm 58", "invalid 9 1 2", "hid 12345", "write 9 0 512", "empty 1", "delete 9 3",
+                "menu MENU00001", "eventnum 7" }, got);
+            string card = "";
+            Assert.True(zk.GetHIDEventCardNumAsStr(ref card));
+            Assert.Equal("12345", card);
+        }
+
+        // A terminal of fingerprint version 10 with long IDs sends the ID as text and the
+        // job-costing fields after it; the same event is then read again by polling.
+        [Fact]
+        public void JobCostingEventIsPushedAndPolled()
+        {
+            Connect("~ZKFPVersion=10 PINWidth=9 WorkCode=1");
+            var e = new int[69];
+            e[0] = '1'; e[1] = '2'; e[2] = '3';
+            e[24] = 2; e[25] = 1; e[26] = 24; e[27] = 5; e[28] = 1; e[29] = 8; e[30] = 30; e[31] = 15;
+            e[32] = 77; e[36] = 4; e[40] = 5; e[44] = '5'; e[45] = '5'; e[52] = '6'; e[53] = '6'; e[64] = '7';
+            zk.OnAttTransactionEx += (o, pin, valid, state, verify, y, mo, d, h, mi, s, wc) => Got("att " + pin + " " + state + " " + verify + " " + wc);
+            zk.OnJobCostingTransactionEx += (o, pin, st, vf, wc, y, mo, d, h, mi, s, sn, usn, machine, tna, over) =>
+                Got("jc " + pin + " " + y + "-" + mo + "-" + d + " " + h + ":" + mi + ":" + s + " " + sn + " " + usn + " " + machine + " " + tna + " " + over);
+            Assert.True(zk.RegEvent(1, 0xFFFF));
+            Push(1, e);
+            WaitFor(2);
+            Assert.True(zk.ReadRTLog(1));
+            Assert.True(zk.GetRTLog(1));
+            Assert.Equal(new[] { "att 123 1 2 77", "jc 123 2024-5-1 8:30:15 55 66 7 4 5", "att 123 1 2 77" }, got);
+            Assert.False(zk.GetRTLog(1));
+            Assert.Equal(0, Error());
         }
     }
 }
