@@ -2,7 +2,7 @@
 // operation log and the real-time events it pushes. The attendance records come from the punch
 // lines on standard input; the table they are read in follows the terminal's options: ExtendFmt=1
 // gives 16-byte records with a work code, ATTLOG=ssr 34-byte records with a string ID, ATTLOG=jc
-// 58-byte job-costing records, else the 8-byte records as stored. Clearing a log or deleting
+// 58-byte job-costing records (their fields from "jc" lines), else the 8-byte records as stored. Clearing a log or deleting
 // records adds an operation record (operation = the command, first parameter = records removed).
 // A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
 // (decimal) to every client that registered for it and keeps it for each client's polled read (90).
@@ -16,6 +16,8 @@ namespace TerminalStandIn
     {
         // Operation records: u16 admin, u8 operation, u32 packed time, u16 parameters[4].
         static readonly List<byte[]> OpLogs = new List<byte[]>();
+        // Job-costing fields of the punches given with them, by their attendance record.
+        static readonly Dictionary<byte[], byte[]> JobFields = new Dictionary<byte[], byte[]>();
         // Events not yet read with 90, by client.
         static readonly Dictionary<Session, List<byte[]>> RtLogs = new Dictionary<Session, List<byte[]>>();
 
@@ -59,6 +61,21 @@ namespace TerminalStandIn
                 Reply(s, r, 2000, Table(recs) ?? new byte[4]); };
             Clearers[1] = () => ClearAtt(14, AttLogs.Count);
             Clearers[4] = () => OpLogs.Clear();
+            // "jc PIN state verify yyyy-MM-dd HH:mm:ss units otherunits project job task": a punch
+            // with the job-costing fields its ATTLOG=jc record carries.
+            Inputs["jc"] = w => {
+                int units, other, task;
+                long project, job;
+                if (w.Length != 11 || !int.TryParse(w[6], out units) || !int.TryParse(w[7], out other) || !long.TryParse(w[8], out project)
+                    || !long.TryParse(w[9], out job) || !int.TryParse(w[10], out task)) { Console.WriteLine("expected: jc PIN state verify yyyy-MM-dd HH:mm:ss units otherunits project job task"); return; }
+                int n = AttLogs.Count;
+                Punch(string.Join(" ", w, 1, 5));
+                if (AttLogs.Count == n) return;
+                var m = new MemoryStream();
+                foreach (byte[] b in new[] { BitConverter.GetBytes(units), BitConverter.GetBytes(other), BitConverter.GetBytes(project), BitConverter.GetBytes(job), BitConverter.GetBytes(task) })
+                    m.Write(b, 0, b.Length);
+                lock (Lock) JobFields[AttLogs[n]] = m.ToArray();
+            };
             Inputs["event"] = w => {
                 ushort type = 0;
                 byte[] data = new byte[Math.Max(0, w.Length - 2)];
@@ -84,6 +101,8 @@ namespace TerminalStandIn
         static void ClearAtt(int cmd, int removed)
         {
             if (cmd != 160) AttLogs.Clear();
+            foreach (byte[] a in new List<byte[]>(JobFields.Keys))
+                if (!AttLogs.Contains(a)) JobFields.Remove(a);
             AddOp(cmd, removed);
         }
 
@@ -118,7 +137,9 @@ namespace TerminalStandIn
                 m.WriteByte(verified);
                 m.WriteByte(status);
                 m.Write(a, 4, 4);
-                m.Write(new byte[form == "jc" ? 28 : form == null ? 8 : 4], 0, form == "jc" ? 28 : form == null ? 8 : 4);
+                byte[] rest;
+                if (form != "jc" || !JobFields.TryGetValue(a, out rest)) rest = new byte[form == "jc" ? 28 : form == null ? 8 : 4];
+                m.Write(rest, 0, rest.Length);
                 recs.Add(m.ToArray());
             }
             return Table(recs);

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using System.Threading;
 using Xunit;
 
@@ -18,27 +17,32 @@ namespace TalleVik.Tests
 
         int Error() { int e = 0; zk.GetLastError(ref e); return e; }
 
+        int pin, vm, io, y, mo, d, h, mi, s, wc, rs, op, p1, p2, p3, p4, units, other, task;
+        string id = "", time = "", project = "", job = "";
+
+        string Ext() { return zk.GetGeneralExtLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc, ref rs) ? string.Join(" ", pin, vm, io, y, mo, d, h, mi, s) : null; }
+
+        string Ssr() { return zk.SSR_GetGeneralLogData(1, ref id, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc) ? string.Join(" ", id, vm, io, y, mo, d, h, mi, s) : null; }
+
+        string Jc() { return zk.SSR_GetGeneralLogData_JC(ref id, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref units, ref other, ref project, ref job, ref task) ? string.Join(" ", id, vm, io, y, s, units, other, project, job, task) : null; }
+
+        string Op() { return zk.GetSuperLogData2(1, ref wc, ref rs, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s) ? op + " " + p1 : null; }
+
         [Fact]
         public void AttendanceLogReadsDeletesByTimeAndClears()
         {
             Connect();
-            int pin = 0, vm = 0, io = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, wc = 0, rs = 0;
-            string time = "";
             Punch("7 1 2 2024-05-01 08:30:05", "8 4 1 2024-05-02 17:45:10");
             Assert.True(zk.ReadAllGLogData(1));
             Assert.True(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
             Assert.Equal("7 2 1 2024-05-01 08:30:05", pin + " " + vm + " " + io + " " + time);
-            Assert.True(zk.GetGeneralExtLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc, ref rs));
-            Assert.Equal(new[] { 8, 1, 4, 2024, 5, 2, 17, 45, 10 }, new[] { pin, vm, io, y, mo, d, h, mi, s });
-            Assert.False(zk.GetGeneralExtLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc, ref rs));
+            Assert.Equal("8 1 4 2024 5 2 17 45 10", Ext());
+            Assert.Null(Ext());
             Assert.Equal(0, Error());
-
             Assert.True(zk.SSR_DelLogByTime_Spa("2024-05-02 00:00:00"));
             Assert.True(zk.ReadLog(0));
-            Assert.True(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
-            Assert.Equal(8, pin);
-            Assert.False(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
-
+            Assert.Equal("8", Ext().Split(' ')[0]);
+            Assert.Null(Ext());
             Assert.True(zk.ClearGLog(1));
             Assert.False(zk.ReadGeneralLogData(1));
             Assert.Equal(0, Error());
@@ -52,19 +56,8 @@ namespace TalleVik.Tests
         [Fact]
         public void LogsAndEventsNeedAConnectionAndDeletionATime()
         {
-            int pin = 0, vm = 0, io = 0;
-            string time = "";
-            Assert.False(zk.ReadGeneralLogData(1));
-            Assert.Equal(-1, Error());
-            Assert.False(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
-            Assert.Equal(-1, Error());
-            Assert.False(zk.ClearGLog(1));
-            Assert.Equal(-1, Error());
-            Assert.False(zk.ClearSLog(1));
-            Assert.Equal(-1, Error());
-            Assert.False(zk.RegEvent(1, 1));
-            Assert.Equal(-1, Error());
-            Assert.False(zk.ReadRTLog(1));
+            Assert.False(zk.ReadGeneralLogData(1) || zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time) || zk.ClearGLog(1)
+                || zk.ClearSLog(1) || zk.RegEvent(1, 1) || zk.ReadRTLog(1));
             Assert.Equal(-1, Error());
             Assert.False(zk.SSR_DelLogByTime_Spa("2024-13-01 00:00:00"));
             Assert.Equal(4, Error());
@@ -73,42 +66,33 @@ namespace TalleVik.Tests
         }
 
         [Fact]
-        public void ExtendedRecordsCarryTheirSeconds()
+        public void ExtendedRecordsReadWithTheirFields()
         {
             Connect("ExtendFmt=1");
-            int pin = 0, vm = 0, io = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, wc = 0, rs = 0;
             Punch("12 3 1 2024-06-07 10:20:30");
             Assert.True(zk.ReadGeneralLogData(1));
-            Assert.True(zk.GetGeneralExtLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc, ref rs));
-            Assert.Equal(new[] { 12, 1, 3, 2024, 6, 7, 10, 20, 30 }, new[] { pin, vm, io, y, mo, d, h, mi, s });
+            Assert.Equal("12 1 3 2024 6 7 10 20 30", Ext());
         }
 
         [Fact]
         public void StringIdRecordsReadWithSsr()
         {
             Connect("ATTLOG=ssr");
-            string pin = "";
-            int vm = 0, io = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, wc = 0;
             Punch("345 5 2 2024-06-07 10:20:30", "346 0 1 2024-06-08 11:00:00");
             Assert.True(zk.ReadGeneralLogData(1));
-            Assert.True(zk.SSR_GetGeneralLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc));
-            Assert.Equal("345 2 5 2024-6-7 10:20:30", pin + " " + vm + " " + io + " " + y + "-" + mo + "-" + d + " " + h + ":" + mi + ":" + s);
-            Assert.True(zk.SSR_GetGeneralLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc));
-            Assert.Equal("346", pin);
-            Assert.False(zk.SSR_GetGeneralLogData(1, ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref wc));
+            Assert.Equal("345 2 5 2024 6 7 10 20 30", Ssr());
+            Assert.Equal("346 1 0 2024 6 8 11 0 0", Ssr());
+            Assert.Null(Ssr());
         }
 
         [Fact]
-        public void JobCostingRecordsReadWithTheirId()
+        public void JobCostingRecordsReadWithTheirFields()
         {
             Connect("ATTLOG=jc");
-            string pin = "", project = "", job = "";
-            int vm = 0, io = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, units = 0, other = 0, task = 0;
-            Punch("4321 2 1 2024-06-07 10:20:30");
+            Punch("jc 4321 2 1 2024-06-07 10:20:30 3 4 1001 2002 5");
             Assert.True(zk.ReadGeneralLogData(1));
-            Assert.True(zk.SSR_GetGeneralLogData_JC(ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref units, ref other, ref project, ref job, ref task));
-            Assert.Equal("4321 1 2 2024 30", pin + " " + vm + " " + io + " " + y + " " + s);
-            Assert.False(zk.SSR_GetGeneralLogData_JC(ref pin, ref vm, ref io, ref y, ref mo, ref d, ref h, ref mi, ref s, ref units, ref other, ref project, ref job, ref task));
+            Assert.Equal("4321 1 2 2024 30 3 4 1001 2002 5", Jc());
+            Assert.Null(Jc());
         }
 
         // Clearing the attendance log is logged as operation 15 with the records removed; clearing
@@ -117,26 +101,21 @@ namespace TalleVik.Tests
         public void OperationLogRecordsWhatWasCleared()
         {
             Connect();
-            int tm = 0, admin = 0, sm = 0, ge = 0, gm = 0, op = 0, bk = 0, y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, p1 = 0, p2 = 0, p3 = 0, p4 = 0;
-            string id = "";
             Punch("7 1 1 2024-05-01 08:30:00", "8 1 1 2024-05-01 08:31:00");
             Assert.False(zk.ReadSuperLogData(1));
             Assert.True(zk.ClearGLog(1));
             Assert.True(zk.ReadAllSLogData(1));
-            Assert.True(zk.GetSuperLogData(1, ref tm, ref admin, ref sm, ref ge, ref gm, ref op, ref bk, ref y, ref mo, ref d, ref h, ref mi, ref s));
-            Assert.Equal(new[] { 15, 2, DateTime.Now.Year }, new[] { op, ge, y });
-            Assert.False(zk.GetSuperLogData2(1, ref tm, ref admin, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s));
-
+            Assert.True(zk.GetSuperLogData(1, ref wc, ref rs, ref p3, ref p1, ref p2, ref op, ref p4, ref y, ref mo, ref d, ref h, ref mi, ref s));
+            Assert.Equal(new[] { 15, 2, DateTime.Now.Year }, new[] { op, p1, y });
+            Assert.Null(Op());
             DateTime a = DateTime.Now.AddHours(-1), b = DateTime.Now.AddHours(1);
             Assert.True(zk.ReadSuperLogDataEx(1, a.Year, a.Month, a.Day, a.Hour, 0, 0, b.Year, b.Month, b.Day, b.Hour, 59, 59, 0));
             Assert.True(zk.GetSuperLogDataEx(1, ref id, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s));
             Assert.Equal(new[] { 2, DateTime.Now.Year }, new[] { p1, y });
             Assert.False(zk.GetSuperLogDataEx(1, ref id, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s));
-
             Assert.True(zk.ClearSLog(1));
             Assert.True(zk.ReadSuperLogData(1));
-            Assert.True(zk.GetSuperLogData2(1, ref tm, ref admin, ref p4, ref p1, ref p2, ref op, ref p3, ref y, ref mo, ref d, ref h, ref mi, ref s));
-            Assert.Equal(new[] { 33, 1 }, new[] { op, p1 });
+            Assert.Equal("33 1", Op());
         }
 
         readonly List<string> got = new List<string>();
