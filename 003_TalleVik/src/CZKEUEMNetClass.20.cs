@@ -134,14 +134,11 @@ namespace TalleVik
                         else
                             if (m_PINWidth == 5)
                             {
-                                Array.Copy(DataBuffer, Tmp, Marshal.SizeOf(DataBuffer));
-                                tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
-                                Array.Copy(BitConverter.GetBytes(10), DataBuffer, 10);
-                                Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                                sizeTFT = BitConverter.ToInt32(DataBuffer, 10);
                                 if (h != null)
                                 {
                                     h(this,
-                                        uint.Parse(tmp),
+                                        BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
                                         DataBuffer[2],
@@ -156,7 +153,7 @@ namespace TalleVik
                                 if (g != null)
                                 {
                                     g(this,
-                                        uint.Parse(System.Text.Encoding.ASCII.GetString(DataBuffer)),
+                                        BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
                                         DataBuffer[2],
@@ -170,14 +167,11 @@ namespace TalleVik
                             }
                             else
                             {
-                                Array.Copy(DataBuffer, Tmp, Marshal.SizeOf(DataBuffer));
-                                tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
-                                Array.Copy(System.BitConverter.GetBytes(12), DataBuffer, 12);
-                                Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                                sizeTFT = BitConverter.ToInt32(DataBuffer, 12);
                                 if (h != null)
                                 {
                                     h(this,
-                                        uint.Parse(tmp),
+                                        BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
                                         DataBuffer[4],
@@ -192,7 +186,7 @@ namespace TalleVik
                                 if (g != null)
                                 {
                                     g(this,
-                                        uint.Parse(System.Text.Encoding.ASCII.GetString(DataBuffer)),
+                                        BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
                                         DataBuffer[4],

@@ -147,8 +147,7 @@ namespace TalleVik.Tests
             zk.OnEnterMenu += (o, id) => Got("menu " + id);
             zk.OnEventNum += (o, n) => Got("eventnum " + n);
             Assert.True(zk.RegEvent(1, 0xFFFF));
-            Punch("7 1 2 2024-05-01 08:30:00");
-            WaitFor(1);
+            Push(1, 7, 0, 2, 17, 24, 5, 1, 8, 30, 0, 77, 0, 0, 0);
             Push(2);
             Push(4, 42, 0, 3, 1, 2, 3, 4, 5, 65, 66, 67, 68, 69, 70, 71, 72);
             Push(8, 0, 0, 0, 2, 9, 0, 6);
@@ -172,6 +171,16 @@ namespace TalleVik.Tests
             string card = "";
             Assert.True(zk.GetHIDEventCardNumAsStr(ref card));
             Assert.Equal("12345", card);
+            // Polled again, they raise the same (with the work code of the record); events 600,
+            // 16384 and 32768 are not polled, and the 8-byte door event is read at another offset.
+            Assert.True(zk.ReadRTLog(1));
+            while (zk.GetRTLog(1)) { }
+            Assert.Equal(0, Error());
+            Assert.Equal(31, got.Count);
+            got.RemoveRange(0, 17);
+            got.RemoveAt(8);
+            Assert.Equal(new[] { "att 7 1 1 2 77", "finger", "newuser 42 3 1 65", "enroll 9 6 0 512", "key 5", "verify 42", "feature 80",
+                "door 53", "alarm 58", "hid 12345", "write 9 0 512", "empty 1", "delete 9 3" }, got);
         }
 
         // A terminal of fingerprint version 10 with long IDs sends the ID as text and the
