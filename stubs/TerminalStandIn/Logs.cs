@@ -5,7 +5,8 @@
 // 58-byte job-costing records (their fields from "jc" lines), else the 8-byte records as stored. Clearing a log or deleting
 // records adds an operation record (operation = the command, first parameter = records removed).
 // A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
-// (decimal) to every client that registered for it and keeps it for each client's polled read (90).
+// (decimal) to every client that registered for it; it and the punches are kept for each client's
+// polled read (90).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -82,20 +83,28 @@ namespace TerminalStandIn
                 bool ok = w.Length >= 2 && ushort.TryParse(w[1], out type);
                 for (int i = 0; ok && i < data.Length; i++) ok = byte.TryParse(w[i + 2], out data[i]);
                 if (!ok) { Console.WriteLine("expected: event TYPE byte..."); return; }
-                string fp;
-                byte[] rec = new byte[Options.TryGetValue("~ZKFPVersion", out fp) && fp.Contains("10") ? 40 : 18];
-                BitConverter.GetBytes((int)type).CopyTo(rec, 0);
-                Array.Copy(data, 0, rec, 4, Math.Min(data.Length, rec.Length - 4));
                 lock (Lock)
                     foreach (Session s in Sessions)
+                        if (s.Authed && (s.EventMask & type) != 0) s.Send(500, type, ++s.EventSeq, data);
+                Keep(type, data);
+                Console.WriteLine("pushed " + type);
+            };
+        }
+
+        /// <summary>Keeps an event for each client's polled read.</summary>
+        static void Keep(ushort type, byte[] data)
+        {
+            string fp;
+            byte[] rec = new byte[Options.TryGetValue("~ZKFPVersion", out fp) && fp.Contains("10") ? 40 : 18];
+            BitConverter.GetBytes((int)type).CopyTo(rec, 0);
+            Array.Copy(data, 0, rec, 4, Math.Min(data.Length, rec.Length - 4));
+            lock (Lock)
+                foreach (Session s in Sessions)
+                    if (s.Authed)
                     {
-                        if (!s.Authed) continue;
-                        if ((s.EventMask & type) != 0) s.Send(500, type, ++s.EventSeq, data);
                         if (!RtLogs.ContainsKey(s)) RtLogs[s] = new List<byte[]>();
                         RtLogs[s].Add(rec);
                     }
-                Console.WriteLine("pushed " + type);
-            };
         }
 
         static void ClearAtt(int cmd, int removed)

@@ -243,6 +243,7 @@ namespace TerminalStandIn
                 foreach (Session s in Sessions)
                     if (s.Authed && (s.EventMask & 1) != 0) s.Send(500, 1, ++s.EventSeq, ev);
             }
+            Keep(1, ev);
         }
 
         /// <summary>The library's packed time: seconds of a calendar with 31-day months and 12-month
