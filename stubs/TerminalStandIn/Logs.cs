@@ -3,7 +3,8 @@
 // lines on standard input; the table they are read in follows the terminal's options: ExtendFmt=1
 // gives 16-byte records with a work code, ATTLOG=ssr 34-byte records with a string ID, ATTLOG=jc
 // 58-byte job-costing records (their fields from "jc" lines), else the 8-byte records as stored. Clearing a log or deleting
-// records adds an operation record (operation = the command, first parameter = records removed).
+// records adds an operation record (operation = the command, first parameter = records removed),
+// as does writing or deleting a user (first parameter = the user's number).
 // A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
 // (decimal) to every client that registered for it; it and the punches are kept for each client's
 // polled read (90).
@@ -60,6 +61,15 @@ namespace TerminalStandIn
                 if (RtLogs.TryGetValue(s, out q))
                     while (q.Count > 0 && (recs.Count + 1) * q[0].Length <= 1000) { recs.Add(q[0]); q.RemoveAt(0); }
                 Reply(s, r, 2000, Table(recs) ?? new byte[4]); };
+            // A user written (8) or deleted (18) is logged too, with the u16 at the start of the
+            // payload as parameter, once the users' group has registered those commands.
+            foreach (ushort c in new ushort[] { 8, 18 })
+            {
+                Action<Session, ushort, byte[]> h;
+                ushort cmd = c;
+                if (Handlers.TryGetValue(cmd, out h))
+                    Handlers[cmd] = (s, r, d) => { h(s, r, d); AddOp(cmd, d.Length >= 2 ? BitConverter.ToUInt16(d, 0) : 0); };
+            }
             Clearers[1] = () => ClearAtt(14, AttLogs.Count);
             Clearers[4] = () => OpLogs.Clear();
             // "jc PIN state verify yyyy-MM-dd HH:mm:ss units otherunits project job task": a punch
