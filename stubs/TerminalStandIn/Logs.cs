@@ -2,9 +2,10 @@
 // operation log and the real-time events it pushes. The attendance records come from the punch
 // lines on standard input; the table they are read in follows the terminal's options: ExtendFmt=1
 // gives 16-byte records with a work code, ATTLOG=ssr 34-byte records with a string ID, ATTLOG=jc
-// 58-byte job-costing records (their fields from "jc" lines), else the 8-byte records as stored. Clearing a log or deleting
-// records adds an operation record (operation = the command, first parameter = records removed),
-// as does writing or deleting a user (first parameter = the user's number).
+// 58-byte job-costing records (their fields from "jc" lines), else the 8-byte records as stored.
+// 160 deletes the records before a time. Clearing a log or deleting records adds an operation
+// record (operation = the command, first parameter = records removed), as does writing or deleting
+// a user (first parameter = the user's number).
 // A line "event TYPE byte..." on standard input pushes event TYPE with the given payload bytes
 // (decimal) to every client that registered for it; it and the punches are kept for each client's
 // polled read (90).
