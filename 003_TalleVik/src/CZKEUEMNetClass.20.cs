@@ -82,9 +82,8 @@ namespace TalleVik
             {
                 return -2;
             }
-            Array.Copy(BitConverter.GetBytes(4), ReadRTLogBuf, 4);
-            Array.Copy(ReadRTLogBuf, GetRTLogStartAddr, retSize);
-            GetRTLogLoopAddr = GetRTLogStartAddr;
+            Array.Copy(ReadRTLogBuf, 4, GetRTLogStartAddr, 0, retSize - 4);
+            GetRTLogLoopAddr = 0;
             this.RTLogSize = BitConverter.ToInt32(ReadRTLogBuf, 0);
             if (this.RTLogSize > 0)
             {
@@ -111,11 +110,10 @@ namespace TalleVik
                 switch (uiEventType)
                 {
                     case 1:
-                        if (m_IsTFTMachine == 1)
+                        if (Is_TFTMachine == 1)
                         {
                             Array.Copy(DataBuffer, Tmp, 24);
-                            Array.Copy(BitConverter.GetBytes(32), DataBuffer, 32);
-                            Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                            sizeTFT = BitConverter.ToInt32(DataBuffer, 32);
                             tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
                             if (h != null)
                             {
@@ -136,14 +134,11 @@ namespace TalleVik
                         else
                             if (m_PINWidth == 5)
                             {
-                                Array.Copy(DataBuffer, Tmp, Marshal.SizeOf(DataBuffer));
-                                tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
-                                Array.Copy(BitConverter.GetBytes(10), DataBuffer, 10);
-                                Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                                sizeTFT = BitConverter.ToInt32(DataBuffer, 10);
                                 if (h != null)
                                 {
                                     h(this,
-                                        uint.Parse(tmp),
+                                        BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
                                         DataBuffer[2],
@@ -158,7 +153,7 @@ namespace TalleVik
                                 if (g != null)
                                 {
                                     g(this,
-                                        uint.Parse(System.Text.Encoding.ASCII.GetString(DataBuffer)),
+                                        BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
                                         DataBuffer[2],
@@ -172,14 +167,11 @@ namespace TalleVik
                             }
                             else
                             {
-                                Array.Copy(DataBuffer, Tmp, Marshal.SizeOf(DataBuffer));
-                                tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
-                                Array.Copy(System.BitConverter.GetBytes(12), DataBuffer, 12);
-                                Array.Copy(DataBuffer, BitConverter.GetBytes(sizeTFT), 4);
+                                sizeTFT = BitConverter.ToInt32(DataBuffer, 12);
                                 if (h != null)
                                 {
                                     h(this,
-                                        uint.Parse(tmp),
+                                        BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
                                         DataBuffer[4],
@@ -194,7 +186,7 @@ namespace TalleVik
                                 if (g != null)
                                 {
                                     g(this,
-                                        uint.Parse(System.Text.Encoding.ASCII.GetString(DataBuffer)),
+                                        BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
                                         DataBuffer[4],
@@ -394,38 +386,36 @@ namespace TalleVik
             {
                 return -1;
             }
-            if (RTLogSize == 0 || null == GetRTLogLoopAddr || null == GetRTLogStartAddr)
+            if (RTLogSize == 0 || null == GetRTLogStartAddr)
             {
                 return 0;
             }
-            Array.Copy(BitConverter.GetBytes(RTLogSize), GetRTLogStartAddr, RTLogSize.ToString().Length);
-            if (GetRTLogLoopAddr.Length >= GetRTLogStartAddr.Length)
+            if (GetRTLogLoopAddr >= RTLogSize)
             {
                 return 0;
             }
             if (Is_TFTMachine == 1)
             {
                 logSize = Marshal.SizeOf(tftRtLog);
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(tftRtLog), logSize);
+                tftRtLog = (TTFTRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TTFTRTLog));
                 eventType = tftRtLog.EventType;
                 Array.Copy(tftRtLog.Data, data, TFTRTLOGSIZE);
-                Array.Copy(BitConverter.GetBytes(Marshal.SizeOf(tftRtLog)), GetRTLogLoopAddr, Marshal.SizeOf(tftRtLog));
+                GetRTLogLoopAddr += logSize;
                 return 1;
             }
             if (IsNewRTStru == 1)
             {
                 logSize = Marshal.SizeOf(newRtLog);
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(newRtLog), logSize);
+                newRtLog = (TNewRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TNewRTLog));
                 eventType = newRtLog.EventType;
-                Array.Copy(GetRTLogLoopAddr, RawSerialize(newRtLog), logSize);
-                Array.Copy(BitConverter.GetBytes(logSize), GetRTLogLoopAddr, logSize);
+                GetRTLogLoopAddr += logSize;
                 return 1;
             }
             logSize = Marshal.SizeOf(rtLog);
-            Array.Copy(GetRTLogLoopAddr, RawSerialize(rtLog), logSize);
+            rtLog = (TRTLog)RawDeserialize(GetRTLogStartAddr, GetRTLogLoopAddr, typeof(TRTLog));
             eventType = rtLog.EventType;
             Array.Copy(rtLog.Data, data, RTLOGSIZE);
-            Array.Copy(BitConverter.GetBytes(logSize), GetRTLogLoopAddr, logSize);
+            GetRTLogLoopAddr += logSize;
             return 1;
         }
 
