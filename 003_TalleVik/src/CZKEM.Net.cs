@@ -478,7 +478,6 @@ namespace TalleVik
 			{
 				return false;
 			}
-			this.Disconnect();
 			this.Connected = false;
 			return true;
 		}

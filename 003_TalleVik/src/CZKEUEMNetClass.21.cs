@@ -335,7 +335,6 @@ namespace TalleVik
             sWiegandFmt = sWiegandFmt.Replace(cmpstr, "");
             sWiegandFmt = sWiegandFmt.Replace("¥", "");
             sWiegandFmt = sWiegandFmt.Replace("*v,", "");
-            sWiegandFmt = sWiegandFmt.Replace("", "");
             return true;
         }
         private int Z_GetWiegandFmt(ref string sWiegandFmt)
@@ -537,8 +536,6 @@ namespace TalleVik
             strVendor = strVendor.Replace("¥", "");
             string innerVendor1 = "*v,";
             strVendor = strVendor.Replace(innerVendor1, "");
-            string innerVendor2 = "";
-            strVendor = strVendor.Replace(innerVendor2, "");
             return true;
         }
 

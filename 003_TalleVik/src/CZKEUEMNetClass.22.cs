@@ -48,9 +48,7 @@ namespace TalleVik
 			string text2 = text.Replace(oldValue, "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
 			string text3 = text2.Replace("¥", "");
 			string oldValue2 = "*v,";
-			string text4 = text3.Replace(oldValue2, "");
-			string newValue = "";
-			lpszProductCode = text4.Replace(newValue, "");
+			lpszProductCode = text3.Replace(oldValue2, "");
 			return true;
 		}
 
@@ -94,7 +92,7 @@ namespace TalleVik
 			string text = Platform.Replace("\0", "").Replace("ÿÿÿE¥çv", "");
 			string text2 = text.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "");
 			string text3 = "*v,";
-			Platform = text2.Replace(text3, "").Replace("", "");
+			Platform = text2.Replace(text3, "");
 			return true;
 		}
 
@@ -199,9 +197,7 @@ namespace TalleVik
 			string text = IPAddr.Replace("\0", "").Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
 			string text2 = text.Replace("¥", "");
 			string oldValue = "*v,";
-			string text3 = text2.Replace(oldValue, "");
-			string oldValue2 = "";
-			IPAddr = text3.Replace(oldValue2, "");
+			IPAddr = text2.Replace(oldValue, "");
 			return true;
 		}
 

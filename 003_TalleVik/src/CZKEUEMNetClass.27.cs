@@ -60,9 +60,8 @@ namespace TalleVik
             // OR_NOT_OPENED is -1, the same value SetDeviceMAC stores directly when not connected.
             if (!Connected)
                 return (int)OpResult.OR_NOT_OPENED;//-1
-            // The copy length is 7 + the digit count, three bytes more than "KEY=" plus the
-            // digits, so it depends on GetBytes returning at least that many bytes.
-            System.Array.Copy(Encoding.Default.GetBytes("KEY=" + key.ToString()), inData, 7 + key.ToString().Length);
+            // "KEY=" and the digits are copied; the 7 + digits bytes sent end in zero padding.
+            System.Array.Copy(Encoding.Default.GetBytes("KEY=" + key.ToString()), inData, 4 + key.ToString().Length);
             myInterface.SendCmd(ref command, inData, 100, 7 + key.ToString().Length, WaitTimeForACommand);
 
             if (command != (int)CmdReturnValues.RUN_SUCCESS)

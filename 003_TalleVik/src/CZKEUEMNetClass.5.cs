@@ -560,7 +560,8 @@ namespace TalleVik
 			myInterface.SendCmd(ref retGetIPAddress, bytKey, 100, "IPAddress".Length, WaitTimeForACommand);
 			if (retGetIPAddress == 2000)
 			{
-				string thisValue = Encoding.Default.GetString(bytKey, 10,20);
+				// The value follows "IPAddress=" and is padded with zeros, which are dropped.
+				string thisValue = Encoding.Default.GetString(bytKey, 10,20).Replace("\0", "");
 				IPAddress = thisValue;
 				m_LastError = 1;
 				return true;

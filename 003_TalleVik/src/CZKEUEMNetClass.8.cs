@@ -310,9 +310,12 @@ namespace TalleVik
                             return false;
                     }
                 default:
-                    // An out-of-range index only sets m_LastError here. Execution still falls
-                    // through to the OptionStrs lookup below.
-                    if (nIndex < 1 || nIndex > OptionCount) m_LastError = 4;
+                    // An out-of-range index is refused before the OptionStrs lookup below.
+                    if (nIndex < 1 || nIndex > OptionCount)
+                    {
+                        m_LastError = 4;
+                        return false;
+                    }
                     break;
             }
 
@@ -498,7 +501,7 @@ namespace TalleVik
                     m_LastError = 1;
                     return (m_LastError == 1);
                 default:
-                    if (nIndex < 1 && nIndex > FCT_USERWORKCODE)
+                    if (nIndex < 1 || nIndex > OptionCount)
                     {
                         m_LastError = 4;
                         return false;
@@ -632,9 +635,9 @@ namespace TalleVik
             }
 
             byte[] RetBuf = new byte[100];
-            string StrINum = string.Format("~IPAddress={0}", IPAddress);
-            // The command text "~IPAddress=<addr>" is sent with one extra length byte so that the
-            // zero terminator from RetBuf is included.
+            string StrINum = string.Format("IPAddress={0}", IPAddress);
+            // The command text "IPAddress=<addr>", the option GetIPAddress reads, is sent with one
+            // extra length byte so that the zero terminator from RetBuf is included.
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(StrINum), RetBuf, StrINum.Length);
             myInterface.SendCmd(ref Command, RetBuf, 100, StrINum.Length + 1, WaitTimeForACommand);
             if (Command != 2000)

@@ -208,10 +208,9 @@ namespace TalleVik
             if (m_LastError == 1)
             {
                 byte[] buff = new byte[100];
-                // All 100 bytes are decoded, so any zero padding after the address stays in sMAC
-                // as '\0' characters.
+                // The reply is the option name, '=', then the address and zero padding.
                 System.Array.Copy(sOption, 0, buff, 0, sOption.Length);
-                sMAC = Encoding.Default.GetString(buff);
+                sMAC = Encoding.Default.GetString(buff, option.Length + 1, buff.Length - option.Length - 1).Replace("\0", "");
                 return true;
             }
             return false;

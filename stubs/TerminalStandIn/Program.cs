@@ -41,7 +41,9 @@ namespace TerminalStandIn
 
         public void Send(ushort cmd, ushort sid, ushort replyId, byte[] data)
         {
-            Write(Terminal.Packet(cmd, sid, replyId, data));
+            byte[] p = Terminal.Packet(cmd, sid, replyId, data);
+            Terminal.Tx += p.Length;
+            Write(p);
         }
 
         /// <summary>A bulk read's answer: 1500 with size and chunk length, then the chunks with their
@@ -198,6 +200,7 @@ namespace TerminalStandIn
         static void Handle(Session s, byte[] p)
         {
             if (!ChecksumOk(p)) return;
+            Rx += p.Length;
             ushort cmd = BitConverter.ToUInt16(p, 0), replyId = BitConverter.ToUInt16(p, 6);
             if (cmd == 2000) return;
             Action<Session, ushort, byte[]> h;

@@ -1,0 +1,71 @@
+// Stand-in for the fingerprint attendance terminal (see Program.cs): the device's own commands,
+// its clock, control, status, table clearing, display, voice, beeper and link counters. What is
+// shown, played or beeped is printed on standard output, one line each, so that a caller can read
+// it back; options (identity, network, daylight saving, device info) are the terminal's Options.
+using System;
+using System.Text;
+
+namespace TerminalStandIn
+{
+    static partial class Terminal
+    {
+        static long clockOffset;        // seconds the terminal's clock runs ahead of this machine's
+        internal static long Rx, Tx;    // bytes received and sent since the counters were cleared
+
+        static partial void RegisterDevice()
+        {
+            Handlers[201] = (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now.AddSeconds(clockOffset))));
+            Handlers[202] = (s, r, d) => {
+                if (d.Length < 4) { Reply(s, r, 2001); return; }
+                clockOffset = (long)(DecodeTime(BitConverter.ToInt32(d, 0)) - DateTime.Now).TotalSeconds;
+                Reply(s, r, 2000); };
+            Handlers[1002] = (s, r, d) => { Console.WriteLine("enabled"); Reply(s, r, 2000); };
+            Handlers[1003] = (s, r, d) => { Console.WriteLine("disabled " + BitConverter.ToInt32(d, 0)); Reply(s, r, 2000); };
+            Handlers[1013] = (s, r, d) => { Console.WriteLine("refreshed"); Reply(s, r, 2000); };
+            // Restart and power-off acknowledge, then drop the session, as the terminal goes away.
+            Handlers[1004] = (s, r, d) => { Reply(s, r, 2000); s.Authed = false; Console.WriteLine("restarted"); };
+            Handlers[1005] = (s, r, d) => { Reply(s, r, 2000); s.Authed = false; Console.WriteLine("powered off"); };
+            // 50: the status counters as 50 ints; 4 is the number of users, 8 of attendance records.
+            Handlers[50] = (s, r, d) => {
+                byte[] st = new byte[200];
+                BitConverter.GetBytes(Users.Count).CopyTo(st, 4 * 4);
+                BitConverter.GetBytes(AttLogs.Count).CopyTo(st, 8 * 4);
+                Reply(s, r, 2000, st); };
+            Handlers[64] = (s, r, d) => Reply(s, r, 2000);
+            // 14: the table its byte names, or every table when it has none.
+            Handlers[14] = (s, r, d) => {
+                Action clear;
+                if (d.Length == 0) foreach (Action c in Clearers.Values) c();
+                else if (Clearers.TryGetValue(d[0], out clear)) clear();
+                else { Reply(s, r, 2001); return; }
+                Reply(s, r, 2000); };
+            Clearers[1] = AttLogs.Clear;
+            Handlers[66] = (s, r, d) => { Console.WriteLine("lcd " + d[0] + " " + d[1] + " " + Text(Slice(d, 3, d.Length - 3))); Reply(s, r, 2000); };
+            Handlers[67] = (s, r, d) => { Console.WriteLine("lcd cleared"); Reply(s, r, 2000); };
+            Handlers[3000] = (s, r, d) => {
+                int n = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : -1;
+                if (n < 0 || n > d.Length - 4) { Reply(s, r, 2001); return; }
+                Console.WriteLine("tft " + Encoding.Default.GetString(d, 4, n));
+                Reply(s, r, 2000); };
+            // 1017: one byte plays a voice by its index, two play a stretch of the voice memory.
+            Handlers[1017] = (s, r, d) => {
+                Console.WriteLine(d.Length == 1 ? "voice " + d[0] : "voice " + d[0] + " " + d[1]);
+                Reply(s, r, 2000); };
+            // 1020: a command to the terminal's controller: command byte, data length, 2 zero bytes,
+            // data; command 3 sounds the beeper for data[0] units of 20 ms.
+            Handlers[1020] = (s, r, d) => {
+                if (d.Length < 5 || d[0] != 3) { Reply(s, r, 2001); return; }
+                Console.WriteLine("beep " + d[4] * 20);
+                Reply(s, r, 2000); };
+            Handlers[1510] = (s, r, d) => Reply(s, r, 2000, Ints((int)Rx, (int)Tx));
+            Handlers[1511] = (s, r, d) => { Rx = Tx = 0; Reply(s, r, 2000); };
+        }
+
+        /// <summary>The library's packed time back to a date; the inverse of EncodeTime.</summary>
+        static DateTime DecodeTime(int t)
+        {
+            int days = t / 86400;
+            return new DateTime(2000 + days / 372, days / 31 % 12 + 1, days % 31 + 1).AddSeconds(t % 86400);
+        }
+    }
+}
