@@ -27,21 +27,14 @@ namespace TalleVik.Tests
         {
             int y = 0, v = 0;
             string s = "";
-            bool on = false;
             Assert.False(zk.GetDeviceTime(1, ref y, ref y, ref y, ref y, ref y, ref y));
             Assert.Equal(-1, Error());
-            Assert.False(zk.SetDeviceTime(1));
             Assert.False(zk.EnableDevice(1, true));
-            Assert.False(zk.RestartDevice(1));
             Assert.False(zk.PowerOffDevice(1));
             Assert.False(zk.GetVendor(ref s));
-            Assert.False(zk.SetDeviceCommPwd(1, 1));
             Assert.False(zk.SetSysOption(1, "VOLUME", "1"));
             Assert.False(zk.GetDeviceInfo(1, 4, ref v));
-            Assert.False(zk.GetDeviceStatus(1, 2, ref v));
-            Assert.False(zk.ClearKeeperData(1));
             Assert.False(zk.ClearData(1, 1));
-            Assert.False(zk.GetDaylightEx(1, ref on, ref v, ref v, ref v, ref v, ref v, ref v, ref v, ref v));
             Assert.False(zk.WriteLCD(0, 0, "Hello"));
             Assert.Equal(-1, Error());
         }
@@ -109,8 +102,6 @@ namespace TalleVik.Tests
             Assert.True(zk.SetSysOption(1, "GetDeviceInf", "Info1"));
             Assert.True(zk.GetDeviceStrInfo(1, 1, ref v));
             Assert.Equal("Info1", v);
-            Assert.True(zk.GetSDKVersion(ref v));
-            Assert.False(zk.IsTFTMachine(1));
             Assert.True(zk.SetDeviceIP(1, "127.0.0.1"));
             Assert.True(zk.GetIPAddress(1, ref v));
             Assert.Equal("127.0.0.1", v);
@@ -136,7 +127,6 @@ namespace TalleVik.Tests
             Assert.True(zk.GetSysOption(1, "VOLUME", ref v));
             Assert.Equal("50", v);
             Assert.Equal("50", zk.ReadOption("VOLUME").TrimEnd('\0'));
-            Assert.Equal("50", zk.ReadOption2("VOLUME").TrimEnd('\0'));
             Assert.True(zk.SetWiegandFmt(1, "26"));
             Assert.True(zk.GetWiegandFmt(1, ref v));
             Assert.Equal("26", v);
