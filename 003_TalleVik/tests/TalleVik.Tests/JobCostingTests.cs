@@ -107,6 +107,20 @@ namespace TalleVik.Tests
             Assert.False(zk.SSR_DelTaskFromJobNumber_JC("2001", 11));
         }
 
+        // Each clear (command 14 with the table's byte) empties its table.
+        [Fact]
+        public void ClearsEachTable()
+        {
+            Connect();
+            Assert.True(zk.SSR_SetProject_JC("1001", "Bridge", "", "") && zk.SSR_SetJobNumber_JC("2001", "Pour", "10", "", "")
+                && zk.SSR_SetTask_JC(11, "Weld", "") && zk.SSR_SetJobNumberFromProject_JC("1001", "2001")
+                && zk.SSR_SetTaskFromJobNumber_JC("2001", 11, "Weld", ""));
+            Assert.True(zk.SSR_ClearAllProjects_JC() && zk.SSR_ClearAllJobNumbers_JC() && zk.SSR_ClearAllTasks_JC()
+                && zk.SSR_ClearAllRelProjectJobNumber_JC() && zk.SSR_ClearAllRelJobNumberTask_JC());
+            Assert.False(zk.ReadAllProjectID_JC() || zk.ReadAllJobNumberID_JC() || zk.ReadAllTaskID_JC()
+                || zk.ReadAllRelProjectJobNumberID_JC() || zk.ReadAllRelJobNumberTaskID_JC());
+        }
+
         // Bad arguments fail before anything is sent (0, or 4 for tasks); without a connection the
         // calls fail with -1.
         [Fact]
