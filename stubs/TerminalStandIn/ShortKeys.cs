@@ -65,11 +65,6 @@ namespace TerminalStandIn
             Handlers[3006] = (s, r, d) => Found(s, r, BarCodes, d[1]);
             Handlers[3007] = (s, r, d) => Removed(s, r, BarCodes.Remove(d[0]));
             Clearers[51] = BarCodes.Clear;
-            if (!Handlers.ContainsKey(14))
-                Handlers[14] = (s, r, d) => {
-                    if (d.Length == 0) foreach (Action clear in Clearers.Values) clear();
-                    else if (Clearers.ContainsKey(d[0])) Clearers[d[0]]();
-                    Reply(s, r, 2000); };
         }
 
         static int Id(byte[] d) { return BitConverter.ToInt32(d, 0); }
