@@ -309,12 +309,11 @@ namespace TalleVik
 			{
 				enabled = 0;
 			}
-			this.Z_QueryUserInfo(pin, name, ref privilege, ref enabled, password, card, ref pin2, ref group, timeZones);
+			this.m_LastError = this.Z_QueryUserInfo(pin, name, ref privilege, ref enabled, password, card, ref pin2, ref group, timeZones);
 			if (this.m_LastError == 1)
 			{
-				// Any value XORed with itself is 0, so this branch always runs and Z_SetUserInfo
-				// is never reached.
-				if ((enabled ^ enabled) == 0)
+				// The flag is written only when it differs from the stored one.
+				if ((enabled ^ (bFlag ? 1 : 0)) == 0)
 				{
 					this.m_LastError = 1;
 				}
@@ -326,7 +325,7 @@ namespace TalleVik
 					{
 						Array.Clear(password, 0, password.Length);
 					}
-					this.Z_SetUserInfo(pin, name, privilege, enabled, password, card, pin2, group, timeZones);
+					this.Z_SetUserInfo(pin, name, privilege, bFlag ? 1 : 0, password, card, pin2, group, timeZones);
 				}
 			}
 			return this.m_LastError == 1;
