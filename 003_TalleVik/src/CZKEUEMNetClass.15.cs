@@ -10,14 +10,13 @@ namespace TalleVik
         {
             int iAuthorize = 0;
             int iExistCard = 0;
-            int iPIN = 0;
             byte[] sName = new byte[24];
             byte[] sPasswd = new byte[FCT_USERWORKCODE];
             byte[] cEnrollNumber = new byte[24];
 
             Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), cEnrollNumber, dwEnrollNumber.Length);
             m_ValueSet = false;
-            m_LastError = SSR_Z_QueryUserInfo(cEnrollNumber, sName, ref iPIN, ref iExistCard, sPasswd, m_CardNumber, ref m_Group, m_TZs, ref iAuthorize);
+            m_LastError = SSR_Z_QueryUserInfo(cEnrollNumber, sName, ref Privilege, ref iExistCard, sPasswd, m_CardNumber, ref m_Group, m_TZs, ref iAuthorize);
             if (1 == m_LastError)
             {
                 Name = Encoding.Default.GetString(sName);

@@ -122,7 +122,7 @@ namespace TalleVik
                 byte[] TimeZones = new byte[10];
                 // Clearing a card means reading the full user record, zeroing the card, and
                 // writing the record back. The other fields are preserved by round-tripping them.
-                m_LastError = SSR_Z_QueryUserInfo(PIN, Pass, ref Priviledge, ref Enabled, Card, TimeZones, ref m_Group, m_TZs, ref dwEMachineNumber);
+                m_LastError = SSR_Z_QueryUserInfo(PIN, Pass, ref Priviledge, ref Enabled, TimeZones, Card, ref m_Group, m_TZs, ref dwEMachineNumber);
                 if (m_LastError == 1)
                 {
                     // The user has no card, so there is nothing to clear. This still counts as
@@ -136,7 +136,7 @@ namespace TalleVik
                         // Only the first 4 bytes of the 10-byte card buffer are zeroed. That is
                         // the width of the Int32 written.
                         Array.Copy(BitConverter.GetBytes(0), 0, Card, 0, 4);
-                        m_LastError = SSR_Z_SetUserInfo(PIN, Pass, Priviledge, Enabled, Card, TimeZones, m_Group, m_TZs);
+                        m_LastError = SSR_Z_SetUserInfo(PIN, Pass, Priviledge, Enabled, TimeZones, Card, m_Group, m_TZs);
                         if (m_LastError == 1)
                         {
                             int i;
@@ -262,7 +262,7 @@ namespace TalleVik
                 byte[] Card = new byte[10];
                 byte[] Pass = new byte[24];
                 byte[] TimeZones = new byte[10];
-                m_LastError = SSR_Z_QueryUserInfo(PIN, Pass, ref Priviledge, ref Enabled, Card, TimeZones, ref m_Group, m_TZs, ref dwEMachineNumber);
+                m_LastError = SSR_Z_QueryUserInfo(PIN, Pass, ref Priviledge, ref Enabled, TimeZones, Card, ref m_Group, m_TZs, ref dwEMachineNumber);
                 if (m_LastError == 1)
                 {
                     if (Card[0] == 0)
@@ -272,7 +272,7 @@ namespace TalleVik
                     else
                     {
                         Array.Copy(BitConverter.GetBytes(0), 0, Card, 0, 4);
-                        m_LastError = SSR_Z_SetUserInfo(PIN, Pass, Priviledge, Enabled, Card, TimeZones, m_Group, m_TZs);
+                        m_LastError = SSR_Z_SetUserInfo(PIN, Pass, Priviledge, Enabled, TimeZones, Card, m_Group, m_TZs);
                         if (m_LastError == 1)
                         {
                             int i;
@@ -540,7 +540,7 @@ namespace TalleVik
             if (strProduct.Length >= 2 && strProduct[0] == '1' && strProduct[1] == '0')
             {
                 Array.Copy(BitConverter.GetBytes(5), buf2k, Marshal.SizeOf(5));
-                if ((nRetLen = TestTemplate41_(TmpData, buf2k)) > 0)
+                if ((nRetLen = TestTemplate41_(TmpData, buf2k)) <= 0)
                 {
                     return -100;
                 }
@@ -567,11 +567,10 @@ namespace TalleVik
                     return -3;
             }
 
-            // Only the low byte of the PIN and of the length is stored in the header. Lengths of
-            // 256 or more lose their high byte here.
-            buf2k[0] = (byte)SSR_GetPIN1(PIN);
+            // Header: u16 PIN, finger, u16 template length.
+            Array.Copy(BitConverter.GetBytes((ushort)SSR_GetPIN1(PIN)), buf2k, 2);
             buf2k[2] = (byte)FingerID;
-            buf2k[3] = (byte)nRetLen;
+            Array.Copy(BitConverter.GetBytes((ushort)nRetLen), 0, buf2k, 3, 2);
             if (!IsBatchUpdate)
             {
                 if (strProduct.Length >= 2 && strProduct[0] == '1' && strProduct[1] == '0')

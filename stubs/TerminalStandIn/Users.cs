@@ -1,16 +1,60 @@
-// Stand-in terminal (see Program.cs): the users, their verify styles and their fingerprint and face
+// Stand-in terminal (see Program.cs): the users, their verify styles and their fingerprint
 // templates, kept as the library writes them and given back on reads.
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using System.Text;
 
 namespace TerminalStandIn
 {
     static partial class Terminal
     {
+        /// <summary>Verify style by user number.</summary>
+        static readonly Dictionary<ushort, byte> VerifyStyles = new Dictionary<ushort, byte>();
+        /// <summary>Fingerprint templates by user number and finger.</summary>
+        static readonly Dictionary<Tuple<ushort, byte>, byte[]> Templates = new Dictionary<Tuple<ushort, byte>, byte[]>();
+
         /// <summary>The user number a user record starts with.</summary>
         static ushort Pin(byte[] rec) { return BitConverter.ToUInt16(rec, 0); }
 
         static int FindUser(ushort pin) { return Users.FindIndex(u => Pin(u) == pin); }
+
+        /// <summary>The user number of an enroll number (24 bytes of text), from the string-ID
+        /// records, which hold it at offset 48; -1 when none does.</summary>
+        static int PinOf(byte[] d)
+        {
+            string id = Text(Slice(d, 0, 24));
+            byte[] u = Users.FirstOrDefault(r => r.Length >= 72 && Text(Slice(r, 48, 24)) == id);
+            return u == null ? -1 : Pin(u);
+        }
+
+        /// <summary>2001 with 2 in the SessionID: what the library reads as "not found".</summary>
+        static void NotFound(Session s, ushort r) { s.Send(2001, 2, r, new byte[0]); }
+
+        static void DeleteUser(Session s, ushort r, int pin)
+        {
+            int i = pin < 0 ? -1 : FindUser((ushort)pin);
+            if (i < 0) { NotFound(s, r); return; }
+            Users.RemoveAt(i);
+            foreach (var k in Templates.Keys.Where(k => k.Item1 == pin).ToList()) Templates.Remove(k);
+            VerifyStyles.Remove((ushort)pin);
+            Reply(s, r, 2000);
+        }
+
+        static void DeleteTemplate(Session s, ushort r, int pin, byte finger)
+        {
+            if (pin >= 0 && Templates.Remove(Tuple.Create((ushort)pin, finger))) Reply(s, r, 2000);
+            else NotFound(s, r);
+        }
+
+        /// <summary>A template read's answer: the template, its length in the SessionID, where the
+        /// library takes it from.</summary>
+        static void SendTemplate(Session s, ushort r, byte[] d, byte[] tail)
+        {
+            byte[] t;
+            if (d.Length < 3 || !Templates.TryGetValue(Tuple.Create(Pin(d), d[2]), out t)) { NotFound(s, r); return; }
+            s.Send(2000, (ushort)(t.Length + tail.Length), r, t.Concat(tail).ToArray());
+        }
 
         static partial void RegisterUsers()
         {
@@ -20,15 +64,47 @@ namespace TerminalStandIn
                 int i = FindUser(Pin(d));
                 if (i < 0) Users.Add(d); else Users[i] = d;
                 Reply(s, r, 2000); };
-            // 81 and 18: delete the user (u16 user number).
-            Action<Session, ushort, byte[]> delete = (s, r, d) => {
-                int i = d.Length < 2 ? -1 : FindUser(Pin(d));
-                if (i >= 0) Users.RemoveAt(i);
-                Reply(s, r, i >= 0 ? 2000 : 2001); };
-            Handlers[81] = delete;
-            Handlers[18] = delete;
+            // 81, 18: delete the user (u16 user number); 133: by its enroll number.
+            Handlers[81] = (s, r, d) => DeleteUser(s, r, d.Length < 2 ? -1 : Pin(d));
+            Handlers[18] = Handlers[81];
+            Handlers[133] = (s, r, d) => DeleteUser(s, r, PinOf(d));
             // 20: every administrator becomes a plain user; bit 0 (disabled) stays.
             Handlers[20] = (s, r, d) => { foreach (byte[] u in Users) u[2] &= 1; Reply(s, r, 2000); };
+
+            // 79: u16 user number and verify style; 80: read it back; 3004: int32 from, to, style
+            // for the users whose numbers lie in between.
+            Handlers[79] = (s, r, d) => {
+                if (d.Length < 3 || FindUser(Pin(d)) < 0) { NotFound(s, r); return; }
+                VerifyStyles[Pin(d)] = d[2];
+                Reply(s, r, 2000); };
+            Handlers[80] = (s, r, d) => {
+                byte v;
+                if (d.Length < 2 || !VerifyStyles.TryGetValue(Pin(d), out v)) { NotFound(s, r); return; }
+                Reply(s, r, 2000, new byte[] { d[0], d[1], v }); };
+            Handlers[3004] = (s, r, d) => {
+                int from = BitConverter.ToInt32(d, 0), to = BitConverter.ToInt32(d, 4);
+                foreach (byte[] u in Users) if (Pin(u) >= from && Pin(u) <= to) VerifyStyles[Pin(u)] = d[8];
+                Reply(s, r, 2000); };
+
+            // 10: u16 user number, finger, u16 length, then the template, or the template sent
+            // before (1500/1501) when only the 5-byte header comes.
+            Handlers[10] = (s, r, d) => {
+                if (d.Length < 5 || FindUser(Pin(d)) < 0) { NotFound(s, r); return; }
+                byte[] t = d.Length == 5 && s.WriteData != null ? s.WriteData.ToArray() : Slice(d, 5, BitConverter.ToUInt16(d, 3));
+                Templates[Tuple.Create(Pin(d), d[2])] = t;
+                Reply(s, r, 2000); };
+            // 132: enroll number (24 bytes), 4 more header bytes (finger at 25), the template.
+            Handlers[132] = (s, r, d) => {
+                int pin = d.Length > 28 ? PinOf(d) : -1;
+                if (pin < 0) { NotFound(s, r); return; }
+                Templates[Tuple.Create((ushort)pin, d[25])] = Slice(d, 28, d.Length - 28);
+                Reply(s, r, 2000); };
+            // 9 with u16 user number and finger: one template; 88: the same and a flag byte.
+            Handlers[9] = (s, r, d) => SendTemplate(s, r, d, new byte[0]);
+            Handlers[88] = (s, r, d) => SendTemplate(s, r, d, new byte[] { 1 });
+            // 19: delete one finger (u16 user number, finger); 134: by enroll number, finger at 24.
+            Handlers[19] = (s, r, d) => DeleteTemplate(s, r, d.Length < 3 ? -1 : Pin(d), d.Length < 3 ? (byte)0 : d[2]);
+            Handlers[134] = (s, r, d) => DeleteTemplate(s, r, d.Length < 25 ? -1 : PinOf(d), d.Length < 25 ? (byte)0 : d[24]);
         }
     }
 }

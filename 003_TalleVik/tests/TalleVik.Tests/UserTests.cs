@@ -1,3 +1,5 @@
+using System;
+using System.Linq;
 using TalleVik;
 using Xunit;
 
@@ -45,10 +47,131 @@ namespace TalleVik.Tests
             Assert.Equal(101, e);
             Assert.True(zk.DeleteUserInfoEx(1, 101));
             Assert.False(zk.DeleteUserInfoEx(1, 101));
+            zk.GetLastError(ref error);
+            Assert.Equal(0, error);
             zk.Disconnect();
             Assert.False(zk.SetUserInfo(1, 102, "Bob", "", 0, true));
             zk.GetLastError(ref error);
             Assert.Equal(-1, error);
+        }
+    
+
+        /// <summary>A template as the library checks it: its length big-endian in bytes 8 and 9.</summary>
+        static byte[] Template(int n, int seed)
+        {
+            byte[] t = Enumerable.Range(0, n).Select(i => (byte)(i * seed)).ToArray();
+            t[8] = (byte)(n >> 8);
+            t[9] = (byte)n;
+            return t;
+        }
+
+        [Fact]
+        public void KeepsVerifyStyles()
+        {
+            Connect();
+            int style = 0;
+            byte reserved = 0;
+            string none = "";
+            Assert.True(zk.SetUserInfo(1, 101, "Ann", "", 0, true));
+            Assert.True(zk.SetUserInfo(1, 102, "Bob", "", 0, true));
+            Assert.True(zk.SetUserInfoEx(1, 101, 3, ref none));
+            Assert.True(zk.GetUserInfoEx(1, 101, ref style, ref reserved));
+            Assert.Equal(3, style);
+            Assert.True(zk.SetBatchUserInfoEx(1, 100, 110, 5));
+            Assert.True(zk.GetUserInfoEx(1, 102, ref style, ref reserved));
+            Assert.Equal(5, style);
+            Assert.False(zk.GetUserInfoEx(1, 103, ref style, ref reserved));
+        }
+
+        [Fact]
+        public void WritesReadsEnablesAndDeletesStringIdUsersAndTemplates()
+        {
+            Connect("~ZKFPVersion=9");
+            string id = "", name = "", pwd = "", card, tmp = "";
+            int priv = 0, len = 0;
+            bool enabled = false;
+            byte[] t = Template(600, 7);
+            Assert.True(zk.SetStrCardNumber("777"));
+            Assert.True(zk.SSR_SetUserInfo(1, "201", "Ann", "1234", 2, true));
+            Assert.True(zk.SSR_SetUserInfo(1, "202", "Bob", "", 0, true));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_GetUserInfo(1, "201", ref name, ref pwd, ref priv, ref enabled));
+            Assert.Equal(new object[] { "Ann", "1234", 2, true }, new object[] { name, pwd.TrimEnd('\0'), priv, enabled });
+            Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
+            Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
+            Assert.Equal("202", id);
+            Assert.Equal(3, zk.SSR_QueryFreeUserID(new byte[24]));
+            Assert.True(zk.SSR_EnableUser(1, "202", 0));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_GetUserInfo(1, "202", ref name, ref pwd, ref priv, ref enabled));
+            Assert.False(enabled);
+
+            Assert.True(zk.SSR_SetUserTmpStr(1, "201", 0, Convert.ToBase64String(t)));
+            Assert.True(zk.SSR_SetUserTmp(1, "201", 1, Template(300, 3)));
+            Assert.True(zk.SSR_GetUserTmpStr(1, "201", 0, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(t), tmp);
+            byte[] got = new byte[2048];
+            Assert.True(zk.SSR_GetUserTmp(1, "201", 1, ref got, ref len));
+            Assert.Equal(Template(300, 3), got.Take(len).ToArray());
+            Assert.True(zk.SSR_DelUserTmpExt(1, "201", 1));
+            Assert.False(zk.SSR_GetUserTmp(1, "201", 1, ref got, ref len));
+            Assert.False(zk.SSR_SetUserTmp(1, "201", 2, new byte[600]));
+
+            Assert.True(zk.SSR_DeleteEnrollData(1, "201", 10));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_GetUserInfo(1, "201", ref name, ref pwd, ref priv, ref enabled));
+            Assert.Equal("1234", pwd.TrimEnd('\0'));
+            Assert.True(zk.GetStrCardNumber(out card));
+            Assert.Equal("0", card);
+            Assert.True(zk.SSR_DeleteEnrollDataExt(1, "202", 12));
+            Assert.True(zk.SSR_DeleteEnrollData(1, "201", 12));
+            Assert.False(zk.ReadAllUserID(1));
+        }
+
+        [Fact]
+        public void WritesTemplatesOnVersion10Devices()
+        {
+            Connect("~ZKFPVersion=10");
+            string tmp = "";
+            int len = 0;
+            byte[] t = Template(700, 5);
+            Assert.True(zk.SSR_SetUserInfo(1, "7", "Ann", "", 0, true));
+            Assert.True(zk.SSR_SetUserTmpStr(1, "7", 0, Convert.ToBase64String(t)));
+            Assert.True(zk.GetUserTmpStr(1, 1, 0, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(t), tmp);
+        }
+
+        [Fact]
+        public void WritesReadsAndDeletesTemplates()
+        {
+            Connect();
+            string tmp = "";
+            int len = 0, flag = 0;
+            byte[] t = Template(600, 11);
+            Assert.True(zk.SetUserInfo(1, 101, "Ann", "", 0, true));
+            Assert.True(zk.SetUserTmpStr(1, 101, 0, Convert.ToBase64String(t)));
+            Assert.True(zk.SetUserTmp(1, 101, 1, Template(400, 3), 400));
+            Assert.True(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(t), tmp);
+            Assert.True(zk.GetUserTmpExStr(1, "101", 1, ref flag, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(Template(400, 3)), tmp);
+            Assert.True(zk.DelUserTmp(1, 101, 0));
+            Assert.False(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
+            Assert.False(zk.DelUserTmp(1, 101, 0));
+        }
+
+        [Fact]
+        public void ConvertsTemplates()
+        {
+            byte[] t = Template(600, 13), result = new byte[2048];
+            string s = "";
+            int n = 0;
+            Assert.True(zk.FPTempConvertStr(Convert.ToBase64String(t), ref s, ref n));
+            Assert.Equal(Convert.ToBase64String(t), s);
+            n = 500;
+            Assert.True(zk.FPTempConvertNew(t, result, ref n));
+            Assert.Equal(500, n);
+            Assert.False(zk.FPTempConvert(new byte[600], result, ref n));
         }
     }
 }
