@@ -196,7 +196,7 @@ namespace TalleVik
                 // A negative password leaves a zero first byte, which the update sends instead of
                 // a password.
                 if (dwPassWord >= 0)
-                    PassWord = System.BitConverter.GetBytes(dwPassWord);
+                    System.Array.Copy(System.BitConverter.GetBytes(dwPassWord), PassWord, 4);
                 else
                     PassWord[0] = 0;
 
@@ -209,7 +209,7 @@ namespace TalleVik
                 }
                 m_LastError = Z_QueryUserInfo(dwEnrollNumber, UserData,
                     ref dwEnrollLen, ref dwPrivilege,
-                    PassWord, CardData,
+                    new byte[FCT_USERWORKCODE], CardData,
                     ref eNumber, ref dwTZCount, UserBasic);
                 // A result of 0 (user not found) still proceeds to the update, so a missing user
                 // is written rather than skipped.

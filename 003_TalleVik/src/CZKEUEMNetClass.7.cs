@@ -519,14 +519,17 @@ namespace TalleVik
                 Byte[] Password = new Byte[10];
                 Byte[] Name = new Byte[10];
                 Byte[] Card = new Byte[10];
-                if (false == Z_GetUserInfo(ref PIN, Name, ref Privillege, ref Valid, Password, Card, ref PIN2, ref Group, TZs))
-                    return (m_LastError == 1);
+                PIN = dwEnrollNumber;
+                m_LastError = Z_QueryUserInfo(PIN, Name, ref Privillege, ref Valid, Password, Card, ref PIN2, ref Group, TZs);
+                if (m_LastError != 1)
+                    return false;
                 // If there is no password, there is nothing to remove, so the call succeeds.
                 if (Password[0] == 0)
                 {
                     m_LastError = 1;
                     return true;
                 }
+                Array.Clear(Password, 0, Password.Length);
                 Z_SetUserInfo(PIN, Name, Privillege, Valid, Password, Card, PIN2, Group, TZs);
                 if (m_LastError != 1)
                     return false;
@@ -643,13 +646,14 @@ namespace TalleVik
                 dwTempSize = dwBufferSize;
                 Byte[] Password = new Byte[10];
                 Byte[] UserName = new Byte[10];
+                int UserPIN = AUserID;
                 if (m_PINWidth > 5)
                 {
-                    PIN = Z_QueryUserByPIN2(Name[0]);
+                    PIN = Z_QueryUserByPIN2(AUserID);
                     if (PIN != 0)
-                        Name[0] = (Byte)PIN;
+                        UserPIN = PIN;
                 }
-                Z_QueryUserInfo(Name[0], UserName, ref Privillege, ref PIN, Password, m_CardNumber, ref m_PIN2, ref Aa, null);
+                m_LastError = Z_QueryUserInfo(UserPIN, UserName, ref Privillege, ref PIN, Password, m_CardNumber, ref m_PIN2, ref Aa, null);
                 if (m_LastError == 1)
                 {
                     dwMachinePrivilege = Privillege;

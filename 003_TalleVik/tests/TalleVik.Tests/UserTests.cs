@@ -158,6 +158,21 @@ namespace TalleVik.Tests
             Assert.True(zk.DelUserTmp(1, 101, 0));
             Assert.False(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
             Assert.False(zk.DelUserTmp(1, 101, 0));
+
+            int priv = 0, pw = 0, error = 0;
+            byte[] data = new byte[4096];
+            Assert.True(zk.SetEnrollData(1, 101, 1, 10, 0, null, 4321, 0));
+            zk.GetLastError(ref error);
+            Assert.Equal(1, error);
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.GetEnrollData(1, 101, 1, 10, ref priv, data, ref pw, ref len));
+            Assert.Equal(4321, pw);
+            Assert.True(zk.GetEnrollData(1, 101, 1, 1, ref priv, data, ref pw, ref len));
+            Assert.Equal(Template(400, 3), data.Take(len).ToArray());
+            Assert.True(zk.DeleteEnrollData(1, 101, 1, 10));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.GetEnrollData(1, 101, 1, 10, ref priv, data, ref pw, ref len));
+            Assert.Equal(-1, pw);
         }
 
         [Fact]
