@@ -368,7 +368,6 @@ namespace TalleVik
             byte[] bytes = System.Text.Encoding.Default.GetBytes(dwEnrollNumber);
             System.Array.Copy(bytes, enrollNumber, dwEnrollNumber.Length);
             length = DecodeStr(TmpData, inBuff);
-            length = 30912;
             if (length <= 0)
             {
                 m_LastError = 4;

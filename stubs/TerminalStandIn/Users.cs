@@ -1,5 +1,5 @@
-// Stand-in terminal (see Program.cs): the users, their verify styles and their fingerprint
-// templates, kept as the library writes them and given back on reads.
+// Stand-in terminal (see Program.cs): the users, their verify styles and their fingerprint and
+// face templates, kept as the library writes them and given back on reads.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -13,6 +13,11 @@ namespace TerminalStandIn
         static readonly Dictionary<ushort, byte> VerifyStyles = new Dictionary<ushort, byte>();
         /// <summary>Fingerprint templates by user number and finger.</summary>
         static readonly Dictionary<Tuple<ushort, byte>, byte[]> Templates = new Dictionary<Tuple<ushort, byte>, byte[]>();
+        /// <summary>Face templates by enroll number and face index.</summary>
+        static readonly Dictionary<string, byte[]> Faces = new Dictionary<string, byte[]>();
+
+        /// <summary>A face request's header: the enroll number (24 bytes), 0, the face index.</summary>
+        static string FaceKey(byte[] d) { return d.Length < 28 ? null : Text(Slice(d, 0, 24)) + "/" + d[25]; }
 
         /// <summary>The user number a user record starts with.</summary>
         static ushort Pin(byte[] rec) { return BitConverter.ToUInt16(rec, 0); }
@@ -104,6 +109,19 @@ namespace TerminalStandIn
             Handlers[88] = (s, r, d) => SendTemplate(s, r, d, new byte[] { 1 });
             // 19: delete one finger (u16 user number, finger); 134: by enroll number, finger at 24.
             Handlers[19] = (s, r, d) => DeleteTemplate(s, r, d.Length < 3 ? -1 : Pin(d), d.Length < 3 ? (byte)0 : d[2]);
+            // 151: a face template sent before (1500/1501), u16 length at 26; 150: read it back
+            // as a bulk read; 152: delete it.
+            Handlers[151] = (s, r, d) => {
+                if (FaceKey(d) == null || s.WriteData == null) { Reply(s, r, 2001); return; }
+                Faces[FaceKey(d)] = Slice(s.WriteData.ToArray(), 0, BitConverter.ToUInt16(d, 26));
+                Reply(s, r, 2000); };
+            Handlers[150] = (s, r, d) => {
+                byte[] f;
+                if (FaceKey(d) == null || !Faces.TryGetValue(FaceKey(d), out f)) Reply(s, r, 2001);
+                else s.SendData(r, f); };
+            Handlers[152] = (s, r, d) => {
+                if (FaceKey(d) != null && Faces.Remove(FaceKey(d))) Reply(s, r, 2000);
+                else NotFound(s, r); };
             Handlers[134] = (s, r, d) => DeleteTemplate(s, r, d.Length < 25 ? -1 : PinOf(d), d.Length < 25 ? (byte)0 : d[24]);
         }
     }

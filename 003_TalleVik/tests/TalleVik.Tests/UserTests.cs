@@ -176,6 +176,24 @@ namespace TalleVik.Tests
         }
 
         [Fact]
+        public void WritesReadsAndDeletesFaces()
+        {
+            Connect();
+            byte[] face = Template(3000, 7), got = new byte[40000];
+            string s = "";
+            int len = got.Length;
+            Assert.True(zk.SetUserFace(1, "101", 50, face, face.Length));
+            Assert.True(zk.SetUserFaceStr(1, "101", 51, Convert.ToBase64String(Template(2000, 3)), 0));
+            Assert.True(zk.GetUserFace(1, "101", 50, ref got, ref len));
+            Assert.Equal(face, got.Take(len).ToArray());
+            Assert.True(zk.GetUserFaceStr(1, "101", 51, ref s, ref len));
+            Assert.Equal(Convert.ToBase64String(Template(2000, 3)), s.Substring(0, len));
+            Assert.True(zk.DelUserFace(1, "101", 50));
+            Assert.False(zk.DelUserFace(1, "101", 50));
+            Assert.False(zk.GetUserFace(1, "101", 50, ref got, ref len));
+        }
+
+        [Fact]
         public void ConvertsTemplates()
         {
             byte[] t = Template(600, 13), result = new byte[2048];
