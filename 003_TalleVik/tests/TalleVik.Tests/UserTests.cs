@@ -113,6 +113,10 @@ namespace TalleVik.Tests
             byte[] got = new byte[2048];
             Assert.True(zk.SSR_GetUserTmp(1, "201", 1, ref got, ref len));
             Assert.Equal(Template(300, 3), got.Take(len).ToArray());
+            Assert.True(zk.SSR_SetUserTmpExt(1, 0, "201", 2, Template(500, 9)));
+            len = got.Length;
+            Assert.True(zk.SSR_GetUserTmp(1, "201", 2, ref got, ref len));
+            Assert.Equal(Template(500, 9), got.Take(len).ToArray());
             Assert.True(zk.SSR_DelUserTmpExt(1, "201", 1));
             Assert.False(zk.SSR_GetUserTmp(1, "201", 1, ref got, ref len));
             Assert.False(zk.SSR_SetUserTmp(1, "201", 2, new byte[600]));
@@ -200,6 +204,10 @@ namespace TalleVik.Tests
             string s = "";
             int n = 0;
             Assert.True(zk.FPTempConvertStr(Convert.ToBase64String(t), ref s, ref n));
+            Assert.Equal(Convert.ToBase64String(t), s);
+            t[0] = 0xA1;
+            t[1] = 0xCA;
+            Assert.True(zk.FPTempConvertStr(BitConverter.ToString(t).Replace("-", ""), ref s, ref n));
             Assert.Equal(Convert.ToBase64String(t), s);
             n = 500;
             Assert.True(zk.FPTempConvertNew(t, result, ref n));
