@@ -109,6 +109,14 @@ namespace TerminalStandIn
             Handlers[88] = (s, r, d) => SendTemplate(s, r, d, new byte[] { 1 });
             // 19: delete one finger (u16 user number, finger); 134: by enroll number, finger at 24.
             Handlers[19] = (s, r, d) => DeleteTemplate(s, r, d.Length < 3 ? -1 : Pin(d), d.Length < 3 ? (byte)0 : d[2]);
+            // Bulk read of 7 with table byte 2: every template as u16 size (6 header bytes and the
+            // template), u16 user number, finger, valid flag 1, the template; other tables go to
+            // whoever read 7 before.
+            Func<byte[], byte[]> other;
+            Tables.TryGetValue(7, out other);
+            Tables[7] = p => p[0] != 2 ? (other == null ? null : other(p)) : Table(Templates.Select(t => new[] {
+                BitConverter.GetBytes((ushort)(t.Value.Length + 6)), BitConverter.GetBytes(t.Key.Item1),
+                new byte[] { t.Key.Item2, 1 }, t.Value }.SelectMany(b => b).ToArray()).ToList());
             // 151: a face template sent before (1500/1501), u16 length at 26; 150: read it back
             // as a bulk read; 152: delete it.
             Handlers[151] = (s, r, d) => {

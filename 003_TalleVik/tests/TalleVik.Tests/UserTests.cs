@@ -159,6 +159,12 @@ namespace TalleVik.Tests
             Assert.Equal(Convert.ToBase64String(t), tmp);
             Assert.True(zk.GetUserTmpExStr(1, "101", 1, ref flag, ref tmp, ref len));
             Assert.Equal(Convert.ToBase64String(Template(400, 3)), tmp);
+            byte[] got = new byte[2048];
+            Assert.True(zk.GetUserTmp(1, "101", 1, ref got, ref len));
+            Assert.Equal(Template(400, 3), got.Take(len).ToArray());
+            Assert.True(zk.GetUserTmpEx(1, "101", 0, ref flag, ref got, ref len));
+            Assert.Equal(t, got.Take(len).ToArray());
+            Assert.True(zk.ReadAllTemplate(1));
             Assert.True(zk.DelUserTmp(1, 101, 0));
             Assert.False(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
             Assert.False(zk.DelUserTmp(1, 101, 0));
