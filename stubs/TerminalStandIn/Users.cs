@@ -98,6 +98,14 @@ namespace TerminalStandIn
                 byte[] t = d.Length == 5 && s.WriteData != null ? s.WriteData.ToArray() : Slice(d, 5, BitConverter.ToUInt16(d, 3));
                 Templates[Tuple.Create(Pin(d), d[2])] = t;
                 Reply(s, r, 2000); };
+            // 17: append a template to the user's first free finger: u16 user number, 0xFF, u16
+            // length at 11, the template from 13.
+            Handlers[17] = (s, r, d) => {
+                if (d.Length < 13 || FindUser(Pin(d)) < 0) { NotFound(s, r); return; }
+                int finger = Enumerable.Range(0, 10).Where(f => !Templates.ContainsKey(Tuple.Create(Pin(d), (byte)f))).DefaultIfEmpty(-1).First();
+                if (finger < 0) { NotFound(s, r); return; }
+                Templates[Tuple.Create(Pin(d), (byte)finger)] = Slice(d, 13, BitConverter.ToUInt16(d, 11));
+                Reply(s, r, 2000); };
             // 132: enroll number (24 bytes), 4 more header bytes (finger at 25), the template.
             Handlers[132] = (s, r, d) => {
                 int pin = d.Length > 28 ? PinOf(d) : -1;

@@ -165,6 +165,9 @@ namespace TalleVik.Tests
             Assert.True(zk.GetUserTmpEx(1, "101", 0, ref flag, ref got, ref len));
             Assert.Equal(t, got.Take(len).ToArray());
             Assert.True(zk.ReadAllTemplate(1));
+            Assert.True(zk.Z_AppendUserTmp(101, Template(300, 5), 300));
+            Assert.True(zk.GetUserTmp(1, "101", 2, ref got, ref len));
+            Assert.Equal(Template(300, 5), got.Take(len).ToArray());
             Assert.True(zk.DelUserTmp(1, 101, 0));
             Assert.False(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
             Assert.False(zk.DelUserTmp(1, 101, 0));
