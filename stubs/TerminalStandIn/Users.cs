@@ -106,6 +106,17 @@ namespace TerminalStandIn
                 if (finger < 0) { NotFound(s, r); return; }
                 Templates[Tuple.Create(Pin(d), (byte)finger)] = Slice(d, 13, BitConverter.ToUInt16(d, 11));
                 Reply(s, r, 2000); };
+            // 87: u16 user number, finger, flag, u16 length and the template, or the template sent
+            // before (1500/1501) when only the 6-byte header comes; other payloads of 87 go to
+            // whoever answered 87 before.
+            Action<Session, ushort, byte[]> before;
+            Handlers.TryGetValue(87, out before);
+            Handlers[87] = (s, r, d) => {
+                bool sent = d.Length == 6 && s.WriteData != null;
+                if (!sent && (d.Length < 6 || BitConverter.ToUInt16(d, 4) != d.Length - 6)) { if (before != null) before(s, r, d); else Reply(s, r, 65535); return; }
+                if (FindUser(Pin(d)) < 0) { NotFound(s, r); return; }
+                Templates[Tuple.Create(Pin(d), d[2])] = sent ? s.WriteData.ToArray() : Slice(d, 6, d.Length - 6);
+                Reply(s, r, 2000); };
             // 132: enroll number (24 bytes), 4 more header bytes (finger at 25), the template.
             Handlers[132] = (s, r, d) => {
                 int pin = d.Length > 28 ? PinOf(d) : -1;

@@ -135,7 +135,7 @@ namespace TalleVik.Tests
         [Fact]
         public void WritesTemplatesOnVersion10Devices()
         {
-            Connect("~ZKFPVersion=10");
+            Connect("~ZKFPVersion=10 MainVersion=ZEM600");
             string tmp = "";
             int len = 0;
             byte[] t = Template(700, 5);
@@ -143,6 +143,9 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_SetUserTmpStr(1, "7", 0, Convert.ToBase64String(t)));
             Assert.True(zk.GetUserTmpStr(1, 1, 0, ref tmp, ref len));
             Assert.Equal(Convert.ToBase64String(t), tmp);
+            Assert.True(zk.SetUserTmpExStr(1, 7, 1, Convert.ToBase64String(Template(500, 3)), 1));
+            Assert.True(zk.GetUserTmpStr(1, 1, 1, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(Template(500, 3)), tmp);
         }
 
         [Fact]
