@@ -54,7 +54,6 @@ namespace TalleVik.Tests
             zk.GetLastError(ref error);
             Assert.Equal(-1, error);
         }
-    
 
         /// <summary>A template as the library checks it: its length big-endian in bytes 8 and 9.</summary>
         static byte[] Template(int n, int seed)
