@@ -70,15 +70,10 @@ namespace TalleVik
                 PIN = dwEnrollNumber;
             }
 
-            // Proceeds only if the previous operation left m_LastError at 1; any earlier failure
-            // makes this call fail with -2 without contacting the terminal.
-            if (m_LastError == 1)
+            if (Z_DeleteUData(PIN, PIN2, SMSID))
             {
-                if (Z_DeleteUData(PIN, PIN2, SMSID))
-                {
-                    m_LastError = 1;
-                    return true;
-                }
+                m_LastError = 1;
+                return true;
             }
             m_LastError = -2;
             return false;

@@ -342,8 +342,7 @@ namespace TalleVik
                 WorkDetail = "";
                 return (int)ZKERROR.ZKERROR_NOT_CONNECT;
             }
-            // Only the low byte of WorkCodeID is sent, so IDs above 255 wrap (256 becomes 0).
-            MsgBuf[0] = (byte)WorkCodeID;
+            System.Array.Copy(BitConverter.GetBytes((UInt16)WorkCodeID), MsgBuf, 2);
 
             // Send the command and receive the response
             myInterface.SendCmd(ref nCommand, MsgBuf, Marshal.SizeOf(Result) + 4, 2, WaitTimeForACommand);

@@ -225,13 +225,13 @@ namespace TalleVik
             int length = 0;
             if (this.m_PINWidth <= 5)
             {
-                Array.Copy(BitConverter.GetBytes(UserID), data1, UserID.ToString().Length);
+                Array.Copy(BitConverter.GetBytes(UserID), data1, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data1, 2, FingerID.ToString().Length);
                 length = 3;
             }
             else
             {
-                Array.Copy(BitConverter.GetBytes(UserID), data1, UserID.ToString().Length);
+                Array.Copy(BitConverter.GetBytes(UserID), data1, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data1, 4, FingerID.ToString().Length);
                 length = 5;
                 this.gIsEnroll = 1;
@@ -286,7 +286,7 @@ namespace TalleVik
             }
             else if (this.m_PINWidth > 5)
             {
-                Array.Copy(Encoding.Default.GetBytes(UserID), data, UserID.Length);
+                Array.Copy(BitConverter.GetBytes(int.Parse(UserID)), data, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data, 4, FingerID.ToString().Length);
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 5, Flag.ToString().Length);
                 length = 6;
@@ -294,7 +294,7 @@ namespace TalleVik
             }
             else
             {
-                Array.Copy(Encoding.Default.GetBytes(UserID), data, UserID.Length);
+                Array.Copy(BitConverter.GetBytes(int.Parse(UserID)), data, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data, 2, FingerID.ToString().Length);
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 3, Flag.ToString().Length);
                 length = 4;

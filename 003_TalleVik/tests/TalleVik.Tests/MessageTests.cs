@@ -1,0 +1,162 @@
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using TalleVik;
+using Xunit;
+
+namespace TalleVik.Tests
+{
+    // Short messages, work codes, users' work codes, the lock, enrollment: through
+    // CZKEUEMNetClass against the terminal stand-in.
+    public class MessageTests : StandInTest
+    {
+        int Error() { int e = 0; zk.GetLastError(ref e); return e; }
+
+        // Old layout; DeleteUserSMS works after a failed call too.
+        [Fact]
+        public void ShortMessagesAndTheirUsers()
+        {
+            Connect();
+            int tag = 0, minutes = 0;
+            string start = "", text = "";
+            Assert.True(zk.SetSMS(1, 1, 254, 60, "2024-05-01 08:00:00", "Hi"));
+            Assert.True(zk.SetSMS(1, 2, 253, 5, "2024-06-01 09:30:00", "Two"));
+            Assert.True(zk.GetSMS(1, 1, ref tag, ref minutes, ref start, ref text));
+            Assert.Equal(new object[] { 254, 60, "2024-05-01 08:00:00", "Hi" }, new object[] { tag, minutes, start, text.TrimEnd('\0') });
+            Assert.True(zk.SetUserSMS(1, 101, 1));
+            Assert.False(zk.GetSMS(1, 9, ref tag, ref minutes, ref start, ref text));
+            Assert.True(zk.DeleteUserSMS(1, 101, 1));
+            Assert.False(zk.DeleteUserSMS(1, 101, 1));
+            Assert.True(zk.DeleteSMS(1, 1));
+            Assert.False(zk.GetSMS(1, 1, ref tag, ref minutes, ref start, ref text));
+            Assert.False(zk.DeleteSMS(1, 1));
+            Assert.True(zk.SetUserSMS(1, 101, 2));
+            Assert.True(zk.ClearUserSMS(1));
+            Assert.False(zk.DeleteUserSMS(1, 101, 2));
+            Assert.True(zk.ClearSMS(1));
+            Assert.False(zk.GetSMS(1, 2, ref tag, ref minutes, ref start, ref text));
+        }
+
+        // New layout (a terminal whose fingerprint version names 10) carries longer text; the
+        // string-ID user calls find no such user on an empty terminal.
+        [Fact]
+        public void ShortMessagesInTheNewLayout()
+        {
+            Connect("~ZKFPVersion=10");
+            int tag = 0, minutes = 0;
+            string start = "", text = "", longText = new string('x', 100);
+            Assert.True(zk.SetSMS(1, 7, 1, 30, "2025-02-03 04:05:06", longText));
+            Assert.True(zk.GetSMS(1, 7, ref tag, ref minutes, ref start, ref text));
+            Assert.Equal(new object[] { 1, 30, "2025-02-03 04:05:06", longText }, new object[] { tag, minutes, start, text.TrimEnd('\0') });
+            Assert.False(zk.SSR_SetUserSMS(1, "101", 7));
+            Assert.Equal(0, Error());
+            Assert.False(zk.SSR_DeleteUserSMS(1, "101", 7));
+            Assert.Equal(0, Error());
+        }
+
+        [Fact]
+        public void WorkCodes()
+        {
+            Connect();
+            int code = 0, flag = 0;
+            string name = "", detail;
+            Assert.True(zk.SetWorkCode(1, 123));
+            Assert.True(zk.GetWorkCode(1, ref code));
+            Assert.Equal(123, code);
+            Assert.False(zk.SetWorkCode(65535, 1));
+            Assert.Equal(0, Error());
+            Assert.True(zk.SSR_SetWorkCode(5, "Repair"));
+            Assert.True(zk.SSR_GetWorkCode(5, ref name));
+            Assert.Equal("Repair", name.TrimEnd('\0'));
+            Assert.True(zk.SetWorkCodeEx_Spa(300, 5, 1, "detail"));
+            Assert.True(zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail));
+            Assert.Equal(new object[] { 5, 1, "detail" }, new object[] { code, flag, detail.TrimEnd('\0') });
+            Assert.False(zk.SetWorkCodeEx_Spa(1, 5, 257, "x"));
+            Assert.Equal(4, Error());
+            Assert.True(zk.SSR_DeleteWorkCode(5));
+            Assert.False(zk.SSR_GetWorkCode(5, ref name));
+            Assert.True(zk.SSR_SetWorkCode(6, "Build"));
+            Assert.True(zk.SSR_ClearWorkCode());
+            Assert.False(zk.SSR_GetWorkCode(6, ref name));
+            Assert.True(zk.DeleteWorkCode(1));
+            Assert.False(zk.DeleteWorkCode(1));
+            Assert.True(zk.ClearWorkCode());
+            zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail);
+            Assert.Equal(-2, Error());
+        }
+
+        [Fact]
+        public void UsersWorkCodes()
+        {
+            Connect();
+            int user = 0, code = 0;
+            Assert.False(zk.GetAllUserWorkCode(ref user, ref code));
+            Assert.Equal(0, Error());
+            Assert.True(zk.SetUserWorkCode(101, 5));
+            Assert.True(zk.SetUserWorkCode(70000, 6));
+            var got = new List<int>();
+            while (zk.GetAllUserWorkCode(ref user, ref code)) { got.Add(user); got.Add(code); }
+            Assert.Equal(new[] { 101, 5, 70000, 6 }, got);
+            Assert.True(zk.DeleteUserWorkCode(101, 5));
+            Assert.False(zk.DeleteUserWorkCode(101, 5));
+            Assert.True(zk.ClearUserWorkCode());
+            Assert.False(zk.GetAllUserWorkCode(ref user, ref code));
+        }
+
+        [Fact]
+        public void LockAndDoorState()
+        {
+            Connect();
+            int state = -1;
+            Assert.True(zk.GetDoorState(1, ref state));
+            Assert.Equal(0, state);
+            Assert.True(zk.ACUnlock(1, 5));
+            Assert.True(zk.GetDoorState(1, ref state));
+            Assert.Equal(1, state);
+            Assert.True(zk.CloseLock());
+            Assert.True(zk.GetDoorState(1, ref state));
+            Assert.Equal(0, state);
+            Assert.True(zk.OpenLock());
+            Assert.True(zk.GetDoorState(1, ref state));
+            Assert.Equal(1, state);
+        }
+
+        // A five-digit ID, a string ID and the string-ID form each come back as enrolled.
+        [Fact]
+        public void EnrollmentPushesTheEnrolledFinger()
+        {
+            var got = new BlockingCollection<string>();
+            zk.OnEnrollFinger += (sender, pin, finger, result, length, template) => got.Add(pin + "/" + finger);
+            Connect();
+            Assert.True(zk.RegEvent(1, 8));
+            string e;
+            Assert.True(zk.StartEnroll(10001, 3));
+            Assert.True(got.TryTake(out e, 5000));
+            Assert.Equal("10001/3", e);
+            Assert.True(zk.StartEnrollEx("101", 0, 1));
+            Assert.True(got.TryTake(out e, 5000));
+            Assert.Equal("101/0", e);
+            Assert.True(zk.SSR_StartEnrollEx_Spa("102", 2));
+            Assert.True(got.TryTake(out e, 5000));
+            Assert.Equal("102/2", e);
+            Assert.True(zk.CancelOperation());
+            Assert.True(zk.StartIdentify());
+            Assert.False(zk.StartEnrollEx("101", 11, 0));
+            Assert.Equal(4, Error());
+        }
+
+        [Fact]
+        public void RefusedWhenNotConnected()
+        {
+            int tag = 0, state = 0;
+            string start = "", text = "";
+            Assert.False(zk.GetSMS(1, 1, ref tag, ref tag, ref start, ref text));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.SSR_SetWorkCode(5, "x"));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.GetDoorState(1, ref state));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.StartEnroll(1, 0));
+            Assert.Equal(-1, Error());
+        }
+    }
+}
