@@ -1,7 +1,7 @@
 // Part of the terminal stand-in (see Program.cs): short messages and their users, work codes and
-// users' work codes, the door lock, and enrollment and identification. It keeps what the library
-// writes and gives it back; an enrollment is answered by pushing the enroll-finger event for that
-// user and finger.
+// users' work codes, the door lock, enrollment and identification, and the fingerprint card. It
+// keeps what the library writes and gives it back; an enrollment is answered by pushing the
+// enroll-finger event for that user and finger, a card write or empty by the card events.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -66,6 +66,11 @@ namespace TerminalStandIn
             Handlers[60] = (s, r, d) => Reply(s, r, 2000);
             Handlers[62] = (s, r, d) => Reply(s, r, 2000);
 
+            // The fingerprint card: written with the data sent before 161 (the card is outside the
+            // terminal; the event tells what was written), emptied by 162 (event 4096, result 0).
+            Handlers[161] = WriteCard;
+            Handlers[162] = (s, r, d) => { Reply(s, r, 2000); Push(4096, new byte[2]); };
+
             // Clearing by table byte, for as long as no other part answers command 14.
             if (!Handlers.ContainsKey(14))
                 Handlers[14] = (s, r, d) => {
@@ -111,20 +116,48 @@ namespace TerminalStandIn
             else if ((d.Length == 25 || d.Length == 26) && uint.TryParse(Text(Slice(d, 0, 24)), out pin)) finger = d[24];
             else { Reply(s, r, 2001); return; }
             Reply(s, r, 2000);
-            string v;
-            int width;
-            bool wide = Options.TryGetValue("PINWidth", out v) && int.TryParse(v, out width) && width > 5;
+            bool wide = Wide();
             byte[] ev = new byte[wide ? 12 : 8];
             if (wide) BitConverter.GetBytes(pin).CopyTo(ev, 8);
             else BitConverter.GetBytes((ushort)pin).CopyTo(ev, 4);
             ev[6] = (byte)finger;
-            // The finger takes a moment; the event goes out once the reply has been read.
+            Push(8, ev);
+        }
+
+        static bool Wide()
+        {
+            string v;
+            int width;
+            return Options.TryGetValue("PINWidth", out v) && int.TryParse(v, out width) && width > 5;
+        }
+
+        /// <summary>Pushes an event to the clients registered for it, a moment after the reply (a
+        /// finger or a card takes a moment), so that the reply is read first.</summary>
+        static void Push(int type, byte[] ev)
+        {
             Start(() => {
                 Thread.Sleep(100);
                 lock (Lock)
                     foreach (Session c in Sessions)
-                        if (c.Authed && (c.EventMask & 8) != 0) c.Send(500, 8, ++c.EventSeq, ev);
+                        if (c.Authed && (c.EventMask & type) != 0) c.Send(500, (ushort)type, ++c.EventSeq, ev);
             });
+        }
+
+        /// <summary>161: the data sent before it (enroll number, 12-byte header of four u16 length
+        /// and finger slots, the templates) goes onto the card; event 2048 tells result 0, the
+        /// templates' length and the enroll number (u16 at 4, or u32 at 4 when the PIN width is
+        /// over 5).</summary>
+        static void WriteCard(Session s, ushort r, byte[] d)
+        {
+            int pinLen = Wide() ? 4 : 2;
+            byte[] data = s.WriteData == null ? null : s.WriteData.ToArray();
+            if (data == null || data.Length < pinLen + 12) { Reply(s, r, 2001); return; }
+            s.WriteData = null;
+            Reply(s, r, 2000);
+            byte[] ev = new byte[4 + pinLen];
+            BitConverter.GetBytes((ushort)(data.Length - pinLen - 12)).CopyTo(ev, 2);
+            Array.Copy(data, 0, ev, 4, pinLen);
+            Push(2048, ev);
         }
     }
 }

@@ -144,6 +144,21 @@ namespace TalleVik.Tests
             Assert.Equal(4, Error());
         }
 
+        // Writing a card takes a first template (the rest needs the native template stand-in).
+        [Fact]
+        public void CardIsEmptied()
+        {
+            var got = new BlockingCollection<int>();
+            zk.OnEmptyCard += (sender, e) => got.Add(e.actionResult);
+            Connect();
+            Assert.True(zk.RegEvent(1, 4096));
+            int result;
+            Assert.True(zk.EmptyCard(1));
+            Assert.True(got.TryTake(out result, 5000));
+            Assert.Equal(0, result);
+            Assert.False(zk.WriteCard(1, 101, 0, null, 1, null, 2, null, 3, null));
+        }
+
         [Fact]
         public void RefusedWhenNotConnected()
         {
