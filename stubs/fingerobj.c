@@ -9,7 +9,10 @@
 
 static int template_length(const unsigned char *t)
 {
-    int n = t[8] << 8 | t[9];
+    int n;
+    if (!t) /* WriteCard passes its later templates unchecked: none given is none to write */
+        return 0;
+    n = t[8] << 8 | t[9];
     return n >= 10 && n <= MAX_TEMPLATE ? n : 0;
 }
 

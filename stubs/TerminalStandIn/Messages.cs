@@ -72,11 +72,6 @@ namespace TerminalStandIn
             Handlers[162] = (s, r, d) => { Reply(s, r, 2000); Push(4096, new byte[2]); };
 
             // Clearing by table byte, for as long as no other part answers command 14.
-            if (!Handlers.ContainsKey(14))
-                Handlers[14] = (s, r, d) => {
-                    if (d.Length == 0) foreach (Action c in Clearers.Values) c();
-                    else if (Clearers.ContainsKey(d[0])) Clearers[d[0]]();
-                    Reply(s, r, d.Length == 0 || Clearers.ContainsKey(d[0]) ? 2000 : 2001); };
         }
 
         /// <summary>Answers a command whose payload matches with handler, and any other with the

@@ -144,18 +144,24 @@ namespace TalleVik.Tests
             Assert.Equal(4, Error());
         }
 
-        // Writing a card takes a first template (the rest needs the native template stand-in).
+        static byte[] Template(int n) { var t = new byte[n]; t[8] = (byte)(n >> 8); t[9] = (byte)n; return t; }
+
+        // A card written with four templates, then emptied; a card write takes a first template.
         [Fact]
-        public void CardIsEmptied()
+        public void CardIsWrittenAndEmptied()
         {
-            var got = new BlockingCollection<int>();
-            zk.OnEmptyCard += (sender, e) => got.Add(e.actionResult);
+            var got = new BlockingCollection<string>();
+            zk.OnWriteCard += (sender, e) => got.Add(e.enrollNumber + "/" + e.actionResult + "/" + e.length);
+            zk.OnEmptyCard += (sender, e) => got.Add("empty/" + e.actionResult);
             Connect();
-            Assert.True(zk.RegEvent(1, 4096));
-            int result;
+            Assert.True(zk.RegEvent(1, 2048 | 4096));
+            string e1;
+            Assert.True(zk.WriteCard(1, 101, 0, Template(500), 1, Template(600), 2, Template(100), 3, Template(200)));
+            Assert.True(got.TryTake(out e1, 5000));
+            Assert.Equal("101/0/1400", e1);
             Assert.True(zk.EmptyCard(1));
-            Assert.True(got.TryTake(out result, 5000));
-            Assert.Equal(0, result);
+            Assert.True(got.TryTake(out e1, 5000));
+            Assert.Equal("empty/0", e1);
             Assert.False(zk.WriteCard(1, 101, 0, null, 1, null, 2, null, 3, null));
         }
 
