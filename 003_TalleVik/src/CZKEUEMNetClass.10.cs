@@ -201,15 +201,14 @@ namespace TalleVik
                 data[i] = Convert.ToByte('0');
             }
 
-            // Holiday must hold at least 31 digit characters. Each of the 24 passes reads four
-            // overlapping two-digit pairs starting one character later, and writes them two bytes
-            // apart in an 8-byte slot.
+            // Holiday holds 24 entries of four two-digit values (192 digits); each entry's values
+            // are written two bytes apart in an 8-byte slot.
             for (int i = 4, j = 0; j < 24; j++, i = i + 8)
             {
-                data[i] = Convert.ToByte(Holiday.Substring(j, 2));
-                data[i + 2] = Convert.ToByte(Holiday.Substring(j + 2, 2));
-                data[i + 4] = Convert.ToByte(Holiday.Substring(j + 4, 2));
-                data[i + 6] = Convert.ToByte(Holiday.Substring(j + 6, 2));
+                data[i] = Convert.ToByte(Holiday.Substring(j * 8, 2));
+                data[i + 2] = Convert.ToByte(Holiday.Substring(j * 8 + 2, 2));
+                data[i + 4] = Convert.ToByte(Holiday.Substring(j * 8 + 4, 2));
+                data[i + 6] = Convert.ToByte(Holiday.Substring(j * 8 + 6, 2));
             }
             myInterface.SendCmd(ref CommandLength, data, 210, 210, WaitTimeForACommand);
 

@@ -136,7 +136,7 @@ namespace TalleVik
             return false;
         }
 
-        public bool GetHoliday(int dwMachineNumber, string Holiday)
+        public bool GetHoliday(int dwMachineNumber, ref string Holiday)
         {
             byte[] data = new byte[210];
             byte[] text = new byte[210];
@@ -163,8 +163,8 @@ namespace TalleVik
             {
                 return -1;
             }
-            System.Array.Copy(System.BitConverter.GetBytes(timeZoneId), data, timeZoneId);
-            myInterface.SendCmd(ref command, data, System.Runtime.InteropServices.Marshal.SizeOf((object)data), 4, WaitTimeForACommand);
+            System.Array.Copy(System.BitConverter.GetBytes(timeZoneId), data, 4);
+            myInterface.SendCmd(ref command, data, data.Length, 4, WaitTimeForACommand);
             if (command != 2000)
             {
                 return -2;
@@ -172,22 +172,21 @@ namespace TalleVik
             count = 0;
             THoliday tHoliday = new THoliday();
             tHoliday = (THoliday)RawDeserialize(data, 0, typeof(THoliday));
-            // The holiday table has 24 entries, each with two intervals of two values.
+            // The holiday table has 24 entries of 8 bytes, each with two intervals of two values.
             for (int index = 0; index < 24; index++)
             {
-                if (tHoliday.intervals[index][0][0] + tHoliday.intervals[index][0][1] + tHoliday.intervals[index][1][0] + tHoliday.intervals[index][1][1] == 1)
+                if (tHoliday.intervals[index * 8] + tHoliday.intervals[index * 8 + 2] + tHoliday.intervals[index * 8 + 4] + tHoliday.intervals[index * 8 + 6] == 1)
                 {
                     count++;
                 }
-                string format = ",";
+                string format = "{0:D2}{1:D2}{2:D2}{3:D2}";
                 object[] values = new object[4];
-                values[0] = tHoliday.intervals[index][0][0];
-                values[1] = tHoliday.intervals[index][0][1];
-                values[2] = tHoliday.intervals[index][1][0];
-                values[3] = tHoliday.intervals[index][1][1];
+                values[0] = tHoliday.intervals[index * 8];
+                values[1] = tHoliday.intervals[index * 8 + 2];
+                values[2] = tHoliday.intervals[index * 8 + 4];
+                values[3] = tHoliday.intervals[index * 8 + 6];
                 string text = string.Format(format, values);
-                System.Array.Copy(System.Text.Encoding.Default.GetBytes(text), buff, text.Length);
-                System.Array.Copy(System.BitConverter.GetBytes(8), buff, 8);
+                System.Array.Copy(System.Text.Encoding.Default.GetBytes(text), 0, buff, index * 8, text.Length);
             }
             // Len counts 8 bytes for each entry whose four values add up to exactly 1.
             Len = count * 8;

@@ -171,12 +171,15 @@ namespace TalleVik
     }
 
     /// <summary>
-    /// 24 holidays of two intervals of two values, indexed as the reader does; a jagged array
-    /// has no marshalled layout.
+    /// A 4-byte count, then 24 holidays in 8-byte slots: two intervals of two values, each value
+    /// in the even byte of a 2-byte step, as SetHoliday writes them.
     /// </summary>
+    [StructLayout(LayoutKind.Sequential, Pack = 1)]
     public class THoliday
     {
-        public Byte[][][] intervals;
+        public Int32 Count;
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 24 * 8)]
+        public Byte[] intervals = new Byte[24 * 8];
     }
 
     [StructLayout(LayoutKind.Sequential, Pack = 1)]

@@ -57,6 +57,10 @@ namespace TalleVik.Tests
             Assert.Equal(new[] { 12, 24, 12, 26, 2 }, new[] { a, b, c, d, e });
             Assert.False(zk.SSR_GetHoliday(1, 25, ref a, ref b, ref c, ref d, ref e));
             Assert.Equal(4, Error());
+            string days = string.Concat(System.Linq.Enumerable.Repeat("12241226", 23)) + "01010102";
+            Assert.True(zk.SetHoliday(1, days));
+            Assert.True(zk.GetHoliday(1, ref text));
+            Assert.Equal(days, text.TrimEnd('\0'));
 
             Assert.True(zk.ClearAccessConfig_Spa(1));
             Assert.False(zk.SSR_GetUnLockGroup(1, 2, ref a, ref b, ref c, ref d, ref e));
