@@ -167,14 +167,16 @@ namespace TalleVik.Tests
             Assert.True(zk.GetUserTmpEx(1, "101", 0, ref flag, ref got, ref len));
             Assert.Equal(t, got.Take(len).ToArray());
             Assert.True(zk.ReadAllTemplate(1));
-            Assert.True(zk.Z_AppendUserTmp(101, Template(300, 5), 300));
+            int priv = 0, pw = 0, error = 0;
+            Assert.True(zk.SetEnrollData(1, 101, 1, 2, 0, Template(300, 5), 0, 300));
+            zk.GetLastError(ref error);
+            Assert.Equal(1, error);
             Assert.True(zk.GetUserTmp(1, "101", 2, ref got, ref len));
             Assert.Equal(Template(300, 5), got.Take(len).ToArray());
             Assert.True(zk.DelUserTmp(1, 101, 0));
             Assert.False(zk.GetUserTmpStr(1, 101, 0, ref tmp, ref len));
             Assert.False(zk.DelUserTmp(1, 101, 0));
 
-            int priv = 0, pw = 0, error = 0;
             byte[] data = new byte[4096];
             Assert.True(zk.SetEnrollData(1, 101, 1, 10, 0, null, 4321, 0));
             zk.GetLastError(ref error);
