@@ -136,6 +136,11 @@ namespace TerminalStandIn
             Tables[7] = p => p[0] != 2 ? (other == null ? null : other(p)) : Table(Templates.Select(t => new[] {
                 BitConverter.GetBytes((ushort)(t.Value.Length + 6)), BitConverter.GetBytes(t.Key.Item1),
                 new byte[] { t.Key.Item2, 1 }, t.Value }.SelectMany(b => b).ToArray()).ToList());
+            // Bulk read of 9: the user table for the lone table byte 5 of the library's user read
+            // (a template request for user 5, finger 0 comes the same); else u16 user number and
+            // finger: that template.
+            Func<byte[], byte[]> users = Tables[9];
+            Tables[9] = p => p[0] == 5 && p[1] == 0 && p[2] == 0 ? users(p) : Templates.TryGetValue(Tuple.Create(Pin(p), p[2]), out byte[] tmp) ? tmp : null;
             // 151: a face template sent before (1500/1501), u16 length at 26; 150: read it back
             // as a bulk read; 152: delete it.
             Handlers[151] = (s, r, d) => {
