@@ -7,7 +7,8 @@
 //
 // ip, port: where it listens on UDP and TCP (127.0.0.1 and 4370 unless given). -pty LINK: it creates
 // a pseudo-terminal pair and links the serial end at LINK. Name=Value: an option the terminal holds
-// from the start; KEY is the comm key (none or 0: no key). It prints "ready" once listening.
+// from the start; KEY is the comm key (none or 0: no key), Firmware the version 1100
+// gives. It prints "ready" once listening.
 // Each line on standard input of the form
 //   PIN state verifymode yyyy-MM-dd HH:mm:ss
 // is a punch: it is stored as an attendance record and pushed as a real-time event (command 500,
@@ -118,7 +119,7 @@ namespace TerminalStandIn
             { 1001, (s, r, d) => { Reply(s, r, 2000); s.Authed = false; s.EventMask = 0; } },
             { 11, (s, r, d) => { string n = Text(d), v; if (Options.TryGetValue(n, out v)) Reply(s, r, 2000, Bytes(n + "=" + v)); else Reply(s, r, 2001); } },
             { 12, (s, r, d) => { string t = Text(d); int k = t.IndexOf('='); if (k > 0) Options[t.Substring(0, k)] = t.Substring(k + 1); Reply(s, r, k > 0 ? 2000 : 2001); } },
-            { 1100, (s, r, d) => Reply(s, r, 2000, Bytes(Firmware)) },
+            { 1100, (s, r, d) => { string v; Reply(s, r, 2000, Bytes(Options.TryGetValue("Firmware", out v) ? v : Firmware)); } },
             { 201, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now))) },
             { 500, (s, r, d) => { s.EventMask = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0; Reply(s, r, 2000); } },
             { 1503, Prepare },
