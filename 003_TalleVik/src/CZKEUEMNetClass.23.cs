@@ -316,7 +316,7 @@ namespace TalleVik
             {
                 return -2;
             }
-            fileStream.Write(array, 1, num2);
+            fileStream.Write(array, 0, num2);
             fileStream.Close();
             return 1;
         }
@@ -367,7 +367,7 @@ namespace TalleVik
             }
             num2 = int.Parse(fileStream.Length.ToString());
             fileStream.Seek(0L, SeekOrigin.Begin);
-            fileStream.Read(array, 1, (int)fileStream.Length);
+            fileStream.Read(array, 0, (int)fileStream.Length);
             myInterface.ZEMBPRO_SENDCMDDATA(ref num, array, num2, pathName, aPIN.Length + 4 + 1, 4 * WaitTimeForACommand);
             fileStream.Close();
             if (num != 2000)

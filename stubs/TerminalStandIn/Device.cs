@@ -20,7 +20,7 @@ namespace TerminalStandIn
                 clockOffset = (long)(DecodeTime(BitConverter.ToInt32(d, 0)) - DateTime.Now).TotalSeconds;
                 Reply(s, r, 2000); };
             Handlers[1002] = (s, r, d) => { Console.WriteLine("enabled"); Reply(s, r, 2000); };
-            Handlers[1003] = (s, r, d) => { Console.WriteLine("disabled " + BitConverter.ToInt32(d, 0)); Reply(s, r, 2000); };
+            Handlers[1003] = (s, r, d) => { Console.WriteLine("disabled " + (d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0)); Reply(s, r, 2000); };
             Handlers[1013] = (s, r, d) => { Console.WriteLine("refreshed"); Reply(s, r, 2000); };
             // Restart and power-off acknowledge, then drop the session, as the terminal goes away.
             Handlers[1004] = (s, r, d) => { Reply(s, r, 2000); s.Authed = false; Console.WriteLine("restarted"); };
