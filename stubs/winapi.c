@@ -1,13 +1,15 @@
 /* Stand-in for the Windows API functions that CyreRia and ObraDex call (kernel32.dll's
  * GetPrivateProfileStringA / WritePrivateProfileStringA and advapi32.dll's SetServiceStatus),
- * reached under Mono through a dllmap in each program's App.config. The profile functions
- * read and write real INI files; "\" in a path is taken as "/". SetServiceStatus belongs to
- * the service manager, which this machine lacks: it only answers success. */
+ * and the TalleVik library's GetCurrentThread / WaitForSingleObject, reached under Mono through
+ * a dllmap in each program's App.config (TalleVik.dll.config). The profile functions read and
+ * write real INI files; "\" in a path is taken as "/". SetServiceStatus belongs to the service
+ * manager, which this machine lacks: it only answers success. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
 #include <ctype.h>
+#include <time.h>
 
 #define LINE_MAX_LEN 4096
 
@@ -148,4 +150,23 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
 int SetServiceStatus(void *handle, void *status)
 {
     return 1;
+}
+
+/* The current thread's pseudo-handle, as on Windows. */
+void *GetCurrentThread(void)
+{
+    return (void *)(long)-2;
+}
+
+/* A thread is signalled only when it ends, so waiting on the current thread lasts the whole
+ * timeout (WAIT_TIMEOUT); other handles are not kept here (WAIT_FAILED). */
+int WaitForSingleObject(void *handle, int ms)
+{
+    struct timespec t;
+    if (handle != (void *)(long)-2 || ms < 0)
+        return -1;
+    t.tv_sec = ms / 1000;
+    t.tv_nsec = (long)(ms % 1000) * 1000000;
+    nanosleep(&t, NULL);
+    return 0x102;
 }

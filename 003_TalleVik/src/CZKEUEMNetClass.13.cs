@@ -566,8 +566,8 @@ namespace TalleVik
             p = BitConverter.GetBytes(1700);
             System.Array.Copy(p, 0, buf, 0, 4);
             string tmpFileName=FileName;
-            int nIndex = FileName.LastIndexOf(@"\");
-            // Only the part after the last backslash is sent, at offset 4 after the 1700 selector;
+            int nIndex = FileName.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
+            // Only the part after the last separator is sent, at offset 4 after the 1700 selector;
             // the buffer is 40 bytes, so longer names make the copy throw before the try block.
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(tmpFileName.Substring(nIndex + 1)),0,buf,4,tmpFileName.Length-nIndex-1);
 
@@ -585,7 +585,7 @@ namespace TalleVik
                 Z_DisableDevice(3);
 
                 myInterface.ZEMBPRO_SENDCMDDATA(ref nCommand, fileData,
-                    (int)fs.Length, buf, tmpFileName.Length + 4 + 1, WaitTimeForACommand);
+                    (int)fs.Length, buf, tmpFileName.Length - nIndex - 1 + 4 + 1, WaitTimeForACommand);
 
                 Z_EnableDevice();
 

@@ -46,9 +46,9 @@ namespace TalleVik
 
 			Array.Copy(byNumber, SendData , 4);
 
-			i = iFilePath.LastIndexOf("\\");
+			i = iFilePath.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
 			
-			// Only the part after the last backslash is copied. With no backslash, LastIndexOf
+			// Only the part after the last separator is copied. With no separator, LastIndexOfAny
 			// gives -1 and the whole path is used. The name must fit in the 35 bytes after offset
 			// 5, or Array.Copy throws outside the try block.
 			Array.Copy(System.Text.Encoding.Default.GetBytes( iFilePath.Substring(i+1)), 0, SendData , 5, iFilePath.Substring(i+1).Length);
@@ -64,7 +64,7 @@ namespace TalleVik
 				// The device is disabled around the transfer and enabled again only when the send
 				// returns normally. If the send throws, the device stays disabled.
 				Z_DisableDevice(3);
-				myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Length+4+1, WaitTimeForACommand);
+				myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
 				Z_EnableDevice();
 				fs.Close();
 			}

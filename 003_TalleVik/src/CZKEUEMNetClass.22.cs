@@ -381,7 +381,7 @@ namespace TalleVik
 			num = 4;
 			try
 			{
-				stream.Write(array, 1, num3);
+				stream.Write(array2, 4, num3);
 				num = 1;
 			}
 			catch

@@ -12,6 +12,9 @@ namespace TerminalStandIn
     {
         /// <summary>Photos by name, with the time they came in (the library's packed time).</summary>
         static readonly Dictionary<string, Tuple<int, byte[]>> Photos = new Dictionary<string, Tuple<int, byte[]>>();
+        /// <summary>Files sent, by name, and the last firmware.</summary>
+        static readonly Dictionary<string, byte[]> Files = new Dictionary<string, byte[]>();
+        static byte[] NewFirmware;
 
         /// <summary>What 110 does with the data sent before (1500/1501), by the selector in its
         /// first 4 bytes; each gets the 110 payload and the data.</summary>
@@ -39,6 +42,14 @@ namespace TerminalStandIn
                 bool ok = d.Length >= 4 && s.WriteData != null && Uploads.TryGetValue(BitConverter.ToInt32(d, 0), out up) && up(d, s.WriteData.ToArray());
                 Reply(s, r, ok ? 2000 : 2001); };
             Uploads[0] = (d, data) => { Photos[Text(Slice(d, 4, d.Length - 4))] = Tuple.Create(EncodeTime(DateTime.Now), data); return true; };
+            // 1700: a file, named at 4, or at 5 after a file type byte; 1702 reads it back by name.
+            Uploads[1700] = (d, data) => { Files[Text(Slice(d, d.Length > 4 && d[4] < 32 ? 5 : 4, 40))] = data; return true; };
+            Handlers[1702] = (s, r, d) => {
+                byte[] f;
+                if (!Files.TryGetValue(Text(d), out f)) Reply(s, r, 2001);
+                else s.SendData(r, f); };
+            // 2: new firmware.
+            Uploads[2] = (d, data) => { NewFirmware = data; return data.Length > 0; };
             // 12: a batch upload: int32 lengths of the user, template-op and template sections,
             // then the sections; user ops are an op byte and a 28-byte user record, template ops
             // an op byte, u16 user number, finger and int32 offset of a u16 length and template.

@@ -84,5 +84,34 @@ namespace TalleVik.Tests
             Assert.False(zk.BatchUpdate(1));
             Assert.False(zk.GetUserInfo(1, 203, ref name, ref pwd, ref priv, ref enabled));
         }
+
+        // A file sent (by SendFile or SSR_SendFile) is the one read back; firmware goes up; the
+        // template table comes down into a file.
+        [Fact]
+        public void FilesAndFirmware()
+        {
+            Assert.False(zk.SendFile(1, dir + "/a.txt"));
+            Assert.Equal(-1, Error());
+            Connect();
+            Directory.CreateDirectory(dir + "/back");
+            byte[] a = Data(2500, 4), b = Data(700, 5), t = Data(600, 6);
+            t[8] = 2; t[9] = 88;
+            File.WriteAllBytes(dir + "/a.txt", a);
+            File.WriteAllBytes(dir + "/b.cfg", b);
+            Assert.True(zk.SendFile(1, dir + "/a.txt"));
+            Assert.True(zk.SSR_SendFile(0, dir + "/b.cfg"));
+            Assert.True(zk.ReadFile(1, "a.txt", dir + "/back/"));
+            Assert.True(zk.ReadFile(1, "b.cfg", dir + "/back/"));
+            Assert.Equal(a, File.ReadAllBytes(dir + "/back/a.txt"));
+            Assert.Equal(b, File.ReadAllBytes(dir + "/back/b.cfg"));
+            Assert.False(zk.ReadFile(1, "c.txt", dir + "/back/"));
+            Assert.True(zk.UpdateFirmware(dir + "/a.txt"));
+            Assert.True(zk.SetUserInfo(1, 301, "Di", "", 0, true));
+            Assert.True(zk.SetUserTmpStr(1, 301, 4, Convert.ToBase64String(t)));
+            Assert.True(zk.GetDataFile(1, 2, dir + "/tmp.dat"));
+            Assert.Equal(t, File.ReadAllBytes(dir + "/tmp.dat").Skip(6));
+            Assert.False(zk.SSR_SendFile(-1, dir + "/b.cfg"));
+            Assert.Equal(4, Error());
+        }
     }
 }
