@@ -43,10 +43,11 @@ namespace TerminalStandIn
                 Reply(s, r, ok ? 2000 : 2001); };
             Uploads[0] = (d, data) => { Photos[Text(Slice(d, 4, d.Length - 4))] = Tuple.Create(EncodeTime(DateTime.Now), data); return true; };
             // 1700: a file, named at 4, or at 5 after a file type byte; 1702 reads it back by name.
-            Uploads[1700] = (d, data) => { Files[Text(Slice(d, d.Length > 4 && d[4] < 32 ? 5 : 4, 40))] = data; return true; };
+            // Files are kept by the name after the last "/".
+            Uploads[1700] = (d, data) => { Files[Path.GetFileName(Text(Slice(d, d.Length > 4 && d[4] < 32 ? 5 : 4, 40)))] = data; return true; };
             Handlers[1702] = (s, r, d) => {
                 byte[] f;
-                if (!Files.TryGetValue(Text(d), out f)) Reply(s, r, 2001);
+                if (!Files.TryGetValue(Path.GetFileName(Text(d)), out f)) Reply(s, r, 2001);
                 else s.SendData(r, f); };
             // 2: new firmware.
             Uploads[2] = (d, data) => { NewFirmware = data; return data.Length > 0; };

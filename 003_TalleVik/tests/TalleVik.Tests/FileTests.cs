@@ -86,7 +86,7 @@ namespace TalleVik.Tests
         }
 
         // A file sent (by SendFile or SSR_SendFile) is the one read back; firmware goes up; the
-        // template table comes down into a file.
+        // template table comes down into a file; a language item is changed in its file.
         [Fact]
         public void FilesAndFirmware()
         {
@@ -111,6 +111,15 @@ namespace TalleVik.Tests
             Assert.True(zk.GetDataFile(1, 2, dir + "/tmp.dat"));
             Assert.Equal(t, File.ReadAllBytes(dir + "/tmp.dat").Skip(6));
             Assert.False(zk.SSR_SendFile(-1, dir + "/b.cfg"));
+            Assert.Equal(4, Error());
+            File.WriteAllLines(dir + "/Lang_es", new[] { "es/_12_=Hola", "es/_13_=Adios" });
+            Assert.True(zk.SSR_SendFile(0, dir + "/Lang_es"));
+            Directory.CreateDirectory("langs/languages");
+            try { Assert.True(zk.UpdateLngItem_Spa(1, "13", "Chao", "es")); }
+            finally { Directory.Delete("langs", true); }
+            Assert.True(zk.ReadFile(1, "Lang_es", dir + "/back/"));
+            Assert.Equal(new[] { "es/_12_=Hola", "es/_13_=Chao" }, File.ReadAllLines(dir + "/back/Lang_es"));
+            Assert.False(zk.UpdateLngItem_Spa(1, "", "Chao", "es"));
             Assert.Equal(4, Error());
         }
     }
