@@ -288,8 +288,8 @@ namespace TalleVik
                     Value = 1;
                     m_LastError = 1;
                     return true;
-                // Item 8999 sends the incoming Value as four bytes and returns only the command
-                // status, so the ref Value is not updated.
+                // Item 8999 sends the incoming Value as four bytes and reads the four-byte option
+                // block of the reply back into Value.
                 case 8999:
                     {
                         byte[] bValueBytes = System.BitConverter.GetBytes(Value);
@@ -302,6 +302,7 @@ namespace TalleVik
                         else
                         {
                             m_LastError = 1;
+                            Value = System.BitConverter.ToInt32(RetBuf, 0);
                         }
 
                         if (m_LastError == 1)
@@ -325,14 +326,14 @@ namespace TalleVik
             }
             // OptionStrs is indexed from InfoItem minus two, so item 2 maps to entry 0. The reply
             // value is read starting one byte after the option name, past the '=' separator, and
-            // is at most four characters long.
+            // is at most six characters long (115200, the longest the setter writes).
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(OptionStrs[nIndex - 2]), RetBuf, OptionStrs[nIndex - 2].Length);
             myInterface.SendCmd(ref Command, RetBuf, 100, OptionStrs[nIndex - 2].Length, WaitTimeForACommand);
             if (Command != 2000)
             {
                 this.m_LastError = -2;
             }
-            tmpValueStr = System.Text.Encoding.Default.GetString(RetBuf, OptionStrs[nIndex - 2].Length + 1, 4);
+            tmpValueStr = System.Text.Encoding.Default.GetString(RetBuf, OptionStrs[nIndex - 2].Length + 1, 6);
 
 
             // An empty reply, or one starting with a zero byte, is treated as 0 rather than being

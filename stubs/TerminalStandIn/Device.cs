@@ -11,6 +11,7 @@ namespace TerminalStandIn
     {
         static long clockOffset;        // seconds the terminal's clock runs ahead of this machine's
         internal static long Rx, Tx;    // bytes received and sent since the counters were cleared
+        static byte[] optionBlock;      // the raw option block of device info item 8999
 
         static partial void RegisterDevice()
         {
@@ -56,6 +57,15 @@ namespace TerminalStandIn
                 if (d.Length < 5 || d[0] != 3) { Reply(s, r, 2001); return; }
                 Console.WriteLine("beep " + d[4] * 20);
                 Reply(s, r, 2000); };
+            // Device info item 8999: 12 with 4 raw bytes keeps them as the option block; 11 with 4
+            // bytes and a terminator that name no option reads the block back.
+            var setOption = Handlers[12];
+            var getOption = Handlers[11];
+            Handlers[12] = (s, r, d) => { if (d.Length == 4) { optionBlock = d; Reply(s, r, 2000); } else setOption(s, r, d); };
+            Handlers[11] = (s, r, d) => {
+                if (d.Length != 5 || d[4] != 0 || Options.ContainsKey(Text(d))) getOption(s, r, d);
+                else if (optionBlock == null) Reply(s, r, 2001);
+                else Reply(s, r, 2000, optionBlock); };
             Handlers[1510] = (s, r, d) => Reply(s, r, 2000, Ints((int)Rx, (int)Tx));
             Handlers[1511] = (s, r, d) => { Rx = Tx = 0; Reply(s, r, 2000); };
         }

@@ -117,7 +117,7 @@ namespace TerminalStandIn
             { 1102, (s, r, d) => { s.Authed = d.Length >= 4 && BitConverter.ToInt32(d, 0) == (Key() ^ s.Sid); Reply(s, r, s.Authed ? 2000 : 2001); } },
             { 1001, (s, r, d) => { Reply(s, r, 2000); s.Authed = false; s.EventMask = 0; } },
             { 11, (s, r, d) => { string n = Text(d), v; if (Options.TryGetValue(n, out v)) Reply(s, r, 2000, Bytes(n + "=" + v)); else Reply(s, r, 2001); } },
-            { 12, (s, r, d) => { string t = Text(d); int k = t.IndexOf('='); if (k > 0) Options[t.Substring(0, k)] = t.Substring(k + 1); Reply(s, r, k > 0 ? 2000 : 2001); } },
+            { 12, (s, r, d) => { string t = Text(d); int k = t.LastIndexOf('='); if (k > 0) Options[t.Substring(0, k)] = t.Substring(k + 1); Reply(s, r, k > 0 ? 2000 : 2001); } },
             { 1100, (s, r, d) => Reply(s, r, 2000, Bytes(Firmware)) },
             { 201, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now))) },
             { 500, (s, r, d) => { s.EventMask = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0; Reply(s, r, 2000); } },

@@ -144,6 +144,12 @@ namespace TalleVik.Tests
             Assert.True(zk.SetDeviceInfo(1, 4, 10));
             Assert.True(zk.GetDeviceInfo(1, 4, ref v));
             Assert.Equal(10, v);
+            Assert.True(zk.SetDeviceInfo(1, 9, 5));
+            Assert.True(zk.GetDeviceInfo(1, 9, ref v));
+            Assert.Equal(5, v);
+            Assert.True(zk.SetDeviceInfo(1, 8999, 0x12345678));
+            Assert.True(zk.GetDeviceInfo(1, 8999, ref v));
+            Assert.Equal(0x12345678, v);
             Assert.False(zk.SetDeviceInfo(1, 0, 1));
             Assert.Equal(4, Error());
             Assert.False(zk.GetDeviceInfo(1, 70, ref v));
