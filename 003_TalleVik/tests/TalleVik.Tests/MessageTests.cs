@@ -51,6 +51,11 @@ namespace TalleVik.Tests
             Assert.Equal(0, Error());
             Assert.False(zk.SSR_DeleteUserSMS(1, "101", 7));
             Assert.Equal(0, Error());
+            Assert.True(zk.SSR_SetUserInfo(1, "101", "Ann", "", 0, true));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_SetUserSMS(1, "101", 7));
+            Assert.True(zk.SSR_DeleteUserSMS(1, "101", 7));
+            Assert.False(zk.SSR_DeleteUserSMS(1, "101", 7));
         }
 
         [Fact]
