@@ -22,18 +22,6 @@ namespace TerminalStandIn
         static readonly Dictionary<uint, byte[]> Tickets = new Dictionary<uint, byte[]>();    // TEticketing
         static readonly Dictionary<int, byte[]> UserHolidays = new Dictionary<int, byte[]>(); // int32 PIN, 24 starts, 24 finishes
 
-        /// <summary>Answers with the stored bytes, or 2001 when nothing is stored.</summary>
-        static void Give(Session s, ushort r, byte[] data)
-        {
-            if (data == null) Reply(s, r, 2001); else Reply(s, r, 2000, data);
-        }
-
-        static byte[] Find<K>(Dictionary<K, byte[]> store, K key)
-        {
-            byte[] v;
-            return store.TryGetValue(key, out v) ? v : null;
-        }
-
         static byte[] Byte4(Dictionary<uint, byte> store, uint id)
         {
             byte v;

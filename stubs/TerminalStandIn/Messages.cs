@@ -28,7 +28,7 @@ namespace TerminalStandIn
         static partial void RegisterMessages()
         {
             Handlers[70] = (s, r, d) => { if (d.Length >= 2) Sms[BitConverter.ToUInt16(d, 0)] = d; Reply(s, r, d.Length >= 2 ? 2000 : 2001); };
-            Handlers[71] = (s, r, d) => Found(s, r, d.Length >= 2 ? Get(Sms, BitConverter.ToUInt16(d, 0)) : null);
+            Handlers[71] = (s, r, d) => Give(s, r, d.Length >= 2 ? Find(Sms, BitConverter.ToUInt16(d, 0)) : null);
             Handlers[72] = (s, r, d) => Reply(s, r, d.Length >= 2 && Sms.Remove(BitConverter.ToUInt16(d, 0)) ? 2000 : 2001);
             Handlers[73] = (s, r, d) => { if (d.Length >= 4 && !UserSms.Contains(BitConverter.ToUInt32(d, 0))) UserSms.Add(BitConverter.ToUInt32(d, 0)); Reply(s, r, d.Length >= 4 ? 2000 : 2001); };
             Handlers[74] = (s, r, d) => Reply(s, r, d.Length >= 4 && UserSms.Remove(BitConverter.ToUInt32(d, 0)) ? 2000 : 2001);
@@ -42,11 +42,11 @@ namespace TerminalStandIn
                 if (d.Length == 8) WorkCodes[BitConverter.ToUInt16(d, 0)] = d;
                 else if (d.Length == 34) NamedWorkCodes[Text(Slice(d, 1, 9))] = d;
                 Reply(s, r, d.Length == 8 || d.Length == 34 ? 2000 : 2001); };
-            Handlers[83] = (s, r, d) => Found(s, r, d.Length == 2 ? Get(WorkCodes, BitConverter.ToUInt16(d, 0)) : d.Length == 10 ? Get(NamedWorkCodes, Text(Slice(d, 1, 8))) : null);
+            Handlers[83] = (s, r, d) => Give(s, r, d.Length == 2 ? Find(WorkCodes, BitConverter.ToUInt16(d, 0)) : d.Length == 10 ? Find(NamedWorkCodes, Text(Slice(d, 1, 8))) : null);
             Handlers[84] = (s, r, d) => Reply(s, r, d.Length == 2 && WorkCodes.Remove(BitConverter.ToUInt16(d, 0)) || d.Length == 10 && NamedWorkCodes.Remove(Text(Slice(d, 0, 8))) ? 2000 : 2001);
             // Extended: 18-byte record (u16 ID, u16 code, flag, 0, 12-byte detail), read by u16 ID.
             Handlers[89] = (s, r, d) => { if (d.Length == 18) WorkCodesEx[BitConverter.ToUInt16(d, 0)] = d; Reply(s, r, d.Length == 18 ? 2000 : 2001); };
-            Share(87, d => d.Length == 2, (s, r, d) => Found(s, r, Get(WorkCodesEx, BitConverter.ToUInt16(d, 0))));
+            Share(87, d => d.Length == 2, (s, r, d) => Give(s, r, Find(WorkCodesEx, BitConverter.ToUInt16(d, 0))));
             Clearers[9] = () => { WorkCodes.Clear(); WorkCodesEx.Clear(); };
             Clearers[17] = NamedWorkCodes.Clear;
 
@@ -84,18 +84,6 @@ namespace TerminalStandIn
                 if (matches(d)) handler(s, r, d);
                 else if (before != null) before(s, r, d);
                 else Reply(s, r, 65535); };
-        }
-
-        static byte[] Get<K>(Dictionary<K, byte[]> store, K key)
-        {
-            byte[] v;
-            return store.TryGetValue(key, out v) ? v : null;
-        }
-
-        static void Found(Session s, ushort r, byte[] record)
-        {
-            if (record == null) Reply(s, r, 2001);
-            else Reply(s, r, 2000, record);
         }
 
         /// <summary>61: the payload's length tells its form: u16 PIN and finger (3), with a flag

@@ -120,7 +120,6 @@ namespace TerminalStandIn
             { 11, (s, r, d) => { string n = Text(d), v; if (Options.TryGetValue(n, out v)) Reply(s, r, 2000, Bytes(n + "=" + v)); else Reply(s, r, 2001); } },
             { 12, (s, r, d) => { string t = Text(d); int k = t.LastIndexOf('='); if (k > 0) Options[t.Substring(0, k)] = t.Substring(k + 1); Reply(s, r, k > 0 ? 2000 : 2001); } },
             { 1100, (s, r, d) => { string v; Reply(s, r, 2000, Bytes(Options.TryGetValue("Firmware", out v) ? v : Firmware)); } },
-            { 201, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now))) },
             { 500, (s, r, d) => { s.EventMask = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0; Reply(s, r, 2000); } },
             { 1503, Prepare },
             { 1504, (s, r, d) => {
@@ -196,6 +195,21 @@ namespace TerminalStandIn
         {
             s.Send((ushort)cmd, s.Sid, replyId, data ?? new byte[0]);
         }
+
+        /// <summary>Answers with the stored bytes, or 2001 when nothing is stored.</summary>
+        static void Give(Session s, ushort r, byte[] data)
+        {
+            if (data == null) Reply(s, r, 2001); else Reply(s, r, 2000, data);
+        }
+
+        static byte[] Find<K>(Dictionary<K, byte[]> store, K key)
+        {
+            byte[] v;
+            return store.TryGetValue(key, out v) ? v : null;
+        }
+
+        /// <summary>2001 with 2 in the SessionID: what the library reads as "not found".</summary>
+        static void NotFound(Session s, ushort r) { s.Send(2001, 2, r, new byte[0]); }
 
         /// <summary>Answers one packet from a client; packets with a bad checksum are dropped, as the
         /// library does, and 2000 from a client only acknowledges a pushed event.</summary>

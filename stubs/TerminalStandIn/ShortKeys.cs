@@ -73,16 +73,14 @@ namespace TerminalStandIn
 
         static void Found<K>(Session s, ushort r, Dictionary<K, byte[]> store, K key)
         {
-            byte[] v;
-            if (store.TryGetValue(key, out v)) Reply(s, r, 2000, v);
-            else Reply(s, r, 2001);
+            Give(s, r, Find(store, key));
         }
 
         /// <summary>A delete: 2000, or 2001 with 2 (not found) in the session field.</summary>
         static void Removed(Session s, ushort r, bool found)
         {
             if (found) Reply(s, r, 2000);
-            else s.Send(2001, 2, r, new byte[0]);
+            else NotFound(s, r);
         }
     }
 }

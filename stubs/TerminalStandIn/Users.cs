@@ -33,9 +33,6 @@ namespace TerminalStandIn
             return u == null ? -1 : Pin(u);
         }
 
-        /// <summary>2001 with 2 in the SessionID: what the library reads as "not found".</summary>
-        static void NotFound(Session s, ushort r) { s.Send(2001, 2, r, new byte[0]); }
-
         static void DeleteUser(Session s, ushort r, int pin)
         {
             int i = pin < 0 ? -1 : FindUser((ushort)pin);

@@ -7,13 +7,6 @@ namespace TalleVik.Tests
     // through CZKEUEMNetClass against the terminal stand-in.
     public class AccessTests : StandInTest
     {
-        int Error()
-        {
-            int e = 0;
-            zk.GetLastError(ref e);
-            return e;
-        }
-
         [Fact]
         public void TimeZonesAndGroupsRoundTrip()
         {

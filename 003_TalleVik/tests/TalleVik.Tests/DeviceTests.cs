@@ -8,13 +8,6 @@ namespace TalleVik.Tests
     // saving, display and sound) through CZKEUEMNetClass against the terminal stand-in.
     public class DeviceTests : StandInTest
     {
-        int Error()
-        {
-            int e = 0;
-            zk.GetLastError(ref e);
-            return e;
-        }
-
         static string Str(int n)
         {
             return (string)typeof(CZKEUEMNetClass).Assembly.GetType("StringTable").GetMethod("Get" + n).Invoke(null, null);

@@ -10,8 +10,6 @@ namespace TalleVik.Tests
     // stand-in.
     public class FileTests : StandInTest
     {
-        int Error() { int e = 0; zk.GetLastError(ref e); return e; }
-
         static byte[] Data(int n, int seed) { var b = new byte[n]; new Random(seed).NextBytes(b); return b; }
 
         // A photo sent is the one read back, byte for byte; the photos are found, read, deleted

@@ -7,13 +7,6 @@ namespace TalleVik.Tests
     // Job costing: projects, job numbers, tasks and their links, through the terminal stand-in.
     public class JobCostingTests : StandInTest
     {
-        int Error()
-        {
-            int e = 0;
-            zk.GetLastError(ref e);
-            return e;
-        }
-
         [Fact]
         public void KeepsReadsListsAndDeletesProjects()
         {

@@ -15,8 +15,6 @@ namespace TalleVik.Tests
             while (!standIn.StandardOutput.ReadLine().StartsWith("stored " + lines.Length)) { }
         }
 
-        int Error() { int e = 0; zk.GetLastError(ref e); return e; }
-
         int pin, vm, io, y, mo, d, h, mi, s, wc, rs, op, p1, p2, p3, p4, units, other, task;
         string id = "", time = "", project = "", job = "";
 

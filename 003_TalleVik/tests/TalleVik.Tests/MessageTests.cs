@@ -9,8 +9,6 @@ namespace TalleVik.Tests
     // CZKEUEMNetClass against the terminal stand-in.
     public class MessageTests : StandInTest
     {
-        int Error() { int e = 0; zk.GetLastError(ref e); return e; }
-
         // Old layout; DeleteUserSMS works after a failed call too.
         [Fact]
         public void ShortMessagesAndTheirUsers()

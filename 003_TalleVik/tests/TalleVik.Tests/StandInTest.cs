@@ -31,6 +31,14 @@ namespace TalleVik.Tests
             Assert.Equal("ready", standIn.StandardOutput.ReadLine());
         }
 
+        /// <summary>The library's last error code.</summary>
+        protected int Error()
+        {
+            int e = 0;
+            zk.GetLastError(ref e);
+            return e;
+        }
+
         /// <summary>Starts the stand-in and connects to it over UDP, as a caller does.</summary>
         protected void Connect(string options = "")
         {
