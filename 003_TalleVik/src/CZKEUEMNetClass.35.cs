@@ -65,22 +65,19 @@ namespace TalleVik
         /// </summary>
         public int InitQuickUserTempEx()
         {
-            byte[] pTmpBuffer;
             Int32 ret = 0;
             TTemplate tempuser = new TTemplate();
             if (!Connected) return -1;
-            // The starting record is read from the four bytes of the TmpBuffer value itself, so
-            // the first TTemplate fields come from those bytes.
-            tempuser = (TTemplate)RawDeserialize(BitConverter.GetBytes(this.TmpBuffer), 0, typeof(TTemplate));
+            fingerquicksearch = new TFPindex();
             ret = 0;
 
             for (; ; )
             {
-                // Ends the scan once the record's first four bytes, read as an unsigned value,
-                // reach TmpBuffer + TmpSize. The unsigned cast makes a negative value compare as
-                // very large, which also ends the loop.
-                if ((uint)BitConverter.ToInt32(RawSerialize(tempuser), 0) >= (uint)(this.TmpBuffer + this.TmpSize))
+                // Ends the scan at the end of the templates that ReadAllTemplate left in Buffer,
+                // after its 4-byte length.
+                if (ret >= this.TmpSize)
                     break;
+                tempuser = (TTemplate)RawDeserialize(Buffer, 4 + ret, typeof(TTemplate));
                 // A PIN above 50000 also ends the scan, so such a record gets no index entry.
                 if (tempuser.PIN > 50000) break;
                 switch (tempuser.FingerID)
@@ -123,10 +120,6 @@ namespace TalleVik
                 // The running total grows by each record's Size. The offsets written above depend
                 // on this happening after the switch.
                 ret += tempuser.Size;
-                pTmpBuffer = new byte[MAX_TASK_NAME_LEN];
-                Array.Copy(RawSerialize(tempuser), pTmpBuffer, Marshal.SizeOf(tempuser));
-                Array.Copy(BitConverter.GetBytes(tempuser.Size), pTmpBuffer, Marshal.SizeOf(tempuser.Size));
-
             }
             // The result is 1 whenever the terminal is connected. -1 is returned only for a
             // missing connection.

@@ -170,6 +170,7 @@ namespace TalleVik.Tests
             Assert.True(zk.GetUserTmpEx(1, "101", 0, ref flag, ref got, ref len));
             Assert.Equal(t, got.Take(len).ToArray());
             Assert.True(zk.ReadAllTemplate(1));
+            Assert.Equal(1, zk.InitQuickUserTempEx());
             int priv = 0, pw = 0, error = 0;
             Assert.True(zk.SetEnrollData(1, 101, 1, 2, 0, Template(300, 5), 0, 300));
             zk.GetLastError(ref error);
