@@ -162,34 +162,17 @@ namespace TalleVik
 
         }
 
-        // Same as commproCom's: 0 when any of the first num marks is zero, else 1; empty counts as full.
-        private int CheckFullData(byte[] addr, UInt32 num)
-        {
-            if (addr.Length <= 0)
-            {
-                return 1;
-            }
-            while (num-- > 0)
-            {
-                if (addr[num] == 0)
-                {
-                    return 0;
-                }
-            }
-            return 1;
-        }
-
         // Auth value sent with 1102: the comm key mixed with the session id the device gave.
-        private int MakeKey(int CommKey, UInt16 SessionID)
+        internal static int MakeKey(int CommKey, UInt16 SessionID)
         {
             return CommKey ^ SessionID;
         }
 
-        private int CheckFullData2(byte[] addr, byte[] sendda, UInt32 num)
+        internal static int CheckFullData2(byte[] addr, byte[] sendda, UInt32 num)
         {
             if (sendda.Length == 0)
             {
-                return CheckFullData(addr, num);
+                return commproCom.CheckFullData(addr, num);
             }
             if (addr.Length <= 0)
             {
@@ -826,7 +809,7 @@ namespace TalleVik
                         RecAddr[i] = 1;
                     }
                 }
-                if (CheckFullData(RecAddr, numOfBlocks) != 0)
+                if (commproCom.CheckFullData(RecAddr, numOfBlocks) != 0)
                 {
                     Cmd = 2000;
                     ret = dataSize;

@@ -159,7 +159,7 @@ namespace TalleVik
         /// Returns 0 as soon as any of the first len bytes is zero, and 1 otherwise. An empty array
         /// counts as full.
         /// </summary>
-        private int CheckFullData(byte[] data, uint len)
+        internal static int CheckFullData(byte[] data, uint len)
         {
             if (data.Length <= 0)
             {

@@ -165,39 +165,6 @@ namespace TalleVik
 
             return (ushort)~sum;
         }
-
-        // Twins of Commpro's: 0 when a block is still missing from the marks, else 1.
-        private int CheckFullData(byte[] data, uint len)
-        {
-            if (data.Length <= 0)
-                return 1;
-            while (len-- > 0)
-            {
-                if (data[len] == 0)
-                    return 0;
-            }
-            return 1;
-        }
-
-        private int CheckFullData2(byte[] got, byte[] prev, uint len)
-        {
-            if (prev.Length == 0)
-                return CheckFullData(got, len);
-            if (got.Length <= 0)
-                return 1;
-            while (len-- > 0)
-            {
-                if (got[len] == 0 && prev[len] == 0)
-                    return 0;
-            }
-            return 1;
-        }
-
-        // Auth value sent with CMD_AUTH, by the same rule as Commpro.MakeKey.
-        private int MakeKey(int CommKey, ushort SessionID)
-        {
-            return CommKey ^ SessionID;
-        }
         #endregion
 
         #region Functions UDP
@@ -588,7 +555,7 @@ namespace TalleVik
                     int len = EMBUDP_READ(mybuff, mybuff.Length, TimeOutMS);
                     if (len <= 0)
                     {
-                        if (CheckFullData2(MYtag, Marks, count) != 0)
+                        if (Commpro.CheckFullData2(MYtag, Marks, count) != 0)
                         {
                             result = total;
                             Cmd = ConstantsNetZKEUEM.CMD_ACK_OK;
@@ -644,7 +611,7 @@ namespace TalleVik
 
                     if (this.cmdHeader.SessionID + 1 == count)
                     {
-                        if (!CheckData || CheckFullData2(MYtag, Marks, count) != 0)
+                        if (!CheckData || Commpro.CheckFullData2(MYtag, Marks, count) != 0)
                             break;
                     }
                 }
@@ -654,7 +621,7 @@ namespace TalleVik
                     Cmd = ConstantsNetZKEUEM.CMD_ACK_OK;
                     result = total;
                 }
-                else if (CheckData && (result == total || CheckFullData2(MYtag, Marks, count) != 0))
+                else if (CheckData && (result == total || Commpro.CheckFullData2(MYtag, Marks, count) != 0))
                 {
                     EMBUDP_READ(mybuff, MAX_BUFFER_LEN, 100);
                     Cmd = ConstantsNetZKEUEM.CMD_ACK_OK;
@@ -698,7 +665,7 @@ namespace TalleVik
                                 Marks[i] = 1;
                         }
 
-                        if (CheckFullData(Marks, count) != 0)
+                        if (commproCom.CheckFullData(Marks, count) != 0)
                         {
                             Cmd = ConstantsNetZKEUEM.CMD_ACK_OK;
                             result = total;
@@ -1223,7 +1190,7 @@ namespace TalleVik
                 byte[] CkLen = new byte[4];
                 this.SessionID = (ushort)retlen;
                 Cmd = ConstantsNetZKEUEM.CMD_AUTH;
-                CommKey = this.MakeKey(CommKey, this.SessionID);
+                CommKey = Commpro.MakeKey(CommKey, this.SessionID);
                 Array.Copy(BitConverter.GetBytes(CommKey), CkLen, 4);
                 retlen = this.SendCmd(ref Cmd, CkLen, 4, 4, ConnectionTimeOutMS);
             }
