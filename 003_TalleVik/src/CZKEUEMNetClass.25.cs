@@ -6,7 +6,7 @@ namespace TalleVik
 {
     public partial class CZKEUEMNetClass
     {
-        private const string NewShortKeyVersion = "Ver 6.20";
+        private const string NewShortKeyVersion = VER620;
 
         private int Z_SSR_SetShortKey(int iKeyID, int iFunType, int iStatusCode, string sStatusName, int iAutochange, string sShortKeyParameter)
         {

@@ -115,7 +115,7 @@ namespace TalleVik
         {
             if (!Connected) return (int)OpResult.OR_NOT_OPENED;
             ushort Command = (int)CmdHandle.CMD_READ_SSR_DATA;
-            TShortKeyStd ShortKey = new TShortKeyStd();
+            TShortKey ShortKey = new TShortKey();
             byte[] buffer = new byte[1024 * 5];
             if (buffer == null) return (int)OpResult.OR_ALLOCATE_MEMORY_ERR;
             // Reads use a different cut-off (VER660) than writes (VER620); the record layout
@@ -130,7 +130,7 @@ namespace TalleVik
             }
             // The record table starts 4 bytes into the reply; key IDs are 1-based, so key N sits
             // at 4 + size * (N - 1). Example: with a 40-byte record, key 3 starts at byte 84.
-            ShortKey = (TShortKeyStd)RawDeserialize(buffer, 4 + (Marshal.SizeOf(ShortKey)) * (ShortKeyID - 1), typeof(TShortKeyStd));
+            ShortKey = (TShortKey)RawDeserialize(buffer, 4 + (Marshal.SizeOf(ShortKey)) * (ShortKeyID - 1), typeof(TShortKey));
             if (ShortKey.keyID == ShortKeyID)
             {
                 ShortKeyFun = ShortKey.keyFun;
@@ -249,7 +249,7 @@ namespace TalleVik
             int Ckhour7;
             int Ckminute7;
 
-            TShortKeyStd ShortKey = new TShortKeyStd();
+            TShortKey ShortKey = new TShortKey();
             if (!Connected)
                 return (int)OpResult.OR_NOT_OPENED;
 
@@ -323,7 +323,7 @@ namespace TalleVik
 
             ushort Command = (int)CmdHandle.CMD_WRITE_SSR_DATA;
             byte[] buffer = new byte[Marshal.SizeOf(ShortKey)];
-            // The whole TShortKeyStd record is sent as the command payload, so its marshalled size
+            // The whole TShortKey record is sent as the command payload, so its marshalled size
             // must match what the device expects.
             System.Array.Copy(RawSerialize(ShortKey), buffer, Marshal.SizeOf(ShortKey));
 

@@ -26,9 +26,9 @@ namespace TalleVik
         private const int ER_BAD_PARAM = 4;
 
         /// <summary>
-        /// Lowest firmware version that takes a batch update; chosen, in the format of VER660.
+        /// Lowest firmware version that takes a batch update; chosen.
         /// </summary>
-        private const string IMPL_ALLOW_VERSION = "Ver 6.60";
+        private const string IMPL_ALLOW_VERSION = VER660;
     }
 
     /// <summary>

@@ -330,24 +330,6 @@ namespace TalleVik
     }
 
     [StructLayout(LayoutKind.Sequential, Pack = 1)]
-    public class TShortKeyStd
-    {
-        public Byte keyID;
-        public Byte keyFun;
-        public Byte stateCode;
-        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 26)]
-        public Byte[] stateName = new Byte[26];
-        public Byte autochange;
-        public UInt16 Time1;
-        public UInt16 Time2;
-        public UInt16 Time3;
-        public UInt16 Time4;
-        public UInt16 Time5;
-        public UInt16 Time6;
-        public UInt16 Time7;
-    }
-
-    [StructLayout(LayoutKind.Sequential, Pack = 1)]
     public class TOldShortKey
     {
         public Byte keyID;

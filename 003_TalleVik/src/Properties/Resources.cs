@@ -3,8 +3,8 @@ namespace TalleVik.Properties
     internal static class Resources
     {
         /// <summary>
-        /// Lowest firmware version whose user records carry PIN2; chosen, in the format of VER660.
+        /// Lowest firmware version whose user records carry PIN2; chosen.
         /// </summary>
-        internal static string Version { get { return "Ver 6.60"; } }
+        internal static string Version { get { return CZKEUEMNetClass.VER660; } }
     }
 }
