@@ -27,8 +27,6 @@ int ioctl(int fd, unsigned long request, ...)
     switch (request) {
     case TIOCMGET: *arg = lines; return 0;
     case TIOCMSET: lines = *arg; return 0;
-    case TIOCMBIS: lines |= *arg; return 0;
-    case TIOCMBIC: lines &= ~*arg; return 0;
     }
     return r;
 }

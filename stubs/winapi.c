@@ -1,11 +1,10 @@
 /* Stand-in for the Windows API functions that CyreRia and ObraDex call (kernel32.dll's
- * GetPrivateProfileStringA / WritePrivateProfileStringA and advapi32.dll's SetServiceStatus),
- * and the TalleVik library's GetCurrentThread / WaitForSingleObject, reached under Mono through
- * a dllmap in each program's App.config (TalleVik.dll.config). The profile functions read and
- * write real INI files; "\" in a path is taken as "/". SetServiceStatus belongs to the service
+ * GetPrivateProfileStringA and advapi32.dll's SetServiceStatus), and the TalleVik library's
+ * GetCurrentThread / WaitForSingleObject, reached under Mono through a dllmap in each program's
+ * App.config (TalleVik.dll.config). GetPrivateProfileStringA reads real INI files; "\" in a path
+ * is taken as "/". SetServiceStatus belongs to the service
  * manager, which this machine lacks: it only answers success. */
 #include <stdio.h>
-#include <stdlib.h>
 #include <string.h>
 #include <strings.h>
 #include <ctype.h>
@@ -101,50 +100,6 @@ int GetPrivateProfileStringA(const char *app, const char *key, const char *def,
     while (n > 0 && line[n - 1] == ' ')
         line[--n] = 0;
     return copy_out(line, ret, size);
-}
-
-int WritePrivateProfileStringA(const char *app, const char *key, const char *value, const char *file)
-{
-    char path[LINE_MAX_LEN], line[LINE_MAX_LEN], copy[LINE_MAX_LEN], *name, *k, *v;
-    char *out = NULL;
-    size_t len = 0;
-    int in_section = 0, found_section = 0, done = 0;
-    FILE *f, *mem = open_memstream(&out, &len);
-
-    map_path(file, path, sizeof path);
-    f = fopen(path, "r");
-    while (f && fgets(line, sizeof line, f)) {
-        strcpy(copy, line);
-        if (section_line(copy, &name)) {
-            if (in_section && !done) {
-                fprintf(mem, "%s=%s\n", key, value);
-                done = 1;
-            }
-            in_section = strcasecmp(name, app) == 0;
-            found_section |= in_section;
-        } else if (in_section && !done && key_line(copy, &k, &v) && strcasecmp(k, key) == 0) {
-            fprintf(mem, "%s=%s\n", key, value);
-            done = 1;
-            continue;
-        }
-        fputs(line, mem);
-        if (line[strlen(line) - 1] != '\n')
-            fputc('\n', mem);
-    }
-    if (f)
-        fclose(f);
-    if (!found_section)
-        fprintf(mem, "[%s]\n", app);
-    if (!done)
-        fprintf(mem, "%s=%s\n", key, value);
-    fclose(mem);
-    f = fopen(path, "w");
-    if (f) {
-        fwrite(out, 1, len, f);
-        fclose(f);
-    }
-    free(out);
-    return f != NULL;
 }
 
 int SetServiceStatus(void *handle, void *status)

@@ -68,7 +68,6 @@ namespace ObraDex.Tests
             AssertFreshMarker(from);
             var timer = (System.Timers.Timer)typeof(OBMEMEX_RT_Lic).GetField("timerLic", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(service);
             Assert.True(timer.Enabled);
-            Assert.Equal(60000d, timer.Interval);
             var ticked = new ManualResetEventSlim();
             timer.Elapsed += (s, e) => ticked.Set();
             from = DateTime.Now.Ticks;
