@@ -279,9 +279,7 @@ namespace TalleVik
             TGroup group = new TGroup();
             if (!this.Connected)
                 return -1;
-            // This range check returns 4 only when GroupNo is below 1 and one of the maximums is
-            // also exceeded.
-            if ((GroupNo > this.MAXGROUPNO || Tz1 > this.MAXTZNO || Tz2 > this.MAXTZNO || Tz3 > this.MAXTZNO) && GroupNo < 1)
+            if ((GroupNo > this.MAXGROUPNO || Tz1 > this.MAXTZNO || Tz2 > this.MAXTZNO || Tz3 > this.MAXTZNO) || GroupNo < 1)
                 return 4;
             style = VerifyStyle;
             // A nonzero ValidHoliday sets bit 7; the mask to 255 keeps the style within one byte,

@@ -124,14 +124,10 @@ namespace TalleVik
 
             // PC -> machine
             if (!Connected) return (int)ZKERROR.ZKERROR_NOT_CONNECT;
-            // The work code goes out as its decimal digits in ASCII-style bytes, packed into up to
-            // 8 bytes; callers limit it to 9 digits, but more than 8 digits would overflow byt.
+            // The work code goes out as its decimal digits in ASCII-style bytes, up to 9 (as
+            // SSR_SetWorkCode's Code field), beginning at offset 1 in the request buffer.
             byte[] bttmp = Encoding.Default.GetBytes(AWorkCode.ToString());
-            byte[] byt = new byte[8];
-            System.Array.Copy(bttmp, byt, bttmp.Length);
-            Int64 XX = BitConverter.ToInt64(byt, 0);
-            // The packed code begins at offset 1 in the request buffer.
-            System.Array.Copy(BitConverter.GetBytes(XX), 0, MsgBuf, 1, 8);
+            System.Array.Copy(bttmp, 0, MsgBuf, 1, bttmp.Length);
             
             // Send the command and receive the response
             myInterface.SendCmd(ref nCommand, MsgBuf, Marshal.SizeOf(Result) + 2, 10, WaitTimeForACommand);
@@ -476,12 +472,9 @@ namespace TalleVik
 
             if (!Connected) return (int)ZKERROR.ZKERROR_NOT_CONNECT;
             byte[] bttmp = Encoding.Default.GetBytes(AWorkCode.ToString());
-            byte[] byt = new byte[8];
-            System.Array.Copy(bttmp, byt, bttmp.Length);
-            Int64 XX = BitConverter.ToInt64(byt, 0);
-            System.Array.Copy(BitConverter.GetBytes(XX), MsgBuf, sizeof(Int64));
+            System.Array.Copy(bttmp, MsgBuf, bttmp.Length);
             // Send the command and receive the response
-            Result = myInterface.SendCmd(ref nCommand, MsgBuf, Marshal.SizeOf(XX) + 2, 10, WaitTimeForACommand);
+            Result = myInterface.SendCmd(ref nCommand, MsgBuf, 10, 10, WaitTimeForACommand);
 
             // Reply 2001 with an error status means the code was not found on the device.
             if (nCommand == (UInt16)2001 && Result == (int)OPERATOR_STATUS.OPERATOR_ERROR)

@@ -509,9 +509,7 @@ namespace TalleVik
             if (this.HolidayIndex <= I_MThreshold)
             {
                 HolidayBuf = new byte[size + 190];
-                // Only the low 8 bits of UserNo are sent because the cast is unchecked, so user
-                // 300 goes out as 44.
-                HolidayBuf[0] = (byte)UserNo;
+                System.Array.Copy(BitConverter.GetBytes(UserNo), HolidayBuf, 4);
 
                 // The code below reads the reply back out of HolidayBuf, so this one array carries
                 // both the request and the answer.
@@ -619,11 +617,6 @@ namespace TalleVik
         #endregion
         #region Z_ReadUserHoliday
 
-        /// <summary>
-        /// The request length is the number of decimal digits of UserNo, so 7 gives 1 byte and 123
-        /// gives 3 bytes. Callers reject negative numbers, so the length is never zero and byte 0
-        /// always exists.
-        /// </summary>
         private bool Z_ReadUserHoliday(int UserNo)
         {
             ushort Flag;
@@ -632,9 +625,8 @@ namespace TalleVik
 
             if (Connected)
             {
-                HolidayBuf = new byte[Encoding.Default.GetBytes(UserNo.ToString()).Length];
-                HolidayBuf[0] = (byte)UserNo;
-                myInterface.SendCmd(ref Flag, HolidayBuf, Encoding.Default.GetBytes(UserNo.ToString()).Length, Encoding.Default.GetBytes(UserNo.ToString()).Length, WaitTimeForACommand);
+                HolidayBuf = BitConverter.GetBytes(UserNo);
+                myInterface.SendCmd(ref Flag, HolidayBuf, 4, 4, WaitTimeForACommand);
 
                 if (Flag != 2000)
                 {

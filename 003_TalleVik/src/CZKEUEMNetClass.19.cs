@@ -64,9 +64,8 @@ namespace TalleVik
                 m_LastError = -1;
                 return false;
             }
-            // Only the low byte of each value is kept, so a user number of 256 is sent as 0 and
-            // 300 as 44. Each byte then goes into its own little-endian 4-byte slot.
-            values[0] = (byte)UserID;
+            // The user number and the low byte of the slot each go into a little-endian 4-byte slot.
+            values[0] = UserID;
             values[1] = (byte)HolisayIndex;
             System.Array.Copy(System.BitConverter.GetBytes(values[0]), 0, data, 0, 4);
             System.Array.Copy(System.BitConverter.GetBytes(values[1]), 0, data, 4, 4);

@@ -492,7 +492,7 @@ namespace TalleVik
                 return -1;
             }
             if (((id > MAXCOMBNO) || (g1 > MAXGROUPNO) || (g2 > MAXGROUPNO) || (g3 > MAXGROUPNO) || (g4 > MAXGROUPNO) || (g5 > MAXGROUPNO))
-                && (id < 0 || g2 < 0 || g3 < 0 || g4 < 0 || g5 < 0))
+                || (id < 0 || g2 < 0 || g3 < 0 || g4 < 0 || g5 < 0))
             {
                 return 4;
             }

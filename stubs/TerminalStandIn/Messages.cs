@@ -42,8 +42,8 @@ namespace TerminalStandIn
                 if (d.Length == 8) WorkCodes[BitConverter.ToUInt16(d, 0)] = d;
                 else if (d.Length == 34) NamedWorkCodes[Text(Slice(d, 1, 9))] = d;
                 Reply(s, r, d.Length == 8 || d.Length == 34 ? 2000 : 2001); };
-            Handlers[83] = (s, r, d) => Give(s, r, d.Length == 2 ? Find(WorkCodes, BitConverter.ToUInt16(d, 0)) : d.Length == 10 ? Find(NamedWorkCodes, Text(Slice(d, 1, 8))) : null);
-            Handlers[84] = (s, r, d) => Reply(s, r, d.Length == 2 && WorkCodes.Remove(BitConverter.ToUInt16(d, 0)) || d.Length == 10 && NamedWorkCodes.Remove(Text(Slice(d, 0, 8))) ? 2000 : 2001);
+            Handlers[83] = (s, r, d) => Give(s, r, d.Length == 2 ? Find(WorkCodes, BitConverter.ToUInt16(d, 0)) : d.Length == 10 ? Find(NamedWorkCodes, Text(Slice(d, 1, 9))) : null);
+            Handlers[84] = (s, r, d) => Reply(s, r, d.Length == 2 && WorkCodes.Remove(BitConverter.ToUInt16(d, 0)) || d.Length == 10 && NamedWorkCodes.Remove(Text(Slice(d, 0, 9))) ? 2000 : 2001);
             // Extended: 18-byte record (u16 ID, u16 code, flag, 0, 12-byte detail), read by u16 ID.
             Handlers[89] = (s, r, d) => { if (d.Length == 18) WorkCodesEx[BitConverter.ToUInt16(d, 0)] = d; Reply(s, r, d.Length == 18 ? 2000 : 2001); };
             Share(87, d => d.Length == 2, (s, r, d) => Give(s, r, Find(WorkCodesEx, BitConverter.ToUInt16(d, 0))));

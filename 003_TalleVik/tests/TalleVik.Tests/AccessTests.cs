@@ -26,6 +26,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_SetGroupTZ(1, 12, 4, 5, 6, 1, 3));
             Assert.True(zk.SSR_GetGroupTZ(1, 12, ref t1, ref t2, ref t3, ref h, ref v));
             Assert.Equal(new[] { 4, 5, 6, 1, 3 }, new[] { t1, t2, t3, h, v });
+            Assert.False(zk.SSR_SetGroupTZ(1, 100, 4, 5, 6, 1, 3));
             Assert.True(zk.SetGroupTZStr(1, 2, "7:8:9"));
             Assert.True(zk.GetGroupTZStr(1, 2, ref tz));
             Assert.Equal("7:8:9", tz.TrimEnd('\0'));
@@ -41,6 +42,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_SetUnLockGroup(1, 2, 1, 3, 0, 0, 0));
             Assert.True(zk.SSR_GetUnLockGroup(1, 2, ref a, ref b, ref c, ref d, ref e));
             Assert.Equal(new[] { 1, 3, 0, 0, 0 }, new[] { a, b, c, d, e });
+            Assert.False(zk.SSR_SetUnLockGroup(1, 11, 1, 3, 0, 0, 0));
             string text = "";
             Assert.True(zk.SetUnlockGroups(1, "1:3"));
             Assert.True(zk.GetUnlockGroups(1, ref text));
@@ -75,23 +77,23 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_GetUserHolidayEx_Spa(1, 101, ref start, ref finish, ref index));
             Assert.Equal("2 2024-06-01 00:00:00 2024-06-02 12:00:00", index + " " + start + " " + finish);
 
-            Assert.True(zk.SetUserHoliday_Spa(1, 102, "2024-07-01", "2024-07-02"));
-            Assert.True(zk.SSR_SetUserHoliday_Spa(1, 103, "2025-12-24", "2025-12-26"));
-            Assert.True(zk.ReadUserHoliday_Spa(1, 102));
-            Assert.True(zk.GetUserHoliday_Spa(1, 102, ref start, ref finish));
+            Assert.True(zk.SetUserHoliday_Spa(1, 300, "2024-07-01", "2024-07-02"));
+            Assert.True(zk.SSR_SetUserHoliday_Spa(1, 44, "2025-12-24", "2025-12-26"));
+            Assert.True(zk.ReadUserHoliday_Spa(1, 300));
+            Assert.True(zk.GetUserHoliday_Spa(1, 300, ref start, ref finish));
             Assert.Equal("2024-07-01 00:00:00 2024-07-02 00:00:00", start + " " + finish);
-            Assert.True(zk.SSR_ReadUserHoliday_Spa(1, 103));
-            Assert.True(zk.SSR_GetUserHoliday_Spa(1, 103, ref start, ref finish));
+            Assert.True(zk.SSR_ReadUserHoliday_Spa(1, 44));
+            Assert.True(zk.SSR_GetUserHoliday_Spa(1, 44, ref start, ref finish));
             Assert.Equal("2025-12-24 00:00:00 2025-12-26 00:00:00", start + " " + finish);
 
             Assert.True(zk.DeleteUserHolidayEx_Spa(1, 101, 1));
             Assert.True(zk.ReadUserHoliday_Spa(1, 101));
             Assert.True(zk.GetUserHoliday_Spa(1, 101, ref start, ref finish));
             Assert.Equal("", start + finish);
-            Assert.True(zk.DeleteUserHoliday_Spa(1, 101));
-            Assert.False(zk.ReadUserHoliday_Spa(1, 101));
+            Assert.True(zk.DeleteUserHoliday_Spa(1, 300));
+            Assert.False(zk.ReadUserHoliday_Spa(1, 300));
             Assert.True(zk.ClearUserHoliday_Spa(1));
-            Assert.False(zk.SSR_ReadUserHoliday_Spa(1, 102));
+            Assert.False(zk.SSR_ReadUserHoliday_Spa(1, 44));
             Assert.False(zk.SetUserHolidayEx_Spa(1, 101, "2024-05-01 08:00:00", "2024-05-03 17:30:20", 25));
             Assert.Equal(4, Error());
         }
