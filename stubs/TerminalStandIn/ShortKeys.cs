@@ -29,8 +29,10 @@ namespace TerminalStandIn
                 if (d.Length > 8) { ShortKeys[d[0]] = d; Reply(s, r, 2000); }
                 else if (workCodeSet != null) workCodeSet(s, r, d);
                 else Reply(s, r, 65535); };
+            // The table has a slot for each key up to the highest set: key N in slot N-1, unset ones zeroed.
             Handlers[86] = (s, r, d) => {
-                if (d.Length == 0) s.SendData(r, Table(ShortKeys.Values.ToList()) ?? new byte[4]);
+                if (d.Length == 0) s.SendData(r, Table(Enumerable.Range(1, ShortKeys.Keys.LastOrDefault())
+                    .Select(k => ShortKeys.ContainsKey((byte)k) ? ShortKeys[(byte)k] : new byte[ShortKeys.Values.First().Length]).ToList()) ?? new byte[4]);
                 else if (workCodeDel != null) workCodeDel(s, r, d);
                 else Reply(s, r, 65535); };
 

@@ -112,7 +112,6 @@ namespace TalleVik.Tests
             Assert.Equal(4, Error());
             File.WriteAllLines(dir + "/Lang_es", new[] { "es/_12_=Hola", "es/_13_=Adios" });
             Assert.True(zk.SSR_SendFile(0, dir + "/Lang_es"));
-            Directory.CreateDirectory("langs/languages");
             try { Assert.True(zk.UpdateLngItem_Spa(1, "13", "Chao", "es")); }
             finally { Directory.Delete("langs", true); }
             Assert.True(zk.ReadFile(1, "Lang_es", dir + "/back/"));
