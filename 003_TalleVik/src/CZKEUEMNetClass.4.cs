@@ -103,7 +103,15 @@ namespace TalleVik
 	        int iret = 0;
 
 	        myInterface = new commproTcp();
-	        iret = myInterface.Init(strIPAddress, Port, this.readcallback, m_CommKey,ConnTimeOutMS);
+	        try
+	        {
+		        iret = myInterface.Init(strIPAddress, Port, this.readcallback, m_CommKey,ConnTimeOutMS);
+	        }
+	        catch
+	        {
+		        m_LastError = -2;
+		        return false;
+	        }
 	        m_LastError = iret;
 
 	        if(iret != 0)

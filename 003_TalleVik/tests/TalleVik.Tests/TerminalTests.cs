@@ -34,6 +34,8 @@ namespace TalleVik.Tests
         [Fact]
         public void ConnectsOverTcp()
         {
+            Assert.False(zk.Connect_Net_Tcp("127.0.0.1", 1));
+            Assert.Equal(-2, Error());
             Start();
             int y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0;
             Assert.True(zk.Connect_Net_Tcp("127.0.0.1", port));
