@@ -158,7 +158,6 @@ namespace TalleVik
         {
             m_com = 0;
             BlockSize = 0x1000;
-            myInterface = new commproCom();
             if (ConnectDevice(ComPort, MachineNumber, BaudRate))
             {
                 try
@@ -196,6 +195,11 @@ namespace TalleVik
                 m_LastError = 1;
                 return true;
             }
+            if (Connected)
+            {
+                Disconnect();
+            }
+            myInterface = new commproCom();
             if (dwMachineNumber == 0)
             {
                 dwMachineNumber = 1;
@@ -209,10 +213,6 @@ namespace TalleVik
             {
                 m_LastError = 1;
                 return true;
-            }
-            if (!Connected)
-            {
-                Disconnect();
             }
             while (true)
             {

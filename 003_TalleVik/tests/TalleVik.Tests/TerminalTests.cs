@@ -55,9 +55,17 @@ namespace TalleVik.Tests
             Environment.CurrentDirectory = dir;
             try
             {
+                // A UDP link open before is closed: it takes no punch pushed to it afterwards.
+                bool pushed = false;
+                zk.OnAttTransaction += (sender, enroll, valid, st, verify, yy, mm, dd, hh, mi, ss) => pushed = true;
+                Assert.True(zk.Connect_Net("127.0.0.1", port));
+                Assert.True(zk.RegEvent(1, 0xFFFF));
                 string version = "";
                 Assert.True(zk.Connect_Com("1", 2, 115200));
+                standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
+                Assert.Equal("stored 1", standIn.StandardOutput.ReadLine());
                 Assert.True(zk.GetFirmwareVersion(1, ref version));
+                Assert.False(pushed);
                 Assert.True(zk.Disconnect());
             }
             finally { Environment.CurrentDirectory = cwd; }
