@@ -24,7 +24,7 @@ namespace TalleVik
 			this.myInterface.SendCmd(ref command, buffer, 4, 4, this.WaitTimeForACommand);
 			if (command == 2000)
 			{
-				int encodedTime = BitConverter.ToInt32(buffer, 0);
+				uint encodedTime = BitConverter.ToUInt32(buffer, 0);
 				// The 4-byte value is read little-endian by BitConverter on the usual x86/x64
 				// hosts and expanded by DecodeTime into calendar fields.
 				dateTime = DecodeTime(encodedTime, dateTime);

@@ -327,7 +327,7 @@ namespace TalleVik
                 Tag = tSmsNew.Tag;
                 ValidMinutes = tSmsNew.ValidMinutes;
                 DateTime dateTime = default(DateTime);
-                dateTime = this.DecodeTime((int)tSmsNew.StartTime, dateTime);
+                dateTime = this.DecodeTime(tSmsNew.StartTime, dateTime);
                 Year = dateTime.Year;
                 Month = dateTime.Month;
                 Day = dateTime.Day;
@@ -360,7 +360,7 @@ namespace TalleVik
                 Tag = tSms.Tag;
                 ValidMinutes = tSms.ValidMinutes;
                 DateTime dateTime = default(DateTime);
-                dateTime = this.DecodeTime((int)tSms.StartTime, dateTime);
+                dateTime = this.DecodeTime(tSms.StartTime, dateTime);
                 Year = dateTime.Year;
                 Month = dateTime.Month;
                 Day = dateTime.Day;

@@ -292,7 +292,7 @@ namespace TalleVik
             }
 
             DateTime time = new DateTime();
-            time = DecodeTime((int)opLog.time_second, time);
+            time = DecodeTime(opLog.time_second, time);
             Year = time.Year;
             Month = time.Month;
             Day = time.Day;

@@ -394,7 +394,7 @@ namespace TalleVik
                     status = tSSR_TAttLog.verified;
                     verified = tSSR_TAttLog.status;
                     DateTime tTmp = default(DateTime);
-                    tTmp = DecodeTime((int)tSSR_TAttLog.time_second, tTmp);
+                    tTmp = DecodeTime(tSSR_TAttLog.time_second, tTmp);
                     year = tTmp.Year;
                     month = tTmp.Month;
                     day = tTmp.Day;

@@ -232,7 +232,7 @@ namespace TalleVik
 			verifyMode = log.verified;
 			statusMode = log.status;
 			System.DateTime time = default(System.DateTime);
-			time = DecodeTime((int)log.time_second, time);
+			time = DecodeTime(log.time_second, time);
 			dwYear = time.Year;
 			dwMonth = time.Month;
 			dwDay = time.Day;
@@ -391,7 +391,7 @@ namespace TalleVik
 			Params[2] = log.Users[2];
 			Params[3] = log.Users[3];
 			System.DateTime time = default(System.DateTime);
-			time = DecodeTime((int)log.time_second, time);
+			time = DecodeTime(log.time_second, time);
 			dwYear = time.Year;
 			dwMonth = time.Month;
 			dwDay = time.Day;

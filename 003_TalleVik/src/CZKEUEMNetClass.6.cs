@@ -361,7 +361,7 @@ namespace TalleVik
                 State = ExtLog.status;
                 System.DateTime extTime;
                 extTime = default(System.DateTime);
-                extTime = DecodeTime((int)ExtLog.time_second, extTime);
+                extTime = DecodeTime(ExtLog.time_second, extTime);
                 Year = extTime.Year;
                 Month = extTime.Month;
                 Day = extTime.Day;
@@ -415,7 +415,7 @@ namespace TalleVik
             }
             System.DateTime dtTime;
             dtTime = default(System.DateTime);
-            dtTime = DecodeTime((int)log.time_second, dtTime);
+            dtTime = DecodeTime(log.time_second, dtTime);
             Year = dtTime.Year;
             Month = dtTime.Month;
             Day = dtTime.Day;

@@ -673,13 +673,13 @@ namespace TalleVik
             return (nDate * 24 * 60 * 60 + nTime);
         }
 
-        private System.DateTime DecodeTime(int t, System.DateTime dt)
+        private System.DateTime DecodeTime(uint time, System.DateTime dt)
         {
             int year, month, day, hour, minute, second;
             // Unpacks in the reverse order of EncodeTime: seconds, minutes, hours, then the 31-day
             // day, the 12-month month, and years counted from 2000.
-            second = t % 60;
-            t = t / 60;
+            second = (int)(time % 60);
+            int t = (int)(time / 60);
             minute = t % 60;
             t = t / 60;
             hour = t % 24;

@@ -9,16 +9,16 @@ namespace TerminalStandIn
 {
     static partial class Terminal
     {
-        static long clockOffset;        // seconds the terminal's clock runs ahead of this machine's
+        static TimeSpan clockOffset;    // how far the terminal's clock runs ahead of this machine's
         internal static long Rx, Tx;    // bytes received and sent since the counters were cleared
         static byte[] optionBlock;      // the raw option block of device info item 8999
 
         static partial void RegisterDevice()
         {
-            Handlers[201] = (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now.AddSeconds(clockOffset))));
+            Handlers[201] = (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(EncodeTime(DateTime.Now + clockOffset)));
             Handlers[202] = (s, r, d) => {
                 if (d.Length < 4) { Reply(s, r, 2001); return; }
-                clockOffset = (long)(DecodeTime(BitConverter.ToInt32(d, 0)) - DateTime.Now).TotalSeconds;
+                clockOffset = DecodeTime(BitConverter.ToUInt32(d, 0)) - DateTime.Now;
                 Reply(s, r, 2000); };
             Handlers[1002] = (s, r, d) => { Console.WriteLine("enabled"); Reply(s, r, 2000); };
             Handlers[1003] = (s, r, d) => { Console.WriteLine("disabled " + (d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0)); Reply(s, r, 2000); };
@@ -71,9 +71,9 @@ namespace TerminalStandIn
         }
 
         /// <summary>The library's packed time back to a date; the inverse of EncodeTime.</summary>
-        static DateTime DecodeTime(int t)
+        static DateTime DecodeTime(uint t)
         {
-            int days = t / 86400;
+            int days = (int)(t / 86400);
             return new DateTime(2000 + days / 372, days / 31 % 12 + 1, days % 31 + 1).AddSeconds(t % 86400);
         }
     }

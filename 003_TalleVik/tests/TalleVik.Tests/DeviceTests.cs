@@ -37,10 +37,9 @@ namespace TalleVik.Tests
         {
             Connect();
             int y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0;
-            Assert.True(zk.SetDeviceTime2(1, 2024, 5, 1, 8, 30, 0));
+            Assert.True(zk.SetDeviceTime2(1, 2070, 6, 15, 10, 0, 0));
             Assert.True(zk.GetDeviceTime(1, ref y, ref mo, ref d, ref h, ref mi, ref s));
-            Assert.Equal(new[] { 2024, 5, 1, 8, 30 }, new[] { y, mo, d, h, mi });
-            Assert.InRange(s, 0, 2);
+            Assert.Equal(new[] { 2070, 6, 15, 10, 0, 0 }, new[] { y, mo, d, h, mi, s });
             Assert.True(zk.SetDeviceTime(1));
             Assert.True(zk.GetDeviceTime(1, ref y, ref mo, ref d, ref h, ref mi, ref s));
             Assert.Equal(DateTime.Now.Date, new DateTime(y, mo, d));
