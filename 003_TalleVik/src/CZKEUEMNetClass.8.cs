@@ -332,6 +332,7 @@ namespace TalleVik
             if (Command != 2000)
             {
                 this.m_LastError = -2;
+                return false;
             }
             tmpValueStr = System.Text.Encoding.Default.GetString(RetBuf, OptionStrs[nIndex - 2].Length + 1, 6);
 

@@ -146,6 +146,8 @@ namespace TalleVik.Tests
             Assert.Equal(4, Error());
             Assert.False(zk.GetDeviceInfo(1, 70, ref v));
             Assert.Equal(4, Error());
+            Assert.False(zk.GetDeviceInfo(1, 2, ref v));
+            Assert.Equal(-2, Error());
             standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
             Assert.Equal("stored 1", Shown());
             Assert.True(zk.GetDeviceStatus(1, 6, ref v));
