@@ -12,6 +12,7 @@ namespace TerminalStandIn
         static TimeSpan clockOffset;    // how far the terminal's clock runs ahead of this machine's
         internal static long Rx, Tx;    // bytes received and sent since the counters were cleared
         static byte[] optionBlock;      // the raw option block of device info item 8999
+        static ushort state;            // what it is doing: 0 waiting, 2 identifying (Messages.cs)
 
         static partial void RegisterDevice()
         {
@@ -32,7 +33,8 @@ namespace TerminalStandIn
                 BitConverter.GetBytes(Users.Count).CopyTo(st, 4 * 4);
                 BitConverter.GetBytes(AttLogs.Count).CopyTo(st, 8 * 4);
                 Reply(s, r, 2000, st); };
-            Handlers[64] = (s, r, d) => Reply(s, r, 2000);
+            // 64: the state, in the SessionID, where the library reads it.
+            Handlers[64] = (s, r, d) => s.Send(2000, state, r, new byte[0]);
             // 14: the table its byte names, or every table when it has none.
             Handlers[14] = (s, r, d) => {
                 Action clear;

@@ -62,9 +62,10 @@ namespace TerminalStandIn
             Handlers[1709] = (s, r, d) => { lockOpen = false; unlockedUntil = DateTime.MinValue; Reply(s, r, 2000); };
             Handlers[75] = (s, r, d) => Reply(s, r, 2000, new[] { (byte)(lockOpen || DateTime.Now < unlockedUntil ? 1 : 0) });
 
+            // 61 enrolls; 60 starts identifying and 62 cancels it, the state that 64 gives.
             Handlers[61] = Enroll;
-            Handlers[60] = (s, r, d) => Reply(s, r, 2000);
-            Handlers[62] = (s, r, d) => Reply(s, r, 2000);
+            Handlers[60] = (s, r, d) => { state = 2; Reply(s, r, 2000); };
+            Handlers[62] = (s, r, d) => { state = 0; Reply(s, r, 2000); };
 
             // The fingerprint card: written with the data sent before 161 (the card is outside the
             // terminal; the event tells what was written), emptied by 162 (event 4096, result 0).

@@ -155,6 +155,10 @@ namespace TalleVik.Tests
             Assert.False(zk.GetDeviceStatus(1, 0, ref v));
             Assert.Equal(4, Error());
             Assert.True(zk.QueryState(ref v));
+            Assert.Equal(0, v);
+            Assert.True(zk.StartIdentify());
+            Assert.True(zk.QueryState(ref v));
+            Assert.Equal(2, v);
             Assert.True(zk.GetBackupNumber(1));
             Assert.True(zk.GetACFun(ref v));
             Assert.Equal(1, v);
