@@ -71,8 +71,6 @@ namespace TerminalStandIn
             // terminal; the event tells what was written), emptied by 162 (event 4096, result 0).
             Handlers[161] = WriteCard;
             Handlers[162] = (s, r, d) => { Reply(s, r, 2000); Push(4096, new byte[2]); };
-
-            // Clearing by table byte, for as long as no other part answers command 14.
         }
 
         /// <summary>Answers a command whose payload matches with handler, and any other with the

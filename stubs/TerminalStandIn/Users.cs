@@ -152,6 +152,10 @@ namespace TerminalStandIn
                 if (FaceKey(d) != null && Faces.Remove(FaceKey(d))) Reply(s, r, 2000);
                 else NotFound(s, r); };
             Handlers[134] = (s, r, d) => DeleteTemplate(s, r, d.Length < 25 ? -1 : PinOf(d), d.Length < 25 ? (byte)0 : d[24]);
+            // 14 with table byte 2 empties the templates; with 5 the users, with their templates,
+            // faces and verify styles.
+            Clearers[2] = Templates.Clear;
+            Clearers[5] = () => { Users.Clear(); Templates.Clear(); Faces.Clear(); VerifyStyles.Clear(); };
         }
     }
 }

@@ -182,8 +182,11 @@ namespace TalleVik.Tests
             Assert.Equal(0, n);
             standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
             Assert.Equal("stored 1", Shown());
+            Assert.True(zk.SetUserInfo(1, 101, "Ann", "", 0, true));
             Assert.True(zk.ClearKeeperData(1));
             Assert.True(zk.GetDeviceStatus(1, 6, ref n));
+            Assert.Equal(0, n);
+            Assert.True(zk.GetDeviceStatus(1, 2, ref n));
             Assert.Equal(0, n);
             standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
             Assert.Equal("stored 1", Shown());
