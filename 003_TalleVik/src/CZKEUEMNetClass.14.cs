@@ -264,7 +264,7 @@ namespace TalleVik
 		/// <summary>
 		/// Each time is packed as month&lt;&lt;24 | day&lt;&lt;16 | hour&lt;&lt;8 | minute. For
 		/// example, 31 March 02:00 packs to 0x031F0200 = 52363776. With Support 0, both times are
-		/// sent as 0 but DaylightSavingTimeOn is still written as "1". No range checks are made.
+		/// sent as 0 and DaylightSavingTimeOn is written as "0". No range checks are made.
 		/// </summary>
 		public bool SetDaylight(int dwMachineNumber,int Support, DateTime BeginTime, DateTime EndTime)
 		{
@@ -297,7 +297,7 @@ namespace TalleVik
 			string optionName;
 			byte[] buffer,optionbuf;
 			
-			sValue = "1";
+			sValue = Support != 0 ? "1" : "0";
 			// The buffers are sized by character count, so each value is cut off if the default
 			// encoding produces more bytes than characters.
 			buffer = new byte[sValue.Length];

@@ -214,6 +214,9 @@ namespace TalleVik.Tests
             Assert.Equal(1, support);
             Assert.Equal("2000-04-01 01:30:00", b);
             Assert.Equal("2000-09-30 02:45:00", e);
+            Assert.True(zk.SetDaylight(1, 0, new DateTime(2024, 4, 1, 1, 30, 0), new DateTime(2024, 9, 30, 2, 45, 0)));
+            Assert.False(zk.GetDaylight(1, ref support, ref b, ref e));
+            Assert.Equal(0, support);
             Assert.False(zk.SetDaylightEx(1, true, 2, 30, 2, 0, 10, 27, 3, 0));
         }
 
