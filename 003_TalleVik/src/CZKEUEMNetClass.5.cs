@@ -249,8 +249,9 @@ namespace TalleVik
 			}
 			if (retPkEm==2001 && readSize==0)
 			{
+				UserSize=0;
 				m_LastError=0;
-				return false;
+				return true;
 			}
 
 			retValid=UserBufferLen;

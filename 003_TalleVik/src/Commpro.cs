@@ -1005,7 +1005,7 @@ namespace TalleVik
             }
             if (Cmd != 2000)
             {
-                return -1;
+                return Cmd == 2001 ? 0 : -1;
             }
 
             flag = sndBuf[0];

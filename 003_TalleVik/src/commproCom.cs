@@ -704,7 +704,7 @@ namespace TalleVik
                 return read;
             }
             if (Cmd != 2000)
-                return -1;
+                return Cmd == 2001 ? 0 : -1;
 
             // Reply layout in ReqBuffer: status byte at 0, then 32-bit data length, buffer length
             // and hash at offsets 1, 5 and 9.

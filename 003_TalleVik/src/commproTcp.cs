@@ -818,7 +818,7 @@ namespace TalleVik
             }
 
             if (ConstantsNetZKEUEM.CMD_ACK_OK != Cmd)
-                return -1;
+                return Cmd == 2001 ? 0 : -1;
 
             blockFlag = cmdBuf[0];
             size = BitConverter.ToInt32(cmdBuf, 1);

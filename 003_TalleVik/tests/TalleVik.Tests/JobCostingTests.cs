@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using TalleVik;
 using Xunit;
@@ -110,8 +111,8 @@ namespace TalleVik.Tests
                 && zk.SSR_SetTaskFromJobNumber_JC("2001", 11, "Weld", ""));
             Assert.True(zk.SSR_ClearAllProjects_JC() && zk.SSR_ClearAllJobNumbers_JC() && zk.SSR_ClearAllTasks_JC()
                 && zk.SSR_ClearAllRelProjectJobNumber_JC() && zk.SSR_ClearAllRelJobNumberTask_JC());
-            Assert.False(zk.ReadAllProjectID_JC() || zk.ReadAllJobNumberID_JC() || zk.ReadAllTaskID_JC()
-                || zk.ReadAllRelProjectJobNumberID_JC() || zk.ReadAllRelJobNumberTaskID_JC());
+            Assert.All(new Func<bool>[] { zk.ReadAllProjectID_JC, zk.ReadAllJobNumberID_JC, zk.ReadAllTaskID_JC,
+                zk.ReadAllRelProjectJobNumberID_JC, zk.ReadAllRelJobNumberTaskID_JC }, read => Assert.False(read() || Error() != 0));
         }
 
         // Bad arguments fail before anything is sent (0, or 4 for tasks); without a connection the

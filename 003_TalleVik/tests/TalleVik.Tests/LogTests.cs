@@ -101,6 +101,7 @@ namespace TalleVik.Tests
             Connect();
             Punch("7 1 1 2024-05-01 08:30:00", "8 1 1 2024-05-01 08:31:00");
             Assert.False(zk.ReadSuperLogData(1));
+            Assert.Equal(0, Error());
             Assert.True(zk.ClearGLog(1));
             Assert.True(zk.ReadAllSLogData(1));
             Assert.True(zk.GetSuperLogData(1, ref wc, ref rs, ref p3, ref p1, ref p2, ref op, ref p4, ref y, ref mo, ref d, ref h, ref mi, ref s));

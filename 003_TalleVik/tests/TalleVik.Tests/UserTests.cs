@@ -49,6 +49,8 @@ namespace TalleVik.Tests
             Assert.False(zk.DeleteUserInfoEx(1, 101));
             zk.GetLastError(ref error);
             Assert.Equal(0, error);
+            Assert.True(zk.DeleteEnrollData(1, 102, 1, 12) && zk.ReadAllUserID(1));
+            Assert.False(zk.GetUserInfo(1, 102, ref name, ref pwd, ref priv, ref enabled) || zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
             zk.Disconnect();
             Assert.False(zk.SetUserInfo(1, 102, "Bob", "", 0, true));
             zk.GetLastError(ref error);
@@ -128,7 +130,7 @@ namespace TalleVik.Tests
             Assert.Equal("0", card);
             Assert.True(zk.SSR_DeleteEnrollDataExt(1, "202", 12));
             Assert.True(zk.SSR_DeleteEnrollData(1, "201", 12));
-            Assert.False(zk.ReadAllUserID(1));
+            Assert.True(zk.ReadAllUserID(1));
         }
 
         [Fact]
