@@ -34,7 +34,7 @@ namespace TerminalStandIn
         {
             Handlers[set] = (s, r, d) => { store.RemoveAll(x => key(x) == key(d)); store.Add(d); Reply(s, r, 2000); };
             Handlers[get] = (s, r, d) => { byte[] rec = store.Find(x => key(x) == key(d)); Reply(s, r, rec == null ? 2001 : 2000, rec); };
-            Handlers[delete] = (s, r, d) => Reply(s, r, store.RemoveAll(x => key(x) == deleteKey(d)) > 0 ? 2000 : 2001);
+            Handlers[delete] = (s, r, d) => { if (store.RemoveAll(x => key(x) == deleteKey(d)) > 0) Reply(s, r, 2000); else NotFound(s, r); };
             Tables[read] = p => p[0] == table ? Table(store) : null;
             Clearers[table] = store.Clear;
         }

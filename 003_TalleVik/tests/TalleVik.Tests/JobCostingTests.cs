@@ -24,6 +24,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DeleteProject_JC("1001"));
             Assert.False(zk.SSR_GetProject_JC("1001", ref name, ref start, ref finish));
             Assert.False(zk.SSR_DeleteProject_JC("1001"));
+            Assert.Equal(0, Error());
         }
 
         [Fact]
@@ -43,6 +44,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DeleteJobNumber_JC("200000000002"));
             Assert.False(zk.SSR_GetJobNumber_JC("200000000002", ref name, ref units, ref start, ref finish));
             Assert.False(zk.SSR_DeleteJobNumber_JC("200000000002"));
+            Assert.Equal(0, Error());
         }
 
         [Fact]
@@ -62,6 +64,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DeleteTask_JC(11));
             Assert.False(zk.SSR_GetTask_JC(11, ref name, ref time));
             Assert.False(zk.SSR_DeleteTask_JC(11));
+            Assert.Equal(0, Error());
         }
 
         [Fact]
@@ -80,6 +83,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DelJobNumberFromProject_JC("1001", "2001"));
             Assert.False(zk.SSR_GetJobNumberFromProject_JC("1001", "2001"));
             Assert.False(zk.SSR_DelJobNumberFromProject_JC("1001", "2001"));
+            Assert.Equal(0, Error());
         }
 
         [Fact]
@@ -99,6 +103,7 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DelTaskFromJobNumber_JC("2001", 11));
             Assert.False(zk.SSR_GetTaskFromJobNumber_JC("2001", 11, ref name, ref time));
             Assert.False(zk.SSR_DelTaskFromJobNumber_JC("2001", 11));
+            Assert.Equal(0, Error());
         }
 
         // Each clear (command 14 with the table's byte) empties its table.
