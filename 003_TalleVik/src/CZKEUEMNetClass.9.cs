@@ -250,9 +250,9 @@ namespace TalleVik
                 
                 try
                 {
-                // The loop has no record-count bound of its own. Once RecordNo runs past the data,
-                // GetString throws, and the catch turns that into "not found" (null).
-                for (i = 0; i < ReadBuff.Length; i++)
+                // The loop walks the records within Size; should one run past the buffer, GetString
+                // throws, and the catch turns that into "not found" (null).
+                for (i = 0; i < Size / LenOfOneUser; i++)
                 {
                        s2 = System.Text.Encoding.Default.GetString(ReadBuff, RecordNo + 48, 24).Replace("\0", "");    
                        

@@ -129,6 +129,8 @@ namespace TalleVik.Tests
             Assert.True(zk.GetStrCardNumber(out card));
             Assert.Equal("0", card);
             Assert.True(zk.SSR_DeleteEnrollDataExt(1, "202", 12));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.False(zk.SSR_GetUserInfo(1, "202", ref name, ref pwd, ref priv, ref enabled));
             Assert.True(zk.SSR_DeleteEnrollData(1, "201", 12));
             Assert.True(zk.ReadAllUserID(1));
         }
