@@ -192,7 +192,7 @@ namespace TalleVik
                         byte[] lTimeZones = new byte[10];
                         int lPriviledge = 0, lEnabled = 0;
                         dwEMachineNumber = 0;
-                        if (SSR_Z_QueryUserInfo(PIN, lPass, ref lPriviledge, ref lEnabled, lCard, lTimeZones, ref m_Group, m_TZs, ref dwEMachineNumber) == 1)
+                        if (SSR_Z_QueryUserInfo(PIN, lPass, ref lPriviledge, ref lEnabled, lTimeZones, lCard, ref m_Group, m_TZs, ref dwEMachineNumber) == 1)
                         {
                             // The user is deleted only when no card remains either. If the query
                             // fails, the user is left in place.
@@ -322,7 +322,7 @@ namespace TalleVik
                         byte[] lTimeZones = new byte[10];
                         int lPriviledge = 0, lEnabled = 0;
                         dwEMachineNumber = 0;
-                        if (SSR_Z_QueryUserInfo(PIN, lPass, ref lPriviledge, ref lEnabled, lCard, lTimeZones, ref m_Group, m_TZs, ref dwEMachineNumber) == 1)
+                        if (SSR_Z_QueryUserInfo(PIN, lPass, ref lPriviledge, ref lEnabled, lTimeZones, lCard, ref m_Group, m_TZs, ref dwEMachineNumber) == 1)
                         {
                             if (lCard[0] == 0)
                             {

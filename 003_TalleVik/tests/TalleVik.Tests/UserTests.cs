@@ -94,6 +94,7 @@ namespace TalleVik.Tests
             byte[] t = Template(600, 7);
             Assert.True(zk.SetStrCardNumber("777"));
             Assert.True(zk.SSR_SetUserInfo(1, "201", "Ann", "1234", 2, true));
+            Assert.True(zk.SetStrCardNumber("888"));
             Assert.True(zk.SSR_SetUserInfo(1, "202", "Bob", "", 0, true));
             Assert.True(zk.ReadAllUserID(1));
             Assert.True(zk.SSR_GetUserInfo(1, "201", ref name, ref pwd, ref priv, ref enabled));
@@ -128,10 +129,13 @@ namespace TalleVik.Tests
             Assert.Equal("1234", pwd.TrimEnd('\0'));
             Assert.True(zk.GetStrCardNumber(out card));
             Assert.Equal("0", card);
+            // Deleting a user's last finger deletes the user unless a card is left (202's is 888).
+            zk.SSR_DeleteEnrollDataExt(1, "202", 0);
             Assert.True(zk.SSR_DeleteEnrollDataExt(1, "202", 12));
             Assert.True(zk.ReadAllUserID(1));
             Assert.False(zk.SSR_GetUserInfo(1, "202", ref name, ref pwd, ref priv, ref enabled));
-            Assert.True(zk.SSR_DeleteEnrollData(1, "201", 12));
+            Assert.True(zk.SSR_DelUserTmpExt(1, "201", 0) && zk.SSR_DeleteEnrollData(1, "201", 2));
+            Assert.False(zk.SSR_DeleteEnrollData(1, "201", 12));
             Assert.True(zk.ReadAllUserID(1));
         }
 
