@@ -60,6 +60,8 @@ namespace TerminalStandIn
 
         static partial void RegisterUsers()
         {
+            // The fingerprint algorithm the terminal reports: 9 unless started with another.
+            Options["~ZKFPVersion"] = "9";
             // 8: one user record, replacing the one with its user number.
             Handlers[8] = (s, r, d) => {
                 if (d.Length < 2) { Reply(s, r, 2001); return; }

@@ -87,7 +87,7 @@ namespace TalleVik.Tests
         [Fact]
         public void WritesReadsEnablesAndDeletesStringIdUsersAndTemplates()
         {
-            Connect("~ZKFPVersion=9");
+            Connect();
             string id = "", name = "", pwd = "", card, tmp = "";
             int priv = 0, len = 0;
             bool enabled = false;
@@ -179,6 +179,8 @@ namespace TalleVik.Tests
             Assert.Equal(t, got.Take(len).ToArray());
             Assert.True(zk.ReadAllTemplate(1));
             Assert.Equal(1, zk.InitQuickUserTempEx());
+            Assert.True(zk.SetUserTmpExStr(1, 101, 3, Convert.ToBase64String(t), 1) && zk.GetUserTmpStr(1, 101, 3, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(t), tmp);
             int priv = 0, pw = 0, error = 0;
             Assert.True(zk.SetEnrollData(1, 101, 1, 2, 0, Template(300, 5), 0, 300));
             zk.GetLastError(ref error);
