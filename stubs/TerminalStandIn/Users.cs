@@ -50,12 +50,13 @@ namespace TerminalStandIn
         }
 
         /// <summary>A template read's answer: the template, its length in the SessionID, where the
-        /// library takes it from.</summary>
-        static void SendTemplate(Session s, ushort r, byte[] d, byte[] tail)
+        /// library takes it from; or, when bulk, a bulk read of it.</summary>
+        static void SendTemplate(Session s, ushort r, byte[] d, byte[] tail, bool bulk = false)
         {
             byte[] t;
             if (d.Length < 3 || !Templates.TryGetValue(Tuple.Create(Pin(d), d[2]), out t)) { NotFound(s, r); return; }
-            s.Send(2000, (ushort)(t.Length + tail.Length), r, t.Concat(tail).ToArray());
+            if (bulk) s.SendData(r, t.Concat(tail).ToArray());
+            else s.Send(2000, (ushort)(t.Length + tail.Length), r, t.Concat(tail).ToArray());
         }
 
         static partial void RegisterUsers()
@@ -122,9 +123,10 @@ namespace TerminalStandIn
                 if (pin < 0) { NotFound(s, r); return; }
                 Templates[Tuple.Create((ushort)pin, d[25])] = Slice(d, 28, d.Length - 28);
                 Reply(s, r, 2000); };
-            // 9 with u16 user number and finger: one template; 88: the same and a flag byte.
+            // 9 with u16 user number and finger: one template; 88: the same and a flag byte, as a
+            // bulk read on algorithm 10.
             Handlers[9] = (s, r, d) => SendTemplate(s, r, d, new byte[0]);
-            Handlers[88] = (s, r, d) => SendTemplate(s, r, d, new byte[] { 1 });
+            Handlers[88] = (s, r, d) => SendTemplate(s, r, d, new byte[] { 1 }, Options["~ZKFPVersion"].StartsWith("10"));
             // 19: delete one finger (u16 user number, finger); 134: by enroll number, finger at 24.
             Handlers[19] = (s, r, d) => DeleteTemplate(s, r, d.Length < 3 ? -1 : Pin(d), d.Length < 3 ? (byte)0 : d[2]);
             // Bulk read of 7 with table byte 2: every template as u16 size (6 header bytes and the

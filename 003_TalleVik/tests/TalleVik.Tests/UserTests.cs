@@ -144,13 +144,15 @@ namespace TalleVik.Tests
         {
             Connect("~ZKFPVersion=10 MainVersion=ZEM600");
             string tmp = "";
-            int len = 0;
+            int len = 0, flag = 0;
             byte[] t = Template(700, 5);
             Assert.True(zk.SSR_SetUserInfo(1, "7", "Ann", "", 0, true));
             Assert.True(zk.SSR_SetUserTmpStr(1, "7", 0, Convert.ToBase64String(t)));
             Assert.True(zk.SSR_GetUserTmpStr(1, "7", 0, ref tmp, ref len));
             Assert.Equal(Convert.ToBase64String(t), tmp);
             Assert.False(zk.SSR_GetUserTmpStr(1, "7", 5, ref tmp, ref len));
+            Assert.True(zk.GetUserTmpExStr(1, "7", 0, ref flag, ref tmp, ref len));
+            Assert.Equal(Convert.ToBase64String(t), tmp);
             Assert.True(zk.GetUserTmpStr(1, 1, 0, ref tmp, ref len));
             Assert.Equal(Convert.ToBase64String(t), tmp);
             Assert.True(zk.SetUserTmpExStr(1, 7, 1, Convert.ToBase64String(Template(500, 3)), 1));
