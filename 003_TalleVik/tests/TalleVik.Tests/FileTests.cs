@@ -8,6 +8,7 @@ namespace TalleVik.Tests
 {
     // Photos, files, firmware and batch uploads: through CZKEUEMNetClass against the terminal
     // stand-in.
+    [Collection("Working directory")]
     public class FileTests : StandInTest
     {
         static byte[] Data(int n, int seed) { var b = new byte[n]; new Random(seed).NextBytes(b); return b; }

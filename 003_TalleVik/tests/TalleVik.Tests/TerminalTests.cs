@@ -11,7 +11,9 @@ using Xunit;
 namespace TalleVik.Tests
 {
     // The connect jobs and the rules the other jobs rest on, through CZKEUEMNetClass against the
-    // terminal stand-in (stubs/TerminalStandIn), started on a free port for each test.
+    // terminal stand-in (stubs/TerminalStandIn), started on a free port for each test. The serial
+    // test moves the working directory, so FileTests, which writes files there, never runs beside it.
+    [Collection("Working directory")]
     public class TerminalTests : StandInTest
     {
         [DllImport("libc")] static extern int symlink(string target, string link);
