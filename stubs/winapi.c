@@ -2,8 +2,8 @@
  * GetPrivateProfileStringA and advapi32.dll's SetServiceStatus), and the TalleVik library's
  * GetCurrentThread / WaitForSingleObject, reached under Mono through a dllmap in each program's
  * App.config (TalleVik.dll.config). GetPrivateProfileStringA reads real INI files; "\" in a path
- * is taken as "/". SetServiceStatus belongs to the service
- * manager, which this machine lacks: it only answers success. */
+ * is taken as "/". SetServiceStatus belongs to the service manager, which this machine lacks: it
+ * only answers success. */
 #include <stdio.h>
 #include <string.h>
 #include <strings.h>

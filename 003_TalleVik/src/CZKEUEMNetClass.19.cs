@@ -64,7 +64,7 @@ namespace TalleVik
                 m_LastError = -1;
                 return false;
             }
-            // The user number and the low byte of the slot each go into a little-endian 4-byte slot.
+            // The user number and the low byte of the holiday index each go into a little-endian 4-byte slot.
             values[0] = UserID;
             values[1] = (byte)HolisayIndex;
             System.Array.Copy(System.BitConverter.GetBytes(values[0]), 0, data, 0, 4);

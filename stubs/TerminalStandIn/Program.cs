@@ -202,7 +202,7 @@ namespace TerminalStandIn
             if (data == null) Reply(s, r, 2001); else Reply(s, r, 2000, data);
         }
 
-        static byte[] Find<K>(Dictionary<K, byte[]> store, K key)
+        static byte[] Find<K>(IDictionary<K, byte[]> store, K key)
         {
             byte[] v;
             return store.TryGetValue(key, out v) ? v : null;

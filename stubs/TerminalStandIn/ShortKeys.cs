@@ -32,7 +32,7 @@ namespace TerminalStandIn
             // The table has a slot for each key up to the highest set: key N in slot N-1, unset ones zeroed.
             Handlers[86] = (s, r, d) => {
                 if (d.Length == 0) s.SendData(r, Table(Enumerable.Range(1, ShortKeys.Keys.LastOrDefault())
-                    .Select(k => ShortKeys.ContainsKey((byte)k) ? ShortKeys[(byte)k] : new byte[ShortKeys.Values.First().Length]).ToList()) ?? new byte[4]);
+                    .Select(k => Find(ShortKeys, (byte)k) ?? new byte[ShortKeys.Values.First().Length]).ToList()) ?? new byte[4]);
                 else if (workCodeDel != null) workCodeDel(s, r, d);
                 else Reply(s, r, 65535); };
 

@@ -55,8 +55,9 @@ namespace TerminalStandIn
         {
             byte[] t;
             if (d.Length < 3 || !Templates.TryGetValue(Tuple.Create(Pin(d), d[2]), out t)) { NotFound(s, r); return; }
-            if (bulk) s.SendData(r, t.Concat(tail).ToArray());
-            else s.Send(2000, (ushort)(t.Length + tail.Length), r, t.Concat(tail).ToArray());
+            t = t.Concat(tail).ToArray();
+            if (bulk) s.SendData(r, t);
+            else s.Send(2000, (ushort)t.Length, r, t);
         }
 
         static partial void RegisterUsers()
