@@ -50,14 +50,19 @@ namespace TerminalStandIn
 
         /// <summary>A bulk read's answer: 1500 with size and chunk length, then the chunks with their
         /// index as SessionID, paced so that the TCP stream keeps one packet per read.</summary>
-        public void SendData(ushort replyId, byte[] data)
+        public virtual void SendData(ushort replyId, byte[] data)
         {
             Send(1500, Sid, replyId, Terminal.Ints(data.Length, Terminal.Chunk));
             Thread.Sleep(20);
+            SendChunks(replyId, data, 10);
+        }
+
+        protected void SendChunks(ushort replyId, byte[] data, int pause)
+        {
             for (int i = 0; i * Terminal.Chunk < data.Length; i++)
             {
                 Send(1501, (ushort)i, replyId, Terminal.Slice(data, i * Terminal.Chunk, Terminal.Chunk));
-                Thread.Sleep(10);
+                Thread.Sleep(pause);
             }
         }
     }
@@ -82,8 +87,23 @@ namespace TerminalStandIn
     class SerialSession : Session
     {
         readonly int fd;
+        MemoryStream held;  // frames kept for one write while the chunks of a bulk read are made
         public SerialSession(int fd) { this.fd = fd; }
         public override bool Udp { get { return false; } }
+
+        /// <summary>The serial reader takes the first reply alone, so 1500 goes out by itself; after a
+        /// pause well past the reader's 100 ms, every chunk frame goes out in one write, which READDATA
+        /// takes from the port in one read.</summary>
+        public override void SendData(ushort replyId, byte[] data)
+        {
+            Send(1500, Sid, replyId, Terminal.Ints(data.Length, Terminal.Chunk));
+            Thread.Sleep(1000);
+            held = new MemoryStream();
+            SendChunks(replyId, data, 0);
+            byte[] all = held.ToArray();
+            held = null;
+            Pty.Write(fd, all);
+        }
 
         /// <summary>Serial header 01 01 81 7E, u16 packet length, u16 checksum over header and
         /// packet, then the packet.</summary>
@@ -94,7 +114,8 @@ namespace TerminalStandIn
             BitConverter.GetBytes((ushort)packet.Length).CopyTo(f, 4);
             packet.CopyTo(f, 8);
             BitConverter.GetBytes(Terminal.InChk(f, f.Length)).CopyTo(f, 6);
-            Pty.Write(fd, f);
+            if (held != null) held.Write(f, 0, f.Length);
+            else Pty.Write(fd, f);
         }
     }
 

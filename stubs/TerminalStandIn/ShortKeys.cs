@@ -29,10 +29,11 @@ namespace TerminalStandIn
                 if (d.Length > 8) { ShortKeys[d[0]] = d; Reply(s, r, 2000); }
                 else if (workCodeSet != null) workCodeSet(s, r, d);
                 else Reply(s, r, 65535); };
-            // The table has a slot for each key up to the highest set: key N in slot N-1, unset ones zeroed.
+            // The table has a slot for each key up to the highest set: key N in slot N-1. An unset
+            // one holds its key ID, function 0 and state code 255, as a key with no state is written.
             Handlers[86] = (s, r, d) => {
                 if (d.Length == 0) s.SendData(r, Table(Enumerable.Range(1, ShortKeys.Keys.LastOrDefault())
-                    .Select(k => Find(ShortKeys, (byte)k) ?? new byte[ShortKeys.Values.First().Length]).ToList()) ?? new byte[4]);
+                    .Select(k => Find(ShortKeys, (byte)k) ?? Unset((byte)k, ShortKeys.Values.First().Length)).ToList()) ?? new byte[4]);
                 else if (workCodeDel != null) workCodeDel(s, r, d);
                 else Reply(s, r, 65535); };
 
@@ -67,6 +68,14 @@ namespace TerminalStandIn
             Handlers[3006] = (s, r, d) => Found(s, r, BarCodes, d[1]);
             Handlers[3007] = (s, r, d) => Removed(s, r, BarCodes.Remove(d[0]));
             Clearers[51] = BarCodes.Clear;
+        }
+
+        static byte[] Unset(byte key, int length)
+        {
+            byte[] slot = new byte[length];
+            slot[0] = key;
+            slot[2] = 255;
+            return slot;
         }
 
         static int Id(byte[] d) { return BitConverter.ToInt32(d, 0); }

@@ -62,12 +62,16 @@ namespace TalleVik.Tests
                 zk.OnAttTransaction += (sender, enroll, valid, st, verify, yy, mm, dd, hh, mi, ss) => pushed = true;
                 Assert.True(zk.Connect_Net("127.0.0.1", port));
                 Assert.True(zk.RegEvent(1, 0xFFFF));
-                string version = "";
+                string version = "", time = "";
+                int pin = 0, vm = 0, io = 0;
                 Assert.True(zk.Connect_Com("1", 2, 115200));
                 standIn.StandardInput.WriteLine("7 1 1 2024-05-01 08:30:00");
                 Assert.Equal("stored 1", standIn.StandardOutput.ReadLine());
                 Assert.True(zk.GetFirmwareVersion(1, ref version));
                 Assert.False(pushed);
+                Assert.True(zk.ReadGeneralLogData(1));
+                Assert.True(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
+                Assert.Equal("7 2024-05-01 08:30:00", pin + " " + time);
                 Assert.True(zk.Disconnect());
             }
             finally { Environment.CurrentDirectory = cwd; }
