@@ -216,8 +216,7 @@ Module ModMySql
 
     Function GetMax(ByVal tbl As String, ByVal Item As String) As Long
         Try
-            ' MAX is the second column, read below as Item(1).
-            Dim strHlad As String = "SELECT " & Item & ", MAX(" & Item & ") FROM " & tbl
+            Dim strHlad As String = "SELECT MAX(" & Item & ") FROM " & tbl
             Dim dtbTable As DataTable
             dtbTable = ExecSqlTable(strHlad)
             Dim drw As DataRow = dtbTable.Rows(0)
@@ -225,8 +224,8 @@ Module ModMySql
             openMySql()
             ' MAX is NULL on an empty table, so this returns 0. A failed query also returns 0.
             ' Example: values 3 and 7 give 7.
-            If drw.Item(1) IsNot DBNull.Value Then
-                val = drw.Item(1)
+            If drw.Item(0) IsNot DBNull.Value Then
+                val = drw.Item(0)
             End If
             ConnectDtb.Close()
             Return val

@@ -93,6 +93,24 @@ Public Class CyreRiaTests
     End Sub
 
     <Fact>
+    Public Sub GetMaxReadsTheMaximumUnderStrictGrouping()
+        Db("DELETE FROM machines")
+        Db("INSERT INTO machines (MachineNo) VALUES (3), (7)")
+        Dim mode As String = Db("SELECT @@GLOBAL.sql_mode")
+        Process.Start("mysql", "-e ""SET GLOBAL sql_mode='ONLY_FULL_GROUP_BY'""").WaitForExit()
+        MySqlConnection.ClearAllPools()
+        Try
+            Using frm As New FrmDefault
+                frm.NacitajNastavenieIni()
+                Assert.Equal(7L, GetMax("machines", "MachineNo"))
+            End Using
+        Finally
+            Process.Start("mysql", "-e ""SET GLOBAL sql_mode='" & mode & "'""").WaitForExit()
+            MySqlConnection.ClearAllPools()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub HodinyWritesTheUnlicensedCodeAndTheTicks()
         Dim before As Long = DateTime.Now.Ticks
         Using frm As New FrmDefault
