@@ -45,13 +45,11 @@ namespace TalleVik
             // Header layout: name in bytes 0-23, PIN at 24, finger index at 25, template length at
             // 26, template from 28. AName must hold at least 24 bytes or the copy throws.
             System.Array.Copy(AName, MsgBuf, 24); //24 bytes
-            // PIN, finger index and length are each cut to one byte, so values above 255 wrap (a
-            // PIN of 300 is sent as 44).
+            // PIN and finger index are each cut to one byte, so values above 255 wrap (a PIN of
+            // 300 is sent as 44); the length takes both of its bytes.
             MsgBuf[24] = (byte)APIN;                 //1 byte
             MsgBuf[25] = (byte)AFID;                 //1 byte
-            // ret is at most 1011 here, so a length such as 1011 wraps to 243 in this byte; the
-            // full length goes into the send size and the batch record.
-            MsgBuf[26] = (byte)ret;                  //1 byte
+            System.Array.Copy(BitConverter.GetBytes((UInt16)ret), 0, MsgBuf, 26, 2); //2 bytes
 
             // In batch mode nothing is sent; the entry is appended to TmpOpBuf and TmpsBuf and
             // reported as OK.
@@ -62,11 +60,8 @@ namespace TalleVik
                 else
                     System.Array.Copy(BitConverter.GetBytes(1), 0, TmpOpBuf, TmpOpBufLen, 1); //Operate type 1 = write
 
-                // The length of the string form of TmpOpBufLen + 1 sets how many bytes are copied,
-                // not the size of an Int32.
-                System.Array.Copy(BitConverter.GetBytes(TmpOpBufLen + 1), TmpOpBuf, (TmpOpBufLen + 1).ToString().Length);
-                System.Array.Copy(TmpOpBuf, MsgBuf, 24);
-                System.Array.Copy(BitConverter.GetBytes(AFID), 0, TmpOpBuf, TmpOpBufLen + 3, 1);
+                // The name (the first 24 bytes of MsgBuf) follows the operation type.
+                System.Array.Copy(MsgBuf, 0, TmpOpBuf, TmpOpBufLen + 1, 24);
                 // Each operation record in TmpOpBuf is MAX_TASK_NAME_LEN (30) bytes: finger index
                 // at offset 26, then the 4-byte offset of this template within TmpsBuf at offset
                 // 27.
@@ -254,9 +249,8 @@ namespace TalleVik
             if (AWorkCode.ToString().Length <= 9 && AWorkCode != 0 && Name != null)
             {
                 byte[] bArrName = new byte[25];
-                // The count is the character count, not the byte count, capped at 25; a name whose
-                // multi-byte encoding is shorter than its character count makes this copy throw.
-                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Name.Length, bArrName.Length));
+                // The encoded name is copied up to its byte count, capped at 25.
+                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetBytes(Name).Length, bArrName.Length));
                 m_LastError = Z_SSR_SetWorkCode(AWorkCode, bArrName);
                 if (ZKERROR.ZKERROR_OK == (ZKERROR)m_LastError)
                 {
@@ -274,7 +268,7 @@ namespace TalleVik
             if (AWorkCode.ToString().Length <= 9 && AWorkCode != 0 && Name != null)
             {
                 byte[] bArrName = new byte[25];
-                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Name.Length, bArrName.Length));
+                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetBytes(Name).Length, bArrName.Length));
                 m_LastError = Z_SSR_SetWorkCode(AWorkCode, bArrName);
                 if (ZKERROR.ZKERROR_OK == (ZKERROR)m_LastError)
                 {
@@ -290,8 +284,8 @@ namespace TalleVik
 
         public Boolean GetWorkCodeEx_Spa(Int32 WorkCodeID, ref Int32 AWorkCode, ref Int32 FlagValue, out string WorkDetail)
         {
-            // WorkCodeID must be in 0-65534. Only a parameter failure returns false; a device
-            // error still returns true with zeroed outputs, so callers must check the last error.
+            // WorkCodeID must be in 0-65534. A parameter failure or a device error returns false;
+            // a device error also zeroes the outputs.
             if ((WorkCodeID < 65535) && (WorkCodeID >= 0))
             {
                 Int32 retAWorkCode = 0, retFlagValue = 0;
@@ -310,7 +304,7 @@ namespace TalleVik
                     FlagValue = 0;
                     WorkDetail = "";
                 }
-                return true;
+                return m_LastError == (int)ZKERROR.ZKERROR_OK;
             }
             else
             {
@@ -370,9 +364,8 @@ namespace TalleVik
             }
 
             byte[] bArrName = new byte[12];
-            // WorkDetail must not be null. Up to 12 characters are copied, by character count,
-            // from the encoded bytes.
-            System.Array.Copy(Encoding.Default.GetBytes(WorkDetail), bArrName, Math.Min(WorkDetail.Length, bArrName.Length));
+            // WorkDetail must not be null. Up to 12 of its encoded bytes are copied.
+            System.Array.Copy(Encoding.Default.GetBytes(WorkDetail), bArrName, Math.Min(Encoding.Default.GetBytes(WorkDetail).Length, bArrName.Length));
 
             m_LastError = Z_SetWorkCodeExValue(WorkCodeID, AWorkCode, FlagValue, bArrName);
 

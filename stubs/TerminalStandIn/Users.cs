@@ -118,11 +118,12 @@ namespace TerminalStandIn
                 if (FindUser(Pin(d)) < 0) { NotFound(s, r); return; }
                 Templates[Tuple.Create(Pin(d), d[2])] = sent ? s.WriteData.ToArray() : Slice(d, 6, d.Length - 6);
                 Reply(s, r, 2000); };
-            // 132: enroll number (24 bytes), 4 more header bytes (finger at 25), the template.
+            // 132: enroll number (24 bytes), 4 more header bytes (finger at 25, u16 length at 26),
+            // the template.
             Handlers[132] = (s, r, d) => {
                 int pin = d.Length > 28 ? PinOf(d) : -1;
                 if (pin < 0) { NotFound(s, r); return; }
-                Templates[Tuple.Create((ushort)pin, d[25])] = Slice(d, 28, d.Length - 28);
+                Templates[Tuple.Create((ushort)pin, d[25])] = Slice(d, 28, BitConverter.ToUInt16(d, 26));
                 Reply(s, r, 2000); };
             // 9 with u16 user number and finger: one template; 88: the same and a flag byte, as a
             // bulk read on algorithm 10.

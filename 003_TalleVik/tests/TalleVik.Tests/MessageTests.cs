@@ -83,7 +83,7 @@ namespace TalleVik.Tests
             Assert.True(zk.DeleteWorkCode(1));
             Assert.False(zk.DeleteWorkCode(1));
             Assert.True(zk.ClearWorkCode());
-            zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail);
+            Assert.False(zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail));
             Assert.Equal(-2, Error());
         }
 
