@@ -76,7 +76,7 @@ namespace TalleVik
                 GetRTLogStartAddr = new byte[retSize];
             }
             byte[] rtlognumBytes = System.BitConverter.GetBytes(this.RTLogNum);
-            Array.Copy(rtlognumBytes, ReadRTLogBuf, this.RTLogNum.ToString().Length);
+            Array.Copy(rtlognumBytes, ReadRTLogBuf, insize);
             myInterface.SendCmd(ref cmdOut, ReadRTLogBuf, outsize, insize, WaitTimeForACommand);
             if (cmdOut != 2000)
             {

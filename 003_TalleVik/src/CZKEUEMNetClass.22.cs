@@ -377,7 +377,7 @@ namespace TalleVik
 			{
 				return -2;
 			}
-			FileStream stream = new FileStream(FileName, FileMode.OpenOrCreate);
+			FileStream stream = new FileStream(FileName, FileMode.Create);
 			num = 4;
 			try
 			{

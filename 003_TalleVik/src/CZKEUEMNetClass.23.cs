@@ -68,9 +68,9 @@ namespace TalleVik
             if (nOutLen != 2000)
                 return -2;
             trelayPrivilege = (TRelayPrivilege)RawDeserialize(array, 0, typeof(TRelayPrivilege));
-            if (trelayPrivilege.Privilege == 1)
+            if ((trelayPrivilege.Privilege & 1) != 0)
                 nEnable1 = 1;
-            if (trelayPrivilege.Privilege == 2)
+            if ((trelayPrivilege.Privilege & 2) != 0)
                 nEnable2 = 1;
             return 1;
         }
@@ -93,7 +93,7 @@ namespace TalleVik
         private int Z_SetRelayPrivilege(int aUserID, int nEnable1, int nEnable2)
         {
             ushort nOutLen = 1725;
-            int privilege = (nEnable1 > 0) ? 1 : 2;
+            int privilege = ((nEnable1 > 0) ? 1 : 0) | ((nEnable2 > 0) ? 2 : 0);
             TRelayPrivilege trelayPrivilege = new TRelayPrivilege();
             if (!Connected)
             {
@@ -311,7 +311,7 @@ namespace TalleVik
             {
                 return -2;
             }
-            FileStream fileStream = new FileStream(path, FileMode.OpenOrCreate);
+            FileStream fileStream = new FileStream(path, FileMode.Create);
             if (fileStream == null)
             {
                 return -2;

@@ -106,6 +106,12 @@ namespace TalleVik.Tests
             Assert.True(zk.SetRelayPrivilege_Spa(1, 101, 0, 1));
             Assert.True(zk.GetRelayPrivilege_Spa(1, 101, ref r1, ref r2));
             Assert.Equal(new[] { 0, 1 }, new[] { r1, r2 });
+            Assert.True(zk.SetRelayPrivilege_Spa(1, 102, 1, 1));
+            Assert.True(zk.SetRelayPrivilege_Spa(1, 103, 0, 0));
+            Assert.True(zk.GetRelayPrivilege_Spa(1, 102, ref r1, ref r2));
+            Assert.Equal(new[] { 1, 1 }, new[] { r1, r2 });
+            Assert.True(zk.GetRelayPrivilege_Spa(1, 103, ref r1, ref r2));
+            Assert.Equal(new[] { 0, 0 }, new[] { r1, r2 });
             Assert.True(zk.DelRelayPrivilege_Spa(1, 101));
             Assert.False(zk.GetRelayPrivilege_Spa(1, 101, ref r1, ref r2));
             Assert.False(zk.SetRelayPrivilege_Spa(1, 101, 2, 0));

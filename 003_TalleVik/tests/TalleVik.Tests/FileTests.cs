@@ -38,6 +38,7 @@ namespace TalleVik.Tests
             Assert.Equal("4101.jpg\t4102.jpg", names);
             Assert.True(zk.GetPhotoByName(1, "4102.jpg", ref buf, ref len));
             Assert.Equal(two, buf.Take(len));
+            File.WriteAllBytes(dir + "/4101.jpg", Data(4000, 9));
             Assert.True(zk.SSR_ReadPhoto_Spa(1, dir + "/", "4101.jpg"));
             Assert.Equal(one, File.ReadAllBytes(dir + "/4101.jpg"));
             Assert.True(zk.DeleteUserPhoto_Spa(1, 4101));
@@ -107,6 +108,7 @@ namespace TalleVik.Tests
             Assert.True(zk.UpdateFirmware(dir + "/a.txt"));
             Assert.True(zk.SetUserInfo(1, 301, "Di", "", 0, true));
             Assert.True(zk.SetUserTmpStr(1, 301, 4, Convert.ToBase64String(t)));
+            File.WriteAllBytes(dir + "/tmp.dat", Data(900, 10));
             Assert.True(zk.GetDataFile(1, 2, dir + "/tmp.dat"));
             Assert.Equal(t, File.ReadAllBytes(dir + "/tmp.dat").Skip(6));
             Assert.False(zk.SSR_SendFile(-1, dir + "/b.cfg"));
