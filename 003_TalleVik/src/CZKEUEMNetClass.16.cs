@@ -410,14 +410,15 @@ namespace TalleVik
             }
             else
             {
-                object obj = RawDeserialize(BitConverter.GetBytes(TmpBuffer), 0, typeof(TTemplate));
-                TTemplate struTmp = (TTemplate)obj;
+                int pos = TmpBuffer;
+                TTemplate struTmp;
                 nPIN = (ushort)SSR_GetPIN1(PIN);
                 // A PIN that maps to 0, including -1 truncated into ushort... -1 becomes 65535, so
                 // only a real 0 reaches this return. That means no match.
                 if (nPIN == 0) return 0;
-                while ((uint)BitConverter.ToInt32(RawSerialize(struTmp), 0) < (uint)(TmpBuffer + TmpSize))
+                while (pos < TmpBuffer + TmpSize)
                 {
+                    struTmp = (TTemplate)RawDeserialize(Buffer, pos, typeof(TTemplate));
                     if ((struTmp.PIN == nPIN) && (struTmp.FingerID == FingerID))
                     {
                         // The record Size includes a 6-byte header, which is left out of the
@@ -425,20 +426,14 @@ namespace TalleVik
                         TmpLength = struTmp.Size - 6;
                         if (TmpLength != 0)
                         {
-                            Array.Copy(RawSerialize(struTmp), TmpData, TmpLength);
-                            Array.Copy(BitConverter.GetBytes(6), TmpData, TmpLength);
+                            Array.Copy(Buffer, pos + 6, TmpData, 0, TmpLength);
                         }
                         return 1;
                     }
                     else
                     {
-                        // Moves to the next record by rebuilding the struct from its serialized
-                        // bytes, with the Size field placed at the front.
-                        byte[] tmpBuffer = new byte[MAX_TASK_NAME_LEN];
-                        Array.Copy(RawSerialize(struTmp), tmpBuffer, Marshal.SizeOf(struTmp));
-                        byte[] buffers = BitConverter.GetBytes(struTmp.Size);
-                        Array.Copy(buffers, tmpBuffer, Marshal.SizeOf(struTmp.Size));
-                        struTmp = (TTemplate)RawDeserialize(tmpBuffer, 0, typeof(TTemplate));
+                        // Moves to the next record, Size bytes further on.
+                        pos += struTmp.Size;
                     }
                 }
                 return 0;

@@ -452,18 +452,17 @@ namespace TalleVik
                 return (int)OpResult.OR_ERROR_NO_MEMORY;
             }
 
-            // TmpBuffer is turned into bytes and read as a TTemplate header, so the walk starts
-            // from that value rather than from data fetched from the device.
-            tempval = (TTemplate)RawDeserialize(BitConverter.GetBytes(TmpBuffer), 0, typeof(TTemplate));
+            // The walk reads the records in Buffer from the offset held in TmpBuffer.
+            int pos = TmpBuffer;
             // Records are matched on the PIN returned by GetPIN1, not the enroll number the caller
             // passed.
             PIN = GetPIN1(PIN);
 
-            // The loop walks while the position read from the first 4 bytes of tempval stays below
-            // TmpBuffer + TmpSize; a record with no matching PIN and FingerID keeps it going until
-            // that end is passed.
-            while ((uint)BitConverter.ToInt32(RawSerialize(tempval), 0) < (uint)(TmpBuffer + TmpSize))
+            // The loop walks while the position stays below TmpBuffer + TmpSize; a record with no
+            // matching PIN and FingerID keeps it going until that end is passed.
+            while (pos < TmpBuffer + TmpSize)
             {
+                tempval = (TTemplate)RawDeserialize(Buffer, pos, typeof(TTemplate));
                 if ((tempval.PIN == PIN) && (tempval.FingerID == FingerID))
                 {
                     // The stored Size counts 6 bytes beyond the template data, so a Size of 6
@@ -471,17 +470,13 @@ namespace TalleVik
                     TmpLength = tempval.Size - (6);
                     if (TmpLength != 0)
                     {
-                        System.Array.Copy(RawSerialize(tempval), TmpData, TmpLength);
-                        System.Array.Copy(BitConverter.GetBytes(6), TmpData, TmpLength);
+                        System.Array.Copy(Buffer, pos + 6, TmpData, 0, TmpLength);
                     }
                     return (int)OpResult.OR_OK;
                 }
                 else
                 {
-                    byte[] tmpTemplate = new byte[MAX_TASK_NAME_LEN];
-                    System.Array.Copy(RawSerialize(tempval), tmpTemplate, Marshal.SizeOf(tempval));
-                    System.Array.Copy(BitConverter.GetBytes(tempval.Size), tmpTemplate, Marshal.SizeOf(tempval.Size));
-                    tempval = (TTemplate)RawDeserialize(tmpTemplate, 0, typeof(TTemplate));
+                    pos += tempval.Size;
                 }
             }
             return (int)OpResult.OR_ERROR_NOT_FOUND;

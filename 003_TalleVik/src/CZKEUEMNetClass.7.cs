@@ -27,9 +27,9 @@ namespace TalleVik
                 else
                     return 0;
             }
-            // The scan starts at the table offset held in TmpBuffer and stops once it reaches
-            // TmpBuffer + TmpSize.
-            Template = (TTemplate)RawDeserialize(BitConverter.GetBytes(TmpBuffer), 0, typeof(TTemplate));
+            // The scan walks Buffer from the table offset held in TmpBuffer and stops once it
+            // reaches TmpBuffer + TmpSize.
+            Int32 pos = TmpBuffer;
             // TFT machines resolve the internal index from the PIN as a text string. Other
             // machines resolve it from the numeric PIN.
             if (Is_TFTMachine != 0)
@@ -42,10 +42,9 @@ namespace TalleVik
             // Returns 0 when the PIN has no internal index, so no template can belong to it.
             if (-1 == index)
                 return 0;
-            // The offsets are compared as unsigned values, so an end offset above Int32.MaxValue
-            // still bounds the loop.
-            while ((uint)BitConverter.ToInt32(RawSerialize(Template), 0) < (uint)(TmpBuffer + TmpSize))
+            while (pos < TmpBuffer + TmpSize)
             {
+                Template = (TTemplate)RawDeserialize(Buffer, pos, typeof(TTemplate));
                 if ((Template.PIN == index) && (Template.FingerID == FingerIndex))
                 {
                     // Template.Size counts the 6-byte header. A Size of 1030 gives 1024 template
@@ -59,19 +58,13 @@ namespace TalleVik
                     else
                     {
                         Valid = Template.Valid;
-                        Array.Copy(RawSerialize(Template), TmpData, TmpLength);
-                        Array.Copy(BitConverter.GetBytes(TotalLength), TmpData, TmpLength);
+                        Array.Copy(Buffer, pos + TotalLength, TmpData, 0, TmpLength);
                         return 1;
                     }
                 }
-                // Each record is Template.Size bytes long, so the next record's position is
-                // derived from the current record's Size.
-                Byte[] NextTemplate = new Byte[MAX_TASK_NAME_LEN];
-                Array.Copy(RawSerialize(Template), NextTemplate, Marshal.SizeOf(Template));
-
-                Array.Copy(BitConverter.GetBytes(Template.Size), NextTemplate, Marshal.SizeOf(Template.Size));
-
-                Template = (TTemplate)RawDeserialize(NextTemplate, 0, typeof(TTemplate));
+                // Each record is Template.Size bytes long, so the next record starts Size bytes
+                // further on.
+                pos += Template.Size;
             }
             return 0;
 
