@@ -449,7 +449,7 @@ namespace TalleVik
             // empty table.
             TempBufferLen = BufferLen;
             MoreDataLen = myInterface.ZEMBPRO_READDB(2, BlockSize, Buffer, BufferLen);
-            if ((MoreDataLen > 0) && (TempBufferLen == 0))
+            if (MoreDataLen > 0)
             {
                 OLogSize = 0;
                 OLogBuffer = 0;
@@ -465,7 +465,7 @@ namespace TalleVik
                 m_LastError = 1;
                 return true;
             }
-            else if ((MoreDataLen == 0) && (TempBufferLen == 0))
+            else if (MoreDataLen == 0)
             {
                 m_LastError = 0;
                 return false;
