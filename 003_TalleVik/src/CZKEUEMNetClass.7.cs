@@ -486,6 +486,7 @@ namespace TalleVik
 
             if (dwBackupNumber == I_STOPBIT)
             {
+                bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
                 {
                     Z_DelUserTmp(dwEnrollNumber, dwBackupNumber);
@@ -493,8 +494,11 @@ namespace TalleVik
                     if ((m_LastError != 1) && (m_LastError != 0))
                         break;
                     if (m_LastError == 1)
-                        m_NeedRefresh = true;
+                        m_NeedRefresh = Deleted = true;
                 }
+                // Success when any finger was deleted, even if the last one had no template.
+                if (Deleted && (m_LastError == 0))
+                    m_LastError = 1;
                 return (m_LastError == 1);
             }
             if (dwBackupNumber == 12)

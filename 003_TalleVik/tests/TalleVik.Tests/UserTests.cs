@@ -206,6 +206,9 @@ namespace TalleVik.Tests
             Assert.True(zk.ReadAllUserID(1));
             Assert.True(zk.GetEnrollData(1, 101, 1, 10, ref priv, data, ref pw, ref len));
             Assert.Equal(-1, pw);
+            // All fingers (backup 11): fingers 1 to 3 go, finger 9 has none.
+            Assert.True(zk.DeleteEnrollData(1, 101, 1, 11));
+            Assert.False(zk.GetUserTmp(1, "101", 1, ref got, ref len));
         }
 
         [Fact]
