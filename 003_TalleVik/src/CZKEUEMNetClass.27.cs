@@ -497,9 +497,8 @@ namespace TalleVik
             }
 
             Byte[] perBuf = System.Text.Encoding.Default.GetBytes(Text);
-            // The copy length is the character count, so text must encode to at least that many
-            // bytes and stay within 100 bytes.
-            System.Array.Copy(perBuf, inBuf, Text.Length);
+            // The copy length is the encoded byte count, capped at the 100-byte buffer.
+            System.Array.Copy(perBuf, inBuf, Math.Min(perBuf.Length, inBuf.Length));
 
             if (Connected)
             {

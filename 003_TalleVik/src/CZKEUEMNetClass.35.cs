@@ -141,9 +141,9 @@ namespace TalleVik
             // bytes sent depend on the machine's locale settings.
             System.Text.Encoding encoding = System.Text.Encoding.Default;
             byte[] buffer = encoding.GetBytes(content);
-            // The copy length is the character count of content, capped at the 100-byte buffer.
+            // The copy length is the encoded byte count of content, capped at the 100-byte buffer.
             // Longer text is cut off at 100.
-            System.Array.Copy(buffer, hWndbuf, Math.Min(content.Length, hWndbuf.Length));
+            System.Array.Copy(buffer, hWndbuf, Math.Min(buffer.Length, hWndbuf.Length));
             if (!Connected)
             {
                 m_LastError = -1;
@@ -175,9 +175,9 @@ namespace TalleVik
             ushort tmpTimeout;
             byte[] Buf = new byte[100];
             if (!Connected) return -1;
-            // The buffer is zero-filled, so removing the NULs leaves the text's length in
-            // characters.
-            len = System.Text.Encoding.Default.GetString(hWndbuf).Replace("\0", "").Length;
+            // The buffer is zero-filled, so removing the NULs leaves the text, whose encoded byte
+            // count is the length sent.
+            len = System.Text.Encoding.Default.GetByteCount(System.Text.Encoding.Default.GetString(hWndbuf).Replace("\0", ""));
             // The text is capped at 96 so that it fits in the 100-byte frame after its 4-byte
             // length prefix.
             if ((len) > 100 - 4)
