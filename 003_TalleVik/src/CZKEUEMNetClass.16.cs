@@ -102,16 +102,19 @@ namespace TalleVik
             else if (dwBackupNumber == I_STOPBIT)
             {
                 // Stops on the first real error. A 0 (finger absent) is treated as normal so the
-                // loop carries on to the remaining fingers. The result reported is the one from
-                // the last finger processed.
+                // loop carries on to the remaining fingers. The result is success when any finger
+                // was deleted, even if the last one had no template.
+                bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
                 {
                     m_LastError = SSR_Z_DelUserTmp(PIN, dwBackupNumber);
                     if (m_LastError != 1 && m_LastError != 0)
                         break;
                     if (m_LastError == 1)
-                        m_NeedRefresh = true;
+                        m_NeedRefresh = Deleted = true;
                 }
+                if (Deleted && m_LastError == 0)
+                    m_LastError = 1;
             }
             else if (dwBackupNumber == 10)
             {
@@ -240,14 +243,17 @@ namespace TalleVik
             }
             else if (dwBackupNumber == I_STOPBIT)
             {
+                bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
                 {
                     m_LastError = SSR_Z_DelUserTmpExt(PIN, dwBackupNumber);
                     if (m_LastError != 1 && m_LastError != 0)
                         break;
                     if (m_LastError == 1)
-                        m_NeedRefresh = true;
+                        m_NeedRefresh = Deleted = true;
                 }
+                if (Deleted && m_LastError == 0)
+                    m_LastError = 1;
             }
             else if (dwBackupNumber == I_FunNet)
             {

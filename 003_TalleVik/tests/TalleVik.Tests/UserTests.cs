@@ -137,6 +137,11 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_DelUserTmpExt(1, "201", 0) && zk.SSR_DeleteEnrollData(1, "201", 2));
             Assert.False(zk.SSR_DeleteEnrollData(1, "201", 12));
             Assert.True(zk.ReadAllUserID(1));
+            // All fingers (backup 11): the user's fingers go, finger 9 has none.
+            Assert.True(zk.SSR_SetUserInfo(1, "203", "Cid", "", 0, true) && zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_SetUserTmp(1, "203", 0, t) && zk.SSR_DeleteEnrollData(1, "203", 11));
+            Assert.True(zk.SSR_SetUserTmp(1, "203", 0, t) && zk.SSR_DeleteEnrollDataExt(1, "203", 11));
+            Assert.False(zk.SSR_GetUserTmp(1, "203", 0, ref got, ref len));
         }
 
         [Fact]
