@@ -102,16 +102,19 @@ namespace TalleVik
             else if (dwBackupNumber == I_STOPBIT)
             {
                 // Stops on the first real error. A 0 (finger absent) is treated as normal so the
-                // loop carries on to the remaining fingers. The result reported is the one from
-                // the last finger processed.
+                // loop carries on to the remaining fingers. The result is success when any finger
+                // was deleted, even if the last one had no template.
+                bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
                 {
                     m_LastError = SSR_Z_DelUserTmp(PIN, dwBackupNumber);
                     if (m_LastError != 1 && m_LastError != 0)
                         break;
                     if (m_LastError == 1)
-                        m_NeedRefresh = true;
+                        m_NeedRefresh = Deleted = true;
                 }
+                if (Deleted && m_LastError == 0)
+                    m_LastError = 1;
             }
             else if (dwBackupNumber == 10)
             {
@@ -240,14 +243,17 @@ namespace TalleVik
             }
             else if (dwBackupNumber == I_STOPBIT)
             {
+                bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
                 {
                     m_LastError = SSR_Z_DelUserTmpExt(PIN, dwBackupNumber);
                     if (m_LastError != 1 && m_LastError != 0)
                         break;
                     if (m_LastError == 1)
-                        m_NeedRefresh = true;
+                        m_NeedRefresh = Deleted = true;
                 }
+                if (Deleted && m_LastError == 0)
+                    m_LastError = 1;
             }
             else if (dwBackupNumber == I_FunNet)
             {
@@ -410,14 +416,15 @@ namespace TalleVik
             }
             else
             {
-                object obj = RawDeserialize(BitConverter.GetBytes(TmpBuffer), 0, typeof(TTemplate));
-                TTemplate struTmp = (TTemplate)obj;
+                int pos = TmpBuffer;
+                TTemplate struTmp;
                 nPIN = (ushort)SSR_GetPIN1(PIN);
                 // A PIN that maps to 0, including -1 truncated into ushort... -1 becomes 65535, so
                 // only a real 0 reaches this return. That means no match.
                 if (nPIN == 0) return 0;
-                while ((uint)BitConverter.ToInt32(RawSerialize(struTmp), 0) < (uint)(TmpBuffer + TmpSize))
+                while (pos < TmpBuffer + TmpSize)
                 {
+                    struTmp = (TTemplate)RawDeserialize(Buffer, pos, typeof(TTemplate));
                     if ((struTmp.PIN == nPIN) && (struTmp.FingerID == FingerID))
                     {
                         // The record Size includes a 6-byte header, which is left out of the
@@ -425,20 +432,14 @@ namespace TalleVik
                         TmpLength = struTmp.Size - 6;
                         if (TmpLength != 0)
                         {
-                            Array.Copy(RawSerialize(struTmp), TmpData, TmpLength);
-                            Array.Copy(BitConverter.GetBytes(6), TmpData, TmpLength);
+                            Array.Copy(Buffer, pos + 6, TmpData, 0, TmpLength);
                         }
                         return 1;
                     }
                     else
                     {
-                        // Moves to the next record by rebuilding the struct from its serialized
-                        // bytes, with the Size field placed at the front.
-                        byte[] tmpBuffer = new byte[MAX_TASK_NAME_LEN];
-                        Array.Copy(RawSerialize(struTmp), tmpBuffer, Marshal.SizeOf(struTmp));
-                        byte[] buffers = BitConverter.GetBytes(struTmp.Size);
-                        Array.Copy(buffers, tmpBuffer, Marshal.SizeOf(struTmp.Size));
-                        struTmp = (TTemplate)RawDeserialize(tmpBuffer, 0, typeof(TTemplate));
+                        // Moves to the next record, Size bytes further on.
+                        pos += struTmp.Size;
                     }
                 }
                 return 0;
