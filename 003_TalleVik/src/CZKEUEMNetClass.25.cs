@@ -313,9 +313,9 @@ namespace TalleVik
             iMinute = int.Parse(Time.Substring(17, 2));
             iYear = int.Parse(Time.Substring(0, 4));
 
-            // The year must be between 1900 and 2100. Failures are reported through m_LastError
-            // with a false return, not by throwing.
-            if (iMinute > 59 || iSecond > 59 || iDay > 24 || iMonth > 12 || iYear < 1900 || iYear > 2100)
+            // The year must be between 1900 and 2100 and the date must exist. Failures are reported
+            // through m_LastError with a false return, not by throwing.
+            if (iMinute > 59 || iSecond > 59 || iDay > 23 || iMonth < 1 || iMonth > 12 || iYear < 1900 || iYear > 2100 || iHour < 1 || iHour > DateTime.DaysInMonth(iYear, iMonth))
             {
                 m_LastError = (int)Return.DB_PARAERROR;
                 return false;

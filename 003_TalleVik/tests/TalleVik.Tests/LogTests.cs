@@ -59,6 +59,11 @@ namespace TalleVik.Tests
             Assert.Equal(-1, Error());
             Assert.False(zk.SSR_DelLogByTime_Spa("2024-13-01 00:00:00"));
             Assert.Equal(4, Error());
+            foreach (string t in new[] { "2024-05-01 24:00:00", "2024-00-01 00:00:00", "2024-04-31 00:00:00" })
+            {
+                Assert.False(zk.SSR_DelLogByTime_Spa(t));
+                Assert.Equal(4, Error());
+            }
             Assert.False(zk.SSR_DelLogByTime_Spa("2024-05-01"));
             Assert.Equal(4, Error());
         }
