@@ -374,8 +374,9 @@ namespace TalleVik
             {
                 return -1;
             }
-            Array.Copy(Encoding.Default.GetBytes("GetDeviceInfo"), buffer, 12);
-            this.myInterface.SendCmd(ref commandType, buffer, 100, 13, this.WaitTimeForACommand);
+            Array.Copy(Encoding.Default.GetBytes("GetDeviceInfo"), buffer, 13);
+            Array.Copy(BitConverter.GetBytes(tag), 0, buffer, 13, 4);
+            this.myInterface.SendCmd(ref commandType, buffer, 100, 17, this.WaitTimeForACommand);
             if (commandType != 0x7d0)
             {
                 return -2;

@@ -61,16 +61,27 @@ namespace TerminalStandIn
                 Console.WriteLine("beep " + d[4] * 20);
                 Reply(s, r, 2000); };
             // Device info item 8999: 12 with 4 raw bytes keeps them as the option block; 11 with 4
-            // bytes and a terminator that name no option reads the block back.
+            // bytes and a terminator that name no option reads the block back. 11 with the name
+            // GetDeviceInfo and a u32 item reads that string item.
             var setOption = Handlers[12];
             var getOption = Handlers[11];
             Handlers[12] = (s, r, d) => { if (d.Length == 4) { optionBlock = d; Reply(s, r, 2000); } else setOption(s, r, d); };
             Handlers[11] = (s, r, d) => {
-                if (d.Length != 5 || d[4] != 0 || Options.ContainsKey(Text(d))) getOption(s, r, d);
+                if (d.Length == 17 && Text(Slice(d, 0, 13)) == "GetDeviceInfo") DeviceStrInfo(s, r, BitConverter.ToInt32(d, 13));
+                else if (d.Length != 5 || d[4] != 0 || Options.ContainsKey(Text(d))) getOption(s, r, d);
                 else if (optionBlock == null) Reply(s, r, 2001);
                 else Reply(s, r, 2000, optionBlock); };
             Handlers[1510] = (s, r, d) => Reply(s, r, 2000, Ints((int)Rx, (int)Tx));
             Handlers[1511] = (s, r, d) => { Rx = Tx = 0; Reply(s, r, 2000); };
+        }
+
+        /// <summary>A string info item: the 13 bytes of the name GetDeviceInfo, then its text, kept as
+        /// the option GetDeviceInfo followed by the item's number; 2001 when it holds none.</summary>
+        static void DeviceStrInfo(Session s, ushort r, int item)
+        {
+            string v;
+            if (Options.TryGetValue("GetDeviceInfo" + item, out v)) Reply(s, r, 2000, Bytes("GetDeviceInfo" + v));
+            else Reply(s, r, 2001);
         }
 
         /// <summary>The library's packed time back to a date; the inverse of EncodeTime.</summary>

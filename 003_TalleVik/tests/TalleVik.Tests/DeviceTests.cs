@@ -91,9 +91,12 @@ namespace TalleVik.Tests
             Assert.True(zk.SetSysOption(1, Str(22), "Sensor1"));
             Assert.True(zk.GetSensorSN(1, ref v));
             Assert.Equal("Sensor1", v);
-            Assert.True(zk.SetSysOption(1, "GetDeviceInf", "Info1"));
+            Assert.True(zk.SetSysOption(1, "GetDeviceInfo1", "Info1"));
+            Assert.True(zk.SetSysOption(1, "GetDeviceInfo2", "Info2"));
             Assert.True(zk.GetDeviceStrInfo(1, 1, ref v));
             Assert.Equal("Info1", v);
+            Assert.True(zk.GetDeviceStrInfo(1, 2, ref v));
+            Assert.Equal("Info2", v);
             Assert.True(zk.SetDeviceIP(1, "127.0.0.1"));
             Assert.True(zk.GetIPAddress(1, ref v));
             Assert.Equal("127.0.0.1", v);
