@@ -172,9 +172,9 @@ namespace TalleVik
         }
         public bool SSR_SetProfShortkey(int ShortKeyID, string ShortKeyFun)
         {
-            byte[] Work = new byte[ShortKeyFun.Length];
+            byte[] Work = new byte[Encoding.Default.GetByteCount(ShortKeyFun)];
 
-            Array.Copy(Encoding.Default.GetBytes(ShortKeyFun), Work, ShortKeyFun.Length);
+            Array.Copy(Encoding.Default.GetBytes(ShortKeyFun), Work, Work.Length);
 
             if (ShortKeyID < 0)
             {
@@ -217,11 +217,11 @@ namespace TalleVik
 
         public bool SSR_SetJobCostShortkey(int ShortKeyID, string ShortKeyFun, string ShortKeyCustomName)
         {
-            byte[] Task = new byte[ShortKeyFun.Length];
-            byte[] Name = new byte[ShortKeyCustomName.Length];
+            byte[] Task = new byte[Encoding.Default.GetByteCount(ShortKeyFun)];
+            byte[] Name = new byte[Encoding.Default.GetByteCount(ShortKeyCustomName)];
 
-            Array.Copy(Encoding.Default.GetBytes(ShortKeyFun), Task, ShortKeyFun.Length);
-            Array.Copy(Encoding.Default.GetBytes(ShortKeyCustomName), Name, ShortKeyCustomName.Length);
+            Array.Copy(Encoding.Default.GetBytes(ShortKeyFun), Task, Task.Length);
+            Array.Copy(Encoding.Default.GetBytes(ShortKeyCustomName), Name, Name.Length);
 
             if (ShortKeyID < 0)
             {
@@ -357,11 +357,11 @@ namespace TalleVik
 		public bool SSR_SetProfStateRule(int ShortKeyID, int StateRuleID, int Weekday, string StartTime, string EndTime, int StateCode, int WorkCode, string StateName, int SetDefault, int AllowPunch)
         {
 
-            if ((Weekday != 0) && (StateCode >= 0) && (StateCode <= 255) && (StateName.Length <= 32))
+            if ((Weekday != 0) && (StateCode >= 0) && (StateCode <= 255) && (Encoding.Default.GetByteCount(StateName) <= 32))
             {
 
-                byte[] Work = new byte[StateName.Length];
-                Array.Copy(Encoding.Default.GetBytes(StateName), Work, StateName.Length);
+                byte[] Work = new byte[Encoding.Default.GetByteCount(StateName)];
+                Array.Copy(Encoding.Default.GetBytes(StateName), Work, Work.Length);
                 m_LastError = Z_SSR_SetProfStateRule(ShortKeyID, StateRuleID, Weekday, StartTime, EndTime, StateCode, WorkCode, Work, SetDefault, AllowPunch);
                 if (1 == m_LastError)
                     return true;
