@@ -54,9 +54,8 @@ namespace TalleVik
         public static object RawDeserialize(byte[] rawdatas, int startIndex, Type anytype)
         {
             int rawsize = Marshal.SizeOf(anytype);
-            // The check compares against the whole array, not against startIndex, so a record near
-            // the end can still overrun in Marshal.Copy.
-            if (rawsize > rawdatas.Length)
+            // A record that does not fit between startIndex and the end of the array gives null.
+            if (startIndex + rawsize > rawdatas.Length)
             {
                 object objnull = null;
                 return objnull;
