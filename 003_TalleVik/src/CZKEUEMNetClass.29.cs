@@ -186,20 +186,18 @@ namespace TalleVik
                 m_LastError = 0;
                 return false;
             }
-            // WaitTime takes ProjectBufferLen, which is 0x600000 or more here, so the two checks
-            // below that need WaitTime == 0 are never met; after the second read this path always
-            // ends with -2.
+            // Fallback read with command 7: records start at offset 0, with no size prefix.
             WaitTime = ProjectBufferLen;
             CMD_COMMAND = 7;
             nRes = myInterface.ZEMBPRO_READDATA2(ref CMD_COMMAND, ProjectBuffer, ProjectBufferLen, 1, BlockSize, 1000);
-            if (nRes > 0 && WaitTime == 0)
+            if (nRes > 0)
             {
                 ProjectSize = nRes;
                 cProjectBuffer = 0;
                 m_LastError = 1;
                 return true;
             }
-            if (nRes == 0 && WaitTime == 0)
+            if (nRes == 0)
             {
                 m_LastError = 0;
                 return false;
@@ -311,9 +309,8 @@ namespace TalleVik
             bStartDate = new byte[I_STOPBIT];
             bFinishDate = new byte[I_STOPBIT];
 
-            // Codes longer than 8 characters are rejected before long.Parse. Non-numeric text
-            // still throws a FormatException from Parse.
-            if (ProjectCode.Length > 8)
+            // Codes longer than 8 characters or not a number are rejected before long.Parse.
+            if (ProjectCode.Length > 8 || !long.TryParse(ProjectCode, out _))
             {
                 m_LastError = 0;
                 return false;
@@ -376,14 +373,14 @@ namespace TalleVik
             bName = new byte[FCT_RELPROJECTJOBNUMBERS];
             bStartDate = new byte[I_STOPBIT];
             bFinishDate = new byte[I_STOPBIT];
-            // An empty code, "0", or more than 8 characters is rejected with m_LastError 0. A null
-            // code throws on Length.
-            if (((ProjectCode == string.Empty) || (ProjectCode == "0")) || (ProjectCode.Length > 8))
+            // An empty code, "0", more than 8 characters or not a number is rejected with
+            // m_LastError 0. A null code throws on Length.
+            if (((ProjectCode == string.Empty) || (ProjectCode == "0")) || (ProjectCode.Length > 8) || !long.TryParse(ProjectCode, out _))
             {
                 m_LastError = 0;
                 return false;
             }
-            if (ProjectName.Trim() == "")
+            if (ProjectName.Trim() == "" || Encoding.Default.GetByteCount(ProjectName) > bName.Length)
             {
                 m_LastError = 0;
                 return false;
@@ -492,9 +489,7 @@ namespace TalleVik
                 FinishDate = strDate + "-" + strMonth + "-" + DateTime.Now.Year.ToString();
             }
 
-            // The copy length is the character count, not the encoded byte count. A name longer
-            // than bName, or one whose encoding yields fewer bytes than characters, throws here.
-            Array.Copy(Encoding.Default.GetBytes(ProjectName), bName, ProjectName.Length);
+            Array.Copy(Encoding.Default.GetBytes(ProjectName), bName, Encoding.Default.GetByteCount(ProjectName));
             Array.Copy(Encoding.Default.GetBytes(StartDate), bStartDate, StartDate.Length);
             Array.Copy(Encoding.Default.GetBytes(FinishDate), bFinishDate, FinishDate.Length);
             m_LastError = Z_SSR_SetProject(long.Parse(ProjectCode), bName, bStartDate, bFinishDate);

@@ -37,9 +37,9 @@ namespace TalleVik {
         }
 
         public bool SSR_DeleteProject_JC(string ProjectCode) {
-            // Rejects an empty code, "0" and codes longer than 8 characters with last error 0. The
-            // code must still parse as a long, because only its length is checked here.
-            if (ProjectCode == string.Empty || ProjectCode == "0" || ProjectCode.ToString().Length > 8) {
+            // Rejects an empty code, "0", codes longer than 8 characters and codes that are not a
+            // number with last error 0.
+            if (ProjectCode == string.Empty || ProjectCode == "0" || ProjectCode.ToString().Length > 8 || !long.TryParse(ProjectCode, out _)) {
                 m_LastError = 0;
                 return false;
             }
@@ -151,13 +151,13 @@ namespace TalleVik {
             // prefix.
             command = 7;
             readCount = myInterface.ZEMBPRO_READDATA2(ref command, JobNumberBuffer, JobNumberBufferLen, 1, BlockSize, 1000);
-            if (readCount > 0 && bufferLength == 0) {
+            if (readCount > 0) {
                 JobNumberSize = readCount;
                 cJobNumberBuffer = 0;
                 m_LastError = 1;
                 return true;
             }
-            if (readCount == 0 && bufferLength == 0) {
+            if (readCount == 0) {
                 m_LastError = 0;
                 return false;
             }
@@ -244,11 +244,10 @@ namespace TalleVik {
             int units = 0;
             byte[] startBytes = new byte[11];
             byte[] finishBytes = new byte[11];
-            if (JobNumberCode.Length > 12) {
+            if (JobNumberCode.Length > 12 || !long.TryParse(JobNumberCode, out _)) {
                 m_LastError = 0;
                 return false;
             }
-            // long.Parse throws on non-digit input. Only the length is checked above.
             m_LastError = Z_SSR_GetJobNumber(long.Parse(JobNumberCode), nameBytes, ref units, startBytes, finishBytes);
             if (m_LastError != 1) {
                 return false;
@@ -306,13 +305,15 @@ namespace TalleVik {
             byte[] nameBytes = new byte[41];
             byte[] startBytes = new byte[11];
             byte[] finishBytes = new byte[11];
-            // Last error 0 marks rejected input: an empty code, "0", a code over 12 characters, a
-            // blank name, units over 7 characters or not an integer, or a date that fails the
-            // checks below.
+            // Last error 0 marks rejected input: an empty code, "0", a code over 12 characters or
+            // not a number, a blank name or one over 41 bytes, units over 7 characters or not an
+            // integer, or a date that fails the checks below.
             if (JobNumberCode == string.Empty
                 || JobNumberCode == "0"
                 || JobNumberCode.ToString().Length > 12
-                || JobNumberName.Trim() == "")
+                || !long.TryParse(JobNumberCode, out _)
+                || JobNumberName.Trim() == ""
+                || System.Text.Encoding.Default.GetByteCount(JobNumberName) > nameBytes.Length)
             {
                 m_LastError = 0;
                 return false;
@@ -504,9 +505,9 @@ namespace TalleVik {
                 });
             }
             byte[] nameData = System.Text.Encoding.Default.GetBytes(JobNumberName);
-            // Bytes are copied per character of the string into fixed buffers of 41 and 11 bytes.
-            // The zero tail of each buffer terminates the field.
-            System.Array.Copy(nameData, nameBytes, JobNumberName.Length);
+            // The encoded bytes are copied into fixed buffers of 41 and 11 bytes. The zero tail of
+            // each buffer terminates the field.
+            System.Array.Copy(nameData, nameBytes, nameData.Length);
             byte[] startData = System.Text.Encoding.Default.GetBytes(StartDate);
             System.Array.Copy(startData, startBytes, StartDate.Length);
             byte[] finishData = System.Text.Encoding.Default.GetBytes(FinishDate);
@@ -555,7 +556,7 @@ namespace TalleVik {
         }
 
         public bool SSR_DeleteJobNumber_JC(string JobNumberCode) {
-            if (JobNumberCode == string.Empty || JobNumberCode == "0" || JobNumberCode.ToString().Length > 12) {
+            if (JobNumberCode == string.Empty || JobNumberCode == "0" || JobNumberCode.ToString().Length > 12 || !long.TryParse(JobNumberCode, out _)) {
                 m_LastError = 0;
                 return false;
             }

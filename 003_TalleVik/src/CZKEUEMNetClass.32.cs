@@ -72,9 +72,9 @@ namespace TalleVik
 		{
 			while(true)
 			{
-				// Codes longer than the device fields (8 and 12 characters) are rejected before
-				// parsing. long.Parse still throws on non-numeric or empty text.
-				if (ProjectCode.Length > 8 || JobNumberCode.Length > 12)
+				// Codes longer than the device fields (8 and 12 characters) or not a number are
+				// rejected before parsing.
+				if (ProjectCode.Length > 8 || JobNumberCode.Length > 12 || !long.TryParse(ProjectCode, out _) || !long.TryParse(JobNumberCode, out _))
 				{
 					this.m_LastError = 0;
 					return false;
@@ -148,8 +148,8 @@ namespace TalleVik
 			while(true)
 			{
 				// Empty strings and "0" are refused because they cannot form a link. Field lengths
-				// are limited to 8 and 12 characters.
-				if ((ProjectCode != string.Empty)&&(ProjectCode != "0")&&(ProjectCode.Length <= 8) && (JobNumberCode != string.Empty)&&(JobNumberCode != "0")&& (JobNumberCode.Length <= 12))
+				// are limited to 8 and 12 characters, and both codes must be numbers.
+				if ((ProjectCode != string.Empty)&&(ProjectCode != "0")&&(ProjectCode.Length <= 8) && (JobNumberCode != string.Empty)&&(JobNumberCode != "0")&& (JobNumberCode.Length <= 12) && long.TryParse(ProjectCode, out _) && long.TryParse(JobNumberCode, out _))
 				{
 					this.m_LastError = this.Z_SSR_SetJobNumberFromProject(long.Parse(ProjectCode), long.Parse(JobNumberCode));
 					int RUC = 1;
@@ -224,9 +224,9 @@ namespace TalleVik
 		{
             while (true)
             {
-                // This uses the same checks as the set call: no empty string or "0", and at most 8
-                // and 12 characters.
-                if ((JobNumbCode.Length <= 12) && ((ProjectCode != string.Empty)&&(ProjectCode !="0") && (ProjectCode.Length <= 8) && (JobNumbCode != string.Empty) && (JobNumbCode != "0" )))
+                // This uses the same checks as the set call: no empty string or "0", at most 8
+                // and 12 characters, and numbers.
+                if ((JobNumbCode.Length <= 12) && ((ProjectCode != string.Empty)&&(ProjectCode !="0") && (ProjectCode.Length <= 8) && (JobNumbCode != string.Empty) && (JobNumbCode != "0" )) && long.TryParse(ProjectCode, out _) && long.TryParse(JobNumbCode, out _))
                 {
 					this.m_LastError = this.Z_SSR_DelJobNumberFromProject(long.Parse(ProjectCode), long.Parse(JobNumbCode));
 
@@ -576,7 +576,7 @@ namespace TalleVik
 				NameTask = new byte[31];
 				Std = new byte[8];
 				
-                if ((JobNumberCode.Length > 12) || (TaskCode.ToString().Length > 5))
+                if ((JobNumberCode.Length > 12) || (TaskCode.ToString().Length > 5) || !long.TryParse(JobNumberCode, out _))
                 {
                     this.m_LastError = 0;
                     return false;
@@ -685,7 +685,7 @@ namespace TalleVik
                 NameTask = new byte[31];
                 Std = new byte[9];
 
-                if ((JobNumberCode == string.Empty) || (JobNumberCode == "0") || (JobNumberCode.Length > 12) || (TaskCode == 0) || (TaskCode.ToString().Length > 5) || (TaskName.Trim() == "") || (TaskName.Trim() == ""))
+                if ((JobNumberCode == string.Empty) || (JobNumberCode == "0") || (JobNumberCode.Length > 12) || !long.TryParse(JobNumberCode, out _) || (TaskCode == 0) || (TaskCode.ToString().Length > 5) || (TaskName.Trim() == "") || (TaskName.Trim() == "") || (Encoding.Default.GetByteCount(TaskName) > NameTask.Length))
 				{
 					this.m_LastError = 0;
 					return false;
@@ -694,6 +694,7 @@ namespace TalleVik
                 // StdTime must be exactly 8 digits in the form HHHHMMSS, for example "00013015"
                 // for 1 h 30 m 15 s. Hours can be 0 to 9999, and minutes and seconds 0 to 59. A
                 // blank value means zero time.
+                StdTime = StdTime.Trim();
                 if (StdTime.Trim() != "")
                 {
 					if(StdTime.Trim().Length != 8)
@@ -727,9 +728,7 @@ namespace TalleVik
 					StdTime = "00000000";
 				}
 
-				// TaskName.Length counts characters, not bytes. A name that encodes to more than
-				// 31 bytes, or a multi-byte character, makes these counts disagree.
-				Array.Copy(Encoding.Default.GetBytes(TaskName), NameTask, TaskName.Length);
+				Array.Copy(Encoding.Default.GetBytes(TaskName), NameTask, Encoding.Default.GetByteCount(TaskName));
 				Array.Copy(Encoding.Default.GetBytes(StdTime), Std, StdTime.Length);
 
                 this.m_LastError = this.Z_SSR_SetTaskFromJobNumber(long.Parse(JobNumberCode), TaskCode, NameTask, Std);

@@ -27,6 +27,12 @@ namespace TerminalStandIn
             // Project (9) at 1 and job number (13) at 10; job number (13) at 1 and task (6) at 14.
             JobTable(104, 105, 106, 43, 41, ProjectJobNumbers, d => Key(d, 1, 9) + "/" + Key(d, 10, 13), d => Key(d, 0, 9) + "/" + Key(d, 9, 13));
             JobTable(101, 102, 103, 44, 39, JobNumberTasks, d => Key(d, 1, 13) + "/" + Key(d, 14, 6), d => Key(d, 0, 13) + "/" + Key(d, 13, 6));
+            // Started with JCREAD=7 it is a terminal without these tables' own bulk reads (40 to 44):
+            // it refuses them as any read it does not know, and the tables come by the generic read 7.
+            var prepare = Handlers[1503];
+            Handlers[1503] = (s, r, d) => {
+                if (Options.ContainsKey("JCREAD") && d.Length >= 11 && d[2] == 0 && d[1] >= 40 && d[1] <= 44) Reply(s, r, 65535);
+                else prepare(s, r, d); };
         }
 
         static void JobTable(ushort get, ushort set, ushort delete, ushort read, byte table, List<byte[]> store,
@@ -36,6 +42,10 @@ namespace TerminalStandIn
             Handlers[get] = (s, r, d) => { byte[] rec = store.Find(x => key(x) == key(d)); Reply(s, r, rec == null ? 2001 : 2000, rec); };
             Handlers[delete] = (s, r, d) => { if (store.RemoveAll(x => key(x) == deleteKey(d)) > 0) Reply(s, r, 2000); else NotFound(s, r); };
             Tables[read] = p => p[0] == table ? Table(store) : null;
+            // The generic read 7 with the table byte: the records alone, with no byte count before them.
+            Func<byte[], byte[]> other;
+            Tables.TryGetValue(7, out other);
+            Tables[7] = p => p[0] != table ? (other == null ? null : other(p)) : store.Count == 0 ? null : Slice(Table(store), 4, int.MaxValue);
             Clearers[table] = store.Clear;
         }
 

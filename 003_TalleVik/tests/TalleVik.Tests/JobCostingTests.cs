@@ -47,6 +47,22 @@ namespace TalleVik.Tests
             Assert.Equal(0, Error());
         }
 
+        // A terminal without the tables' own reads gives them through the generic read 7.
+        [Fact]
+        public void ListsProjectsAndJobNumbersThroughTheGenericRead()
+        {
+            Connect("JCREAD=7");
+            string code = "", name = "", start = "", finish = "";
+            int units = 0;
+            Assert.True(zk.SSR_SetProject_JC("1001", "Bridge", "", "") && zk.SSR_SetJobNumber_JC("2001", "Pour", "10", "", ""));
+            Assert.True(zk.ReadAllProjectID_JC());
+            Assert.True(zk.SSR_GetAllProjectInfo_JC(ref code, ref name, ref start, ref finish));
+            Assert.Equal("1001 Bridge", code + " " + name);
+            Assert.True(zk.ReadAllJobNumberID_JC());
+            Assert.True(zk.SSR_GetAllJobNumberInfo_JC(ref code, ref name, ref units, ref start, ref finish));
+            Assert.Equal("2001 Pour 10", code + " " + name + " " + units);
+        }
+
         [Fact]
         public void KeepsReadsListsAndDeletesTasks()
         {
@@ -92,7 +108,8 @@ namespace TalleVik.Tests
             Connect();
             string job = "", name = "", time = "";
             int task = 0;
-            Assert.True(zk.SSR_SetTaskFromJobNumber_JC("2001", 11, "Weld", "00013000"));
+            // Spaces around the standard time are not part of it.
+            Assert.True(zk.SSR_SetTaskFromJobNumber_JC("2001", 11, "Weld", " 00013000 "));
             Assert.True(zk.SSR_SetTaskFromJobNumber_JC("200000000002", 12345, "Paint", ""));
             Assert.True(zk.SSR_GetTaskFromJobNumber_JC("2001", 11, ref name, ref time));
             Assert.Equal("Weld 00013000", name + " " + time);
@@ -127,6 +144,17 @@ namespace TalleVik.Tests
         {
             string name = "", time = "";
             Assert.False(zk.SSR_SetProject_JC("0", "Bridge", "", ""));
+            Assert.Equal(0, Error());
+            // Codes that are not numbers and names longer than their fields are refused too.
+            Assert.False(zk.SSR_SetProject_JC("10A", "Bridge", "", ""));
+            Assert.Equal(0, Error());
+            Assert.False(zk.SSR_GetProject_JC("10A", ref name, ref time, ref time));
+            Assert.Equal(0, Error());
+            Assert.False(zk.SSR_SetProject_JC("1001", new string('B', 42), "", ""));
+            Assert.Equal(0, Error());
+            Assert.False(zk.SSR_SetJobNumber_JC("2001", new string('P', 42), "10", "", ""));
+            Assert.Equal(0, Error());
+            Assert.False(zk.SSR_SetTaskFromJobNumber_JC("2001", 11, new string('W', 32), ""));
             Assert.Equal(0, Error());
             Assert.False(zk.SSR_SetJobNumber_JC("2001", "Pour", "ten", "", ""));
             Assert.Equal(0, Error());
