@@ -1366,7 +1366,7 @@ namespace TalleVik
             sendcmd(ref Cmd, SendBuf, MAX_BUFFER_LEN, 0, TimeOutMS, true, ref noRep);
             if (Cmd == 2000)
             {
-                Array.Copy(BitConverter.GetBytes(totalLen), SendBuf, 4);
+                totalLen = BitConverter.ToInt32(SendBuf, 0);
 
                 while (offset < totalLen)
                 {
@@ -1384,7 +1384,7 @@ namespace TalleVik
                         len = ReadBlock_LargeTmp(sndBuf, offset, blockLen, 100000);
                         if (len > 0)
                         {
-                            Array.Copy(SendBuf, 0, sndBuf, 0, recvOffset);
+                            Array.Copy(sndBuf, 0, Buf, recvOffset, len);
                             recvOffset += len;
                             failed = 0;
                             offset += blockLen;
@@ -1447,8 +1447,8 @@ namespace TalleVik
 
             if (cmd == 1500)
             {
-                Array.Copy(BitConverter.GetBytes(checkLen), Buf, 4);
-                Array.Copy(BitConverter.GetBytes(checkSum), 0, Buf, 4, 2);
+                checkLen = BitConverter.ToInt32(Buf, 0);
+                checkSum = BitConverter.ToUInt16(Buf, 4);
 
                 while (true)
                 {
@@ -1456,14 +1456,17 @@ namespace TalleVik
                     blen = EMBUDP_READ(data, data.Length, TimeOutMS);
                     if (blen <= 0)
                     {
-                        Thread.Sleep(10);
-                        continue;
+                        failed = 1;
+                        break;
                     }
 
+                    cmdHeader = (TCmdHeader)RawDeserialize(data, typeof(TCmdHeader));
+                    cmd = cmdHeader.Command;
                     if (cmd == 1501)
                     {
                         chkSum = cmdHeader.CheckSum;
                         cmdHeader.CheckSum = 0;
+                        Array.Copy(RawSerialize(cmdHeader), 0, data, 0, CmdHeaderSize);
                         if (chkSum != in_chksum(data, blen))
                         {
                             failed = 1;

@@ -323,7 +323,8 @@ namespace TalleVik
                 WaitResumeEvent.Reset();
                 WaitDataEvent.Set();
                 // After a 1500 reply, bulk data follows on the port. The reader blocks until
-                // READDATA sets WaitReadBigDateFinish so it does not consume those bytes.
+                // READDATA or ReadBlock_LargeTmp sets WaitReadBigDateFinish so it does not consume
+                // those bytes.
                 if (cmdHeader.Command == 1500)
                 {
                     WaitReadBigDateFinish.WaitOne();
@@ -1029,7 +1030,7 @@ namespace TalleVik
 
             if (Cmd == 2000)
             {
-                Array.Copy(BitConverter.GetBytes(totalLen), SendBuf, 4);
+                totalLen = BitConverter.ToInt32(SendBuf, 0);
 
                 while (k < totalLen)
                 {
@@ -1048,7 +1049,7 @@ namespace TalleVik
 
                         if (Size > 0)
                         {
-                            Array.Copy(SendBuf, 0, bytearray, 0, received);
+                            Array.Copy(bytearray, 0, Buf, received, Size);
                             received = received + Size;
                             failed = 0;
                             k = k + j;
@@ -1115,23 +1116,26 @@ namespace TalleVik
             ret = sendcmd(ref DataType, buf, MAX_BUFFER_LEN, 8, timeout, true, ref noRep);
             if (DataType == 1500)
             {
-                Array.Copy(BitConverter.GetBytes(expected), buf, 4);
-                Array.Copy(BitConverter.GetBytes(checkSum), 0, buf, 4, 2);
+                expected = BitConverter.ToInt32(buf, 0);
+                checkSum = BitConverter.ToUInt16(buf, 4);
 
                 while (true)
                 {
-                    length = EMBUDP_READ(array, array.Length, timeout);
+                    length = EMBUDP_READ(array, MAX_BUFFER_LEN, timeout);
 
                     if (length <= 0)
                     {
-                        Thread.Sleep(10);
-                        continue;
+                        crc = 1;
+                        break;
                     }
 
+                    cmdHeader = (TCmdHeader)RawDeserialize(array, typeof(TCmdHeader));
+                    DataType = cmdHeader.Command;
                     if (DataType == 1501)
                     {
                         ushort recvCheckSum = cmdHeader.CheckSum;
                         cmdHeader.CheckSum = 0;
+                        Array.Copy(RawSerialize(cmdHeader), 0, array, 0, CmdHeaderSize);
                         if (recvCheckSum != in_chksum(array, length))
                         {
                             crc = 1;
@@ -1145,6 +1149,7 @@ namespace TalleVik
                     if (DataType != 2000) { crc = 1; }
                     break;
                 }
+                WaitReadBigDateFinish.Set();
             }
 
             if (checkSum == in_chksum(buf, received))

@@ -999,7 +999,7 @@ namespace TalleVik
 
             if (Cmd == ConstantsNetZKEUEM.CMD_ACK_OK)
             {
-                Array.Copy(BitConverter.GetBytes(total), SendBuf, 4);
+                total = BitConverter.ToInt32(SendBuf, 0);
 
                 while (start < total)
                 {
@@ -1014,7 +1014,7 @@ namespace TalleVik
 
                         if (retLen > 0)
                         {
-                            Array.Copy(SendBuf, 0, ReadCmd, 0, len);
+                            Array.Copy(ReadCmd, 0, Buf, len, retLen);
                             len += retLen;
                             error = 0;
                             start += count;
@@ -1066,22 +1066,25 @@ namespace TalleVik
 
             if (cmd == 1500)
             {
-                Array.Copy(BitConverter.GetBytes(size), Buf, 4);
-                Array.Copy(BitConverter.GetBytes(checkSum), 0, Buf, 4, 2);
+                size = BitConverter.ToInt32(Buf, 0);
+                checkSum = BitConverter.ToUInt16(Buf, 4);
 
                 while (1 != 0)
                 {
                     len = EMBUDP_READ(mybuff, mybuff.Length, TimeOut);
                     if (len <= 0)
                     {
-                        Thread.Sleep(10);
-                        continue;
+                        error = 1;
+                        break;
                     }
 
+                    this.cmdHeader = (TCmdHeader)RawDeserialize(mybuff, typeof(TCmdHeader));
+                    cmd = this.cmdHeader.Command;
                     if (cmd == 1501)
                     {
                         ushort cs = this.cmdHeader.CheckSum;
                         this.cmdHeader.CheckSum = 0;
+                        Array.Copy(RawSerialize(this.cmdHeader), 0, mybuff, 0, this.CmdHeaderSize);
                         if (cs != this.in_chksum(mybuff, len))
                         {
                             error = 1;
