@@ -233,13 +233,11 @@ namespace TalleVik
             // This removes the trailing '#'. It needs at least one concept; an empty array makes
             // temps empty, and Remove then throws.
             temps = temps.Remove(temps.Length - 1, 1);
-            // The buffer length comes from the character count, not the encoded byte count. Under
-            // a multibyte default encoding, bytes past that length are dropped, and Array.Copy
-            // throws if fewer bytes than characters were produced.
-            byte[] temp = new byte[temps.Length];
+            // The buffer length is the encoded byte count, so multibyte concepts are sent whole.
+            byte[] temp = new byte[System.Text.Encoding.Default.GetByteCount(temps)];
             byte[] tempss = System.Text.Encoding.Default.GetBytes(temps);
-            Array.Copy(tempss, temp, temps.Length);
-            myInterface.SendCmd(ref bRecieveCommand, temp, temps.Length, temps.Length, WaitTimeForACommand);
+            Array.Copy(tempss, temp, temp.Length);
+            myInterface.SendCmd(ref bRecieveCommand, temp, temp.Length, temp.Length, WaitTimeForACommand);
             if (bRecieveCommand == 2000)
             {
                 return 1;
