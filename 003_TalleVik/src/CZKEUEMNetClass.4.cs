@@ -209,7 +209,7 @@ namespace TalleVik
                 m_LastError = 4;
                 return false;
             }
-            if (m_com != 0 && Connected && m_MachineNumber != dwMachineNumber && BaudRate == m_BaudRate)
+            if (m_com != 0 && Connected && m_MachineNumber == dwMachineNumber && BaudRate == m_BaudRate)
             {
                 m_LastError = 1;
                 return true;
@@ -380,7 +380,9 @@ namespace TalleVik
 						        int verified = 0;
 						        if (data[25] < 0 || data[25] > 127)
 							        verified = 1;
-						        h(this, uint.Parse(userPin), verified, data[25], data[24], data[26] + 2000,
+						        uint pin;
+						        uint.TryParse(userPin, out pin);
+						        h(this, pin, verified, data[25], data[24], data[26] + 2000,
 							        data[27], data[28], data[29], data[30], data[31], workCode);
 					        }
 					        else
@@ -407,7 +409,7 @@ namespace TalleVik
 						        text = text.Remove(text.IndexOf("\0"));
 					        if (text == "")
 						        text = "0";
-					        jobPin = uint.Parse(text);
+					        uint.TryParse(text, out jobPin);
 
 					        reserved = BitConverter.ToInt32(data, 36);
 					        anWorkCode = BitConverter.ToInt32(data, 40);

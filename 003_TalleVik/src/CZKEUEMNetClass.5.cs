@@ -257,7 +257,7 @@ namespace TalleVik
 			retValid=UserBufferLen;
 			retPkEm=7;
 			readSize=myInterface.ZEMBPRO_READDATA2(ref retPkEm, UserBuffer, UserBufferLen, 1, BlockSize, 1000);
-			if (readSize>0 && retValid==0)
+			if (readSize>0)
 			{
 				UserSize=readSize;
 				cUserBuffer=0;
@@ -266,7 +266,7 @@ namespace TalleVik
 			}
 			else 
 			{
-				if (readSize==0 && retValid==0)
+				if (readSize==0)
 				{
 					m_LastError=0;
 					return false;

@@ -55,6 +55,8 @@ namespace TalleVik
         {
             byte[] buf = new byte[200];
             ushort cmd = 50;
+            int[] tail = new int[]{12, 4, 6, I_FunNet, 10, 8, 14, I_FunRS485, I_FunVoice, I_MatchSpeed, 18,
+                                   19, 0, 1, 2, 3, 5, 7, 9, I_STOPBIT};
 
             // Status must be between 1 and FCT_USERWORKCODE inclusive. It is checked before the
             // connection.
@@ -83,6 +85,7 @@ namespace TalleVik
             dcLog = buf[8];
             dcTmp = buf[6];
             dcUser = buf[4];
+            Value = BitConverter.ToInt32(buf, tail[Status - 1] * 4);
             m_LastError = 1;
             return (m_LastError == 1);
         }
@@ -165,6 +168,7 @@ namespace TalleVik
                 Z_AppendUserTmp(dwEnrollNumber, dwEnrollData, Size);
                 if (m_LastError != 1)
                 {
+                    int appendError = m_LastError;
                     Z_GetDeviceStatus(3, ref dwTmpCountAfter);
                     // If the append reports failure but the device's template count has grown, the
                     // template was stored anyway. It is then treated as success, and a refresh is
@@ -174,6 +178,8 @@ namespace TalleVik
                         m_LastError = 1;
                         m_NeedRefresh = true;
                     }
+                    else
+                        m_LastError = appendError;
                     return true;
                 }
                 // The device data is refreshed only after a clean append.
@@ -792,8 +798,7 @@ namespace TalleVik
             if (Is_TFTMachine != 0)
             {
                 // TFT devices look up the internal number from the PIN's decimal text. If that
-                // fails, the user list is reloaded and the lookup is retried once with the PIN's 4
-                // raw bytes.
+                // fails, the user list is reloaded and the lookup is retried once.
                 System.Array.Copy(System.Text.Encoding.Default.GetBytes(tmpPIN.ToString()), PinBuf, tmpPIN.ToString().Length);
                 i = SSR_GetPIN1(PinBuf);
             }
@@ -810,7 +815,7 @@ namespace TalleVik
             {
                 System.Array.Clear(UserBuffer, 0, UserBufferLen);
                 Z_ReadUserInfo();
-                System.Array.Copy(System.BitConverter.GetBytes(tmpPIN), PinBuf, 4);
+                System.Array.Copy(System.Text.Encoding.Default.GetBytes(tmpPIN.ToString()), PinBuf, tmpPIN.ToString().Length);
                 i = SSR_GetPIN1(PinBuf);
                 if (-1 == i)
                 {

@@ -35,9 +35,8 @@ namespace TalleVik
             tmpName = new byte[40];
             pwd = new byte[FCT_USERWORKCODE];
 
-            // The copy length is the character count, so this assumes one byte per character in
-            // Encoding.Default. Names longer than 40 bytes do not fit in tmpName.
-            System.Array.Copy(System.Text.Encoding.Default.GetBytes(Name), tmpName, Name.Length);
+            // The name is copied by its encoded byte count, cut to the 40 bytes of tmpName.
+            System.Array.Copy(System.Text.Encoding.Default.GetBytes(Name), tmpName, Math.Min(System.Text.Encoding.Default.GetByteCount(Name), tmpName.Length));
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(Password), pwd, Password.Length);
             // A password starting with '-' is sent as all zeros.
             if (pwd[0] == '-') 
@@ -153,9 +152,9 @@ namespace TalleVik
 
                 Name = System.Text.Encoding.Default.GetString(tmpName);
                 // The fixed-size buffers are zero-padded, so each string is cut at the first NUL.
-                if (Name.IndexOf("\0") != -1) Name = Name.Remove(Name.IndexOf("\0"));
+                if (Name.IndexOf('\0') != -1) Name = Name.Remove(Name.IndexOf('\0'));
                 Password = System.Text.Encoding.Default.GetString(pwd);
-                if (Password.IndexOf("\0") != -1) Password = Password.Remove(Password.IndexOf("\0"));
+                if (Password.IndexOf('\0') != -1) Password = Password.Remove(Password.IndexOf('\0'));
                 if (tmpEnabled == 1)
                 {
                     Enabled = true;

@@ -146,7 +146,7 @@ namespace TalleVik
 
             // Reading starts at Option.Length + 1 to skip the echoed name and the '='. NUL padding
             // is stripped next, so a short value comes back without trailing zeros.
-            Value = System.Text.Encoding.Default.GetString(normalBuffer, Option.Length + 1, MAX_SMS_CONTENT_SIZE);
+            Value = System.Text.Encoding.Default.GetString(normalBuffer, Option.Length + 1, normalBuffer.Length - Option.Length - 1);
             Value = Value.Replace("\0", "");
 
             return m_LastError == 1;
@@ -315,10 +315,10 @@ namespace TalleVik
             if (Is_TFTMachine != 0)
             {
                 // A positive PIN takes priority and UserID is the fallback. The number goes into
-                // the lookup key as 4 binary bytes in machine byte order.
+                // the lookup key as its decimal text.
                 int tmpPIN = PIN > 0 ? PIN : UserID;
 
-                System.Array.Copy(System.BitConverter.GetBytes(tmpPIN), TmpUserID, 4);
+                System.Array.Copy(System.Text.Encoding.Default.GetBytes(tmpPIN.ToString()), TmpUserID, tmpPIN.ToString().Length);
                 int tempPIN2 = SSR_GetPIN1(TmpUserID);
                 if (-1 == tempPIN2)
                 {

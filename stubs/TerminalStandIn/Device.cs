@@ -27,10 +27,12 @@ namespace TerminalStandIn
             // Restart and power-off acknowledge, then drop the session, as the terminal goes away.
             Handlers[1004] = (s, r, d) => { Reply(s, r, 2000); s.Authed = false; Console.WriteLine("restarted"); };
             Handlers[1005] = (s, r, d) => { Reply(s, r, 2000); s.Authed = false; Console.WriteLine("powered off"); };
-            // 50: the status counters as 50 ints; 4 is the number of users, 8 of attendance records.
+            // 50: the status counters as 50 ints; 4 is the number of users, 6 of fingerprint
+            // templates, 8 of attendance records.
             Handlers[50] = (s, r, d) => {
                 byte[] st = new byte[200];
                 BitConverter.GetBytes(Users.Count).CopyTo(st, 4 * 4);
+                BitConverter.GetBytes(Templates.Count).CopyTo(st, 6 * 4);
                 BitConverter.GetBytes(AttLogs.Count).CopyTo(st, 8 * 4);
                 Reply(s, r, 2000, st); };
             // 64: the state, in the SessionID, where the library reads it.

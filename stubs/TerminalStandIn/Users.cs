@@ -131,11 +131,11 @@ namespace TerminalStandIn
             // 19: delete one finger (u16 user number, finger); 134: by enroll number, finger at 24.
             Handlers[19] = (s, r, d) => DeleteTemplate(s, r, d.Length < 3 ? -1 : Pin(d), d.Length < 3 ? (byte)0 : d[2]);
             // Bulk read of 7 with table byte 2: every template as u16 size (6 header bytes and the
-            // template), u16 user number, finger, valid flag 1, the template; other tables go to
-            // whoever read 7 before.
+            // template), u16 user number, finger, valid flag 1, the template; with table byte 5 the
+            // user records alone, without a byte count; other tables go to whoever read 7 before.
             Func<byte[], byte[]> other;
             Tables.TryGetValue(7, out other);
-            Tables[7] = p => p[0] != 2 ? (other == null ? null : other(p)) : Table(Templates.Select(t => new[] {
+            Tables[7] = p => p[0] == 5 ? (Users.Count == 0 ? null : Users.SelectMany(u => u).ToArray()) : p[0] != 2 ? (other == null ? null : other(p)) : Table(Templates.Select(t => new[] {
                 BitConverter.GetBytes((ushort)(t.Value.Length + 6)), BitConverter.GetBytes(t.Key.Item1),
                 new byte[] { t.Key.Item2, 1 }, t.Value }.SelectMany(b => b).ToArray()).ToList());
             // Bulk read of 9: the user table for the lone table byte 5 of the library's user read
@@ -143,6 +143,13 @@ namespace TerminalStandIn
             // finger: that template.
             Func<byte[], byte[]> users = Tables[9];
             Tables[9] = p => p[0] == 5 && p[1] == 0 && p[2] == 0 ? users(p) : Templates.TryGetValue(Tuple.Create(Pin(p), p[2]), out byte[] tmp) ? tmp : null;
+            // A terminal started with UserRead=7 (older firmware) does not know the user read of 9:
+            // it answers it as an unknown command, and gives its users through 7 only.
+            Action<Session, ushort, byte[]> prepare = Handlers[1503];
+            Handlers[1503] = (s, r, d) => {
+                string v;
+                if (Options.TryGetValue("UserRead", out v) && v == "7" && d.Length >= 11 && BitConverter.ToUInt16(d, 1) == 9 && d[3] == 5 && d[4] == 0 && d[5] == 0) Reply(s, r, 65535);
+                else prepare(s, r, d); };
             // 151: a face template sent before (1500/1501), u16 length at 26; 150: read it back
             // as a bulk read; 152: delete it.
             Handlers[151] = (s, r, d) => {

@@ -126,6 +126,10 @@ namespace TalleVik.Tests
             Assert.Equal(4, Error());
             Assert.False(zk.GetSysOption(1, "NOSUCH", ref v));
             Assert.Equal(-2, Error());
+            // A long option name leaves less than 60 bytes of the reply for the value.
+            string name = new string('O', 40);
+            Assert.True(zk.SetSysOption(1, name, "7") && zk.GetSysOption(1, name, ref v));
+            Assert.Equal("7", v);
         }
 
         [Fact]

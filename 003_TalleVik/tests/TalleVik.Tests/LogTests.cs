@@ -182,6 +182,23 @@ namespace TalleVik.Tests
                 "door 53", "alarm 58", "hid 12345", "write 9 0 512", "empty 1", "delete 9 3" }, got);
         }
 
+        // An ID that is empty or not a number reaches the handlers as 0.
+        [Fact]
+        public void EventWithoutANumericIdRaisesIdZero()
+        {
+            Connect("~ZKFPVersion=10 PINWidth=9");
+            var e = new int[69];
+            e[24] = 2; e[25] = 1; e[26] = 24; e[27] = 5; e[28] = 1; e[29] = 8; e[30] = 30; e[31] = 15;
+            zk.OnAttTransactionEx += (o, pin, valid, state, verify, y, mo, d, h, mi, s, wc) => Got("att " + pin + " " + state);
+            zk.OnJobCostingTransactionEx += (o, pin, st, vf, wc, y, mo, d, h, mi, s, sn, usn, machine, tna, over) => Got("jc " + pin);
+            Assert.True(zk.RegEvent(1, 0xFFFF));
+            Push(1, e);
+            e[0] = 'A';
+            Push(1, e);
+            WaitFor(4);
+            Assert.Equal(new[] { "att 0 1", "jc 0", "att 0 1", "jc 0" }, got);
+        }
+
         // A terminal of fingerprint version 10 with long IDs sends the ID as text and the
         // job-costing fields after it; the same event is then read again by polling.
         [Fact]

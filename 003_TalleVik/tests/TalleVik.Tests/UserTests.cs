@@ -51,10 +51,29 @@ namespace TalleVik.Tests
             Assert.Equal(0, error);
             Assert.True(zk.DeleteEnrollData(1, 102, 1, 12) && zk.ReadAllUserID(1));
             Assert.False(zk.GetUserInfo(1, 102, ref name, ref pwd, ref priv, ref enabled) || zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
+            // A name longer than the record holds is cut to it.
+            Assert.True(zk.SetUserInfo(1, 103, new string('C', 41), "", 0, true) && zk.ReadAllUserID(1));
+            Assert.True(zk.GetUserInfo(1, 103, ref name, ref pwd, ref priv, ref enabled));
+            Assert.Equal("CCCCCCCC", name);
             zk.Disconnect();
             Assert.False(zk.SetUserInfo(1, 102, "Bob", "", 0, true));
             zk.GetLastError(ref error);
             Assert.Equal(-1, error);
+        }
+
+        // A terminal that gives its users only through the older read of 7.
+        [Fact]
+        public void ReadsUsersThroughTheOlderRead()
+        {
+            Connect("UserRead=7");
+            string name = "", pwd = "";
+            int priv = 0, pin = 0;
+            bool enabled = false;
+            Assert.True(zk.SetUserInfo(1, 101, "Ann", "", 0, true));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
+            Assert.Equal("101 Ann", pin + " " + name);
+            Assert.False(zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
         }
 
         /// <summary>A template as the library checks it: its length big-endian in bytes 8 and 9.</summary>
@@ -82,6 +101,22 @@ namespace TalleVik.Tests
             Assert.True(zk.GetUserInfoEx(1, 102, ref style, ref reserved));
             Assert.Equal(5, style);
             Assert.False(zk.GetUserInfoEx(1, 103, ref style, ref reserved));
+        }
+
+        // A colour-screen terminal finds the user by the text of its number.
+        [Fact]
+        public void KeepsVerifyStylesOnVersion10Devices()
+        {
+            Connect("~ZKFPVersion=10");
+            int style = 0;
+            byte reserved = 0;
+            string none = "";
+            Assert.True(zk.SSR_SetUserInfo(1, "201", "Ann", "", 0, true));
+            Assert.True(zk.SSR_SetUserInfo(1, "202", "Bob", "", 0, true));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SetUserInfoEx(1, 201, 3, ref none));
+            Assert.True(zk.GetUserInfoEx(1, 201, ref style, ref reserved));
+            Assert.Equal(3, style);
         }
 
         [Fact]
@@ -160,6 +195,23 @@ namespace TalleVik.Tests
             Assert.Equal(Convert.ToBase64String(Template(500, 3)), tmp);
         }
 
+        // A user enrolled by another client after the user read is found when the read is made again.
+        [Fact]
+        public void ReadsTemplateOfUserEnrolledSinceTheUserRead()
+        {
+            Connect("~ZKFPVersion=10");
+            var reader = new CZKEUEMNetClass();
+            string tmp = "", t = Convert.ToBase64String(Template(700, 5));
+            int len = 0, flag = 0;
+            Assert.True(reader.Connect_Net("127.0.0.1", port));
+            Assert.True(zk.SSR_SetUserInfo(1, "6", "Ann", "", 0, true));
+            Assert.True(reader.ReadAllUserID(1));
+            Assert.True(zk.SSR_SetUserInfo(1, "7", "Bob", "", 0, true) && zk.SSR_SetUserTmpStr(1, "7", 0, t));
+            Assert.True(reader.GetUserTmpExStr(1, "7", 0, ref flag, ref tmp, ref len));
+            Assert.Equal(t, tmp);
+            reader.Disconnect();
+        }
+
         [Fact]
         public void WritesReadsAndDeletesTemplates()
         {
@@ -187,6 +239,10 @@ namespace TalleVik.Tests
             Assert.True(zk.SetEnrollData(1, 101, 1, 2, 0, Template(300, 5), 0, 300));
             zk.GetLastError(ref error);
             Assert.Equal(1, error);
+            // A template for a user the terminal does not hold is refused, and the error says so.
+            zk.SetEnrollData(1, 999, 1, 2, 0, Template(300, 5), 0, 300);
+            zk.GetLastError(ref error);
+            Assert.Equal(0, error);
             Assert.True(zk.GetUserTmp(1, "101", 2, ref got, ref len));
             Assert.Equal(Template(300, 5), got.Take(len).ToArray());
             Assert.True(zk.DelUserTmp(1, 101, 0));
