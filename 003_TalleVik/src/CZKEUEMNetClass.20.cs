@@ -115,10 +115,12 @@ namespace TalleVik
                             Array.Copy(DataBuffer, Tmp, 24);
                             sizeTFT = BitConverter.ToInt32(DataBuffer, 32);
                             tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
+                            uint pin;
+                            uint.TryParse(tmp, out pin);
                             if (h != null)
                             {
                                 h(this,
-                                    uint.Parse(tmp),
+                                    pin,
                                     DataBuffer[25] >> 4,
                                     DataBuffer[25] & 15,
                                     DataBuffer[24],

@@ -201,7 +201,9 @@ namespace TalleVik.Tests
             e[0] = 'A';
             Push(1, e);
             WaitFor(4);
-            Assert.Equal(new[] { "att 0 1", "jc 0", "att 0 1", "jc 0" }, got);
+            Assert.True(zk.ReadRTLog(1));
+            while (zk.GetRTLog(1)) { }
+            Assert.Equal(new[] { "att 0 1", "jc 0", "att 0 1", "jc 0", "att 0 1", "att 0 1" }, got);
         }
 
         // A terminal of fingerprint version 10 with long IDs sends the ID as text and the
