@@ -57,9 +57,8 @@ namespace TalleVik
                         pos++;
                         continue;
                     }
-                    // The copy length is srcbuf.Length - pos, so srcbuf must be no longer than
-                    // tempbyte (10 bytes) or the copy throws.
-                    System.Array.Copy(srcbuf, pos, tempbyte, 0, (srcbuf.Length - pos));
+                    // At most tempbyte's 10 bytes are copied; the number ends before them.
+                    System.Array.Copy(srcbuf, pos, tempbyte, 0, Math.Min(srcbuf.Length - pos, tempbyte.Length));
                     tz = StrValue(tempbyte, ref len);
                     if (tz != 0)
                     {
@@ -145,9 +144,8 @@ namespace TalleVik
             GetSysOption(dwMachineNumber, "~ZKFPVersion", ref FpVersion);
             // The layout depends on the fingerprint algorithm version. "9..." sends header and
             // template in one command; "10..." sends the 6-byte header and the template
-            // separately. Any other version is marked as failed without sending. An empty version
-            // string throws at the index.
-            if (FpVersion[0] == '9')
+            // separately. Any other version, an empty one too, is marked as failed without sending.
+            if (FpVersion.StartsWith("9"))
             {
                 Array.Copy(BitConverter.GetBytes(desSize), 0, indexdata, 4, 2);
                 Array.Copy(pin2data, 0, indexdata, 6, desSize);
@@ -156,7 +154,7 @@ namespace TalleVik
             }
             else
             {
-                if (FpVersion[0] == '1' && FpVersion[1] == '0')
+                if (FpVersion.StartsWith("10"))
                 {
                     myInterface.ZEMBPRO_SENDCMDDATA(ref CommandLength, pin2data, desSize, indexdata, 6, WaitTimeForACommand);
                 }
@@ -432,8 +430,7 @@ namespace TalleVik
             int[] tz = new int[10];
             int _morerd = 0;
 
-            // Returns true even when the read fails, leaving TZs unchanged; check m_LastError for
-            // the outcome.
+            // A failed read returns false and leaves TZs unchanged.
             m_LastError = Z_GetUserTZs(UserID, tz, ref _morerd);
             m_UseGroup = _morerd;
             if (1 == m_LastError)
@@ -448,7 +445,7 @@ namespace TalleVik
                 tzstr[6] = tz[3].ToString();
                 TZs = tzstr[0] + tzstr[1] + tzstr[2] + tzstr[3] + tzstr[4] + tzstr[5] + tzstr[6];
             }
-            return true;
+            return 1 == m_LastError;
         }
 
 
@@ -469,9 +466,9 @@ namespace TalleVik
  
             if (Is_TFTMachine != 0)
             {
-                // Here the enrollment number is passed as its 4 raw bytes, unlike the text form
-                // used in Z_GetUserTZs.
-                Array.Copy(BitConverter.GetBytes(dwEnrollNumber), idwPIN2, 4);
+                // The enrollment number is looked up in its text form, as in Z_GetUserTZs.
+                byte[] bytes = Encoding.Default.GetBytes(dwEnrollNumber.ToString());
+                Array.Copy(bytes, idwPIN2, bytes.Length);
                 dwOption = SSR_GetPIN1(idwPIN2);
                 idwValue[0] = dwOption; idwValue[1] = UsrGrp;
             }
@@ -525,8 +522,8 @@ namespace TalleVik
 
             if (Is_TFTMachine != 0)
             {
-                int temp = PIN;
-                Array.Copy(BitConverter.GetBytes(temp), idwPIN2, 4);
+                byte[] bytes = Encoding.Default.GetBytes(PIN.ToString());
+                Array.Copy(bytes, idwPIN2, bytes.Length);
                 // UsrGrp is used here to carry the PIN into the request; after success it holds
                 // the group byte the terminal replied with.
                 UsrGrp = SSR_GetPIN1(idwPIN2);
@@ -579,11 +576,10 @@ namespace TalleVik
             byte[] TZStr;
 
             TzArray = new int[10];
-            TZStr = new byte[10];
+            // TZStr holds the encoded text and a terminating 0 byte.
+            TZStr = new byte[Encoding.Default.GetByteCount(TZs) + 1];
 
-            // TZs longer than 10 bytes throws. The copy length counts characters, which can differ
-            // from the encoded byte count for non-ASCII text.
-            System.Array.Copy(Encoding.Default.GetBytes(TZs), TZStr, TZs.Length);
+            System.Array.Copy(Encoding.Default.GetBytes(TZs), TZStr, TZStr.Length - 1);
 
             ExtractTZs(TZStr, TzArray);
 

@@ -7,9 +7,10 @@ namespace TalleVik
    public partial class CZKEUEMNetClass
    {
         /// <summary>
-        /// Writes the first count values into buffer as text joined by ':' (byte 58), working in a
-        /// 200-byte scratch copy; returns 0 when count is zero or negative. The caller's buffer
-        /// must hold 200 bytes, because the whole scratch array is copied back.
+        /// Writes the first count values into buffer as decimal text joined by ':' (byte 58), a zero
+        /// value as an empty field, working in a 200-byte scratch copy; returns 0 when count is
+        /// zero or negative. The caller's buffer must hold 200 bytes, because the whole scratch
+        /// array is copied back.
         /// </summary>
         private int SaveIntList(byte[] buffer, int[] values, int count)
         {
@@ -19,24 +20,18 @@ namespace TalleVik
             string item = "";
             if (count <= 0)
                 return 0;
-            if (values[0] != 0)
-                Array.Copy(BitConverter.GetBytes(values[0] + 48), text, 4);
-            item = values[0].ToString();
+            item = values[0] != 0 ? values[0].ToString() : "";
+            Array.Copy(Encoding.Default.GetBytes(item), text, item.Length);
             int position = 0;
             for (int i = 1; i < count; i++)
             {
-                // Each value's digits are placed by adding 48 ('0') to the value, so every
-                // position advances by the decimal length of the previous value.
+                // Each position advances by the decimal length of the previous value.
                 position += item.Length;
                 text[position] = (byte) 58;
                 text[++position] = (byte) 0;
-                // A zero value leaves only the terminating 0 byte at its slot, and item keeps the
-                // previous value's text, so the next position is advanced by that earlier length.
-                if (values[i] != 0)
-                {
-                    item = values[i].ToString();
-                    Array.Copy(BitConverter.GetBytes(values[i] + 48), 0, text, position, 4);
-                }
+                // A zero value leaves only the terminating 0 byte at its slot.
+                item = values[i] != 0 ? values[i].ToString() : "";
+                Array.Copy(Encoding.Default.GetBytes(item), 0, text, position, item.Length);
             }
             Array.Copy(text, buffer, text.Length);
             Array.Copy(text, position, text, 0, text.Length - position);
@@ -83,7 +78,7 @@ namespace TalleVik
             ushort Command = 30;
             if (this.Connected)
             {
-                int Length = Grps.Length;
+                int Length = Grps == null ? 0 : Grps.Length;
                 this.myInterface.SendCmd(ref Command, Grps, Length, Length, this.WaitTimeForACommand);
                 if (Command != 2000)
                     this.m_LastError = -2;
@@ -103,8 +98,8 @@ namespace TalleVik
           int dwMachineNumber,
           string Grps)
         {
-            // The payload is always 100 bytes, zero-padded after the group text; a null string
-            // sends a null buffer.
+            // The payload is 100 bytes, zero-padded after the group text; a null string sends a
+            // null buffer, so the command goes without a payload.
             byte[] numArray = new byte[100];
             if (Grps != null)
             {

@@ -246,11 +246,12 @@ namespace TalleVik
                 return false;
             }
             // The cached table no longer matches the terminal after a clear, so it is dropped
-            // here.
+            // here, and the next walk starts at its first record.
             this.UserWCBuffer = null;
             this.UserRWCBuffer = null;
             this.UserRWCLen = 0;
             this.UserWCLen = 0;
+            this.UserWorkCodeSize = 0;
             this.m_LastError = 1;
             return true;
         }

@@ -580,14 +580,18 @@ namespace TalleVik
                 // reported.
                 fs.Read(fileData,0,(int)fs.Length);
 
-                // The terminal is disabled during the transfer and re-enabled afterwards; an
-                // exception in between skips re-enabling it.
+                // The terminal is disabled during the transfer and re-enabled afterwards, also
+                // when the transfer throws.
                 Z_DisableDevice(3);
-
+                try
+                {
                 myInterface.ZEMBPRO_SENDCMDDATA(ref nCommand, fileData,
                     (int)fs.Length, buf, tmpFileName.Length - nIndex - 1 + 4 + 1, WaitTimeForACommand);
-
+                }
+                finally
+                {
                 Z_EnableDevice();
+                }
 
                 fs.Close();
             }

@@ -61,11 +61,17 @@ namespace TalleVik
 				// A file longer than CUSTFILESIZE bytes makes Read throw, and the catch below
 				// turns that into error -2.
 				fs.Read(FileData , 0 , (int)fs.Length);
-				// The device is disabled around the transfer and enabled again only when the send
-				// returns normally. If the send throws, the device stays disabled.
+				// The device is disabled around the transfer and enabled again after it, also when
+				// the send throws.
 				Z_DisableDevice(3);
+				try
+				{
 				myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
+				}
+				finally
+				{
 				Z_EnableDevice();
+				}
 				fs.Close();
 			}
 			catch

@@ -25,6 +25,10 @@ namespace TalleVik
                     Name = Name.Remove(Name.IndexOf("\0"));
                 }
                 Password = Encoding.Default.GetString(sPasswd);
+                if (Password.IndexOf("\0") != -1)
+                {
+                    Password = Password.Remove(Password.IndexOf("\0"));
+                }
                 Enabled = iExistCard == 1 ? true : false;
                 m_SSRPin = iAuthorize;
                 m_ValueSet = false;
@@ -312,7 +316,16 @@ namespace TalleVik
             // The device answers 2000 on success, and any other reply code maps to -2.
             // iPackDataLen carries the command code in and the reply code out.
             if (iPackDataLen == 2000)
+            {
+                // A new user joins the cached table, so a second write of the same number
+                // updates it instead of taking another internal ID.
+                if (tTemp == null && UserBuffer != null)
+                {
+                    Array.Copy(DataBuffer, 0, UserBuffer, 4 + UserSize, DataBuffer.Length);
+                    UserSize += DataBuffer.Length;
+                }
                 return 1;
+            }
             else
                 return -2;
         }
@@ -344,7 +357,7 @@ namespace TalleVik
             }
             else
             {
-                m_LastError = SSR_Z_SetUserInfo(byTemp, byDwEnrollNumber, Privilege, Enabled ? 1 : 0, bPassword, m_CardNumber, 1, null);
+                m_LastError = SSR_Z_SetUserInfo(byTemp, byDwEnrollNumber, Privilege, Enabled ? 1 : 0, bPassword, null, 1, null);
             }
 
             if (1 == m_LastError)
@@ -628,9 +641,8 @@ namespace TalleVik
 
             string sZKFPVersion = "";
             GetSysOption(1, "~ZKFPVersion", ref sZKFPVersion);
-            // The transfer path depends on the first two characters of ~ZKFPVersion, so the option
-            // must return a string of at least two characters.
-            if (sZKFPVersion[0] == '1' && sZKFPVersion[1] == '0')
+            // The transfer path depends on the first two characters of ~ZKFPVersion.
+            if (sZKFPVersion.StartsWith("10"))
             {
                 iSize = myInterface.ZEMBPRO_READDATA(ref usCmdCode, sTmpData, iSize, 3, BlockSize, WaitTimeFor1KData);
             }

@@ -30,8 +30,28 @@ namespace TalleVik.Tests
             Assert.True(zk.SetGroupTZStr(1, 2, "7:8:9"));
             Assert.True(zk.GetGroupTZStr(1, 2, ref tz));
             Assert.Equal("7:8:9", tz.TrimEnd('\0'));
+            Assert.True(zk.SetGroupTZStr(1, 5, "10:11:12:13"));
+            Assert.True(zk.GetGroupTZStr(1, 5, ref tz));
+            Assert.Equal("10:11:12", tz.TrimEnd('\0'));
+            Assert.True(zk.SetGroupTZStr(1, 6, "5"));
+            Assert.True(zk.GetGroupTZStr(1, 6, ref tz));
+            Assert.Equal("5::", tz.TrimEnd('\0'));
             Assert.False(zk.SSR_GetGroupTZ(1, 3, ref t1, ref t2, ref t3, ref h, ref v));
             Assert.Equal(-100, Error());
+        }
+
+        // A terminal with text enrollment numbers finds each user's group by the number's text.
+        [Fact]
+        public void GroupsOfUsersOnTextIdTerminals()
+        {
+            Connect("~ZKFPVersion=10");
+            int g = 0;
+            Assert.True(zk.SSR_SetUserInfo(1, "7", "Ann", "", 0, true));
+            Assert.True(zk.SSR_SetUserInfo(1, "8", "Bob", "", 0, true));
+            Assert.True(zk.SetUserGroup(1, 7, 3));
+            Assert.True(zk.SetUserGroup(1, 8, 5));
+            Assert.True(zk.GetUserGroup(1, 7, ref g));
+            Assert.Equal(3, g);
         }
 
         [Fact]
@@ -47,6 +67,9 @@ namespace TalleVik.Tests
             Assert.True(zk.SetUnlockGroups(1, "1:3"));
             Assert.True(zk.GetUnlockGroups(1, ref text));
             Assert.Equal("1:3", text.TrimEnd('\0'));
+            Assert.True(zk.SetUnlockGroups(1, null));
+            Assert.True(zk.GetUnlockGroups(1, ref text));
+            Assert.Equal("", text.TrimEnd('\0'));
             Assert.True(zk.SSR_SetHoliday(1, 5, 12, 24, 12, 26, 2));
             Assert.True(zk.SSR_GetHoliday(1, 5, ref a, ref b, ref c, ref d, ref e));
             Assert.Equal(new[] { 12, 24, 12, 26, 2 }, new[] { a, b, c, d, e });
@@ -149,6 +172,8 @@ namespace TalleVik.Tests
             int g = 0;
             string tz = "";
             Assert.False(zk.GetUserGroup(1, 101, ref g));
+            Assert.Equal(-1, Error());
+            Assert.False(zk.GetUserTZStr(1, 101, ref tz));
             Assert.Equal(-1, Error());
             Assert.False(zk.SetTZInfo(1, 1, "08001800080018000800180008001800080018000800180008001800"));
             Assert.False(zk.GetUnlockGroups(1, ref tz));

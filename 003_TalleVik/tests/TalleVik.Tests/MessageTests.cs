@@ -103,6 +103,12 @@ namespace TalleVik.Tests
             Assert.False(zk.DeleteUserWorkCode(101, 5));
             Assert.True(zk.ClearUserWorkCode());
             Assert.False(zk.GetAllUserWorkCode(ref user, ref code));
+            // A walk after a clear starts at the first record.
+            Assert.True(zk.SetUserWorkCode(101, 5) && zk.SetUserWorkCode(102, 7));
+            Assert.True(zk.GetAllUserWorkCode(ref user, ref code));
+            Assert.True(zk.ClearUserWorkCode() && zk.SetUserWorkCode(103, 8));
+            Assert.True(zk.GetAllUserWorkCode(ref user, ref code));
+            Assert.Equal(103, user);
         }
 
         [Fact]

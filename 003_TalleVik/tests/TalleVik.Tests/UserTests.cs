@@ -94,19 +94,27 @@ namespace TalleVik.Tests
             byte[] t = Template(600, 7);
             Assert.True(zk.SetStrCardNumber("777"));
             Assert.True(zk.SSR_SetUserInfo(1, "201", "Ann", "1234", 2, true));
+            Assert.True(zk.SSR_SetUserInfo(1, "202", "Bo", "", 0, true));
             Assert.True(zk.SetStrCardNumber("888"));
             Assert.True(zk.SSR_SetUserInfo(1, "202", "Bob", "", 0, true));
             Assert.True(zk.ReadAllUserID(1));
             Assert.True(zk.SSR_GetUserInfo(1, "201", ref name, ref pwd, ref priv, ref enabled));
-            Assert.Equal(new object[] { "Ann", "1234", 2, true }, new object[] { name, pwd.TrimEnd('\0'), priv, enabled });
+            Assert.Equal(new object[] { "Ann", "1234", 2, true }, new object[] { name, pwd, priv, enabled });
             Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
             Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
-            Assert.Equal("202", id);
+            Assert.Equal("202 Bob", id + " " + name);
+            Assert.False(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
             Assert.Equal(3, zk.SSR_QueryFreeUserID(new byte[24]));
             Assert.True(zk.SSR_EnableUser(1, "202", 0));
             Assert.True(zk.ReadAllUserID(1));
             Assert.True(zk.SSR_GetUserInfo(1, "202", ref name, ref pwd, ref priv, ref enabled));
             Assert.False(enabled);
+            // A user written with no card staged gets none, not the card of the user read before.
+            Assert.True(zk.SSR_SetUserInfo(1, "203", "Cy", "", 0, true));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.SSR_GetUserInfo(1, "203", ref name, ref pwd, ref priv, ref enabled));
+            Assert.True(zk.GetStrCardNumber(out card));
+            Assert.Equal("0", card);
 
             Assert.True(zk.SSR_SetUserTmpStr(1, "201", 0, Convert.ToBase64String(t)));
             Assert.True(zk.SSR_SetUserTmp(1, "201", 1, Template(300, 3)));
@@ -158,6 +166,20 @@ namespace TalleVik.Tests
             Assert.True(zk.SetUserTmpExStr(1, 7, 1, Convert.ToBase64String(Template(500, 3)), 1));
             Assert.True(zk.GetUserTmpStr(1, 1, 1, ref tmp, ref len));
             Assert.Equal(Convert.ToBase64String(Template(500, 3)), tmp);
+        }
+
+        // A terminal that names no fingerprint algorithm answers a template read as version 9 does.
+        [Fact]
+        public void ReadsTemplatesWhenTheTerminalNamesNoAlgorithm()
+        {
+            Connect("~ZKFPVersion=");
+            byte[] got = new byte[2048];
+            int len = got.Length;
+            Assert.True(zk.SSR_SetUserInfo(1, "7", "Ann", "", 0, true));
+            Assert.True(zk.SSR_SetUserTmp(1, "7", 0, Template(300, 3)));
+            Assert.True(zk.SSR_GetUserTmp(1, "7", 0, ref got, ref len));
+            Assert.Equal(Template(300, 3), got.Take(len).ToArray());
+            Assert.False(zk.SetUserTmpExStr(1, 7, 1, Convert.ToBase64String(Template(300, 3)), 1));
         }
 
         [Fact]
