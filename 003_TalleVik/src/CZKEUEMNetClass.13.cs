@@ -567,8 +567,13 @@ namespace TalleVik
             System.Array.Copy(p, 0, buf, 0, 4);
             string tmpFileName=FileName;
             int nIndex = FileName.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
-            // Only the part after the last separator is sent, at offset 4 after the 1700 selector;
-            // the buffer is 40 bytes, so longer names make the copy throw before the try block.
+            // Only the part after the last separator is sent, at offset 4 after the 1700 selector
+            // and followed by a 0 byte; a name that does not fit the 40 bytes is refused.
+            if (tmpFileName.Length - nIndex - 1 > 35)
+            {
+                m_LastError = 4;
+                return false;
+            }
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(tmpFileName.Substring(nIndex + 1)),0,buf,4,tmpFileName.Length-nIndex-1);
 
             try
@@ -585,12 +590,12 @@ namespace TalleVik
                 Z_DisableDevice(3);
                 try
                 {
-                myInterface.ZEMBPRO_SENDCMDDATA(ref nCommand, fileData,
-                    (int)fs.Length, buf, tmpFileName.Length - nIndex - 1 + 4 + 1, WaitTimeForACommand);
+                    myInterface.ZEMBPRO_SENDCMDDATA(ref nCommand, fileData,
+                        (int)fs.Length, buf, tmpFileName.Length - nIndex - 1 + 4 + 1, WaitTimeForACommand);
                 }
                 finally
                 {
-                Z_EnableDevice();
+                    Z_EnableDevice();
                 }
 
                 fs.Close();

@@ -49,8 +49,13 @@ namespace TalleVik
 			i = iFilePath.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
 			
 			// Only the part after the last separator is copied. With no separator, LastIndexOfAny
-			// gives -1 and the whole path is used. The name must fit in the 35 bytes after offset
-			// 5, or Array.Copy throws outside the try block.
+			// gives -1 and the whole path is used. A name that does not fit in the 35 bytes after
+			// offset 5 is refused.
+			if(iFilePath.Substring(i+1).Length > 35)
+			{
+				m_LastError = 4;
+				return false;
+			}
 			Array.Copy(System.Text.Encoding.Default.GetBytes( iFilePath.Substring(i+1)), 0, SendData , 5, iFilePath.Substring(i+1).Length);
 
 			FileData = new byte[CUSTFILESIZE];
@@ -66,11 +71,11 @@ namespace TalleVik
 				Z_DisableDevice(3);
 				try
 				{
-				myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
+					myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
 				}
 				finally
 				{
-				Z_EnableDevice();
+					Z_EnableDevice();
 				}
 				fs.Close();
 			}

@@ -111,6 +111,13 @@ namespace TalleVik.Tests
             Assert.Equal(t, File.ReadAllBytes(dir + "/tmp.dat").Skip(6));
             Assert.False(zk.SSR_SendFile(-1, dir + "/b.cfg"));
             Assert.Equal(4, Error());
+            // A name longer than the header's 35 bytes is refused.
+            string longName = dir + "/" + new string('n', 36);
+            File.WriteAllBytes(longName, b);
+            Assert.False(zk.SendFile(1, longName));
+            Assert.Equal(4, Error());
+            Assert.False(zk.SSR_SendFile(0, longName));
+            Assert.Equal(4, Error());
             File.WriteAllLines(dir + "/Lang_es", new[] { "es/_12_=Hola", "es/_13_=Adios" });
             Assert.True(zk.SSR_SendFile(0, dir + "/Lang_es"));
             try { Assert.True(zk.UpdateLngItem_Spa(1, "13", "Chao", "es")); }
