@@ -49,8 +49,13 @@ namespace TalleVik
 			i = iFilePath.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
 			
 			// Only the part after the last separator is copied. With no separator, LastIndexOfAny
-			// gives -1 and the whole path is used. The name must fit in the 35 bytes after offset
-			// 5, or Array.Copy throws outside the try block.
+			// gives -1 and the whole path is used. A name that does not fit in the 35 bytes after
+			// offset 5 is refused.
+			if(iFilePath.Substring(i+1).Length > 35)
+			{
+				m_LastError = 4;
+				return false;
+			}
 			Array.Copy(System.Text.Encoding.Default.GetBytes( iFilePath.Substring(i+1)), 0, SendData , 5, iFilePath.Substring(i+1).Length);
 
 			FileData = new byte[CUSTFILESIZE];
@@ -61,11 +66,17 @@ namespace TalleVik
 				// A file longer than CUSTFILESIZE bytes makes Read throw, and the catch below
 				// turns that into error -2.
 				fs.Read(FileData , 0 , (int)fs.Length);
-				// The device is disabled around the transfer and enabled again only when the send
-				// returns normally. If the send throws, the device stays disabled.
+				// The device is disabled around the transfer and enabled again after it, also when
+				// the send throws.
 				Z_DisableDevice(3);
-				myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
-				Z_EnableDevice();
+				try
+				{
+					myInterface.ZEMBPRO_SENDCMDDATA(ref wRetLen, FileData, (int)fs.Length,SendData , iFilePath.Substring(i+1).Length+4+1, WaitTimeForACommand);
+				}
+				finally
+				{
+					Z_EnableDevice();
+				}
 				fs.Close();
 			}
 			catch
