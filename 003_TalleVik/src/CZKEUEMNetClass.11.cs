@@ -429,11 +429,11 @@ namespace TalleVik
         }
         public bool GetWorkCode(int WorkCodeID, ref int AWorkCode)
         {
-          // A failed read still returns true with AWorkCode set to 0; m_LastError keeps the real
+          // A failed read returns false with AWorkCode set to 0; m_LastError keeps the real
           // result.
           if (!this.Z_GetWorkCode(WorkCodeID, ref AWorkCode))
                 AWorkCode = 0;
-            return true;
+            return this.m_LastError == 1;
         }
 
         public bool Z_SetWorkCode(int WorkCodeID, int AWorkCode)

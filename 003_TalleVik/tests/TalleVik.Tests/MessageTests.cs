@@ -82,6 +82,7 @@ namespace TalleVik.Tests
             Assert.False(zk.SSR_GetWorkCode(6, ref name));
             Assert.True(zk.DeleteWorkCode(1));
             Assert.False(zk.DeleteWorkCode(1));
+            Assert.False(zk.GetWorkCode(1, ref code));
             Assert.True(zk.ClearWorkCode());
             Assert.False(zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail));
             Assert.Equal(-2, Error());
