@@ -270,6 +270,7 @@ namespace TalleVik
             int len;
             UInt16 chksum;
             int LastReplyID;
+            TCmdHeader cmdHeader;
 
             LastReplyID = -1;
             len = 0;
@@ -784,6 +785,7 @@ namespace TalleVik
                 {
                     RecAddr[0] = 1;
                     dataSize = ReplyLen;
+                    Array.Copy(SendBuf, 0, Buf, 0, dataSize);
                     ret = dataSize;
                     Cmd = 2000;
                 }
@@ -1056,6 +1058,10 @@ namespace TalleVik
             if (Ret <= 0)
             {
                 return Ret;
+            }
+            if (flag != 0)
+            {
+                Array.Copy(data, Buf, dataSize);
             }
             return (int)realSize;
         }

@@ -89,7 +89,7 @@ namespace TalleVik
 
         /// <summary>
         /// Hashes whole payloads so both ends can compare a transfer. The final modulo keeps the
-        /// result below 16711679, so any value the device reports at or above that cannot match.
+        /// result below PRIME_TBLSIZ.
         /// </summary>
         private uint hashpjw(byte[] data, int len)
         {
@@ -105,12 +105,12 @@ namespace TalleVik
                 if (high != 0)
                 {
                     int highValue = (int)high;
-                    hash ^= (uint)(highValue >> 24);
+                    hash ^= high >> 24;
                     int mixed = (int)hash ^ highValue;
                     hash = (uint)mixed;
                 }
             }
-            return (uint)(hash % 16711679);
+            return hash % PRIME_TBLSIZ;
         }
 
         /// <summary>
@@ -222,8 +222,8 @@ namespace TalleVik
                             }
                             else {
                                 // The bulk path keeps reading whatever is available until the
-                                // window ends. Each read overwrites buffer from offset 0.
-                                readLen = _serialPort.Read(buffer, 0, available);
+                                // window ends. Each read appends to what the earlier ones read.
+                                readLen += _serialPort.Read(buffer, readLen, Math.Min(available, buffer.Length - readLen));
                             }
                             Thread.Sleep(30);
                         }
@@ -246,6 +246,8 @@ namespace TalleVik
             int recvLen = 0;
             int lastReplyID = -1;
             byte[] ackBuf;
+            TCmdHeader cmdHeader;
+            TRSHeader rscmdHeader = new TRSHeader();
             WaitThreadEndEvent.Reset();
             while (true) {
                 if (WaitKillEvent.WaitOne(0, false))
@@ -512,8 +514,8 @@ namespace TalleVik
                     srcOffset += 1040;
                     dstOffset += MinBlockSize;
                 }
+                Cmd = 2000;
             }
-            Cmd = 2000;
             WaitReadBigDateFinish.Set();
             WaitResumeEvent.Set();
             return readLen - 16;
@@ -725,8 +727,8 @@ namespace TalleVik
             }
 
             byte[] RetData;
-            // A nonzero status reads into a scratch array of the reported size instead of into
-            // Buf.
+            // A nonzero status reads into a scratch array of the reported size, copied into Buf
+            // once read.
             if (remoteStatus != 0)
             {
                 RetData = new byte[RemoteDataLen];
@@ -756,6 +758,8 @@ namespace TalleVik
             SendCmd(ref Cmd, ReqBuffer, MinBlockSize, 0, TimeOutMS);
 
             // On success the reported buffer length is returned, not the bytes read.
+            if (read > 0 && remoteStatus != 0)
+                Array.Copy(RetData, Buf, RemoteDataLen);
             if (read > 0)
                 return (int)RemoteBufferLen;
             return read;
@@ -950,7 +954,7 @@ namespace TalleVik
 
             cmdHeader = new TCmdHeader();
             CmdHeaderSize = Marshal.SizeOf(cmdHeader);
-            this.ReadCallBackFunc = new ReadCallBack(CallBack.Invoke);
+            this.ReadCallBackFunc = CallBack;
             SessionID = 0;
             ReplyID = 1;
             // This fixes the header size at 8 and overrides the marshalled size above. All framing

@@ -121,11 +121,11 @@ namespace TalleVik
                 int g = (int)h & (0xf << 28);
                 if (0 != g)
                 {
-                    h ^= (uint)(g >> 24);
+                    h ^= (uint)g >> 24;
                     h ^= (uint)g;
                 }
             }
-            return h % (uint)(PRIME_TBLSIZ - 1);
+            return h % PRIME_TBLSIZ;
         }
 
         /// <summary>
@@ -245,6 +245,7 @@ namespace TalleVik
             int retlen;
             int cs;
             int oldcs = -1;
+            TCmdHeader cmdHeader;
 
             this.WaitThreadEndEvent.Reset();
 
@@ -267,11 +268,11 @@ namespace TalleVik
                 if (retlen <= 0)
                     continue;
 
-                this.cmdHeader = (TCmdHeader)RawDeserialize(this.Buffer, typeof(TCmdHeader));
+                cmdHeader = (TCmdHeader)RawDeserialize(this.Buffer, typeof(TCmdHeader));
 
-                cs = this.cmdHeader.CheckSum;
-                this.cmdHeader.CheckSum = 0;
-                Array.Copy(RawSerialize(this.cmdHeader), 0, this.Buffer, 0, this.CmdHeaderSize);
+                cs = cmdHeader.CheckSum;
+                cmdHeader.CheckSum = 0;
+                Array.Copy(RawSerialize(cmdHeader), 0, this.Buffer, 0, this.CmdHeaderSize);
 
                 if (cs != this.in_chksum(this.Buffer, retlen))
                 {
@@ -279,22 +280,22 @@ namespace TalleVik
                     continue;
                 }
 
-                if (this.cmdHeader.Command == 500)
+                if (cmdHeader.Command == 500)
                 {
-                    if ((this.ReadCallBackFunc != null) && (oldcs != this.cmdHeader.ReplyID || oldcs == 0))
+                    if ((this.ReadCallBackFunc != null) && (oldcs != cmdHeader.ReplyID || oldcs == 0))
                     {
-                        this.ReadCallBackFunc(this.cmdHeader.SessionID, (retlen - CmdHeaderSize), this.Buffer);
-                        oldcs = this.cmdHeader.ReplyID;
+                        this.ReadCallBackFunc(cmdHeader.SessionID, (retlen - CmdHeaderSize), this.Buffer);
+                        oldcs = cmdHeader.ReplyID;
                     }
 
-                    this.cmdHeader.Command = ConstantsNetZKEUEM.CMD_ACK_OK;
-                    this.cmdHeader.SessionID = this.SessionID;
-                    this.cmdHeader.CheckSum = 0;
-                    this.cmdHeader.CheckSum = this.in_chksum(RawSerialize(this.cmdHeader), this.CmdHeaderSize);
+                    cmdHeader.Command = ConstantsNetZKEUEM.CMD_ACK_OK;
+                    cmdHeader.SessionID = this.SessionID;
+                    cmdHeader.CheckSum = 0;
+                    cmdHeader.CheckSum = this.in_chksum(RawSerialize(cmdHeader), this.CmdHeaderSize);
 
-                    this.sock.SendTo(RawSerialize(this.cmdHeader), this.CmdHeaderSize, SocketFlags.None, this.endPointDst);
+                    this.sock.SendTo(RawSerialize(cmdHeader), this.CmdHeaderSize, SocketFlags.None, this.endPointDst);
                 }
-                else if (this.cmdHeader.ReplyID >= this.ReplyID - 1)
+                else if (cmdHeader.ReplyID >= this.ReplyID - 1)
                 {
                     this.ReplyLen = retlen - this.CmdHeaderSize;
                     this.WaitResumeEvent.Reset();
@@ -640,6 +641,7 @@ namespace TalleVik
                 {
                     Marks[0] = 1;
                     total = this.ReplyLen;
+                    Array.Copy(SendBuf, 0, Buf, 0, total);
                     result = total;
                     Cmd = ConstantsNetZKEUEM.CMD_ACK_OK;
                 }
@@ -858,6 +860,8 @@ namespace TalleVik
             if (retLen <= 0)
                 return retLen;
 
+            if (blockFlag != 0)
+                Array.Copy(readBuf, Buf, Math.Min(size, Buf.Length));
             return (int)total;
         }
 

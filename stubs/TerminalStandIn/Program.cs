@@ -38,7 +38,6 @@ namespace TerminalStandIn
         public byte[] ReadData;         // prepared by 1503, read with 1504, freed by 1502
         public MemoryStream WriteData;  // announced by 1500, filled by 1501, freed by 1502
         public int LastChunk = -1;      // ReplyID of the last 1501, so a resent chunk is kept once
-        public abstract bool Udp { get; }
         public abstract void Write(byte[] packet);
 
         public void Send(ushort cmd, ushort sid, ushort replyId, byte[] data)
@@ -72,7 +71,6 @@ namespace TerminalStandIn
         readonly Socket sock;
         readonly EndPoint peer;
         public UdpSession(Socket sock, EndPoint peer) { this.sock = sock; this.peer = peer; }
-        public override bool Udp { get { return true; } }
         public override void Write(byte[] packet) { sock.SendTo(packet, peer); }
     }
 
@@ -80,7 +78,6 @@ namespace TerminalStandIn
     {
         readonly Socket sock;
         public TcpSession(Socket sock) { this.sock = sock; sock.NoDelay = true; }
-        public override bool Udp { get { return false; } }
         public override void Write(byte[] packet) { sock.Send(packet); }
     }
 
@@ -89,7 +86,6 @@ namespace TerminalStandIn
         readonly int fd;
         MemoryStream held;  // frames kept for one write while the chunks of a bulk read are made
         public SerialSession(int fd) { this.fd = fd; }
-        public override bool Udp { get { return false; } }
 
         /// <summary>The serial reader takes the first reply alone, so 1500 goes out by itself; after a
         /// pause well past the reader's 100 ms, every chunk frame goes out in one write, which READDATA
@@ -143,9 +139,12 @@ namespace TerminalStandIn
             { 1100, (s, r, d) => { string v; Reply(s, r, 2000, Bytes(Options.TryGetValue("Firmware", out v) ? v : Firmware)); } },
             { 500, (s, r, d) => { s.EventMask = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : 0; Reply(s, r, 2000); } },
             { 1503, Prepare },
+            // 1504: a piece that fits one packet goes back inline with 1501, which the library's block
+            // reads over UDP and TCP take; its serial reads take only 1500 and the chunks.
             { 1504, (s, r, d) => {
                 int offset = BitConverter.ToInt32(d, 0), length = BitConverter.ToInt32(d, 4);
                 if (s.ReadData == null || offset < 0 || length <= 0 || offset + length > s.ReadData.Length) Reply(s, r, 2001);
+                else if (length <= Chunk && !(s is SerialSession)) Reply(s, r, 1501, Slice(s.ReadData, offset, length));
                 else s.SendData(r, Slice(s.ReadData, offset, length)); } },
             { 1502, (s, r, d) => { s.ReadData = null; s.WriteData = null; Reply(s, r, 2000); } },
             { 1500, (s, r, d) => { s.WriteData = new MemoryStream(); s.LastChunk = -1; Reply(s, r, 2000); } },
@@ -154,7 +153,7 @@ namespace TerminalStandIn
                 if (s.LastChunk != r) s.WriteData.Write(d, 0, d.Length);
                 s.LastChunk = r;
                 Reply(s, r, 2000); } },
-            { 119, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(Pjw(s.WriteData == null ? new byte[0] : s.WriteData.ToArray(), s.Udp))) },
+            { 119, (s, r, d) => Reply(s, r, 2000, BitConverter.GetBytes(Pjw(s.WriteData == null ? new byte[0] : s.WriteData.ToArray()))) },
         };
 
         /// <summary>What 14 empties, by the table byte it names.</summary>
@@ -196,7 +195,7 @@ namespace TerminalStandIn
             s.ReadData = data;
             byte[] info = new byte[13];
             Ints(data.Length, data.Length).CopyTo(info, 1);
-            BitConverter.GetBytes(Pjw(data, s.Udp)).CopyTo(info, 9);
+            BitConverter.GetBytes(Pjw(data)).CopyTo(info, 9);
             Reply(s, r, 2000, info);
         }
 
@@ -326,19 +325,18 @@ namespace TerminalStandIn
             return (ushort)~s;
         }
 
-        /// <summary>The hash a transfer is checked with; the library's UDP transport folds with a
-        /// logical shift and takes it modulo 0xFF0000, its TCP and serial transports fold with a
-        /// sign-extending shift and take it modulo 0xFEFFFF.</summary>
-        static uint Pjw(byte[] b, bool udp)
+        /// <summary>The hash a transfer is checked with, the same on every line: each top nibble
+        /// folded back with a logical shift, the result taken modulo 0xFF0000.</summary>
+        static uint Pjw(byte[] b)
         {
             uint h = 0;
             foreach (byte x in b)
             {
                 h = (h << 4) + x;
                 uint g = h & 0xF0000000;
-                if (g != 0) { h ^= udp ? g >> 24 : (uint)((int)g >> 24); h ^= g; }
+                if (g != 0) { h ^= g >> 24; h ^= g; }
             }
-            return udp ? h % 0xFF0000u : h % 0xFEFFFFu;
+            return h % 0xFF0000u;
         }
 
         public static byte[] Ints(int a, int b)
