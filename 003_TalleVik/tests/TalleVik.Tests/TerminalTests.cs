@@ -33,16 +33,27 @@ namespace TalleVik.Tests
             Assert.Equal(-1, error);
         }
 
+        // One punch comes back inline (1501); 200 come in 1500 chunks, checked by the hash.
         [Fact]
         public void ConnectsOverTcp()
         {
             Assert.False(zk.Connect_Net_Tcp("127.0.0.1", 1));
             Assert.Equal(-2, Error());
             Start();
-            int y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0;
+            int y = 0, mo = 0, d = 0, h = 0, mi = 0, s = 0, pin = 0, vm = 0, io = 0, count = 0;
+            string time = "";
             Assert.True(zk.Connect_Net_Tcp("127.0.0.1", port));
             Assert.True(zk.GetDeviceTime(1, ref y, ref mo, ref d, ref h, ref mi, ref s));
             Assert.Equal(DateTime.Now.Year, y);
+            for (int i = 1; i <= 200; i++)
+            {
+                standIn.StandardInput.WriteLine(i + " 1 1 2024-05-01 08:30:00");
+                Assert.Equal("stored " + i, standIn.StandardOutput.ReadLine());
+                if (i != 1 && i != 200) continue;
+                Assert.True(zk.ReadGeneralLogData(1));
+                for (count = 0; zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time); count++) { }
+                Assert.Equal(i + " " + i + " 2024-05-01 08:30:00", count + " " + pin + " " + time);
+            }
         }
 
         // The library opens its port-name prefix followed by the port argument; the test links that
@@ -72,6 +83,14 @@ namespace TalleVik.Tests
                 Assert.True(zk.ReadGeneralLogData(1));
                 Assert.True(zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time));
                 Assert.Equal("7 2024-05-01 08:30:00", pin + " " + time);
+                // 520 records fill a 4 KB block, more than the line takes in one poll.
+                for (int i = 2; i <= 520; i++)
+                    standIn.StandardInput.WriteLine(i + " 1 1 2024-05-01 08:30:00");
+                while (standIn.StandardOutput.ReadLine() != "stored 520") { }
+                Assert.True(zk.ReadGeneralLogData(1));
+                int count = 0;
+                while (zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time)) count++;
+                Assert.Equal("520 520", count + " " + pin);
                 Assert.True(zk.Disconnect());
             }
             finally { Environment.CurrentDirectory = cwd; }
@@ -88,7 +107,8 @@ namespace TalleVik.Tests
             Assert.False(zk.Connect_Net("127.0.0.1", port));
         }
 
-        // An empty table answers 2001; 2100 records of 8 bytes take two 16 KB blocks.
+        // An empty table answers 2001; 2100 records of 8 bytes take a 16 KB block and a last one
+        // small enough to come back inline.
         [Fact]
         public void AttendanceLogReadsEmptyAndAcrossBlocks()
         {
