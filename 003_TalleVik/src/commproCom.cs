@@ -518,7 +518,7 @@ namespace TalleVik
             }
             WaitReadBigDateFinish.Set();
             WaitResumeEvent.Set();
-            return readLen - 16;
+            return Cmd == 2000 ? dstOffset + remaining - 16 : 0;
         }
 
         /// <summary>

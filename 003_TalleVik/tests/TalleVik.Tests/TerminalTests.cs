@@ -91,6 +91,10 @@ namespace TalleVik.Tests
                 int count = 0;
                 while (zk.GetGeneralLogDataStr(1, ref pin, ref vm, ref io, ref time)) count++;
                 Assert.Equal("520 520", count + " " + pin);
+                // An empty table (2001) reads as no data; a table's size is its data bytes.
+                Assert.False(zk.Z_ReadAllUserWorkCode());
+                Assert.Equal(0, Error());
+                Assert.True(zk.SSR_SetShortkey_Spa(7, 1, 1, "Out"));
                 Assert.True(zk.Disconnect());
             }
             finally { Environment.CurrentDirectory = cwd; }
