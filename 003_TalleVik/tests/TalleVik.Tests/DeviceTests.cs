@@ -240,6 +240,8 @@ namespace TalleVik.Tests
             Assert.Equal("lcd cleared", Shown());
             Assert.True(zk.CustomWriteTFT("Welcome"));
             Assert.Equal("tft Welcome", Shown());
+            Assert.True(zk.CustomWriteTFT("Vítajte"));
+            Assert.Equal("tft Vítajte", Shown());
             Assert.True(zk.PlayVoice(3, 4));
             Assert.Equal("voice 3 4", Shown());
             Assert.True(zk.PlayVoiceByIndex(0));
