@@ -67,12 +67,12 @@ namespace TalleVik.Tests
             Assert.Equal(123, code);
             Assert.False(zk.SetWorkCode(65535, 1));
             Assert.Equal(0, Error());
-            Assert.True(zk.SSR_SetWorkCode(123456789, "Repair"));
+            Assert.True(zk.SSR_SetWorkCode(123456789, "Répair"));
             Assert.True(zk.SSR_GetWorkCode(123456789, ref name));
-            Assert.Equal("Repair", name.TrimEnd('\0'));
-            Assert.True(zk.SetWorkCodeEx_Spa(300, 5, 1, "detail"));
+            Assert.Equal("Répair", name.TrimEnd('\0'));
+            Assert.True(zk.SetWorkCodeEx_Spa(300, 5, 1, "détail"));
             Assert.True(zk.GetWorkCodeEx_Spa(300, ref code, ref flag, out detail));
-            Assert.Equal(new object[] { 5, 1, "detail" }, new object[] { code, flag, detail.TrimEnd('\0') });
+            Assert.Equal(new object[] { 5, 1, "détail" }, new object[] { code, flag, detail.TrimEnd('\0') });
             Assert.False(zk.SetWorkCodeEx_Spa(1, 5, 257, "x"));
             Assert.Equal(4, Error());
             Assert.True(zk.SSR_DeleteWorkCode(123456789));
