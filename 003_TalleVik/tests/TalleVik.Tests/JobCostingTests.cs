@@ -51,7 +51,7 @@ namespace TalleVik.Tests
         [Fact]
         public void ListsProjectsAndJobNumbersThroughTheGenericRead()
         {
-            Connect("JCREAD=7");
+            Connect("READ7=1");
             string code = "", name = "", start = "", finish = "";
             int units = 0;
             Assert.True(zk.SSR_SetProject_JC("1001", "Bridge", "", "") && zk.SSR_SetJobNumber_JC("2001", "Pour", "10", "", ""));

@@ -65,7 +65,7 @@ namespace TalleVik.Tests
         [Fact]
         public void ReadsUsersThroughTheOlderRead()
         {
-            Connect("UserRead=7");
+            Connect("READ7=1");
             string name = "", pwd = "";
             int priv = 0, pin = 0;
             bool enabled = false;
