@@ -181,10 +181,11 @@ namespace TalleVik
 
 			return (m_LastError==1);
 		}
+		// The int index in the reply to 50 of each status item, from item 1 on.
+		static readonly int[] tail = new int[]{12, 4, 6, I_FunNet, 10, 8, 14, I_FunRS485, I_FunVoice, I_MatchSpeed, 18, 
+										   19, 0, 1, 2, 3, 5, 7, 9, I_STOPBIT};
 		public bool GetDeviceStatus(int dwMachineNumber, int StatusItem, ref int Value)
 		{
-			int[] tail = new int[]{12, 4, 6, I_FunNet, 10, 8, 14, I_FunRS485, I_FunVoice, I_MatchSpeed, 18, 
-										   19, 0, 1, 2, 3, 5, 7, 9, I_STOPBIT};
 			byte[] ResponseData=new byte[200]; 
 			ushort retGetDeviceStatus=50;
 			int ret =0;

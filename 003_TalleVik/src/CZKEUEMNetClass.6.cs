@@ -55,8 +55,6 @@ namespace TalleVik
         {
             byte[] buf = new byte[200];
             ushort cmd = 50;
-            int[] tail = new int[]{12, 4, 6, I_FunNet, 10, 8, 14, I_FunRS485, I_FunVoice, I_MatchSpeed, 18,
-                                   19, 0, 1, 2, 3, 5, 7, 9, I_STOPBIT};
 
             // Status must be between 1 and FCT_USERWORKCODE inclusive. It is checked before the
             // connection.
