@@ -516,7 +516,7 @@ namespace TalleVik
                 Byte[] Password = new Byte[10];
                 Byte[] Name = new Byte[10];
                 Byte[] Card = new Byte[10];
-                PIN = dwEnrollNumber;
+                PIN = GetPIN1(dwEnrollNumber);
                 m_LastError = Z_QueryUserInfo(PIN, Name, ref Privillege, ref Valid, Password, Card, ref PIN2, ref Group, TZs);
                 if (m_LastError != 1)
                     return false;

@@ -294,6 +294,23 @@ namespace TalleVik.Tests
             Assert.False(zk.GetUserTmp(1, "101", 1, ref got, ref len));
         }
 
+        // On a terminal with wide enroll numbers the password is found by the number and deleted;
+        // with no fingers left the user goes too.
+        [Fact]
+        public void DeletesThePasswordOfAUserWithAWideNumber()
+        {
+            Connect("PINWidth=9");
+            string name = "", pwd = "";
+            int priv = 0;
+            bool enabled = false;
+            Assert.True(zk.SetEnrollData(1, 123456, 1, 10, 0, null, 4321, 0));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.True(zk.GetUserInfo(1, 123456, ref name, ref pwd, ref priv, ref enabled));
+            Assert.True(zk.DeleteEnrollData(1, 123456, 1, 10));
+            Assert.True(zk.ReadAllUserID(1));
+            Assert.False(zk.GetUserInfo(1, 123456, ref name, ref pwd, ref priv, ref enabled));
+        }
+
         [Fact]
         public void WritesReadsAndDeletesFaces()
         {
