@@ -20,14 +20,14 @@ namespace TalleVik
             if (1 == m_LastError)
             {
                 Name = Encoding.Default.GetString(sName);
-                if (Name.IndexOf("\0") != -1)
+                if (Name.IndexOf('\0') != -1)
                 {
-                    Name = Name.Remove(Name.IndexOf("\0"));
+                    Name = Name.Remove(Name.IndexOf('\0'));
                 }
                 Password = Encoding.Default.GetString(sPasswd);
-                if (Password.IndexOf("\0") != -1)
+                if (Password.IndexOf('\0') != -1)
                 {
-                    Password = Password.Remove(Password.IndexOf("\0"));
+                    Password = Password.Remove(Password.IndexOf('\0'));
                 }
                 Enabled = iExistCard == 1 ? true : false;
                 m_SSRPin = iAuthorize;
@@ -149,27 +149,27 @@ namespace TalleVik
             // Cut at the first NUL so that any trailing bytes in the fixed 24-byte field are
             // dropped.
             dwEnrollNumber = Encoding.Default.GetString(cEnrollNumber);
-            if (dwEnrollNumber.IndexOf("\0") != -1)
+            if (dwEnrollNumber.IndexOf('\0') != -1)
             {
-                dwEnrollNumber = dwEnrollNumber.Remove(dwEnrollNumber.IndexOf("\0"));
+                dwEnrollNumber = dwEnrollNumber.Remove(dwEnrollNumber.IndexOf('\0'));
             }
             dwEnrollNumber = dwEnrollNumber.Replace("\0", "").Replace("ÿÿÿE¥Pw", "");
 
             string sTempName = Encoding.Default.GetString(sName);
 
             Name = sTempName;
-            if (Name.IndexOf("\0") != -1)
+            if (Name.IndexOf('\0') != -1)
             {
-                Name = Name.Remove(Name.IndexOf("\0"));
+                Name = Name.Remove(Name.IndexOf('\0'));
             }
             Name = Name.Replace("\0", "").Replace("ÿÿÿE¥çv", "");
 
             Password = Encoding.Default.GetString(sPasswd);
-            if (Password.IndexOf("\0") != -1)
+            if (Password.IndexOf('\0') != -1)
             {
                 string sPasswd_1 = Password;
                 string sPasswd_2 = Password;
-                Password = sPasswd_1.Remove(sPasswd_2.IndexOf("\0"));
+                Password = sPasswd_1.Remove(sPasswd_2.IndexOf('\0'));
             }
             Password = Password.Replace("\0", "").Replace("ÿÿÿE¥Pw", "");
 
