@@ -47,7 +47,7 @@ namespace TalleVik
 		public bool SSR_DelTaskFromJobNumber_JC(string JobNumbCode, int TaskCode)
 		{
 			bool result;
-			if (JobNumbCode == string.Empty || JobNumbCode == "0" || JobNumbCode.Length > 12 || TaskCode == 0 || TaskCode.ToString().Length > 5)
+			if (JobNumbCode == string.Empty || JobNumbCode == "0" || JobNumbCode.Length > 12 || !long.TryParse(JobNumbCode, out _) || TaskCode == 0 || TaskCode.ToString().Length > 5)
 			{
 				m_LastError = 0;
 				result = false;

@@ -45,7 +45,7 @@ namespace TerminalStandIn
                 else { Reply(s, r, 2001); return; }
                 Reply(s, r, 2000); };
             Clearers[3] = () => { };    // 3 names none of the tables it holds: nothing to empty
-            Handlers[66] = (s, r, d) => { Console.WriteLine("lcd " + d[0] + " " + d[1] + " " + Text(Slice(d, 3, d.Length - 3))); Reply(s, r, 2000); };
+            Handlers[66] = (s, r, d) => { Console.WriteLine("lcd " + d[0] + " " + d[1] + " " + Encoding.Default.GetString(d, 3, d.Length - 3).Split('\0')[0]); Reply(s, r, 2000); };
             Handlers[67] = (s, r, d) => { Console.WriteLine("lcd cleared"); Reply(s, r, 2000); };
             Handlers[3000] = (s, r, d) => {
                 int n = d.Length >= 4 ? BitConverter.ToInt32(d, 0) : -1;

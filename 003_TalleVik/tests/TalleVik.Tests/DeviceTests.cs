@@ -234,6 +234,8 @@ namespace TalleVik.Tests
             string rx = "", tx = "";
             Assert.True(zk.WriteLCD(0, 5, "Hello"));
             Assert.Equal("lcd 0 5 Hello", Shown());
+            Assert.True(zk.WriteLCD(0, 5, "Vítajte"));
+            Assert.Equal("lcd 0 5 Vítajte", Shown());
             Assert.True(zk.WriteLCD(0, 0, new string('x', 120)));
             Assert.Equal("lcd 0 0 " + new string('x', 97), Shown());
             Assert.True(zk.ClearLCD());

@@ -150,6 +150,8 @@ namespace TalleVik.Tests
             Assert.Equal(0, Error());
             Assert.False(zk.SSR_GetProject_JC("10A", ref name, ref time, ref time));
             Assert.Equal(0, Error());
+            Assert.False(zk.SSR_DeleteProject_JC("10A") || zk.SSR_SetJobNumberFromProject_JC("10A", "2001") || zk.SSR_DelTaskFromJobNumber_JC("20A", 11));
+            Assert.Equal(0, Error());
             Assert.False(zk.SSR_SetProject_JC("1001", new string('B', 42), "", ""));
             Assert.Equal(0, Error());
             Assert.False(zk.SSR_SetJobNumber_JC("2001", new string('P', 42), "10", "", ""));
