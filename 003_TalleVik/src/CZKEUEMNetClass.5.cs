@@ -260,8 +260,10 @@ namespace TalleVik
 			readSize=myInterface.ZEMBPRO_READDATA2(ref retPkEm, UserBuffer, UserBufferLen, 1, BlockSize, 1000);
 			if (readSize>0)
 			{
+				// The records come without the 4-byte size the lookups skip, so they move behind it.
+				Array.Copy(UserBuffer, 0, UserBuffer, 4, readSize);
 				UserSize=readSize;
-				cUserBuffer=0;
+				cUserBuffer=4;
 				m_LastError=1 ;
 				return true;
 			}

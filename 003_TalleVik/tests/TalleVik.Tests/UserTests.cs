@@ -74,6 +74,7 @@ namespace TalleVik.Tests
             Assert.True(zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
             Assert.Equal("101 Ann", pin + " " + name);
             Assert.False(zk.GetAllUserInfo(1, ref pin, ref name, ref pwd, ref priv, ref enabled));
+            Assert.True(zk.GetUserInfo(1, 101, ref name, ref pwd, ref priv, ref enabled));
         }
 
         /// <summary>A template as the library checks it: its length big-endian in bytes 8 and 9.</summary>
