@@ -284,9 +284,13 @@ namespace TalleVik
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 0x19, Flag.ToString().Length);
                 length = (0x18 + 1) + 1;
             }
+            else if (!int.TryParse(UserID, out int id))
+            {
+                return 4;
+            }
             else if (this.m_PINWidth > 5)
             {
-                Array.Copy(BitConverter.GetBytes(int.Parse(UserID)), data, 4);
+                Array.Copy(BitConverter.GetBytes(id), data, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data, 4, FingerID.ToString().Length);
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 5, Flag.ToString().Length);
                 length = 6;
@@ -294,7 +298,7 @@ namespace TalleVik
             }
             else
             {
-                Array.Copy(BitConverter.GetBytes(int.Parse(UserID)), data, 4);
+                Array.Copy(BitConverter.GetBytes(id), data, 4);
                 Array.Copy(BitConverter.GetBytes(FingerID), 0, data, 2, FingerID.ToString().Length);
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 3, Flag.ToString().Length);
                 length = 4;

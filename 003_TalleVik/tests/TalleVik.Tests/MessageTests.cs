@@ -152,6 +152,9 @@ namespace TalleVik.Tests
             Assert.True(zk.StartIdentify());
             Assert.False(zk.StartEnrollEx("101", 11, 0));
             Assert.Equal(4, Error());
+            // A terminal with numeric IDs refuses an ID that is not a number.
+            Assert.False(zk.StartEnrollEx("A1", 0, 0));
+            Assert.Equal(4, Error());
         }
 
         static byte[] Template(int n) { var t = new byte[n]; t[8] = (byte)(n >> 8); t[9] = (byte)n; return t; }
