@@ -13,14 +13,14 @@ namespace TalleVik.Tests
         {
             Connect();
             string name = "", start = "", finish = "", code = "";
-            Assert.True(zk.SSR_SetProject_JC("1001", "Bridge", "2024-03-01", "2024-12-31"));
+            Assert.True(zk.SSR_SetProject_JC("1001", "Brücke", "2024-03-01", "2024-12-31"));
             Assert.True(zk.SSR_SetProject_JC("1002", "Tunnel", "2024-04-01", "2025-01-31"));
             Assert.True(zk.SSR_GetProject_JC("1001", ref name, ref start, ref finish));
-            Assert.Equal(new[] { "Bridge", "01-03-2024", "31-12-2024" }, new[] { name, start, finish });
+            Assert.Equal(new[] { "Brücke", "01-03-2024", "31-12-2024" }, new[] { name, start, finish });
             Assert.True(zk.ReadAllProjectID_JC());
             var all = new List<string>();
             while (zk.SSR_GetAllProjectInfo_JC(ref code, ref name, ref start, ref finish)) all.Add(code + " " + name + " " + finish);
-            Assert.Equal(new[] { "1001 Bridge 31-12-2024", "1002 Tunnel 31-01-2025" }, all);
+            Assert.Equal(new[] { "1001 Brücke 31-12-2024", "1002 Tunnel 31-01-2025" }, all);
             Assert.True(zk.SSR_DeleteProject_JC("1001"));
             Assert.False(zk.SSR_GetProject_JC("1001", ref name, ref start, ref finish));
             Assert.False(zk.SSR_DeleteProject_JC("1001"));
