@@ -336,10 +336,10 @@ namespace TalleVik
             byte[] bPassword = new byte[FCT_USERWORKCODE];
             byte[] byTemp = new byte[24];
 
-            // Copying Name.Length bytes assumes one byte per character in the default code page. A
-            // multibyte encoding would truncate the copy, and a name longer than 24 characters
-            // throws. The same applies to the other two copies below.
-            Array.Copy(Encoding.Default.GetBytes(Name), byDwEnrollNumber, Name.Length);
+            // The name is copied by its encoded byte count, cut to 24 bytes. The other two copies
+            // count characters, so they assume one byte per character and throw past 24 and the
+            // password's length.
+            Array.Copy(Encoding.Default.GetBytes(Name), byDwEnrollNumber, Math.Min(Encoding.Default.GetByteCount(Name), byDwEnrollNumber.Length));
             Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), byTemp, dwEnrollNumber.Length);
             Array.Copy(Encoding.Default.GetBytes(Password), bPassword, Password.Length);
 

@@ -129,13 +129,13 @@ namespace TalleVik.Tests
             bool enabled = false;
             byte[] t = Template(600, 7);
             Assert.True(zk.SetStrCardNumber("777"));
-            Assert.True(zk.SSR_SetUserInfo(1, "201", "Ann", "1234", 2, true));
+            Assert.True(zk.SSR_SetUserInfo(1, "201", "Anné", "1234", 2, true));
             Assert.True(zk.SSR_SetUserInfo(1, "202", "Bo", "", 0, true));
             Assert.True(zk.SetStrCardNumber("888"));
             Assert.True(zk.SSR_SetUserInfo(1, "202", "Bob", "", 0, true));
             Assert.True(zk.ReadAllUserID(1));
             Assert.True(zk.SSR_GetUserInfo(1, "201", ref name, ref pwd, ref priv, ref enabled));
-            Assert.Equal(new object[] { "Ann", "1234", 2, true }, new object[] { name, pwd, priv, enabled });
+            Assert.Equal(new object[] { "Anné", "1234", 2, true }, new object[] { name, pwd, priv, enabled });
             Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
             Assert.True(zk.SSR_GetAllUserInfo(1, ref id, ref name, ref pwd, ref priv, ref enabled));
             Assert.Equal("202 Bob", id + " " + name);
