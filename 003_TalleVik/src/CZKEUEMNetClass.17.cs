@@ -250,7 +250,7 @@ namespace TalleVik
             {
                 byte[] bArrName = new byte[25];
                 // The encoded name is copied up to its byte count, capped at 25.
-                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetBytes(Name).Length, bArrName.Length));
+                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetByteCount(Name), bArrName.Length));
                 m_LastError = Z_SSR_SetWorkCode(AWorkCode, bArrName);
                 if (ZKERROR.ZKERROR_OK == (ZKERROR)m_LastError)
                 {
@@ -268,7 +268,7 @@ namespace TalleVik
             if (AWorkCode.ToString().Length <= 9 && AWorkCode != 0 && Name != null)
             {
                 byte[] bArrName = new byte[25];
-                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetBytes(Name).Length, bArrName.Length));
+                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetByteCount(Name), bArrName.Length));
                 m_LastError = Z_SSR_SetWorkCode(AWorkCode, bArrName);
                 if (ZKERROR.ZKERROR_OK == (ZKERROR)m_LastError)
                 {
@@ -365,7 +365,7 @@ namespace TalleVik
 
             byte[] bArrName = new byte[12];
             // WorkDetail must not be null. Up to 12 of its encoded bytes are copied.
-            System.Array.Copy(Encoding.Default.GetBytes(WorkDetail), bArrName, Math.Min(Encoding.Default.GetBytes(WorkDetail).Length, bArrName.Length));
+            System.Array.Copy(Encoding.Default.GetBytes(WorkDetail), bArrName, Math.Min(Encoding.Default.GetByteCount(WorkDetail), bArrName.Length));
 
             m_LastError = Z_SetWorkCodeExValue(WorkCodeID, AWorkCode, FlagValue, bArrName);
 
