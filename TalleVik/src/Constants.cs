@@ -16,8 +16,8 @@ namespace TalleVik
 
         /// <summary>
         /// m_LastError codes of the job-number and task calls, the numbers the same logic in
-        /// CZKEUEMNetClass.30.cs writes: 1 ok, -1 not connected, -2 bad reply, 0 no data, 4 bad
-        /// argument.
+        /// CZKEUEMNetClass.JobCostingJobNumbers.cs writes: 1 ok, -1 not connected, -2 bad reply,
+        /// 0 no data, 4 bad argument.
         /// </summary>
         private const int ER_OK = 1;
         private const int ER_NOT_CONNECTED = -1;
@@ -32,8 +32,8 @@ namespace TalleVik
     }
 
     /// <summary>
-    /// Results of the work-code and template calls (CZKEUEMNetClass.17.cs), on the m_LastError
-    /// scale of the rest of the class. DB_FULL and NO_PEN are chosen.
+    /// Results of the work-code and template calls (CZKEUEMNetClass.StringIdWorkCodes.cs), on the
+    /// m_LastError scale of the rest of the class. DB_FULL and NO_PEN are chosen.
     /// </summary>
     public enum ZKERROR
     {
@@ -59,8 +59,8 @@ namespace TalleVik
     }
 
     /// <summary>
-    /// Results of CZKEUEMNetClass.27.cs; OK, NOT_OPENED and ERROR_EXEC as its comments state,
-    /// PARAM_ERR and ERROR_NODATA as 4 and 0 elsewhere, the other two chosen.
+    /// Results of CZKEUEMNetClass.ShortKeysAndLcd.cs; OK, NOT_OPENED and ERROR_EXEC as its comments
+    /// state, PARAM_ERR and ERROR_NODATA as 4 and 0 elsewhere, the other two chosen.
     /// </summary>
     public enum OpResult
     {
@@ -127,7 +127,7 @@ namespace TalleVik
 
     /// <summary>
     /// "MAC=..." and "KEY=..." are option writes (command 12, "name=value"); the short-key table
-    /// is read with 86 and one record written with 85, as in CZKEUEMNetClass.25.cs.
+    /// is read with 86 and one record written with 85, as in CZKEUEMNetClass.ShortKeysAndCards.cs.
     /// </summary>
     public enum CmdHandle
     {

@@ -3,7 +3,7 @@ using System;
 namespace TalleVik
 {
     // Arguments of the alarm, door, card and write-card events raised by readcallback and the
-    // real-time log reader, in the shape of the three in CZKEUEMNetClass.35.cs.
+    // real-time log reader, in the shape of the three in CZKEUEMNetClass.ConstructorAndDelegates.cs.
     public class _IZKEMEvents_OnAlarmEvent
     {
         public Int32 alarmType;
