@@ -346,15 +346,15 @@ namespace TalleVik
 				        else
 					        workCode = 0;
 
-				        if (h != null && data.Length >= 4)
+				        if (onAttTransactionEx != null && data.Length >= 4)
 				        {
-					        h(this, BitConverter.ToUInt16(data, 0), data[3] >> 4, data[3] & 15, data[2],
+					        onAttTransactionEx(this, BitConverter.ToUInt16(data, 0), data[3] >> 4, data[3] & 15, data[2],
 						        DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day,
 						        DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second, workCode);
 				        }
-				        if (g != null && data.Length >= 10)
+				        if (onAttTransaction != null && data.Length >= 10)
 				        {
-					        g(this, BitConverter.ToUInt16(data, 0), data[3] >> 4, data[3] & 15, data[2],
+					        onAttTransaction(this, BitConverter.ToUInt16(data, 0), data[3] >> 4, data[3] & 15, data[2],
 						        data[4] + 2000, data[5], data[6], data[7], data[8], data[9]);
 				        }
 			        }
@@ -365,7 +365,7 @@ namespace TalleVik
 				        else
 					        workCode = 0;
 
-				        if (h != null && data.Length >= (Is_TFTMachine == 1 ? 36 : 6))
+				        if (onAttTransactionEx != null && data.Length >= (Is_TFTMachine == 1 ? 36 : 6))
 				        {
 					        Encoding ascii = Encoding.ASCII;
 					        string userPin = "";
@@ -382,22 +382,22 @@ namespace TalleVik
 							        verified = 1;
 						        uint pin;
 						        uint.TryParse(userPin, out pin);
-						        h(this, pin, verified, data[25], data[24], data[26] + 2000,
+						        onAttTransactionEx(this, pin, verified, data[25], data[24], data[26] + 2000,
 							        data[27], data[28], data[29], data[30], data[31], workCode);
 					        }
 					        else
 					        {
-						        h(this, BitConverter.ToUInt32(data, 0), data[5] >> 4, data[5] & 15, data[4],
+						        onAttTransactionEx(this, BitConverter.ToUInt32(data, 0), data[5] >> 4, data[5] & 15, data[4],
 							        DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day,
 							        DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second, workCode);
 					        }
 				        }
-				        if (g != null && data.Length >= 12)
+				        if (onAttTransaction != null && data.Length >= 12)
 				        {
-					        g(this, BitConverter.ToUInt32(data, 0), data[5] >> 4, data[5] & 15, data[4],
+					        onAttTransaction(this, BitConverter.ToUInt32(data, 0), data[5] >> 4, data[5] & 15, data[4],
 						        data[6] + 2000, data[7], data[8], data[9], data[10], data[11]);
 				        }
-				        if (data.Length >= 69 && i != null)
+				        if (data.Length >= 69 && onJobCostingTransactionEx != null)
 				        {
 					        Encoding ascii = Encoding.ASCII;
 					        uint jobPin = 0;
@@ -439,20 +439,20 @@ namespace TalleVik
 					        if (data[25] < 10 || data[25] > 70)
 						        jobVerified = 1;
 
-					        i(this, jobPin, jobVerified, data[25], data[24], data[26] + 2000, data[27], data[28],
+					        onJobCostingTransactionEx(this, jobPin, jobVerified, data[25], data[24], data[26] + 2000, data[27], data[28],
 						        data[29], data[30], data[31], msgMX.ToString(), msgLST.ToString(),
 						        jobWorkCode, reserved, anWorkCode);
 				        }
 			        }
 		        break;
 		        case 2:
-			        if (j != null)
+			        if (onFinger != null)
 			        {
-				        j(this);
+				        onFinger(this);
 			        }
 		        break;
 		        case 4:
-			        if (m != null && data.Length >= 16)
+			        if (onNewUser != null && data.Length >= 16)
 			        {    
                         byte[] eMachineNumber = new byte[10]; 
 				        byte[] eEnrollNumber = new byte[9];
@@ -463,14 +463,14 @@ namespace TalleVik
                         Array.Copy(data, 8, eEnrollNumber, 0, 8); 
 				        if (m_PINWidth == 5)
 					    {
-					        m(this, BitConverter.ToUInt16(data, 0),
+					        onNewUser(this, BitConverter.ToUInt16(data, 0),
                               ((byte[])eEnrollNumber),
 						      ((byte[])eMachineNumber),
 						      ((byte[])eBackupNumber));
 					    }
 					    else
 					    {
-						    m(this, BitConverter.ToUInt32(data, 0),
+						    onNewUser(this, BitConverter.ToUInt32(data, 0),
                               ((byte[])eEnrollNumber),
 						      ((byte[])eMachineNumber),
 						      ((byte[])eBackupNumber));
@@ -478,7 +478,7 @@ namespace TalleVik
 			        }
 		        break;
 		        case 8:
-			        if (l != null)
+			        if (onEnrollFinger != null)
 			        {
 				        
 				        byte[] eTmpData = new byte[1024];
@@ -489,7 +489,7 @@ namespace TalleVik
 					        {
 						        tmpLength = BitConverter.ToInt16(data, 2);
 						        Array.Copy(BitConverter.GetBytes(tmpLength), 0, eTmpData, 0, Math.Min(tmpLength.ToString().Length, sizeof(int)));
-						        l(this, (ushort)BitConverter.ToUInt16(data, 4),
+						        onEnrollFinger(this, (ushort)BitConverter.ToUInt16(data, 4),
 							        data[6], 
 							        (ushort)BitConverter.ToUInt16(data, 0),
 							        tmpLength,
@@ -502,7 +502,7 @@ namespace TalleVik
 					        Array.Copy(BitConverter.GetBytes(tmpLength), 0, eTmpData, 0, Math.Min(tmpLength.ToString().Length, sizeof(int)));
 					        try
 					        {
-						        l.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 8),
+						        onEnrollFinger.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 8),
 							        (byte)data[6], 
 							        (ushort)BitConverter.ToUInt16(data, 0),
 							        tmpLength,
@@ -510,7 +510,7 @@ namespace TalleVik
 					        }
 					        catch
 					        {
-						        l.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 4),
+						        onEnrollFinger.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 4),
 							        (byte)data[6],
 							        (ushort)BitConverter.ToUInt16(data, 0),
 							        tmpLength,
@@ -521,70 +521,70 @@ namespace TalleVik
 			        }
 		        break;
 		        case 16: 
-			        if (k != null && data.Length >= 1)
+			        if (onKeyPress != null && data.Length >= 1)
 			        {
-				        k(this, new _IZKEMEvents_OnKeyPressEvent(data[0]));
+				        onKeyPress(this, new _IZKEMEvents_OnKeyPressEvent(data[0]));
 			        }
 		        break;
 		        case 128:
-			        if (p != null && data.Length >= 4)
+			        if (onVerify != null && data.Length >= 4)
 			        {
 				        int enrollNumber=0, fpVerifyResult=0;
 				        enrollNumber = (int)BitConverter.ToInt32(data, 0);				
 				        if (enrollNumber > 0)
 					        fpVerifyResult = enrollNumber;						
 			
-				        p(this, enrollNumber, fpVerifyResult);
+				        onVerify(this, enrollNumber, fpVerifyResult);
 			        }
 		        break;
 		        case 256:
-			        if (q != null && data.Length >= 1)
+			        if (onFingerFeature != null && data.Length >= 1)
 			        {
-				        q(this, new _IZKEMEvents_OnFingerFeatureEvent(data[0]));
+				        onFingerFeature(this, new _IZKEMEvents_OnFingerFeatureEvent(data[0]));
 			        }
 		        break;
 		        case 512:
 			
-			        if (s != null && t != null)
+			        if (onDoor != null && onAlarm != null)
 			        {
 				        if (pSize == 4)
 				        {
                             if (data[0] == 55)
                             {
-                                t(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
+                                onAlarm(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
                             }
                             else if (data[0] == 53) {
-                                s(this, new _IZKEMEvents_OnDoorEvent(data[0]));
+                                onDoor(this, new _IZKEMEvents_OnDoorEvent(data[0]));
                             }
                             else {
-                                t(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
+                                onAlarm(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
                             }
 				        }
 				        else if (pSize == 8)
 				        {
 					        if (data[0] == 54) {
-						        s(this, new _IZKEMEvents_OnDoorEvent(BitConverter.ToInt32(data, 4)));
+						        onDoor(this, new _IZKEMEvents_OnDoorEvent(BitConverter.ToInt32(data, 4)));
 					        }
 					        else {
-						        t(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
+						        onAlarm(this, new _IZKEMEvents_OnAlarmEvent(data[0], 0u, 0));
 					        }
 				        }
 				        else if (pSize == 12)
 				        {
 					        if ((ushort)BitConverter.ToInt16(data, 0) == 65535)
                             {
-						        t(this, new _IZKEMEvents_OnAlarmEvent(BitConverter.ToInt16(data, 8), BitConverter.ToUInt32(data, 4) >> 16, BitConverter.ToInt32(data,8)));
+						        onAlarm(this, new _IZKEMEvents_OnAlarmEvent(BitConverter.ToInt16(data, 8), BitConverter.ToUInt32(data, 4) >> 16, BitConverter.ToInt32(data,8)));
 					        }
 				        }
 			        }
 			
 		        break;
 		        case 600:
-			        if (z != null && data.Length >= 2)
+			        if (onIsInvalidUser != null && data.Length >= 2)
 			        {
 				        byte[] eRestData = new byte[pSize];
 				        Array.Copy(data, 2, eRestData, 0, pSize - 2);
-				        z(this, BitConverter.ToUInt16(data, 0), eRestData);
+				        onIsInvalidUser(this, BitConverter.ToUInt16(data, 0), eRestData);
 			        }
 		        break;
 		        case 1024:
@@ -592,52 +592,52 @@ namespace TalleVik
 				        break;
 			        Array.Copy(data, ENVENT_CardNumver, 4);
 			        HIDEvent = 1;
-			        if (r != null)
+			        if (onHIDNum != null)
 			        {
-				        r(this, new _IZKEMEvents_OnHIDNumEvent(BitConverter.ToUInt32(data, 0)));
+				        onHIDNum(this, new _IZKEMEvents_OnHIDNumEvent(BitConverter.ToUInt32(data, 0)));
 			        }
 		        break;
 		        case 2048: 
-                    if (u != null && data.Length >= (m_PINWidth > 5 ? 8 : 6))
+                    if (onWriteCard != null && data.Length >= (m_PINWidth > 5 ? 8 : 6))
                     {
                         if (m_PINWidth > 5)
                         {
-                            u(this, new _IZKEMEvents_OnWriteCardEvent(BitConverter.ToUInt32(data, 4),
+                            onWriteCard(this, new _IZKEMEvents_OnWriteCardEvent(BitConverter.ToUInt32(data, 4),
                                                   BitConverter.ToUInt16(data, 0),
                                                   BitConverter.ToUInt16(data, 2)));
                         }
                         else
                         {
-                            u(this, new _IZKEMEvents_OnWriteCardEvent(BitConverter.ToUInt16(data, 4),
+                            onWriteCard(this, new _IZKEMEvents_OnWriteCardEvent(BitConverter.ToUInt16(data, 4),
                                                   BitConverter.ToUInt16(data, 0),
                                                   BitConverter.ToUInt16(data, 2)));
                         }
                     }
 		        break;
 		        case 4096:
-			        if (v != null && data.Length >= 2)
+			        if (onEmptyCard != null && data.Length >= 2)
 			        {
-				        v(this, new _IZKEMEvents_OnEmptyCardEvent(BitConverter.ToUInt16(data, 0)));
+				        onEmptyCard(this, new _IZKEMEvents_OnEmptyCardEvent(BitConverter.ToUInt16(data, 0)));
 			        }
 		        break;
 		        case 8192: 
-			        if (w != null && data.Length >= 5)
+			        if (onDeleteTemplate != null && data.Length >= 5)
 			        {
-				        w(this, (uint)BitConverter.ToUInt32(data, 0), data[4]);
+				        onDeleteTemplate(this, (uint)BitConverter.ToUInt32(data, 0), data[4]);
 			        }
 		        break;
 		        case 16384:
-			        if (x != null && data.Length >= 9)
+			        if (onEnterMenu != null && data.Length >= 9)
 			        {
 				        char[] szSign = new char[9];
 				        Array.Copy(data, 0, szSign, 0, 9);
-				        x(this, new string(szSign));
+				        onEnterMenu(this, new string(szSign));
 			        }
 		        break;
 		        case 32768:
-			        if (y != null && data.Length >= 4)
+			        if (onEventNum != null && data.Length >= 4)
 			        {
-				        y(this, BitConverter.ToInt32(data, 0));
+				        onEventNum(this, BitConverter.ToInt32(data, 0));
 			        }
 		        break;
 	            default:

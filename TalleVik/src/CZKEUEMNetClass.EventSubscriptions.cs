@@ -9,11 +9,10 @@ namespace TalleVik
     {
         /// <summary>
         /// Each public event wraps one private delegate field and uses the same lock-free add and
-        /// remove loop. OnConnected uses n, OnDisConnected o, OnVerify p, OnFingerFeature q,
-        /// OnHIDNum r, OnDoor s, OnAlarm t, OnWriteCard u, OnEmptyCard v, OnDeleteTemplate w,
-        /// OnEnterMenu x and OnEventNum y. Raising code has to copy the field to a local before
-        /// testing it for null and invoking it. Without that copy, a concurrent remove could set
-        /// the field to null between the test and the call.
+        /// remove loop; the field is named after the event, onConnected for OnConnected. Raising
+        /// code has to copy the field to a local before testing it for null and invoking it.
+        /// Without that copy, a concurrent remove could set the field to null between the test
+        /// and the call.
         /// </summary>
         public event OnConnectedEvent OnConnected
         {
@@ -21,7 +20,7 @@ namespace TalleVik
             {
                 // The field is read once before the loop. Later rounds reuse the value
                 // CompareExchange returned instead of reading the field again.
-                OnConnectedEvent onConnectedEvent = this.n;
+                OnConnectedEvent onConnectedEvent = this.onConnected;
                 OnConnectedEvent onConnectedEvent2;
                 do
                 {
@@ -34,13 +33,13 @@ namespace TalleVik
                     // the same handler twice puts it on the list twice, and it is then called
                     // twice per event.
                     OnConnectedEvent value2 = (OnConnectedEvent)Delegate.Combine(onConnectedEvent2, value);
-                    // CompareExchange stores value2 only if this.n still holds the snapshot taken
-                    // on line 22, and returns whatever this.n held at that moment. If another
-                    // thread added or removed a handler in between, the return differs from the
-                    // snapshot, the loop repeats with the fresher list, and neither change is
-                    // lost. No lock is taken, so a handler may run on any thread without
+                    // CompareExchange stores value2 only if this.onConnected still holds the
+                    // snapshot taken on line 22, and returns whatever this.onConnected held at that
+                    // moment. If another thread added or removed a handler in between, the return
+                    // differs from the snapshot, the loop repeats with the fresher list, and
+                    // neither change is lost. No lock is taken, so a handler may run on any thread without
                     // deadlocking against a subscription.
-                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.n, value2, onConnectedEvent2);
+                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, value2, onConnectedEvent2);
                 }
                 while (onConnectedEvent != onConnectedEvent2);
             }
@@ -48,7 +47,7 @@ namespace TalleVik
             {
                 // Removal uses the same retry loop as add, so an add and a remove racing on this
                 // event both take effect.
-                OnConnectedEvent onConnectedEvent = this.n;
+                OnConnectedEvent onConnectedEvent = this.onConnected;
                 OnConnectedEvent onConnectedEvent2;
                 do
                 {
@@ -58,7 +57,7 @@ namespace TalleVik
                     // on the list, the list comes back unchanged. Removing the last handler
                     // returns null, and the event field is then null.
                     OnConnectedEvent value2 = (OnConnectedEvent)Delegate.Remove(onConnectedEvent2, value);
-                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.n, value2, onConnectedEvent2);
+                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, value2, onConnectedEvent2);
                 }
                 while (onConnectedEvent != onConnectedEvent2);
             }
@@ -68,27 +67,27 @@ namespace TalleVik
         {
             add
             {
-                OnDisConnectedEvent onDisConnectedEvent = this.o;
+                OnDisConnectedEvent onDisConnectedEvent = this.onDisConnected;
                 OnDisConnectedEvent onDisConnectedEvent2;
                 do
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
                     OnDisConnectedEvent value2 = (OnDisConnectedEvent)Delegate.Combine(onDisConnectedEvent2, value);
-                    // Same rule as line 24, applied to field o.
-                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.o, value2, onDisConnectedEvent2);
+                    // Same rule as line 24, applied to onDisConnected.
+                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, value2, onDisConnectedEvent2);
                 }
                 while (onDisConnectedEvent != onDisConnectedEvent2);
             }
             remove
             {
-                OnDisConnectedEvent onDisConnectedEvent = this.o;
+                OnDisConnectedEvent onDisConnectedEvent = this.onDisConnected;
                 OnDisConnectedEvent onDisConnectedEvent2;
                 do
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
-                    // Same last-occurrence rule as line 35, applied to field o.
+                    // Same last-occurrence rule as line 35, applied to onDisConnected.
                     OnDisConnectedEvent value2 = (OnDisConnectedEvent)Delegate.Remove(onDisConnectedEvent2, value);
-                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.o, value2, onDisConnectedEvent2);
+                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, value2, onDisConnectedEvent2);
                 }
                 while (onDisConnectedEvent != onDisConnectedEvent2);
             }
@@ -98,26 +97,26 @@ namespace TalleVik
         {
             add
             {
-                OnVerifyEvent onVerifyEvent = this.p;
+                OnVerifyEvent onVerifyEvent = this.onVerify;
                 OnVerifyEvent onVerifyEvent2;
                 do
                 {
                     onVerifyEvent2 = onVerifyEvent;
                     OnVerifyEvent value2 = (OnVerifyEvent)Delegate.Combine(onVerifyEvent2, value);
-                    // Same rule as line 24, applied to field p.
-                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.p, value2, onVerifyEvent2);
+                    // Same rule as line 24, applied to onVerify.
+                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, value2, onVerifyEvent2);
                 }
                 while (onVerifyEvent != onVerifyEvent2);
             }
             remove
             {
-                OnVerifyEvent onVerifyEvent = this.p;
+                OnVerifyEvent onVerifyEvent = this.onVerify;
                 OnVerifyEvent onVerifyEvent2;
                 do
                 {
                     onVerifyEvent2 = onVerifyEvent;
                     OnVerifyEvent value2 = (OnVerifyEvent)Delegate.Remove(onVerifyEvent2, value);
-                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.p, value2, onVerifyEvent2);
+                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, value2, onVerifyEvent2);
                 }
                 while (onVerifyEvent != onVerifyEvent2);
             }
@@ -127,26 +126,26 @@ namespace TalleVik
         {
             add
             {
-                OnFingerFeatureEvent onFingerFeatureEvent = this.q;
+                OnFingerFeatureEvent onFingerFeatureEvent = this.onFingerFeature;
                 OnFingerFeatureEvent onFingerFeatureEvent2;
                 do
                 {
                     onFingerFeatureEvent2 = onFingerFeatureEvent;
                     OnFingerFeatureEvent value2 = (OnFingerFeatureEvent)Delegate.Combine(onFingerFeatureEvent2, value);
-                    // Same rule as line 24, applied to field q.
-                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.q, value2, onFingerFeatureEvent2);
+                    // Same rule as line 24, applied to onFingerFeature.
+                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, value2, onFingerFeatureEvent2);
                 }
                 while (onFingerFeatureEvent != onFingerFeatureEvent2);
             }
             remove
             {
-                OnFingerFeatureEvent onFingerFeatureEvent = this.q;
+                OnFingerFeatureEvent onFingerFeatureEvent = this.onFingerFeature;
                 OnFingerFeatureEvent onFingerFeatureEvent2;
                 do
                 {
                     onFingerFeatureEvent2 = onFingerFeatureEvent;
                     OnFingerFeatureEvent value2 = (OnFingerFeatureEvent)Delegate.Remove(onFingerFeatureEvent2, value);
-                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.q, value2, onFingerFeatureEvent2);
+                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, value2, onFingerFeatureEvent2);
                 }
                 while (onFingerFeatureEvent != onFingerFeatureEvent2);
             }
@@ -156,26 +155,26 @@ namespace TalleVik
         {
             add
             {
-                OnHIDNumEvent onHIDNumEvent = this.r;
+                OnHIDNumEvent onHIDNumEvent = this.onHIDNum;
                 OnHIDNumEvent onHIDNumEvent2;
                 do
                 {
                     onHIDNumEvent2 = onHIDNumEvent;
                     OnHIDNumEvent value2 = (OnHIDNumEvent)Delegate.Combine(onHIDNumEvent2, value);
-                    // Same rule as line 24, applied to field r.
-                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.r, value2, onHIDNumEvent2);
+                    // Same rule as line 24, applied to onHIDNum.
+                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, value2, onHIDNumEvent2);
                 }
                 while (onHIDNumEvent != onHIDNumEvent2);
             }
             remove
             {
-                OnHIDNumEvent onHIDNumEvent = this.r;
+                OnHIDNumEvent onHIDNumEvent = this.onHIDNum;
                 OnHIDNumEvent onHIDNumEvent2;
                 do
                 {
                     onHIDNumEvent2 = onHIDNumEvent;
                     OnHIDNumEvent value2 = (OnHIDNumEvent)Delegate.Remove(onHIDNumEvent2, value);
-                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.r, value2, onHIDNumEvent2);
+                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, value2, onHIDNumEvent2);
                 }
                 while (onHIDNumEvent != onHIDNumEvent2);
             }
@@ -185,26 +184,26 @@ namespace TalleVik
         {
             add
             {
-                OnDoorEvent onDoorEvent = this.s;
+                OnDoorEvent onDoorEvent = this.onDoor;
                 OnDoorEvent onDoorEvent2;
                 do
                 {
                     onDoorEvent2 = onDoorEvent;
                     OnDoorEvent value2 = (OnDoorEvent)Delegate.Combine(onDoorEvent2, value);
-                    // Same rule as line 24, applied to field s.
-                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.s, value2, onDoorEvent2);
+                    // Same rule as line 24, applied to onDoor.
+                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, value2, onDoorEvent2);
                 }
                 while (onDoorEvent != onDoorEvent2);
             }
             remove
             {
-                OnDoorEvent onDoorEvent = this.s;
+                OnDoorEvent onDoorEvent = this.onDoor;
                 OnDoorEvent onDoorEvent2;
                 do
                 {
                     onDoorEvent2 = onDoorEvent;
                     OnDoorEvent value2 = (OnDoorEvent)Delegate.Remove(onDoorEvent2, value);
-                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.s, value2, onDoorEvent2);
+                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, value2, onDoorEvent2);
                 }
                 while (onDoorEvent != onDoorEvent2);
             }
@@ -214,26 +213,26 @@ namespace TalleVik
         {
             add
             {
-                OnAlarmEvent onAlarmEvent = this.t;
+                OnAlarmEvent onAlarmEvent = this.onAlarm;
                 OnAlarmEvent onAlarmEvent2;
                 do
                 {
                     onAlarmEvent2 = onAlarmEvent;
                     OnAlarmEvent value2 = (OnAlarmEvent)Delegate.Combine(onAlarmEvent2, value);
-                    // Same rule as line 24, applied to field t.
-                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.t, value2, onAlarmEvent2);
+                    // Same rule as line 24, applied to onAlarm.
+                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, value2, onAlarmEvent2);
                 }
                 while (onAlarmEvent != onAlarmEvent2);
             }
             remove
             {
-                OnAlarmEvent onAlarmEvent = this.t;
+                OnAlarmEvent onAlarmEvent = this.onAlarm;
                 OnAlarmEvent onAlarmEvent2;
                 do
                 {
                     onAlarmEvent2 = onAlarmEvent;
                     OnAlarmEvent value2 = (OnAlarmEvent)Delegate.Remove(onAlarmEvent2, value);
-                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.t, value2, onAlarmEvent2);
+                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, value2, onAlarmEvent2);
                 }
                 while (onAlarmEvent != onAlarmEvent2);
             }
@@ -243,26 +242,26 @@ namespace TalleVik
         {
             add
             {
-                OnWriteCardEvent onWriteCardEvent = this.u;
+                OnWriteCardEvent onWriteCardEvent = this.onWriteCard;
                 OnWriteCardEvent onWriteCardEvent2;
                 do
                 {
                     onWriteCardEvent2 = onWriteCardEvent;
                     OnWriteCardEvent value2 = (OnWriteCardEvent)Delegate.Combine(onWriteCardEvent2, value);
-                    // Same rule as line 24, applied to field u.
-                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.u, value2, onWriteCardEvent2);
+                    // Same rule as line 24, applied to onWriteCard.
+                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, value2, onWriteCardEvent2);
                 }
                 while (onWriteCardEvent != onWriteCardEvent2);
             }
             remove
             {
-                OnWriteCardEvent onWriteCardEvent = this.u;
+                OnWriteCardEvent onWriteCardEvent = this.onWriteCard;
                 OnWriteCardEvent onWriteCardEvent2;
                 do
                 {
                     onWriteCardEvent2 = onWriteCardEvent;
                     OnWriteCardEvent value2 = (OnWriteCardEvent)Delegate.Remove(onWriteCardEvent2, value);
-                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.u, value2, onWriteCardEvent2);
+                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, value2, onWriteCardEvent2);
                 }
                 while (onWriteCardEvent != onWriteCardEvent2);
             }
@@ -272,26 +271,26 @@ namespace TalleVik
         {
             add
             {
-                OnEmptyCardEvent onEmptyCardEvent = this.v;
+                OnEmptyCardEvent onEmptyCardEvent = this.onEmptyCard;
                 OnEmptyCardEvent onEmptyCardEvent2;
                 do
                 {
                     onEmptyCardEvent2 = onEmptyCardEvent;
                     OnEmptyCardEvent value2 = (OnEmptyCardEvent)Delegate.Combine(onEmptyCardEvent2, value);
-                    // Same rule as line 24, applied to field v.
-                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.v, value2, onEmptyCardEvent2);
+                    // Same rule as line 24, applied to onEmptyCard.
+                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, value2, onEmptyCardEvent2);
                 }
                 while (onEmptyCardEvent != onEmptyCardEvent2);
             }
             remove
             {
-                OnEmptyCardEvent onEmptyCardEvent = this.v;
+                OnEmptyCardEvent onEmptyCardEvent = this.onEmptyCard;
                 OnEmptyCardEvent onEmptyCardEvent2;
                 do
                 {
                     onEmptyCardEvent2 = onEmptyCardEvent;
                     OnEmptyCardEvent value2 = (OnEmptyCardEvent)Delegate.Remove(onEmptyCardEvent2, value);
-                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.v, value2, onEmptyCardEvent2);
+                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, value2, onEmptyCardEvent2);
                 }
                 while (onEmptyCardEvent != onEmptyCardEvent2);
             }
@@ -301,26 +300,26 @@ namespace TalleVik
         {
             add
             {
-                OnDeleteTemplateEvent onDeleteTemplateEvent = this.w;
+                OnDeleteTemplateEvent onDeleteTemplateEvent = this.onDeleteTemplate;
                 OnDeleteTemplateEvent onDeleteTemplateEvent2;
                 do
                 {
                     onDeleteTemplateEvent2 = onDeleteTemplateEvent;
                     OnDeleteTemplateEvent value2 = (OnDeleteTemplateEvent)Delegate.Combine(onDeleteTemplateEvent2, value);
-                    // Same rule as line 24, applied to field w.
-                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.w, value2, onDeleteTemplateEvent2);
+                    // Same rule as line 24, applied to onDeleteTemplate.
+                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, value2, onDeleteTemplateEvent2);
                 }
                 while (onDeleteTemplateEvent != onDeleteTemplateEvent2);
             }
             remove
             {
-                OnDeleteTemplateEvent onDeleteTemplateEvent = this.w;
+                OnDeleteTemplateEvent onDeleteTemplateEvent = this.onDeleteTemplate;
                 OnDeleteTemplateEvent onDeleteTemplateEvent2;
                 do
                 {
                     onDeleteTemplateEvent2 = onDeleteTemplateEvent;
                     OnDeleteTemplateEvent value2 = (OnDeleteTemplateEvent)Delegate.Remove(onDeleteTemplateEvent2, value);
-                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.w, value2, onDeleteTemplateEvent2);
+                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, value2, onDeleteTemplateEvent2);
                 }
                 while (onDeleteTemplateEvent != onDeleteTemplateEvent2);
             }
@@ -330,26 +329,26 @@ namespace TalleVik
         {
             add
             {
-                OnEnterMenuEvent onEnterMenuEvent = this.x;
+                OnEnterMenuEvent onEnterMenuEvent = this.onEnterMenu;
                 OnEnterMenuEvent onEnterMenuEvent2;
                 do
                 {
                     onEnterMenuEvent2 = onEnterMenuEvent;
                     OnEnterMenuEvent value2 = (OnEnterMenuEvent)Delegate.Combine(onEnterMenuEvent2, value);
-                    // Same rule as line 24, applied to field x.
-                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.x, value2, onEnterMenuEvent2);
+                    // Same rule as line 24, applied to onEnterMenu.
+                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, value2, onEnterMenuEvent2);
                 }
                 while (onEnterMenuEvent != onEnterMenuEvent2);
             }
             remove
             {
-                OnEnterMenuEvent onEnterMenuEvent = this.x;
+                OnEnterMenuEvent onEnterMenuEvent = this.onEnterMenu;
                 OnEnterMenuEvent onEnterMenuEvent2;
                 do
                 {
                     onEnterMenuEvent2 = onEnterMenuEvent;
                     OnEnterMenuEvent value2 = (OnEnterMenuEvent)Delegate.Remove(onEnterMenuEvent2, value);
-                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.x, value2, onEnterMenuEvent2);
+                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, value2, onEnterMenuEvent2);
                 }
                 while (onEnterMenuEvent != onEnterMenuEvent2);
             }
@@ -359,27 +358,27 @@ namespace TalleVik
         {
             add
             {
-                OnEventNumEvent onEventNumEvent = this.y;
+                OnEventNumEvent onEventNumEvent = this.onEventNum;
                 OnEventNumEvent onEventNumEvent2;
                 do
                 {
                     onEventNumEvent2 = onEventNumEvent;
                     OnEventNumEvent value2 = (OnEventNumEvent)Delegate.Combine(onEventNumEvent2, value);
-                    // Same rule as line 24, applied to field y.
-                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.y, value2, onEventNumEvent2);
+                    // Same rule as line 24, applied to onEventNum.
+                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, value2, onEventNumEvent2);
                 }
                 while (onEventNumEvent != onEventNumEvent2);
             }
             remove
             {
-                OnEventNumEvent onEventNumEvent = this.y;
+                OnEventNumEvent onEventNumEvent = this.onEventNum;
                 OnEventNumEvent onEventNumEvent2;
                 do
                 {
                     onEventNumEvent2 = onEventNumEvent;
-                    // Same last-occurrence rule as line 35, applied to field y.
+                    // Same last-occurrence rule as line 35, applied to onEventNum.
                     OnEventNumEvent value2 = (OnEventNumEvent)Delegate.Remove(onEventNumEvent2, value);
-                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.y, value2, onEventNumEvent2);
+                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, value2, onEventNumEvent2);
                 }
                 while (onEventNumEvent != onEventNumEvent2);
             }

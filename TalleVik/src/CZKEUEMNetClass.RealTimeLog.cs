@@ -117,9 +117,9 @@ namespace TalleVik
                             tmp = System.Text.Encoding.ASCII.GetString(Tmp, 0, 25);
                             uint pin;
                             uint.TryParse(tmp, out pin);
-                            if (h != null)
+                            if (onAttTransactionEx != null)
                             {
-                                h(this,
+                                onAttTransactionEx(this,
                                     pin,
                                     DataBuffer[25] >> 4,
                                     DataBuffer[25] & 15,
@@ -137,9 +137,9 @@ namespace TalleVik
                             if (m_PINWidth == 5)
                             {
                                 sizeTFT = BitConverter.ToInt32(DataBuffer, 10);
-                                if (h != null)
+                                if (onAttTransactionEx != null)
                                 {
-                                    h(this,
+                                    onAttTransactionEx(this,
                                         BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
@@ -152,9 +152,9 @@ namespace TalleVik
                                         System.DateTime.Now.Second,
                                         sizeTFT);
                                 }
-                                if (g != null)
+                                if (onAttTransaction != null)
                                 {
-                                    g(this,
+                                    onAttTransaction(this,
                                         BitConverter.ToUInt16(DataBuffer, 0),
                                         DataBuffer[3] >> 4,
                                         DataBuffer[3] & 15,
@@ -170,9 +170,9 @@ namespace TalleVik
                             else
                             {
                                 sizeTFT = BitConverter.ToInt32(DataBuffer, 12);
-                                if (h != null)
+                                if (onAttTransactionEx != null)
                                 {
-                                    h(this,
+                                    onAttTransactionEx(this,
                                         BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
@@ -185,9 +185,9 @@ namespace TalleVik
                                         DateTime.Now.Second,
                                         sizeTFT);
                                 }
-                                if (g != null)
+                                if (onAttTransaction != null)
                                 {
-                                    g(this,
+                                    onAttTransaction(this,
                                         BitConverter.ToUInt32(DataBuffer, 0),
                                         DataBuffer[5] >> 4,
                                         DataBuffer[5] & 15,
@@ -202,9 +202,9 @@ namespace TalleVik
                             }
                         break;
                     case 2:
-                        if (j != null)
+                        if (onFinger != null)
                         {
-                            j(this);
+                            onFinger(this);
                         }
                         break;
                     case 4:
@@ -216,9 +216,9 @@ namespace TalleVik
                         Array.Copy(DataBuffer, 8, bsReason, 0, 8);
                         if (this.m_PINWidth == 5)
                         {
-                            if (m != null)
+                            if (onNewUser != null)
                             {
-                                m(this,
+                                onNewUser(this,
                                     BitConverter.ToUInt16(DataBuffer, 0),
                                     bsReason,
                                     dwEventTemplateNo,
@@ -227,9 +227,9 @@ namespace TalleVik
                         }
                         else
                         {
-                            if (m != null)
+                            if (onNewUser != null)
                             {
-                                m(this,
+                                onNewUser(this,
                                     BitConverter.ToUInt32(DataBuffer, 0),
                                     bsReason,
                                     dwEventTemplateNo,
@@ -247,9 +247,9 @@ namespace TalleVik
                                 TheSize = BitConverter.ToInt16(DataBuffer, 2);
                                 TheSize = Math.Max(0, Math.Min(TheSize, Math.Min(Data.Length, DataBuffer.Length - 8)));
                                 Array.Copy(DataBuffer, 8, Data, 0, TheSize);
-                                if (l != null)
+                                if (onEnrollFinger != null)
                                 {
-                                    l(this,
+                                    onEnrollFinger(this,
                                         BitConverter.ToUInt16(DataBuffer, 4),
                                         DataBuffer[6],
                                         BitConverter.ToUInt16(DataBuffer, 0),
@@ -263,9 +263,9 @@ namespace TalleVik
                                     TheSize = BitConverter.ToInt16(DataBuffer, 4);
                                     TheSize = Math.Max(0, Math.Min(TheSize, Math.Min(Data.Length, DataBuffer.Length - 12)));
                                     Array.Copy(DataBuffer, 12, Data, 0, TheSize);
-                                    if (l != null)
+                                    if (onEnrollFinger != null)
                                     {
-                                        l(this,
+                                        onEnrollFinger(this,
                                             BitConverter.ToUInt32(DataBuffer, 8),
                                             DataBuffer[6],
                                             BitConverter.ToUInt16(DataBuffer, 0),
@@ -277,13 +277,13 @@ namespace TalleVik
                         }
                         break;
                     case 16:
-                        if (k != null)
+                        if (onKeyPress != null)
                         {
-                            k(this, new _IZKEMEvents_OnKeyPressEvent(DataBuffer[0]));
+                            onKeyPress(this, new _IZKEMEvents_OnKeyPressEvent(DataBuffer[0]));
                         }
                         break;
                     case 128:
-                        if (p != null)
+                        if (onVerify != null)
                         {
                             int userID = 0;
                             int userSN = 0;
@@ -292,59 +292,59 @@ namespace TalleVik
                             {
                                 userSN = userID;
                             }
-                            p(this, userID, userSN);
+                            onVerify(this, userID, userSN);
                         }
                         break;
                     case 256:
-                        if (q != null)
+                        if (onFingerFeature != null)
                         {
-                            q(this, new _IZKEMEvents_OnFingerFeatureEvent(DataBuffer[0]));
+                            onFingerFeature(this, new _IZKEMEvents_OnFingerFeatureEvent(DataBuffer[0]));
                         }
                         break;
                     case 512:
                         if (DataBuffer[0] == 55)
                         {
-                            if (t != null)
+                            if (onAlarm != null)
                             {
-                                t(this, new _IZKEMEvents_OnAlarmEvent(DataBuffer[0], 0u, 0));
+                                onAlarm(this, new _IZKEMEvents_OnAlarmEvent(DataBuffer[0], 0u, 0));
                             }
                         }
                         else if (DataBuffer[0] == 53)
                         {
-                            if (s != null)
+                            if (onDoor != null)
                             {
-                                s(this, new _IZKEMEvents_OnDoorEvent(DataBuffer[0]));
+                                onDoor(this, new _IZKEMEvents_OnDoorEvent(DataBuffer[0]));
                             }
                         }
                         else if (DataBuffer[0] == 54)
                         {
-                            if (s != null)
+                            if (onDoor != null)
                             {
-                                s(this, new _IZKEMEvents_OnDoorEvent(BitConverter.ToInt32(DataBuffer, 1)));
+                                onDoor(this, new _IZKEMEvents_OnDoorEvent(BitConverter.ToInt32(DataBuffer, 1)));
                             }
                         }
                         else if (DataBuffer[0] == 58)
                         {
-                            if (t != null)
+                            if (onAlarm != null)
                             {
-                                t(this, new _IZKEMEvents_OnAlarmEvent(DataBuffer[0], 0u, 0));
+                                onAlarm(this, new _IZKEMEvents_OnAlarmEvent(DataBuffer[0], 0u, 0));
                             }
                         }
                         break;
                     case 1024:
                         Array.Copy(DataBuffer, ENVENT_CardNumver, 4);
                         this.HIDEvent = 1;
-                        if (r != null)
+                        if (onHIDNum != null)
                         {
-                            r(this, new _IZKEMEvents_OnHIDNumEvent(BitConverter.ToUInt32(DataBuffer, 0)));
+                            onHIDNum(this, new _IZKEMEvents_OnHIDNumEvent(BitConverter.ToUInt32(DataBuffer, 0)));
                         }
                         break;
                     case 2048:
                         if ((this.m_PINWidth) > 5)
                         {
-                            if (u != null)
+                            if (onWriteCard != null)
                             {
-                                u(this, new _IZKEMEvents_OnWriteCardEvent(
+                                onWriteCard(this, new _IZKEMEvents_OnWriteCardEvent(
                                     BitConverter.ToUInt32(DataBuffer, 4),
                                     BitConverter.ToUInt16(DataBuffer, 0),
                                     BitConverter.ToUInt16(DataBuffer, 2)));
@@ -352,9 +352,9 @@ namespace TalleVik
                         }
                         else
                         {
-                            if (u != null)
+                            if (onWriteCard != null)
                             {
-                                u(this, new _IZKEMEvents_OnWriteCardEvent(
+                                onWriteCard(this, new _IZKEMEvents_OnWriteCardEvent(
                                     BitConverter.ToUInt16(DataBuffer, 4),
                                     BitConverter.ToUInt16(DataBuffer, 0),
                                     BitConverter.ToUInt16(DataBuffer, 2)));
@@ -362,15 +362,15 @@ namespace TalleVik
                         }
                         break;
                     case 4096:
-                        if (v != null)
+                        if (onEmptyCard != null)
                         {
-                            v(this, new _IZKEMEvents_OnEmptyCardEvent(BitConverter.ToUInt16(DataBuffer, 0)));
+                            onEmptyCard(this, new _IZKEMEvents_OnEmptyCardEvent(BitConverter.ToUInt16(DataBuffer, 0)));
                         }
                         break;
                     case 8192:
-                        if (w != null)
+                        if (onDeleteTemplate != null)
                         {
-                            w(this, BitConverter.ToUInt32(DataBuffer, 0), DataBuffer[4]);
+                            onDeleteTemplate(this, BitConverter.ToUInt32(DataBuffer, 0), DataBuffer[4]);
                         }
                         break;
                 }
@@ -454,9 +454,9 @@ namespace TalleVik
             if (m_LastError == resultSuccess)
             {
                 this.Disconnect();
-                if (o != null)
+                if (onDisConnected != null)
                 {
-                    o(this);
+                    onDisConnected(this);
                 }
                 return true;
             }

@@ -11,31 +11,31 @@ namespace TalleVik
 
         /// <summary>
         /// Handlers are combined and removed with a compare-exchange loop, so concurrent
-        /// subscriptions do not lose each other. The loop retries until z has not changed
-        /// underneath it.
+        /// subscriptions do not lose each other. The loop retries until onIsInvalidUser has not
+        /// changed underneath it.
         /// </summary>
         public event OnIsInvalidUserEvent OnIsInvalidUser
         {
             add
             {
-                OnIsInvalidUserEvent current = z;
+                OnIsInvalidUserEvent current = onIsInvalidUser;
                 OnIsInvalidUserEvent previous;
                 do
                 {
                     previous = current;
                     OnIsInvalidUserEvent combined = (OnIsInvalidUserEvent)Delegate.Combine(previous, value);
-                    current = Interlocked.CompareExchange(ref z, combined, previous);
+                    current = Interlocked.CompareExchange(ref onIsInvalidUser, combined, previous);
                 } while (current != previous);
             }
             remove
             {
-                OnIsInvalidUserEvent current = z;
+                OnIsInvalidUserEvent current = onIsInvalidUser;
                 OnIsInvalidUserEvent previous;
                 do
                 {
                     previous = current;
                     OnIsInvalidUserEvent removed = (OnIsInvalidUserEvent)Delegate.Remove(previous, value);
-                    current = Interlocked.CompareExchange(ref z, removed, previous);
+                    current = Interlocked.CompareExchange(ref onIsInvalidUser, removed, previous);
                 } while (current != previous);
             }
         }

@@ -617,26 +617,26 @@ namespace TalleVik
 
         #region 事件声明
         // Backing fields of the events, raised by readcallback and the real-time log reader (sender is this).
-        private OnAttTransactionEvent g;
-        private OnAttTransactionExEvent h;
-        private OnJobCostingTransactionExEvent i;
-        private OnFingerEvent j;
-        private OnKeyPressEvent k;
-        private OnEnrollFingerEvent l;
-        private OnNewUserEvent m;
-        private OnConnectedEvent n;
-        private OnDisConnectedEvent o;
-        private OnVerifyEvent p;
-        private OnFingerFeatureEvent q;
-        private OnHIDNumEvent r;
-        private OnDoorEvent s;
-        private OnAlarmEvent t;
-        private OnWriteCardEvent u;
-        private OnEmptyCardEvent v;
-        private OnDeleteTemplateEvent w;
-        private OnEnterMenuEvent x;
-        private OnEventNumEvent y;
-        private OnIsInvalidUserEvent z;
+        private OnAttTransactionEvent onAttTransaction;
+        private OnAttTransactionExEvent onAttTransactionEx;
+        private OnJobCostingTransactionExEvent onJobCostingTransactionEx;
+        private OnFingerEvent onFinger;
+        private OnKeyPressEvent onKeyPress;
+        private OnEnrollFingerEvent onEnrollFinger;
+        private OnNewUserEvent onNewUser;
+        private OnConnectedEvent onConnected;
+        private OnDisConnectedEvent onDisConnected;
+        private OnVerifyEvent onVerify;
+        private OnFingerFeatureEvent onFingerFeature;
+        private OnHIDNumEvent onHIDNum;
+        private OnDoorEvent onDoor;
+        private OnAlarmEvent onAlarm;
+        private OnWriteCardEvent onWriteCard;
+        private OnEmptyCardEvent onEmptyCard;
+        private OnDeleteTemplateEvent onDeleteTemplate;
+        private OnEnterMenuEvent onEnterMenu;
+        private OnEventNumEvent onEventNum;
+        private OnIsInvalidUserEvent onIsInvalidUser;
 
         //新增的事件
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -644,8 +644,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnAttTransactionEvent OnAttTransaction
         {
-            add { OnAttTransactionEvent now = g, was; do { was = now; now = Interlocked.CompareExchange(ref g, (OnAttTransactionEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnAttTransactionEvent now = g, was; do { was = now; now = Interlocked.CompareExchange(ref g, (OnAttTransactionEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnAttTransactionEvent now = onAttTransaction, was; do { was = now; now = Interlocked.CompareExchange(ref onAttTransaction, (OnAttTransactionEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnAttTransactionEvent now = onAttTransaction, was; do { was = now; now = Interlocked.CompareExchange(ref onAttTransaction, (OnAttTransactionEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -653,8 +653,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnAttTransactionExEvent OnAttTransactionEx
         {
-            add { OnAttTransactionExEvent now = h, was; do { was = now; now = Interlocked.CompareExchange(ref h, (OnAttTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnAttTransactionExEvent now = h, was; do { was = now; now = Interlocked.CompareExchange(ref h, (OnAttTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnAttTransactionExEvent now = onAttTransactionEx, was; do { was = now; now = Interlocked.CompareExchange(ref onAttTransactionEx, (OnAttTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnAttTransactionExEvent now = onAttTransactionEx, was; do { was = now; now = Interlocked.CompareExchange(ref onAttTransactionEx, (OnAttTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -662,8 +662,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnJobCostingTransactionExEvent OnJobCostingTransactionEx
         {
-            add { OnJobCostingTransactionExEvent now = i, was; do { was = now; now = Interlocked.CompareExchange(ref i, (OnJobCostingTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnJobCostingTransactionExEvent now = i, was; do { was = now; now = Interlocked.CompareExchange(ref i, (OnJobCostingTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnJobCostingTransactionExEvent now = onJobCostingTransactionEx, was; do { was = now; now = Interlocked.CompareExchange(ref onJobCostingTransactionEx, (OnJobCostingTransactionExEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnJobCostingTransactionExEvent now = onJobCostingTransactionEx, was; do { was = now; now = Interlocked.CompareExchange(ref onJobCostingTransactionEx, (OnJobCostingTransactionExEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
 
@@ -674,8 +674,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnFingerEvent OnFinger
         {
-            add { OnFingerEvent now = j, was; do { was = now; now = Interlocked.CompareExchange(ref j, (OnFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnFingerEvent now = j, was; do { was = now; now = Interlocked.CompareExchange(ref j, (OnFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnFingerEvent now = onFinger, was; do { was = now; now = Interlocked.CompareExchange(ref onFinger, (OnFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnFingerEvent now = onFinger, was; do { was = now; now = Interlocked.CompareExchange(ref onFinger, (OnFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -683,8 +683,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnKeyPressEvent OnKeyPress
         {
-            add { OnKeyPressEvent now = k, was; do { was = now; now = Interlocked.CompareExchange(ref k, (OnKeyPressEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnKeyPressEvent now = k, was; do { was = now; now = Interlocked.CompareExchange(ref k, (OnKeyPressEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnKeyPressEvent now = onKeyPress, was; do { was = now; now = Interlocked.CompareExchange(ref onKeyPress, (OnKeyPressEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnKeyPressEvent now = onKeyPress, was; do { was = now; now = Interlocked.CompareExchange(ref onKeyPress, (OnKeyPressEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -692,8 +692,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnEnrollFingerEvent OnEnrollFinger
         {
-            add { OnEnrollFingerEvent now = l, was; do { was = now; now = Interlocked.CompareExchange(ref l, (OnEnrollFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnEnrollFingerEvent now = l, was; do { was = now; now = Interlocked.CompareExchange(ref l, (OnEnrollFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnEnrollFingerEvent now = onEnrollFinger, was; do { was = now; now = Interlocked.CompareExchange(ref onEnrollFinger, (OnEnrollFingerEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnEnrollFingerEvent now = onEnrollFinger, was; do { was = now; now = Interlocked.CompareExchange(ref onEnrollFinger, (OnEnrollFingerEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
 
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
@@ -701,8 +701,8 @@ namespace TalleVik
         /* * * * * * * * * * * * * * * * * * * * * * * * * * * * * */
         public event OnNewUserEvent OnNewUser
         {
-            add { OnNewUserEvent now = m, was; do { was = now; now = Interlocked.CompareExchange(ref m, (OnNewUserEvent)Delegate.Combine(was, value), was); } while (now != was); }
-            remove { OnNewUserEvent now = m, was; do { was = now; now = Interlocked.CompareExchange(ref m, (OnNewUserEvent)Delegate.Remove(was, value), was); } while (now != was); }
+            add { OnNewUserEvent now = onNewUser, was; do { was = now; now = Interlocked.CompareExchange(ref onNewUser, (OnNewUserEvent)Delegate.Combine(was, value), was); } while (now != was); }
+            remove { OnNewUserEvent now = onNewUser, was; do { was = now; now = Interlocked.CompareExchange(ref onNewUser, (OnNewUserEvent)Delegate.Remove(was, value), was); } while (now != was); }
         }
         #endregion
 
