@@ -91,8 +91,6 @@ Module ModMySql
             ' InputDataTable; Unchanged rows are skipped.
             DTB_OutputTable = InputDataTable.Copy
 
-            Dim DTB_Rows As Integer = DTB_OutputTable.Rows.Count
-
             Dim cmdBuilder As New MySqlCommandBuilder(DTBAdapter)
             DTBAdapter.Update(DTB_OutputTable)
 
@@ -111,30 +109,14 @@ Module ModMySql
     ''' </summary>
     Sub UpdateSerNum(ByVal Id As Integer, ByVal Field As String, ByVal text As String)
         Try
-            Dim text1 As String
-            Dim text2 As String
-            Dim text3 As String
-            text1 = "UPDATE( " & "machines" & " ) "
-            text2 = "SET "
-            text3 = Field & " = " & quot(text)
-            Dim text4 As String
-            text4 = " WHERE ID =" & Id
-            ExecSql(text1 & text2 & text3 & text4)
+            ExecSql("UPDATE( machines ) SET " & Field & " = " & quot(text) & " WHERE ID =" & Id)
         Catch ex As Exception
             erro(ex.Message, ex.StackTrace)
         End Try
     End Sub
     Sub UpdateIpa(ByVal Id As Integer, ByVal Ip As String)
         Try
-            Dim text1 As String
-            Dim text2 As String
-            Dim text3 As String
-            text1 = "UPDATE( " & "machines" & " ) "
-            text2 = "SET "
-            text3 = "Ip= " & quot(Ip)
-            Dim text4 As String
-            text4 = " WHERE ID =" & Id
-            ExecSql(text1 & text2 & text3 & text4)
+            ExecSql("UPDATE( machines ) SET Ip= " & quot(Ip) & " WHERE ID =" & Id)
         Catch ex As Exception
             erro(ex.Message, ex.StackTrace)
         End Try
@@ -158,7 +140,6 @@ Module ModMySql
     Function ExecSqlTable(ByVal SQLString As String) As DataTable
         Try
             Dim datTable As New DataTable
-            Dim Command As New MySqlCommand
             Dim datAdapter As New MySqlDataAdapter
             openMySql()
             Dim cmd As MySqlCommand = New MySqlCommand(SQLString, ConnectDtb)
@@ -180,7 +161,6 @@ Module ModMySql
 
         Try
             Dim datTable As New DataTable
-            Dim Command As New MySqlCommand
             Dim datAdapter As New MySqlDataAdapter
             openMySql()
             Dim cmd As MySqlCommand = New MySqlCommand(SQLString, ConnectDtb)
@@ -249,7 +229,6 @@ Module ModMySql
     Public Function TabExist(ByVal Tbl As String) As Boolean
         Try
             Dim datTable As New DataTable
-            Dim Command As New MySqlCommand
             Dim datAdapter As New MySqlDataAdapter
             openMySql()
             ' WHERE 0=1 returns no rows but still fails if the table is missing. Any error,
@@ -273,8 +252,6 @@ Module ModMySql
             ' CREATE TABLE fails if the table already exists; the error goes to erro. Check
             ' TabExist first.
             sql = "CREATE TABLE " & Tbl & " (Id Integer,IdZam Integer,Dat DateTime,Den Text(50),Ticks Text(50),VerifyMode Text(50),InOutMode Text(50),Ex Text(50),Device Text(50),Uprava Text(50),text1 Text(100),text2 Text(100),text3 Text(100),text4 Text(100),text5 Text(100),text6 Text(100),text7 Text(100),text8 Text(100),text9 Text(100));"
-            Dim sqlite_table_command As MySqlCommand
-            sqlite_table_command = New MySqlCommand(sql, ConnectDtb)
             openMySql()
             Command = New MySqlCommand(sql, ConnectDtb)
             Command.ExecuteNonQuery()
@@ -289,8 +266,6 @@ Module ModMySql
             Dim Command As New MySqlCommand
             openMySql()
             Dim sql = "CREATE TABLE " & Tbl & " (USERID Integer,MenoPrzko Text(50),Verify Text(50),Password Text(50),CardNo Text(50),Privilege Integer,Enabled Text(50),Reserved Text(50));"
-            Dim sqlite_table_command As MySqlCommand
-            sqlite_table_command = New MySqlCommand(sql, ConnectDtb)
             Command = New MySqlCommand(sql, ConnectDtb)
             Command.ExecuteNonQuery()
             ConnectDtb.Close()
@@ -387,8 +362,7 @@ Module ModMySql
     Function DataTableSqlDataTable(ByVal datDataTable As DataTable, ByVal strPrikaz As String)
         Try
             Dim CopyDtb As DataTable = datDataTable.Copy
-            Dim view As DataView = New DataView
-            view = CopyDtb.DefaultView
+            Dim view As DataView = CopyDtb.DefaultView
             view.RowFilter = strPrikaz
             Return CopyDtb
         Catch ex As Exception
