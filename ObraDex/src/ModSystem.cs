@@ -110,7 +110,7 @@ namespace ObraDex
 
         public static object NacitatZIni(string strSekcia, string strNazov, string strDefaultHodnota, int intVelkost, byte bytCisloIniSuboru, string strCestaKSUboru)
         {
-            object NacitatZIni = default;
+            object vysledok = default;
             int ret = 0;
             string str;
 
@@ -135,14 +135,14 @@ namespace ObraDex
                 str = str.Substring(0, ret);
 
                 if (Operators.CompareString(str, "", false) == 0)
-                    NacitatZIni = strDefaultHodnota;
+                    vysledok = strDefaultHodnota;
                 else
-                    NacitatZIni = str;
+                    vysledok = str;
             }
             catch (Exception ex)
             {
             }
-            return NacitatZIni;
+            return vysledok;
         }
         //šifruje jednoduchym sposobom heslo alebo retazec
         public static object Crypt(string strCode, byte bytCisloKodu)

@@ -26,8 +26,8 @@ namespace ObraDex
             // still falls through to ServiceBase.Run.
             if (Environment.UserInteractive)
             {
-                var OBMEMEX_RT_Lic = new OBMEMEX_RT_Lic();
-                OBMEMEX_RT_Lic.TestStartupAndStop(cmdArgs);
+                var service = new OBMEMEX_RT_Lic();
+                service.TestStartupAndStop(cmdArgs);
             }
             System.ServiceProcess.ServiceBase[] ServicesToRun;
             ServicesToRun = new System.ServiceProcess.ServiceBase[] { new OBMEMEX_RT_Lic() };
@@ -105,8 +105,8 @@ namespace ObraDex
                                         // The service name is taken as the part of the assembly
                                         // full name before the first comma, i.e. the simple
                                         // assembly name.
-                                        string OBMEMEX_NAZOV_SLUZBY = System.Reflection.Assembly.GetExecutingAssembly().FullName;
-                                        var serviceName = OBMEMEX_NAZOV_SLUZBY.Split(new[] { ',' });
+                                        string assemblyFullName = System.Reflection.Assembly.GetExecutingAssembly().FullName;
+                                        var serviceName = assemblyFullName.Split(new[] { ',' });
                                         if (serviceName.Length > 0)
                                             SetRecoveryOptions(serviceName[0]);
                                     }
@@ -138,8 +138,8 @@ namespace ObraDex
                                 }
                             case "-debug":
                                 {
-                                    var OBMEMEX_RT_Lic = new OBMEMEX_RT_Lic();
-                                    OBMEMEX_RT_Lic.TestStartupAndStop(args);
+                                    var service = new OBMEMEX_RT_Lic();
+                                    service.TestStartupAndStop(args);
                                     return true;
                                 }
                         }
@@ -190,13 +190,13 @@ namespace ObraDex
             try
             {
                 var p = new Process();
-                var r = p.StartInfo;
-                r.FileName = "sc";
-                r.WindowStyle = ProcessWindowStyle.Hidden;
+                var startInfo = p.StartInfo;
+                startInfo.FileName = "sc";
+                startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                 // Each of the three failure actions restarts after 0 ms, and the failure count
                 // resets after 86400 seconds (one day). The name passed to sc is fixed, not the
                 // serviceName argument.
-                r.Arguments = string.Format("failure \"{0}\"  actions= restart/0/restart/0/restart/0 reset= 86400", "OBMEMEX_RT_Lic");
+                startInfo.Arguments = string.Format("failure \"{0}\"  actions= restart/0/restart/0/restart/0 reset= 86400", "OBMEMEX_RT_Lic");
                 p.Start();
                 p.WaitForExit();
 
