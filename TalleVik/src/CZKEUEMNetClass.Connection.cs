@@ -253,7 +253,6 @@ namespace TalleVik
 
         public bool Disconnect()
         {
-            int icomm = 0;
             ushort cmmd;
             cmmd = 1001;
             
@@ -261,7 +260,7 @@ namespace TalleVik
             {
                 myInterface.SendCmd(ref cmmd, null, 0, 0, WaitTimeForACommand);//send disconnect request to device
                 
-                icomm = myInterface.Close();
+                myInterface.Close();
                 Connected = false;
                 return true;
             }
@@ -464,16 +463,16 @@ namespace TalleVik
 				        if (m_PINWidth == 5)
 					    {
 					        onNewUser(this, BitConverter.ToUInt16(data, 0),
-                              ((byte[])eEnrollNumber),
-						      ((byte[])eMachineNumber),
-						      ((byte[])eBackupNumber));
+                              eEnrollNumber,
+						      eMachineNumber,
+						      eBackupNumber);
 					    }
 					    else
 					    {
 						    onNewUser(this, BitConverter.ToUInt32(data, 0),
-                              ((byte[])eEnrollNumber),
-						      ((byte[])eMachineNumber),
-						      ((byte[])eBackupNumber));
+                              eEnrollNumber,
+						      eMachineNumber,
+						      eBackupNumber);
 					    }
 			        }
 		        break;
@@ -489,9 +488,9 @@ namespace TalleVik
 					        {
 						        tmpLength = BitConverter.ToInt16(data, 2);
 						        Array.Copy(BitConverter.GetBytes(tmpLength), 0, eTmpData, 0, Math.Min(tmpLength.ToString().Length, sizeof(int)));
-						        onEnrollFinger(this, (ushort)BitConverter.ToUInt16(data, 4),
+						        onEnrollFinger(this, BitConverter.ToUInt16(data, 4),
 							        data[6], 
-							        (ushort)BitConverter.ToUInt16(data, 0),
+							        BitConverter.ToUInt16(data, 0),
 							        tmpLength,
 							        eTmpData);
 					        }
@@ -502,17 +501,17 @@ namespace TalleVik
 					        Array.Copy(BitConverter.GetBytes(tmpLength), 0, eTmpData, 0, Math.Min(tmpLength.ToString().Length, sizeof(int)));
 					        try
 					        {
-						        onEnrollFinger.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 8),
-							        (byte)data[6], 
-							        (ushort)BitConverter.ToUInt16(data, 0),
+						        onEnrollFinger.Invoke(this, BitConverter.ToUInt32(data, 8),
+							        data[6], 
+							        BitConverter.ToUInt16(data, 0),
 							        tmpLength,
 							        eTmpData);
 					        }
 					        catch
 					        {
-						        onEnrollFinger.Invoke(this, (UInt32)BitConverter.ToUInt32(data, 4),
-							        (byte)data[6],
-							        (ushort)BitConverter.ToUInt16(data, 0),
+						        onEnrollFinger.Invoke(this, BitConverter.ToUInt32(data, 4),
+							        data[6],
+							        BitConverter.ToUInt16(data, 0),
 							        tmpLength,
 							        eTmpData);
 					        }
@@ -530,7 +529,7 @@ namespace TalleVik
 			        if (onVerify != null && data.Length >= 4)
 			        {
 				        int enrollNumber=0, fpVerifyResult=0;
-				        enrollNumber = (int)BitConverter.ToInt32(data, 0);				
+				        enrollNumber = BitConverter.ToInt32(data, 0);				
 				        if (enrollNumber > 0)
 					        fpVerifyResult = enrollNumber;						
 			
@@ -623,7 +622,7 @@ namespace TalleVik
 		        case 8192: 
 			        if (onDeleteTemplate != null && data.Length >= 5)
 			        {
-				        onDeleteTemplate(this, (uint)BitConverter.ToUInt32(data, 0), data[4]);
+				        onDeleteTemplate(this, BitConverter.ToUInt32(data, 0), data[4]);
 			        }
 		        break;
 		        case 16384:

@@ -32,14 +32,14 @@ namespace TalleVik
                     // still writes the same reference back and leaves the list as it was. Adding
                     // the same handler twice puts it on the list twice, and it is then called
                     // twice per event.
-                    OnConnectedEvent value2 = (OnConnectedEvent)Delegate.Combine(onConnectedEvent2, value);
-                    // CompareExchange stores value2 only if this.onConnected still holds the
+                    OnConnectedEvent combined = (OnConnectedEvent)Delegate.Combine(onConnectedEvent2, value);
+                    // CompareExchange stores combined only if this.onConnected still holds the
                     // snapshot taken on line 22, and returns whatever this.onConnected held at that
                     // moment. If another thread added or removed a handler in between, the return
                     // differs from the snapshot, the loop repeats with the fresher list, and
                     // neither change is lost. No lock is taken, so a handler may run on any thread without
                     // deadlocking against a subscription.
-                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, value2, onConnectedEvent2);
+                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, combined, onConnectedEvent2);
                 }
                 while (onConnectedEvent != onConnectedEvent2);
             }
@@ -56,8 +56,8 @@ namespace TalleVik
                     // added twice and removed once is still called once per event. If value is not
                     // on the list, the list comes back unchanged. Removing the last handler
                     // returns null, and the event field is then null.
-                    OnConnectedEvent value2 = (OnConnectedEvent)Delegate.Remove(onConnectedEvent2, value);
-                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, value2, onConnectedEvent2);
+                    OnConnectedEvent removed = (OnConnectedEvent)Delegate.Remove(onConnectedEvent2, value);
+                    onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, removed, onConnectedEvent2);
                 }
                 while (onConnectedEvent != onConnectedEvent2);
             }
@@ -72,9 +72,9 @@ namespace TalleVik
                 do
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
-                    OnDisConnectedEvent value2 = (OnDisConnectedEvent)Delegate.Combine(onDisConnectedEvent2, value);
+                    OnDisConnectedEvent combined = (OnDisConnectedEvent)Delegate.Combine(onDisConnectedEvent2, value);
                     // Same rule as line 24, applied to onDisConnected.
-                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, value2, onDisConnectedEvent2);
+                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, combined, onDisConnectedEvent2);
                 }
                 while (onDisConnectedEvent != onDisConnectedEvent2);
             }
@@ -86,8 +86,8 @@ namespace TalleVik
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
                     // Same last-occurrence rule as line 35, applied to onDisConnected.
-                    OnDisConnectedEvent value2 = (OnDisConnectedEvent)Delegate.Remove(onDisConnectedEvent2, value);
-                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, value2, onDisConnectedEvent2);
+                    OnDisConnectedEvent removed = (OnDisConnectedEvent)Delegate.Remove(onDisConnectedEvent2, value);
+                    onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, removed, onDisConnectedEvent2);
                 }
                 while (onDisConnectedEvent != onDisConnectedEvent2);
             }
@@ -102,9 +102,9 @@ namespace TalleVik
                 do
                 {
                     onVerifyEvent2 = onVerifyEvent;
-                    OnVerifyEvent value2 = (OnVerifyEvent)Delegate.Combine(onVerifyEvent2, value);
+                    OnVerifyEvent combined = (OnVerifyEvent)Delegate.Combine(onVerifyEvent2, value);
                     // Same rule as line 24, applied to onVerify.
-                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, value2, onVerifyEvent2);
+                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, combined, onVerifyEvent2);
                 }
                 while (onVerifyEvent != onVerifyEvent2);
             }
@@ -115,8 +115,8 @@ namespace TalleVik
                 do
                 {
                     onVerifyEvent2 = onVerifyEvent;
-                    OnVerifyEvent value2 = (OnVerifyEvent)Delegate.Remove(onVerifyEvent2, value);
-                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, value2, onVerifyEvent2);
+                    OnVerifyEvent removed = (OnVerifyEvent)Delegate.Remove(onVerifyEvent2, value);
+                    onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, removed, onVerifyEvent2);
                 }
                 while (onVerifyEvent != onVerifyEvent2);
             }
@@ -131,9 +131,9 @@ namespace TalleVik
                 do
                 {
                     onFingerFeatureEvent2 = onFingerFeatureEvent;
-                    OnFingerFeatureEvent value2 = (OnFingerFeatureEvent)Delegate.Combine(onFingerFeatureEvent2, value);
+                    OnFingerFeatureEvent combined = (OnFingerFeatureEvent)Delegate.Combine(onFingerFeatureEvent2, value);
                     // Same rule as line 24, applied to onFingerFeature.
-                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, value2, onFingerFeatureEvent2);
+                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, combined, onFingerFeatureEvent2);
                 }
                 while (onFingerFeatureEvent != onFingerFeatureEvent2);
             }
@@ -144,8 +144,8 @@ namespace TalleVik
                 do
                 {
                     onFingerFeatureEvent2 = onFingerFeatureEvent;
-                    OnFingerFeatureEvent value2 = (OnFingerFeatureEvent)Delegate.Remove(onFingerFeatureEvent2, value);
-                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, value2, onFingerFeatureEvent2);
+                    OnFingerFeatureEvent removed = (OnFingerFeatureEvent)Delegate.Remove(onFingerFeatureEvent2, value);
+                    onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, removed, onFingerFeatureEvent2);
                 }
                 while (onFingerFeatureEvent != onFingerFeatureEvent2);
             }
@@ -160,9 +160,9 @@ namespace TalleVik
                 do
                 {
                     onHIDNumEvent2 = onHIDNumEvent;
-                    OnHIDNumEvent value2 = (OnHIDNumEvent)Delegate.Combine(onHIDNumEvent2, value);
+                    OnHIDNumEvent combined = (OnHIDNumEvent)Delegate.Combine(onHIDNumEvent2, value);
                     // Same rule as line 24, applied to onHIDNum.
-                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, value2, onHIDNumEvent2);
+                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, combined, onHIDNumEvent2);
                 }
                 while (onHIDNumEvent != onHIDNumEvent2);
             }
@@ -173,8 +173,8 @@ namespace TalleVik
                 do
                 {
                     onHIDNumEvent2 = onHIDNumEvent;
-                    OnHIDNumEvent value2 = (OnHIDNumEvent)Delegate.Remove(onHIDNumEvent2, value);
-                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, value2, onHIDNumEvent2);
+                    OnHIDNumEvent removed = (OnHIDNumEvent)Delegate.Remove(onHIDNumEvent2, value);
+                    onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, removed, onHIDNumEvent2);
                 }
                 while (onHIDNumEvent != onHIDNumEvent2);
             }
@@ -189,9 +189,9 @@ namespace TalleVik
                 do
                 {
                     onDoorEvent2 = onDoorEvent;
-                    OnDoorEvent value2 = (OnDoorEvent)Delegate.Combine(onDoorEvent2, value);
+                    OnDoorEvent combined = (OnDoorEvent)Delegate.Combine(onDoorEvent2, value);
                     // Same rule as line 24, applied to onDoor.
-                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, value2, onDoorEvent2);
+                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, combined, onDoorEvent2);
                 }
                 while (onDoorEvent != onDoorEvent2);
             }
@@ -202,8 +202,8 @@ namespace TalleVik
                 do
                 {
                     onDoorEvent2 = onDoorEvent;
-                    OnDoorEvent value2 = (OnDoorEvent)Delegate.Remove(onDoorEvent2, value);
-                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, value2, onDoorEvent2);
+                    OnDoorEvent removed = (OnDoorEvent)Delegate.Remove(onDoorEvent2, value);
+                    onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, removed, onDoorEvent2);
                 }
                 while (onDoorEvent != onDoorEvent2);
             }
@@ -218,9 +218,9 @@ namespace TalleVik
                 do
                 {
                     onAlarmEvent2 = onAlarmEvent;
-                    OnAlarmEvent value2 = (OnAlarmEvent)Delegate.Combine(onAlarmEvent2, value);
+                    OnAlarmEvent combined = (OnAlarmEvent)Delegate.Combine(onAlarmEvent2, value);
                     // Same rule as line 24, applied to onAlarm.
-                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, value2, onAlarmEvent2);
+                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, combined, onAlarmEvent2);
                 }
                 while (onAlarmEvent != onAlarmEvent2);
             }
@@ -231,8 +231,8 @@ namespace TalleVik
                 do
                 {
                     onAlarmEvent2 = onAlarmEvent;
-                    OnAlarmEvent value2 = (OnAlarmEvent)Delegate.Remove(onAlarmEvent2, value);
-                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, value2, onAlarmEvent2);
+                    OnAlarmEvent removed = (OnAlarmEvent)Delegate.Remove(onAlarmEvent2, value);
+                    onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, removed, onAlarmEvent2);
                 }
                 while (onAlarmEvent != onAlarmEvent2);
             }
@@ -247,9 +247,9 @@ namespace TalleVik
                 do
                 {
                     onWriteCardEvent2 = onWriteCardEvent;
-                    OnWriteCardEvent value2 = (OnWriteCardEvent)Delegate.Combine(onWriteCardEvent2, value);
+                    OnWriteCardEvent combined = (OnWriteCardEvent)Delegate.Combine(onWriteCardEvent2, value);
                     // Same rule as line 24, applied to onWriteCard.
-                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, value2, onWriteCardEvent2);
+                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, combined, onWriteCardEvent2);
                 }
                 while (onWriteCardEvent != onWriteCardEvent2);
             }
@@ -260,8 +260,8 @@ namespace TalleVik
                 do
                 {
                     onWriteCardEvent2 = onWriteCardEvent;
-                    OnWriteCardEvent value2 = (OnWriteCardEvent)Delegate.Remove(onWriteCardEvent2, value);
-                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, value2, onWriteCardEvent2);
+                    OnWriteCardEvent removed = (OnWriteCardEvent)Delegate.Remove(onWriteCardEvent2, value);
+                    onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, removed, onWriteCardEvent2);
                 }
                 while (onWriteCardEvent != onWriteCardEvent2);
             }
@@ -276,9 +276,9 @@ namespace TalleVik
                 do
                 {
                     onEmptyCardEvent2 = onEmptyCardEvent;
-                    OnEmptyCardEvent value2 = (OnEmptyCardEvent)Delegate.Combine(onEmptyCardEvent2, value);
+                    OnEmptyCardEvent combined = (OnEmptyCardEvent)Delegate.Combine(onEmptyCardEvent2, value);
                     // Same rule as line 24, applied to onEmptyCard.
-                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, value2, onEmptyCardEvent2);
+                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, combined, onEmptyCardEvent2);
                 }
                 while (onEmptyCardEvent != onEmptyCardEvent2);
             }
@@ -289,8 +289,8 @@ namespace TalleVik
                 do
                 {
                     onEmptyCardEvent2 = onEmptyCardEvent;
-                    OnEmptyCardEvent value2 = (OnEmptyCardEvent)Delegate.Remove(onEmptyCardEvent2, value);
-                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, value2, onEmptyCardEvent2);
+                    OnEmptyCardEvent removed = (OnEmptyCardEvent)Delegate.Remove(onEmptyCardEvent2, value);
+                    onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, removed, onEmptyCardEvent2);
                 }
                 while (onEmptyCardEvent != onEmptyCardEvent2);
             }
@@ -305,9 +305,9 @@ namespace TalleVik
                 do
                 {
                     onDeleteTemplateEvent2 = onDeleteTemplateEvent;
-                    OnDeleteTemplateEvent value2 = (OnDeleteTemplateEvent)Delegate.Combine(onDeleteTemplateEvent2, value);
+                    OnDeleteTemplateEvent combined = (OnDeleteTemplateEvent)Delegate.Combine(onDeleteTemplateEvent2, value);
                     // Same rule as line 24, applied to onDeleteTemplate.
-                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, value2, onDeleteTemplateEvent2);
+                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, combined, onDeleteTemplateEvent2);
                 }
                 while (onDeleteTemplateEvent != onDeleteTemplateEvent2);
             }
@@ -318,8 +318,8 @@ namespace TalleVik
                 do
                 {
                     onDeleteTemplateEvent2 = onDeleteTemplateEvent;
-                    OnDeleteTemplateEvent value2 = (OnDeleteTemplateEvent)Delegate.Remove(onDeleteTemplateEvent2, value);
-                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, value2, onDeleteTemplateEvent2);
+                    OnDeleteTemplateEvent removed = (OnDeleteTemplateEvent)Delegate.Remove(onDeleteTemplateEvent2, value);
+                    onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, removed, onDeleteTemplateEvent2);
                 }
                 while (onDeleteTemplateEvent != onDeleteTemplateEvent2);
             }
@@ -334,9 +334,9 @@ namespace TalleVik
                 do
                 {
                     onEnterMenuEvent2 = onEnterMenuEvent;
-                    OnEnterMenuEvent value2 = (OnEnterMenuEvent)Delegate.Combine(onEnterMenuEvent2, value);
+                    OnEnterMenuEvent combined = (OnEnterMenuEvent)Delegate.Combine(onEnterMenuEvent2, value);
                     // Same rule as line 24, applied to onEnterMenu.
-                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, value2, onEnterMenuEvent2);
+                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, combined, onEnterMenuEvent2);
                 }
                 while (onEnterMenuEvent != onEnterMenuEvent2);
             }
@@ -347,8 +347,8 @@ namespace TalleVik
                 do
                 {
                     onEnterMenuEvent2 = onEnterMenuEvent;
-                    OnEnterMenuEvent value2 = (OnEnterMenuEvent)Delegate.Remove(onEnterMenuEvent2, value);
-                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, value2, onEnterMenuEvent2);
+                    OnEnterMenuEvent removed = (OnEnterMenuEvent)Delegate.Remove(onEnterMenuEvent2, value);
+                    onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, removed, onEnterMenuEvent2);
                 }
                 while (onEnterMenuEvent != onEnterMenuEvent2);
             }
@@ -363,9 +363,9 @@ namespace TalleVik
                 do
                 {
                     onEventNumEvent2 = onEventNumEvent;
-                    OnEventNumEvent value2 = (OnEventNumEvent)Delegate.Combine(onEventNumEvent2, value);
+                    OnEventNumEvent combined = (OnEventNumEvent)Delegate.Combine(onEventNumEvent2, value);
                     // Same rule as line 24, applied to onEventNum.
-                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, value2, onEventNumEvent2);
+                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, combined, onEventNumEvent2);
                 }
                 while (onEventNumEvent != onEventNumEvent2);
             }
@@ -377,8 +377,8 @@ namespace TalleVik
                 {
                     onEventNumEvent2 = onEventNumEvent;
                     // Same last-occurrence rule as line 35, applied to onEventNum.
-                    OnEventNumEvent value2 = (OnEventNumEvent)Delegate.Remove(onEventNumEvent2, value);
-                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, value2, onEventNumEvent2);
+                    OnEventNumEvent removed = (OnEventNumEvent)Delegate.Remove(onEventNumEvent2, value);
+                    onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, removed, onEventNumEvent2);
                 }
                 while (onEventNumEvent != onEventNumEvent2);
             }

@@ -16,7 +16,7 @@ namespace TalleVik
 		{
 			string val;
 			ushort retPkEm;
-			ushort cmd = (ushort)I_STOPBIT;
+			ushort cmd = 11;
 			byte[] pSendData = new byte[200];
 			Encoding thisencoding = Encoding.Default;
 			byte[] bytes = thisencoding.GetBytes(Option);
@@ -38,7 +38,7 @@ namespace TalleVik
 		{
 			string val;
 			ushort retPkEm;
-			ushort cmd = (ushort)I_STOPBIT;
+			ushort cmd = 11;
 			byte[] pSendData = new byte[200];
 			byte[] bytes = System.Text.Encoding.Default.GetBytes(Option);
 			Array.Copy(bytes, pSendData, Option.Length);
@@ -74,7 +74,7 @@ namespace TalleVik
 		public bool ReadLog(int NewLog)
 		{
 			int readSize = 0;
-			ushort retPkEm = (ushort)I_FunNet;
+			ushort retPkEm = 13;
 
 			if (Connected == false)
 			{
@@ -182,15 +182,15 @@ namespace TalleVik
 			return (m_LastError==1);
 		}
 		// The int index in the reply to 50 of each status item, from item 1 on.
-		static readonly int[] tail = new int[]{12, 4, 6, I_FunNet, 10, 8, 14, I_FunRS485, I_FunVoice, I_MatchSpeed, 18, 
-										   19, 0, 1, 2, 3, 5, 7, 9, I_STOPBIT};
+		static readonly int[] tail = new int[]{12, 4, 6, 13, 10, 8, 14, 15, 16, 17, 18, 
+										   19, 0, 1, 2, 3, 5, 7, 9, 11};
 		public bool GetDeviceStatus(int dwMachineNumber, int StatusItem, ref int Value)
 		{
 			byte[] ResponseData=new byte[200]; 
 			ushort retGetDeviceStatus=50;
 			int ret =0;
 			StatusItem=StatusItem-1;
-			if(StatusItem<0 || StatusItem>FCT_USERWORKCODE-1) 
+			if(StatusItem<0 || StatusItem>19) 
 			{
 				m_LastError=4;
 				return false;
@@ -222,7 +222,6 @@ namespace TalleVik
 		{
 			int readSize;
 			ushort retPkEm;
-			int retValid;
 
 			readSize = 0;
 
@@ -255,7 +254,6 @@ namespace TalleVik
 				return true;
 			}
 
-			retValid=UserBufferLen;
 			retPkEm=7;
 			readSize=myInterface.ZEMBPRO_READDATA2(ref retPkEm, UserBuffer, UserBufferLen, 1, BlockSize, 1000);
 			if (readSize>0)
@@ -289,28 +287,28 @@ namespace TalleVik
 									ref int dwMachinePrivilege, 
 		                         	ref int dwEnable)
 		{
-			int tmppriv = 0, tmptemppos = 0, tmppin2 = 0, tmpgroup = 0;
+			int tmppriv = 0, pin = 0, tmppin2 = 0, tmpgroup = 0;
 			int tmpenable = 0;
 			int[] TZs = new int[5];
 			byte[] name=new byte[8];
 			byte[] password=new byte[5];
 			byte[] card=new byte[10] ;
-			if ((Z_GetUserInfo(ref tmptemppos, name, ref tmppriv, ref tmpenable, password, card, ref tmppin2, ref tmpgroup, TZs))==false)
+			if ((Z_GetUserInfo(ref pin, name, ref tmppriv, ref tmpenable, password, card, ref tmppin2, ref tmpgroup, TZs))==false)
 					return false;
 
 			dwEMachineNumber=dwMachineNumber;
 			if (m_PINWidth>5)
 			{
 				if (tmppin2 != 0)
-					tmptemppos = tmppin2;
+					pin = tmppin2;
 			}
 			
-			dwEnrollNumber=tmptemppos;
+			dwEnrollNumber=pin;
 			dwBackupNumber=0;
 
 			dwMachinePrivilege=tmppriv;
 			dwEnable=tmpenable;
-			m_LastEnrollNumber=tmptemppos;
+			m_LastEnrollNumber=pin;
 
 			Array.Copy (card,0,m_CardNumber,0, 4);
 			m_ValueSet=false ;
@@ -501,14 +499,14 @@ namespace TalleVik
 			TExtUser ExtUser = new TExtUser();
 			byte[] sendData = new byte[Marshal.SizeOf(ExtUser) + 2];
 
-			byte[] Task = new byte[MAX_TASK_NAME_LEN];
+			byte[] pinText = new byte[30];
 			retPkEm = 80;
 
 			if (Is_TFTMachine != 0)
 			{
 				lPin = (PIN > 0 ? PIN : PIN2);
-				Array.Copy(Encoding.Default.GetBytes(lPin.ToString()), 0, Task, 0, lPin.ToString().Length);
-				retPIN = SSR_GetPIN1(Task);
+				Array.Copy(Encoding.Default.GetBytes(lPin.ToString()), 0, pinText, 0, lPin.ToString().Length);
+				retPIN = SSR_GetPIN1(pinText);
 				if (retPIN == -1)
 				{
 					m_LastError = 0;
@@ -551,7 +549,7 @@ namespace TalleVik
 		//function: read the machine IP address
 		public bool GetIPAddress(int dwMachineNumber, ref string IPAddress)
 		{
-			ushort retGetIPAddress = (ushort)I_STOPBIT;
+			ushort retGetIPAddress = 11;
 			byte[] bytKey = new byte[100];
 			byte[] bytes = Encoding.Default.GetBytes("IPAddress");
 
@@ -565,8 +563,7 @@ namespace TalleVik
 			if (retGetIPAddress == 2000)
 			{
 				// The value follows "IPAddress=" and is padded with zeros, which are dropped.
-				string thisValue = Encoding.Default.GetString(bytKey, 10,20).Replace("\0", "");
-				IPAddress = thisValue;
+				IPAddress = Encoding.Default.GetString(bytKey, 10,20).Replace("\0", "");
 				m_LastError = 1;
 				return true;
 			}

@@ -57,8 +57,7 @@ namespace TalleVik
             // A record that does not fit between startIndex and the end of the array gives null.
             if (startIndex + rawsize > rawdatas.Length)
             {
-                object objnull = null;
-                return objnull;
+                return null;
             }
             IntPtr buffer = Marshal.AllocHGlobal(rawsize);
             Marshal.Copy(rawdatas, startIndex, buffer, rawsize);
@@ -76,7 +75,7 @@ namespace TalleVik
             while ((m_nBitsRemaining < nbits) && (isrc < m_nInputSize))
             {
                 int lTemp = (int)m_szInput[isrc++];
-                m_lBitStorage = (uint)(m_lBitStorage << 8);
+                m_lBitStorage = m_lBitStorage << 8;
                 m_lBitStorage = m_lBitStorage | (uint)(lTemp & 0xff);
                 m_nBitsRemaining += 8;
             }
@@ -85,28 +84,28 @@ namespace TalleVik
             // stops Encode64.
             if (m_nBitsRemaining < nbits)
             {
-                uint wTemp = (uint)(m_lBitStorage << (nbits - m_nBitsRemaining));
+                uint wTemp = m_lBitStorage << (nbits - m_nBitsRemaining);
                 ngiven = m_nBitsRemaining;
                 m_nBitsRemaining = 0;
                 return (uint)(wTemp & Base64Mask[nbits]);
             }
-            uint wTemp2;
+            uint bits;
             int shiftbits = (m_nBitsRemaining - nbits) & 31;
-            wTemp2 = m_lBitStorage >> shiftbits;
+            bits = m_lBitStorage >> shiftbits;
             ngiven = nbits;
             m_nBitsRemaining -= nbits;
-            return (uint)(wTemp2 & Base64Mask[nbits]);
+            return (uint)(bits & Base64Mask[nbits]);
         }
         private void write_bits(uint value, int nbits, byte[] dest, ref int idest)
         {
             uint Temp;
             // Bits accumulate MSB-first, and every full byte is flushed. Leftover bits under 8
             // (padding tail) are never written.
-            m_lBitStorage = (uint)(m_lBitStorage << (int)((nbits) & 31) | (uint)value);
+            m_lBitStorage = m_lBitStorage << (nbits & 31) | value;
             m_nBitsRemaining += nbits;
             while (m_nBitsRemaining > 7)
             {
-                Temp = (uint)(m_lBitStorage >> (m_nBitsRemaining - 8));
+                Temp = m_lBitStorage >> (m_nBitsRemaining - 8);
                 dest[idest++] = (byte)(Temp & 0xff);
                 m_nBitsRemaining -= 8;
             }
@@ -144,14 +143,14 @@ namespace TalleVik
         }
         private int Decode64(char[] szInput, byte[] szOutput)
         {
-            int nDestLength, nSrcLength;
+            int nSrcLength;
             char[] pSrcBuf;
             int[] Base64AlphabetIndex;
 
             if (szOutput == null) return 0;
             if (szInput == null) return 0;
-            nDestLength = szInput.Length;
-            if (nDestLength == 0) return 0;
+            nSrcLength = szInput.Length;
+            if (nSrcLength == 0) return 0;
             pSrcBuf = szInput;
             // This clears szInput.Length + 1 bytes, so szOutput must be at least one byte longer
             // than the input text, not just the decoded size.
@@ -171,7 +170,6 @@ namespace TalleVik
             Base64AlphabetIndex[(byte)('=')] = -1;
 
             Base64AlphabetIndex[(byte)('=') + 128] = -1;
-            nSrcLength = 0;
             m_lBitStorage = 0; m_nBitsRemaining = 0; j = 0;
             for (int i = 0; i < pSrcBuf.GetLength(0); i++)
             {
@@ -311,8 +309,7 @@ namespace TalleVik
             {
                 // The display number is the 32-bit value at offset 24 within each record.
                 int idpin = BitConverter.ToInt32(buffer, K + 24);
-                int pinint = (int)PIN;
-                if (idpin == pinint)
+                if (idpin == PIN)
                 {
                     return (TUser)RawDeserialize(buffer, K, typeof(TUser));
                 }
@@ -342,7 +339,6 @@ namespace TalleVik
         int GetPIN2(int PIN)
         {
             TUser US = new TUser();
-            uint pin2;
             if (string.Compare(version, Resources.Version) < 0) return PIN;
             if (UserBuffer == null || UserBufferLen == 0) Z_ReadUserInfo();
             US = SearchUID(UserBuffer, UserSize, PIN);
@@ -351,8 +347,7 @@ namespace TalleVik
                 // A zero PIN2 means no display number is set, so the internal number is returned.
                 if (US.PIN2 > 0)
                 {
-                    pin2 = US.PIN2;
-                    return (int)pin2;
+                    return (int)US.PIN2;
                 }
                 else
                     return PIN;
@@ -379,14 +374,13 @@ namespace TalleVik
             byte[] boolids = new byte[65536];
             if (UserBuffer == null)
                 if (Z_ReadUserInfo() == false) return 1;
-            int nCount = 0;
-            nCount = 4;
-            int RecCount = UserSize;
+            int offset = 0;
+            offset = 4;
             uid = 0;
-            for (int i = 0; i < RecCount / Marshal.SizeOf(tuser); i++)
+            for (int i = 0; i < UserSize / Marshal.SizeOf(tuser); i++)
             {
-                boolids[BitConverter.ToUInt16(UserBuffer, nCount)] = 1;
-                nCount += Marshal.SizeOf(tuser);
+                boolids[BitConverter.ToUInt16(UserBuffer, offset)] = 1;
+                offset += Marshal.SizeOf(tuser);
             }
             uid = 0;
             // The requested number is used if it is free. Otherwise the lowest free number from 1
