@@ -32,7 +32,7 @@ namespace TalleVik
             DeviceType = 1;
             if (0 == DeviceType && 126 == cmdBuffer[0])
             {
-                byte[] readBuffer = new byte[MAX_SMS_CONTENT_SIZE];
+                byte[] readBuffer = new byte[60];
                 byte[] buff1 = new byte[130];
                 byte[] buff2 = new byte[50];
                 byte[] buffChar = new byte[1];
@@ -101,15 +101,11 @@ namespace TalleVik
                 return false;
             }
 
-            byte[] buff1 = Encoding.Default.GetBytes(Option);
-            byte[] buff2 = sOption;
-            System.Array.Copy(buff1, buff2, Option.Length);
+            System.Array.Copy(Encoding.Default.GetBytes(Option), sOption, Option.Length);
 
             System.Array.Copy(Encoding.Default.GetBytes(Value), sValue, Value.Length);
 
-            byte[] cmdBuffer = sOption;
-
-            Z_SetSysOption(cmdBuffer, sValue);
+            Z_SetSysOption(sOption, sValue);
             if (m_LastError == 1)
                 return true;
             return false;
@@ -119,7 +115,7 @@ namespace TalleVik
         {
             // The option name goes out as the request. The reply comes back into the same 100-byte
             // buffer, laid out as name, '=', then the value.
-            ushort cmdRcv = I_STOPBIT;
+            ushort cmdRcv = 11;
             byte[] normalBuffer = new byte[100];
 
             if (false == Connected)
@@ -128,9 +124,7 @@ namespace TalleVik
                 return false;
             }
 
-            byte[] sOption = Option;
-
-            System.Array.Copy(sOption, normalBuffer, Option.Length);
+            System.Array.Copy(Option, normalBuffer, Option.Length);
 
             myInterface.SendCmd(ref cmdRcv, normalBuffer, 100, Option.Length, WaitTimeForACommand);
 
@@ -156,8 +150,7 @@ namespace TalleVik
         {
             byte[] sOption = new byte[Option.Length];
 
-            System.Text.Encoding coder = System.Text.Encoding.Default;
-            System.Array.Copy(coder.GetBytes(Option), sOption, Option.Length);
+            System.Array.Copy(System.Text.Encoding.Default.GetBytes(Option), sOption, Option.Length);
 
             Z_GetSysOption(sOption, ref Value);
 
@@ -178,7 +171,7 @@ namespace TalleVik
 
             // Value is both the request and the reply. The first 5 bytes are sent, and the answer
             // of up to 100 bytes is written back into the same array.
-            ushort cmdRcv = (ushort)I_STOPBIT;
+            ushort cmdRcv = 11;
 
             myInterface.SendCmd(ref cmdRcv, Value, 100, 5, WaitTimeForACommand);
 
@@ -243,7 +236,7 @@ namespace TalleVik
 
             int LenOfOneUser = Marshal.SizeOf(tmpUser);
             
-                int RecordNo = 4; // first 4 bytes are header
+                int offset = 4; // first 4 bytes are header
 
                 string s1 = System.Text.Encoding.Default.GetString(PIN2, 0, 24).Replace("\0", "");
                 string s2;
@@ -254,15 +247,15 @@ namespace TalleVik
                 // throws, and the catch turns that into "not found" (null).
                 for (i = 0; i < Size / LenOfOneUser; i++)
                 {
-                       s2 = System.Text.Encoding.Default.GetString(ReadBuff, RecordNo + 48, 24).Replace("\0", "");    
+                       s2 = System.Text.Encoding.Default.GetString(ReadBuff, offset + 48, 24).Replace("\0", "");    
                        
                        if (String.Compare(s1, s2) == 0)
                        {
                         // found
-                         tmpUser = (SSR_TUser)RawDeserialize(ReadBuff, RecordNo, typeof(SSR_TUser));
+                         tmpUser = (SSR_TUser)RawDeserialize(ReadBuff, offset, typeof(SSR_TUser));
                             return tmpUser;
                         }
-                    RecordNo += Marshal.SizeOf(tmpUser);
+                    offset += Marshal.SizeOf(tmpUser);
                 }
                 }
                 catch
@@ -300,11 +293,11 @@ namespace TalleVik
             }
         }
 
-        private bool Z_SetUserInfoEx(int PIN, int UserID, int Privilege,ref string TZCode)
+        private bool Z_SetUserInfoEx(int PIN, int UserID, int VerifyStyle,ref string Reserved)
         {
-            TExtUser sTZCode = new TExtUser();
-            byte[] normalBuff = new byte[Marshal.SizeOf(sTZCode)];
-            byte[] TmpUserID = new byte[MAX_TASK_NAME_LEN];
+            TExtUser extUser = new TExtUser();
+            byte[] normalBuff = new byte[Marshal.SizeOf(extUser)];
+            byte[] TmpUserID = new byte[30];
 
             ushort cmdRcv = 79;
             if (!Connected)
@@ -329,7 +322,7 @@ namespace TalleVik
                 {
                     // Only the low 16 bits fit the ushort field, so a PIN of 70000 would be sent
                     // as 4464.
-                    sTZCode.PIN = (ushort)tempPIN2;
+                    extUser.PIN = (ushort)tempPIN2;
                 }
 
             }
@@ -337,7 +330,7 @@ namespace TalleVik
             {
                 if (0 != PIN)
                 {
-                    sTZCode.PIN = (ushort)PIN;
+                    extUser.PIN = (ushort)PIN;
                 }
                 else
                 {
@@ -349,15 +342,13 @@ namespace TalleVik
                         m_LastError = 0;
                         return false;
                     }
-                    sTZCode.PIN = (ushort)tempPIN2;
+                    extUser.PIN = (ushort)tempPIN2;
                 }
             }
 
-            // The Privilege argument carries the verification mode; SetUserInfoEx passes
-            // VerifyStyle here.
-            sTZCode.VerifyStyle = (byte)Privilege;
+            extUser.VerifyStyle = (byte)VerifyStyle;
 
-            normalBuff = RawSerialize(sTZCode);
+            normalBuff = RawSerialize(extUser);
 
             myInterface.SendCmd(ref cmdRcv, normalBuff, Marshal.SizeOf(typeof(TExtUser)), Marshal.SizeOf(typeof(TExtUser)), WaitTimeForACommand);
 
@@ -428,15 +419,13 @@ namespace TalleVik
                 bytes = new byte[100];
                 Z_GetTZInfo(TZIndex, bytes);
 
-            System.Text.StringBuilder pattern = new System.Text.StringBuilder(1024);
+            System.Text.StringBuilder builder = new System.Text.StringBuilder(1024);
         
             
-                System.Text.StringBuilder builder;
-                builder = pattern;
                 int j;
             // The first two reply bytes are left out of the text. Each later byte up to
-            // MAX_TASK_NAME_LEN is formatted in turn.
-            for (j = 2; j < MAX_TASK_NAME_LEN; j++)
+            // offset 30 is formatted in turn.
+            for (j = 2; j < 30; j++)
                 {
                     builder.AppendFormat(StringTable.Get24(), bytes[j]);
                 }
@@ -571,8 +560,7 @@ namespace TalleVik
             if (TZs != null)
             {
             // 3 is the default in bytes 4-7. The branches below may replace it.
-            byte[] buffertmp = System.BitConverter.GetBytes(3);
-            System.Array.Copy(buffertmp, 0, cmdBuffer, 4, 4);
+            System.Array.Copy(System.BitConverter.GetBytes(3), 0, cmdBuffer, 4, 4);
                 if (Is_TFTMachine != 0)
                 { 
                     // TFT devices take bytes 4-7 from TZs[3], so the array needs at least 4
@@ -600,7 +588,7 @@ namespace TalleVik
                 System.Array.Copy(System.BitConverter.GetBytes(TZs[0]), 0, cmdBuffer, 8, 4);
                 System.Array.Copy(System.BitConverter.GetBytes(TZs[1]), 0, cmdBuffer, 12, 4);
                 System.Array.Copy(System.BitConverter.GetBytes(TZs[2]), 0, cmdBuffer, 16, 4);
-                myInterface.SendCmd(ref cmdRcv, cmdBuffer, 100, FCT_USERWORKCODE, WaitTimeForACommand);
+                myInterface.SendCmd(ref cmdRcv, cmdBuffer, 100, 20, WaitTimeForACommand);
             }
             else
             {
@@ -619,7 +607,7 @@ namespace TalleVik
         private int Z_SetUserTZs(int id, int[] tz)
         {
                 ushort cmdRcv = 24;
-                byte[] tempBuffer = new byte[MAX_TASK_NAME_LEN];
+                byte[] tempBuffer = new byte[30];
                 if (Is_TFTMachine != 0)
                 {
                     // For TFT devices the id is passed as decimal text, not as the binary form

@@ -56,9 +56,9 @@ namespace TalleVik
             byte[] buf = new byte[200];
             ushort cmd = 50;
 
-            // Status must be between 1 and FCT_USERWORKCODE inclusive. It is checked before the
+            // Status must be between 1 and 20 inclusive. It is checked before the
             // connection.
-            if (Status <= 0 || Status > FCT_USERWORKCODE)
+            if (Status <= 0 || Status > 20)
             {
                 m_LastError = 4;
                 return false;
@@ -69,8 +69,7 @@ namespace TalleVik
                 return false;
             }
 
-            IMyInterface cbSendCmd = myInterface;
-            cbSendCmd.SendCmd(ref cmd, buf, buf.Length, 0, WaitTimeForACommand);
+            myInterface.SendCmd(ref cmd, buf, buf.Length, 0, WaitTimeForACommand);
 
             if (cmd != 2000)
             {
@@ -90,8 +89,7 @@ namespace TalleVik
 
         public bool Z_AppendUserTmp(int PIN, byte[] TmpData, int dwTmpSize)
         {
-            // The command code is taken from I_MatchSpeed rather than a literal.
-            ushort cmd = (ushort)I_MatchSpeed;
+            ushort cmd = 17;
             byte[] TmpBuf = new byte[2048];
             int dwRet = 0;
             int TmpBufLen = 0;
@@ -100,25 +98,25 @@ namespace TalleVik
                 m_LastError = -1;
                 return false;
             }
-            // The template must fit in the 2048-byte buffer after the I_FunNet header offset.
-            if (dwTmpSize < 0 || dwTmpSize > TmpData.Length || dwTmpSize > TmpBuf.Length - I_FunNet)
+            // The template must fit in the 2048-byte buffer after the 13-byte header.
+            if (dwTmpSize < 0 || dwTmpSize > TmpData.Length || dwTmpSize > TmpBuf.Length - 13)
             {
                 m_LastError = 4;
                 return false;
             }
-            System.Array.Copy(TmpData, 0, TmpBuf, I_FunNet, dwTmpSize);
+            System.Array.Copy(TmpData, 0, TmpBuf, 13, dwTmpSize);
             TmpBufLen = dwTmpSize;
 
             // The frame holds the low 16 bits of the PIN in bytes 0 and 1, with 0xff in byte 2 in
-            // place of a finger index. The length goes at I_STOPBIT and the template at I_FunNet,
+            // place of a finger index. The length goes at offset 11 and the template at 13,
             // and the send covers the template plus that header.
             System.Array.Copy(BitConverter.GetBytes((ushort)GetPIN1(PIN)), TmpBuf, 2);
             TmpBuf[2] = 0xff;
 
-            System.Array.Copy(BitConverter.GetBytes((ushort)TmpBufLen), 0, TmpBuf, I_STOPBIT, 2);
+            System.Array.Copy(BitConverter.GetBytes((ushort)TmpBufLen), 0, TmpBuf, 11, 2);
 
             dwRet = myInterface.SendCmd(ref cmd, TmpBuf, 0,
-                TmpBufLen + I_FunNet, WaitTimeForACommand);
+                TmpBufLen + 13, WaitTimeForACommand);
             if (cmd != 2000)
             {
                 // Nonzero transport results map to library error codes: 2 becomes 0, 1 becomes -4,
@@ -185,13 +183,13 @@ namespace TalleVik
                 return true;
             }
 
-            int dwEnrollLen = 0;
-            int dwPrivilege = 0;
+            int QueriedPrivilege = 0;
+            int Valid = 0;
             int eNumber = 0;
-            int dwTZCount = 0;
-            int[] UserBasic = new int[5];
-            byte[] UserData = new byte[FCT_USERWORKCODE];
-            byte[] PassWord = new byte[FCT_USERWORKCODE];
+            int Group = 0;
+            int[] TZs = new int[5];
+            byte[] UserData = new byte[20];
+            byte[] PassWord = new byte[20];
             byte[] CardData = new byte[10];
 
             UserData[0] = 0;
@@ -212,19 +210,19 @@ namespace TalleVik
                     dwEnrollNumber = 0;
                 }
                 m_LastError = Z_QueryUserInfo(dwEnrollNumber, UserData,
-                    ref dwEnrollLen, ref dwPrivilege,
-                    new byte[FCT_USERWORKCODE], CardData,
-                    ref eNumber, ref dwTZCount, UserBasic);
+                    ref QueriedPrivilege, ref Valid,
+                    new byte[20], CardData,
+                    ref eNumber, ref Group, TZs);
                 // A result of 0 (user not found) still proceeds to the update, so a missing user
                 // is written rather than skipped.
                 if (1 == m_LastError || m_LastError == 0)
                 {
                     Z_SetUserInfo(dwEnrollNumber, UserData,
-                        dwMachinePrivilege, dwPrivilege,
+                        dwMachinePrivilege, Valid,
                         PassWord,
                         CardData, eNumber,
-                        dwTZCount,
-                        UserBasic);
+                        Group,
+                        TZs);
                 }
                 if (1 == m_LastError)
                     m_ValueSet = false;
@@ -506,18 +504,15 @@ namespace TalleVik
         //     清除考勤机的考勤记录
         public bool ClearLogData(int dwMachineNumbe)
         {
-            ushort cmd = (ushort)I_FunRS485;
+            ushort cmd = 15;
             if (!Connected)
             {
                 m_LastError = -1;
                 return false;
             }
-            byte[] dataBuf = null;
-            int len = 0;
-            int size = 0;
             // Clearing records gets an extra 2000 on top of the normal wait, and it sends no
             // payload.
-            myInterface.SendCmd(ref cmd, dataBuf, len, size, 2000 + WaitTimeForACommand);
+            myInterface.SendCmd(ref cmd, null, 0, 0, 2000 + WaitTimeForACommand);
             if (cmd != 2000)
             {
                 m_LastError = -2;
@@ -538,9 +533,7 @@ namespace TalleVik
                 m_LastError = -1;
                 return false;
             }
-            int i = 0;
-            byte[] dataBuf = null;
-            myInterface.SendCmd(ref cmd, dataBuf, i, 0, WaitTimeForACommand);
+            myInterface.SendCmd(ref cmd, null, 0, 0, WaitTimeForACommand);
             if (cmd != 2000)
             {
                 m_LastError = -2;
@@ -570,8 +563,7 @@ namespace TalleVik
             // The timeout is sent as 4 little-endian bytes.
             dataBuf = System.BitConverter.GetBytes(TimeOutSec);
 
-            IMyInterface cbSendCmd = myInterface;
-            cbSendCmd.SendCmd(ref cmd, dataBuf, 4, 4, WaitTimeForACommand);
+            myInterface.SendCmd(ref cmd, dataBuf, 4, 4, WaitTimeForACommand);
             if (cmd != 2000)
             {
                 m_LastError = -2;
@@ -598,10 +590,8 @@ namespace TalleVik
             {
                 return Z_EnableDevice();
             }
-            int TimeOutSec;
-            TimeOutSec = 0;
             // Disabling from here always passes a timeout of 0.
-            return Z_DisableDevice(TimeOutSec);
+            return Z_DisableDevice(0);
         }
 
         //
@@ -786,7 +776,7 @@ namespace TalleVik
             ushort cmd;
             int i;
             cmd = 88;
-            byte[] PinBuf = new byte[MAX_TASK_NAME_LEN];
+            byte[] PinBuf = new byte[30];
             int tmpPIN = PIN;
             if (!Connected)
             {

@@ -11,10 +11,10 @@ namespace TalleVik
         //Set/Read user's template data
         private Int32 Z_QueryUserTempEx(Int32 PIN, Int32 FingerIndex, ref Int32 Valid, ref Byte[] TmpData, ref Int32 TmpLength)
         {
-            // TotalLength starts at 6, the size of the header that each stored template record
+            // HeaderLength is 6, the size of the header that each stored template record
             // carries before its fingerprint bytes.
-            Int32 index, TotalLength = 6;
-            Byte[] tb = new Byte[MAX_TASK_NAME_LEN];
+            Int32 index, HeaderLength = 6;
+            Byte[] tb = new Byte[30];
             TTemplate Template = new TTemplate();
             if (!Connected)
                 return -1;
@@ -58,7 +58,7 @@ namespace TalleVik
                     else
                     {
                         Valid = Template.Valid;
-                        Array.Copy(Buffer, pos + TotalLength, TmpData, 0, TmpLength);
+                        Array.Copy(Buffer, pos + HeaderLength, TmpData, 0, TmpLength);
                         return 1;
                     }
                 }
@@ -77,7 +77,6 @@ namespace TalleVik
         {
             UInt16 Cmd = 19;
             byte[] Buffer = new byte[6];
-            byte[] TmpBuffer;
             Int32 RetLength = 0;
             if (Connected == false)
             {
@@ -87,8 +86,7 @@ namespace TalleVik
             // The payload is the 2-byte internal user index followed by the finger index byte, and
             // only these 3 bytes are sent.
             Array.Copy(BitConverter.GetBytes((UInt16)GetPIN1(PIN)), Buffer, 2);
-            TmpBuffer = BitConverter.GetBytes((UInt16)GetPIN1(PIN));
-            Array.Copy(TmpBuffer, Buffer, 2);
+            Array.Copy(BitConverter.GetBytes((UInt16)GetPIN1(PIN)), Buffer, 2);
             Buffer[2] = (Byte)FingerIndex;
             RetLength = myInterface.SendCmd(ref Cmd, Buffer, 0, 3, 4000 + WaitTimeForACommand);
             // A 2001 reply with a 2-byte body means the template was not there. Callers treat this
@@ -119,7 +117,6 @@ namespace TalleVik
         {
             UInt16 Cmd = 18;
             Int32 RetLength = 0;
-            TUser User1 = new TUser();
             if (!Connected)
             {
                 m_LastError = -1;
@@ -205,7 +202,7 @@ namespace TalleVik
             else if (Privillege == 3)
                 Privillege = 14;
             else if (Privillege == 4)
-                Privillege = I_FunVoice;
+                Privillege = 16;
             // Bit 0 marks a disabled user. Privilege 2 with Valid 0 is stored as 6 | 1 = 7.
             User1.Privillege = (byte)(Privillege | (byte)((Valid == 0) ? 1 : 0));
             User1.PIN2 = (UInt32)PIN2;
@@ -221,7 +218,7 @@ namespace TalleVik
             {
                 Array.Copy(Card, User1.Card, User1.Card.Length);
             }
-            User1.Group = (Byte)(Group & I_FunRS485);
+            User1.Group = (Byte)(Group & 15);
             SetUserTZValue(User1, TZs);
 
             if (IsBatchUpdate)
@@ -404,7 +401,6 @@ namespace TalleVik
         {
             UInt16 Cmd = 7;
             Int32 MoreDataLen = 0;
-            Int32 TempBufferLen;
             if (Connected == false)
             {
                 m_LastError = -1;
@@ -447,7 +443,6 @@ namespace TalleVik
             }
             // The fallback block read is used when the direct read gives neither success nor an
             // empty table.
-            TempBufferLen = BufferLen;
             MoreDataLen = myInterface.ZEMBPRO_READDB(2, BlockSize, Buffer, BufferLen);
             if (MoreDataLen > 0)
             {
@@ -477,14 +472,14 @@ namespace TalleVik
             }
         }
         /// <summary>
-        /// dwBackupNumber selects the action. I_STOPBIT deletes all 10 fingers, 12 deletes the
+        /// dwBackupNumber selects the action. 11 deletes all 10 fingers, 12 deletes the
         /// user, 10 deletes the password and 0–9 delete one finger.
         /// </summary>
         public bool DeleteEnrollData(Int32 dwMachineNumber, Int32 dwEnrollNumber, Int32 dwEMachineNumber, Int32 dwBackupNumber)
         {
             Int32 Tmpindex;
 
-            if (dwBackupNumber == I_STOPBIT)
+            if (dwBackupNumber == 11)
             {
                 bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
@@ -579,7 +574,7 @@ namespace TalleVik
             Byte[] Password2 = new Byte[10];
             Byte[] Name2 = new Byte[10];
             Byte[] Card2 = new Byte[10];
-            Int32 DwMachineNumber = dwEnrollNumber;
+            Int32 OrigEnrollNumber = dwEnrollNumber;
             // Wide PINs are looked up through PIN2, with PIN 0.
             if (m_PINWidth > 5)
             {
@@ -589,7 +584,7 @@ namespace TalleVik
             if ((0 != Z_QueryUserInfo(dwEnrollNumber, Name2, ref Privillege_, ref Valid2, Password2, Card2, ref PIN2_2, ref Group_, Timezones))
                 && (Password2[0] == 0))
             {
-                Z_DelUser(DwMachineNumber);
+                Z_DelUser(OrigEnrollNumber);
             }
             return (m_LastError == 1);
         }
@@ -639,7 +634,7 @@ namespace TalleVik
             {
                 Int32 Privillege = 0; ;
                 Int32 PIN = 0;
-                Int32 Aa = 0;
+                Int32 Group = 0;
                 dwTempSize = dwBufferSize;
                 Byte[] Password = new Byte[10];
                 Byte[] UserName = new Byte[10];
@@ -650,7 +645,7 @@ namespace TalleVik
                     if (PIN != 0)
                         UserPIN = PIN;
                 }
-                m_LastError = Z_QueryUserInfo(UserPIN, UserName, ref Privillege, ref PIN, Password, m_CardNumber, ref m_PIN2, ref Aa, null);
+                m_LastError = Z_QueryUserInfo(UserPIN, UserName, ref Privillege, ref PIN, Password, m_CardNumber, ref m_PIN2, ref Group, null);
                 if (m_LastError == 1)
                 {
                     dwMachinePrivilege = Privillege;

@@ -10,15 +10,15 @@ namespace TalleVik
         public bool GetEnrollDataStr(int dwMachineNumber, int dwEnrollNumber, int dwEMachineNumber, int dwBackupNumber, ref int dwMachinePrivilege, ref string dwEnrollData, ref int dwPassWord)
         {
             int retCount = 0;
-            byte[] workcod = new byte[4096];
-            if (!GetEnrollData(dwMachineNumber, dwEnrollNumber, dwEMachineNumber, dwBackupNumber, ref dwMachinePrivilege, workcod, ref dwPassWord, ref retCount))
+            byte[] enrollData = new byte[4096];
+            if (!GetEnrollData(dwMachineNumber, dwEnrollNumber, dwEMachineNumber, dwBackupNumber, ref dwMachinePrivilege, enrollData, ref dwPassWord, ref retCount))
             {
                 return false;
             }
             // EncodeStr turns the retCount raw bytes into characters. The string is built from the
             // whole 4096-char array, so it may carry trailing NULs.
             char[] pAnsi = new char[4096];
-            EncodeStr(pAnsi, workcod, retCount);
+            EncodeStr(pAnsi, enrollData, retCount);
 
             dwEnrollData = new string(pAnsi);
             return true;
@@ -29,28 +29,28 @@ namespace TalleVik
         }
         public bool SetUserInfo(int dwMachineNumber, int dwEnrollNumber, string Name, string Password, int Privilege, bool Enabled)
         {
-            int[] value;
+            int[] tzs;
             byte[] tmpName, pwd;
 
             tmpName = new byte[40];
-            pwd = new byte[FCT_USERWORKCODE];
+            pwd = new byte[20];
 
             // The name is copied by its encoded byte count, cut to the 40 bytes of tmpName.
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(Name), tmpName, Math.Min(System.Text.Encoding.Default.GetByteCount(Name), tmpName.Length));
             System.Array.Copy(System.Text.Encoding.Default.GetBytes(Password), pwd, Password.Length);
             // A password starting with '-' is sent as all zeros.
             if (pwd[0] == '-') 
-                System.Array.Clear((Array)pwd, 0, pwd.Length);
+                System.Array.Clear(pwd, 0, pwd.Length);
 
             // When all of the first three time zones are zero, null is passed in place of the
             // time-zone array.
             if (m_TZs[0] == 0 && m_TZs[1] == 0 && m_TZs[2] == 0)
             {
-                value = null;
+                tzs = null;
             }
             else
             {
-                value = m_TZs;
+                tzs = m_TZs;
             }
             if (m_ValueSet)
             {
@@ -59,7 +59,7 @@ namespace TalleVik
                 // short field.
                 if (m_PINWidth > 5)
                 {
-                    Z_SetUserInfo(0, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, dwEnrollNumber, m_Group, value);
+                    Z_SetUserInfo(0, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, dwEnrollNumber, m_Group, tzs);
                 }
                 else
                 {
@@ -69,7 +69,7 @@ namespace TalleVik
                     }
                     else
                     {
-                        Z_SetUserInfo(dwEnrollNumber, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, 0, m_Group, value);
+                        Z_SetUserInfo(dwEnrollNumber, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, 0, m_Group, tzs);
                     }
                 }
             }
@@ -89,7 +89,7 @@ namespace TalleVik
                     }
                     else
                     {
-                        Z_SetUserInfo(dwEnrollNumber, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, 0, m_Group, value);
+                        Z_SetUserInfo(dwEnrollNumber, tmpName, Privilege, Enabled ? 1 : 0, pwd, m_CardNumber, 0, m_Group, tzs);
                     }
                 }
             }
@@ -133,7 +133,7 @@ namespace TalleVik
             GId = 0;
 
             tmpName = new byte[24];
-            pwd = new byte[FCT_USERWORKCODE];
+            pwd = new byte[20];
             TZs = new int[5];
             CardNumber = new byte[8];
             System.Array.Clear(CardNumber, 0, 8);
@@ -263,7 +263,7 @@ namespace TalleVik
                 return false;
             }
 
-            Command = (ushort)I_STOPBIT;
+            Command = 11;
             RetBuf = new byte[100];
             nIndex = InfoItem;
 
@@ -291,8 +291,7 @@ namespace TalleVik
                 // block of the reply back into Value.
                 case 8999:
                     {
-                        byte[] bValueBytes = System.BitConverter.GetBytes(Value);
-                        System.Array.Copy(bValueBytes, RetBuf, 4);
+                        System.Array.Copy(System.BitConverter.GetBytes(Value), RetBuf, 4);
                         myInterface.SendCmd(ref Command, RetBuf, 100, 5, WaitTimeForACommand);
                         if (Command != 2000)
                         {
@@ -402,11 +401,11 @@ namespace TalleVik
             else if (InfoItem >= I_MThreshold && InfoItem <= I_VThreshold)
             {
                 // On versions that sort below "6.60" as an ordinal-culture string compare,
-                // thresholds are stored offset by FCT_USERWORKCODE. Newer versions go through
+                // thresholds are stored offset by 20. Newer versions go through
                 // CalcNewThreshold instead. The setter applies the matching inverse.
                 if (string.Compare(version, "6.60") < 0)
                 {
-                    Value = (int)tmpValue - FCT_USERWORKCODE;
+                    Value = (int)tmpValue - 20;
                 }
                 else
                 {
@@ -587,7 +586,7 @@ namespace TalleVik
             {
                 if (string.Compare(version, "6.60") < 0)
                 {
-                    Value += FCT_USERWORKCODE;
+                    Value += 20;
                 }
                 else
                 {
@@ -616,10 +615,7 @@ namespace TalleVik
         }
         public bool GetDeviceInfo(int dwMachineNumber, int dwInfo, ref int dwValue)
         {
-            int nInfo;
-
-            nInfo = dwInfo;
-            return Z_GetDeviceInfo(nInfo, ref dwValue);
+            return Z_GetDeviceInfo(dwInfo, ref dwValue);
 
         }
 
@@ -636,11 +632,11 @@ namespace TalleVik
             }
 
             byte[] RetBuf = new byte[100];
-            string StrINum = string.Format("IPAddress={0}", IPAddress);
+            string cmdText = string.Format("IPAddress={0}", IPAddress);
             // The command text "IPAddress=<addr>", the option GetIPAddress reads, is sent with one
             // extra length byte so that the zero terminator from RetBuf is included.
-            System.Array.Copy(System.Text.Encoding.Default.GetBytes(StrINum), RetBuf, StrINum.Length);
-            myInterface.SendCmd(ref Command, RetBuf, 100, StrINum.Length + 1, WaitTimeForACommand);
+            System.Array.Copy(System.Text.Encoding.Default.GetBytes(cmdText), RetBuf, cmdText.Length);
+            myInterface.SendCmd(ref Command, RetBuf, 100, cmdText.Length + 1, WaitTimeForACommand);
             if (Command != 2000)
             {
                 m_LastError = -2;
@@ -729,8 +725,7 @@ namespace TalleVik
             RetBuf = new byte[4];
             // The packed time is sent as four bytes in the byte order BitConverter uses on this
             // machine.
-            byte[] bValueBytes = System.BitConverter.GetBytes(T);
-            System.Array.Copy(bValueBytes, RetBuf, 4);
+            System.Array.Copy(System.BitConverter.GetBytes(T), RetBuf, 4);
 
             dwRet = myInterface.SendCmd(ref Command, RetBuf, 4, 4, WaitTimeForACommand);
             if (Command != 2000)
