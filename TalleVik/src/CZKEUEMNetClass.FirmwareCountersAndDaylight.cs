@@ -18,7 +18,6 @@ namespace TalleVik
 			byte[] SendData;
 			int i;
 			FileStream fs;
-			byte[] byNumber;
 
 			SendData = new byte[40];
 
@@ -42,9 +41,7 @@ namespace TalleVik
 
 			SendData[4] = (byte)iFileType;
 
-			byNumber = BitConverter.GetBytes(1700);
-
-			Array.Copy(byNumber, SendData , 4);
+			Array.Copy(BitConverter.GetBytes(1700), SendData , 4);
 
 			i = iFilePath.LastIndexOfAny(new[] { '\\', Path.DirectorySeparatorChar });
 			
@@ -118,9 +115,7 @@ namespace TalleVik
 			TempBuffer[2] = 0;
 			TempBuffer[3] = 0;
 
-			byte[] buffer1 =BitConverter.GetBytes((short)CommandData);
-			
-			Array.Copy( buffer1, 0, TempBuffer, 4, CommandLen);
+			Array.Copy( BitConverter.GetBytes((short)CommandData), 0, TempBuffer, 4, CommandLen);
 
 		    myInterface.SendCmd(ref wRetLen, TempBuffer, 100, 4+CommandLen, WaitTimeForACommand);
 			if(wRetLen != 2000)
@@ -143,7 +138,7 @@ namespace TalleVik
 
 			bCommandData = (byte)(DelayMS/20);
 
-			if(MCUCommand((byte)3, ref bCommandData, dwlen))
+			if(MCUCommand(3, ref bCommandData, dwlen))
 				return true;
 			else
 				return false;
@@ -155,7 +150,7 @@ namespace TalleVik
 			byte[] byBuf;
 
 			// The reply buffer must hold at least 8 bytes for the two counters read below.
-			byBuf = new byte[I_FunVoice]; 
+			byBuf = new byte[16]; 
 
 			if(!Connected)
 			{
@@ -163,7 +158,7 @@ namespace TalleVik
 				return false;
 			}
 
-		    myInterface.SendCmd(ref wRetLen, byBuf, I_FunVoice, 0, WaitTimeForACommand);
+		    myInterface.SendCmd(ref wRetLen, byBuf, 16, 0, WaitTimeForACommand);
 			
 			// The counters are decoded before wRetLen is checked, so on failure the ref outputs
 			// may hold whatever was in the buffer.
@@ -184,14 +179,14 @@ namespace TalleVik
 		/// Builds a text size as "whole.remainder" plus a unit. The remainder is the raw byte
 		/// count, not a decimal fraction; for example, 1536 gives "1.512kB". The first branch can
 		/// never match, because an int is always below 2^40, so the MB branch covers everything
-		/// from CUSTFILESIZE upward. Negative counts fall into the "B" branch.
+		/// from 1048576 upward. Negative counts fall into the "B" branch.
 		/// </summary>
 		public bool GetByteType(int bytes, ref string strRxTxTmp)
 		{
 			if( bytes>=1099511627776.0 && bytes<4398046511104.0 )
 			{
-				strRxTxTmp = ""+(bytes/CUSTFILESIZE)+".";
-				int temp= bytes%CUSTFILESIZE;
+				strRxTxTmp = ""+(bytes/1048576)+".";
+				int temp= bytes%1048576;
 				strRxTxTmp = strRxTxTmp+temp+"GB";
 				return true;
 			}
@@ -200,17 +195,17 @@ namespace TalleVik
 				strRxTxTmp = ""+bytes+"B";
 				return true;
 			}
-			else if( bytes>=1024 && bytes<CUSTFILESIZE)
+			else if( bytes>=1024 && bytes<1048576)
 			{
 				strRxTxTmp = ""+bytes/1024+".";
 				int temp = (bytes)%1024;
 				strRxTxTmp = strRxTxTmp+temp+"kB";
 				return true;
 			}
-			else if(bytes>=CUSTFILESIZE && bytes<1099511627776.0)
+			else if(bytes>=1048576 && bytes<1099511627776.0)
 			{
-				strRxTxTmp = ""+bytes/CUSTFILESIZE+".";
-				int temp = bytes%CUSTFILESIZE;
+				strRxTxTmp = ""+bytes/1048576+".";
+				int temp = bytes%1048576;
 				strRxTxTmp = strRxTxTmp+temp+"MB";
 				return true;
 			}
@@ -478,7 +473,7 @@ namespace TalleVik
 			minute = begintime & 0xFF;
 			hour = (begintime >> 8) & 0xFF;
 			day = (begintime >> 16) & 0xFF;
-			month = (int)(begintime >> 24) & 0xFF;
+			month = (begintime >> 24) & 0xFF;
 
 			// Month 0 means no valid time is stored, so the call fails and later outputs stay
 			// unset. The year is fixed at 2000 because only month, day, hour and minute are kept.
@@ -501,7 +496,7 @@ namespace TalleVik
 			minute = endtime & 0xFF;
 			hour = (endtime >> 8) & 0xFF;
 			day = (endtime >> 16) & 0xFF;
-			month = (int)(endtime >> 24) & 0xFF;
+			month = (endtime >> 24) & 0xFF;
 
 			if (month == 0)
 			{
@@ -561,7 +556,7 @@ namespace TalleVik
 			BeginTimeMin = begintime & 0xFF;
 			BeginTimeHour = (begintime >> 8) & 0xFF;
 			BeginTimeDay = (begintime >> 16) & 0xFF;
-			BeginTimeMonth = (int)(begintime >> 24) & 0xFF;
+			BeginTimeMonth = (begintime >> 24) & 0xFF;
 
 			optionName = "StandardTime";
 			optionbuf = new byte[optionName.Length];
@@ -576,7 +571,7 @@ namespace TalleVik
 			EndTimeMin = endtime & 0xFF;
 			EndTimeHour = (endtime >> 8) & 0xFF;
 			EndTimeDay = (endtime >> 16) & 0xFF;
-			EndTimeMonth = (int)(endtime >> 24) & 0xFF;
+			EndTimeMonth = (endtime >> 24) & 0xFF;
 
 			return true;
 		}
@@ -643,16 +638,16 @@ namespace TalleVik
 	      // Bits 1 and up of Privillege select the level: 7 maps to 3, 3 to 2, 1 to 1, and 0 to 0.
 	      // Any other value leaves Privilege as the caller passed it. Bit 0 set means the user is
 	      // disabled.
-	      if ((userVar.Privillege >> (int)1) == (int)7) {
+	      if ((userVar.Privillege >> 1) == 7) {
 			  Privilege = 3;
 		  }
-		  if ((userVar.Privillege >> (int)1) == (int)3) {
+		  if ((userVar.Privillege >> 1) == 3) {
 			  Privilege = 2;
 		  }
-		  if ((userVar.Privillege >> (int)1) == (int)1) {
+		  if ((userVar.Privillege >> 1) == 1) {
 			  Privilege = 1;
 	      }
-	      if ((userVar.Privillege >> (int)1) == (int)0) {
+	      if ((userVar.Privillege >> 1) == 0) {
 			  Privilege = 0;
 		  }
 	      Enabled = ((userVar.Privillege & 1) == 0 ? 1 : 0);

@@ -107,12 +107,12 @@ namespace TalleVik
 		    UInt16 nCommand = 74;
 		    // Unlike the set call, a receive length of 0 is passed because no data is expected
 		    // back.
-		    int num2 = myInterface.SendCmd(ref nCommand, lpBuff, 0, Marshal.SizeOf(aUData), WaitTimeForACommand);
+		    int result = myInterface.SendCmd(ref nCommand, lpBuff, 0, Marshal.SizeOf(aUData), WaitTimeForACommand);
 		    // A 2001 reply with a return value of 2 is reported as error 0 (nothing deleted)
 		    // instead of -2; any other non-2000 reply falls through to -2.
 		    if (nCommand == 2001)
 		    {
-			    if (num2 == 2)
+			    if (result == 2)
 			    {
 				    m_LastError = 0;
 				    return false;

@@ -395,7 +395,7 @@ namespace TalleVik
             int usrgrp = tzs[0];
             int multird = 0;
             int _userid = PIN;
-            byte[] idwPIN2 = new byte[MAX_TASK_NAME_LEN];
+            byte[] idwPIN2 = new byte[30];
             if (Is_TFTMachine != 0)
             {
                 byte[] bytes = Encoding.Default.GetBytes(PIN.ToString());
@@ -455,7 +455,7 @@ namespace TalleVik
             int[] idwValue = new int[2];
             byte[] buffer = new byte[8];
             int dwOption = 0;
-            byte[] idwPIN2 = new byte[MAX_TASK_NAME_LEN];
+            byte[] idwPIN2 = new byte[30];
 
             if (!Connected)
             {
@@ -517,7 +517,7 @@ namespace TalleVik
                 return false;
             }
 
-            byte[] idwPIN2 = new byte[MAX_TASK_NAME_LEN];
+            byte[] idwPIN2 = new byte[30];
 
 
             if (Is_TFTMachine != 0)
@@ -530,8 +530,7 @@ namespace TalleVik
             }
             else
             {
-                int temp = GetPIN1(PIN);
-                UsrGrp = temp;
+                UsrGrp = GetPIN1(PIN);
             }
             byte[] buffer = new byte[8];
             byte[] result = BitConverter.GetBytes(UsrGrp);

@@ -328,15 +328,15 @@ namespace TalleVik
             }
             else
             {
-                Command = (ushort) 120;
+                Command = 120;
                 this.Buffer[0] = (byte) 4;
                 num = this.myInterface.ZEMBPRO_READDATA2(ref Command, this.Buffer, this.BufferLen, 1, this.BlockSize, this.WaitTimeFor1KData);
                 if (Command == (ushort) 2000)
                 {
                     // After a successful incremental read, command 121 is sent with the same 4 in
                     // byte 0.
-                    byte[] numArray = new byte[I_FunVoice];
-                    Command = (ushort) 121;
+                    byte[] numArray = new byte[16];
+                    Command = 121;
                     numArray[0] = (byte) 4;
                     this.myInterface.SendCmd(ref Command, numArray, 16, 1, this.WaitTimeForACommand);
                 }
@@ -403,19 +403,18 @@ namespace TalleVik
           ref int AWorkCode)
         {
             TWORKCODE workcode = new TWORKCODE();
-            ushort num = 0;
-            num = (ushort) WorkCodeID;
+            ushort id = 0;
+            id = (ushort) WorkCodeID;
             // The buffer has 2 bytes beyond the struct size; only the 2-byte ID is sent, and the
             // reply is decoded from the start of the same array.
-            int num1 = Marshal.SizeOf(workcode) + 2;
-            byte[] numArray = new byte[num1];
-            ushort Command = (ushort) 83;
+            byte[] numArray = new byte[Marshal.SizeOf(workcode) + 2];
+            ushort Command = 83;
             if (!this.Connected)
             {
                 this.m_LastError = -1;
                 return false;
             }
-            Array.Copy(BitConverter.GetBytes(num), 0, numArray, 0, 2);
+            Array.Copy(BitConverter.GetBytes(id), 0, numArray, 0, 2);
             this.myInterface.SendCmd(ref Command, numArray, numArray.Length + 2, 2, this.WaitTimeForACommand);
             if (Command != 2000)
             {
@@ -438,10 +437,9 @@ namespace TalleVik
 
         public bool Z_SetWorkCode(int WorkCodeID, int AWorkCode)
         {
-            ushort Command = (ushort) 82;
+            ushort Command = 82;
             TWORKCODE twordcode = new TWORKCODE();
-            int num1 = Marshal.SizeOf(twordcode) + 2;
-            byte[] numArray = new byte[num1];
+            byte[] numArray = new byte[Marshal.SizeOf(twordcode) + 2];
             if (!this.Connected)
             {
                 this.m_LastError = -1;
@@ -478,21 +476,21 @@ namespace TalleVik
 
        public bool Z_DeleteWorkCode(int WorkCodeID)
         {
-            ushort Command = (ushort) 84;
-            ushort num = (ushort) 0;
+            ushort Command = 84;
+            ushort id = 0;
             byte[] numArray = new byte[8];
-            int num1 = 0;
+            int result = 0;
             if (!this.Connected)
             {
                 this.m_LastError = -1;
                 return false;
             }
-            num = (ushort)WorkCodeID;
-            numArray = BitConverter.GetBytes(num);
+            id = (ushort)WorkCodeID;
+            numArray = BitConverter.GetBytes(id);
             // Deletion waits an extra 4000 ms beyond the usual command timeout.
-            num1 = this.myInterface.SendCmd(ref Command, numArray, 0, 2, 4000 + this.WaitTimeForACommand);
+            result = this.myInterface.SendCmd(ref Command, numArray, 0, 2, 4000 + this.WaitTimeForACommand);
             // A 2001 reply with 2 bytes returned gives error 0 rather than -2.
-            if (Command == 2001 && num1 == 2)
+            if (Command == 2001 && result == 2)
             {
                 this.m_LastError = 0;
                 return false;
@@ -519,7 +517,7 @@ namespace TalleVik
 
         public bool Z_ClearWorkCode()
         {
-            ushort Command = (ushort) 14;
+            ushort Command = 14;
             byte[] numArray = new byte[1];
             if (!this.Connected)
             {
@@ -528,8 +526,8 @@ namespace TalleVik
             }
             // Command 14 is sent with the single byte 9, the low byte of the little-endian ushort;
             // the wait has an extra 3000 ms.
-            ushort num = (ushort) 9;
-            numArray = BitConverter.GetBytes(num);
+            ushort table = 9;
+            numArray = BitConverter.GetBytes(table);
             this.myInterface.SendCmd(ref Command, numArray, 1, 1, 3000 + this.WaitTimeForACommand);
             if (Command != 2000)
             {

@@ -12,18 +12,17 @@ namespace TalleVik
             {
                 // Only the low 4 bytes of m_CardNumber make up the card number, read as a
                 // little-endian Int32 on x86. The extra 4 bytes of the scratch array stay unused.
-                byte[] day = new byte[8];
-                Array.Copy(this.m_CardNumber, 0, day, 0, 4);
-                this.CardID = BitConverter.ToInt32(day, 0);
+                byte[] bytes = new byte[8];
+                Array.Copy(this.m_CardNumber, 0, bytes, 0, 4);
+                this.CardID = BitConverter.ToInt32(bytes, 0);
                 return this.CardID;
             }
             set
             {
                 this.CardID = value;
-                byte[] day = new byte[8];
-                int cardID = this.CardID;
-                day = BitConverter.GetBytes(cardID);
-                Array.Copy(day, 0, this.m_CardNumber, 0, 4);
+                byte[] bytes = new byte[8];
+                bytes = BitConverter.GetBytes(this.CardID);
+                Array.Copy(bytes, 0, this.m_CardNumber, 0, 4);
             }
         }
         public int ConnectionTimeOutMS
@@ -54,13 +53,13 @@ namespace TalleVik
                 this.m_LastError = 0;
                 return false;
             }
-            ushort num = 14;
+            ushort command = 14;
             // Clearing everything can take a while, so the usual per-command wait gets an extra
             // 3000 ms.
-            this.myInterface.SendCmd(ref num, null, 0, 0, 3000 + this.WaitTimeForACommand);
+            this.myInterface.SendCmd(ref command, null, 0, 0, 3000 + this.WaitTimeForACommand);
             // Reply code 2000 is the terminal's acknowledgement of success. Any other reply is
             // recorded as error -2.
-            if (num != 2000)
+            if (command != 2000)
             {
                 this.m_LastError = -2;
                 return false;
@@ -78,8 +77,8 @@ namespace TalleVik
         }
         public bool Z_ReadAllUserWorkCode()
         {
-            int num2 = 0;
-            ushort num = 88;
+            int received = 0;
+            ushort command = 88;
             if (!this.Connected)
             {
                 this.m_LastError = -1;
@@ -92,12 +91,12 @@ namespace TalleVik
                 this.UserWCLen = 6 * 1024 * 1024;
                 this.UserWCBuffer = new byte[this.UserWCLen];
             }
-            num2 = this.myInterface.ZEMBPRO_READDATA(ref num, this.UserWCBuffer, this.UserWCLen, 0, this.BlockSize, this.WaitTimeFor1KData);
-            if (num != 2000)
+            received = this.myInterface.ZEMBPRO_READDATA(ref command, this.UserWCBuffer, this.UserWCLen, 0, this.BlockSize, this.WaitTimeFor1KData);
+            if (command != 2000)
             {
                 // Reply 2001 with nothing read means the terminal has no work codes. This is
                 // reported as error 0 rather than as a failure (-2).
-                if (num == 2001 && num2 == 0)
+                if (command == 2001 && received == 0)
                 {
                     this.m_LastError = 0;
                     return false;
@@ -120,19 +119,19 @@ namespace TalleVik
                 this.m_LastError = -1;
                 return false;
             }
-            bool @bool = false;
+            bool loaded = false;
             // The whole work-code table is read once and then handed out one record per call; a
             // new read happens only when no buffer is cached.
             if (this.UserWCLen == 0 || this.UserWCBuffer == null)
             {
-                @bool = this.Z_ReadAllUserWorkCode();
-                if (!@bool)
+                loaded = this.Z_ReadAllUserWorkCode();
+                if (!loaded)
                 {
                     this.UserWCBuffer = null;
                     this.UserRWCBuffer = null;
                     this.UserRWCLen = 0;
                     this.UserWCLen = 0;
-                    return @bool;
+                    return loaded;
                 }
             }
             BitConverter.ToInt32(this.UserRWCBuffer, 0);
@@ -175,14 +174,14 @@ namespace TalleVik
                 this.m_LastError = 0;
                 return false;
             }
-            ushort objvalue = 85;
+            ushort command = 85;
             TUserWorkCode tUserWorkCode = new TUserWorkCode();
             tUserWorkCode.Pin = (uint)Pin;
             tUserWorkCode.WorkCode = (uint)WorkCode;
             byte[] array = new byte[Marshal.SizeOf(tUserWorkCode)];
             Array.Copy(RawSerialize(tUserWorkCode), array, Marshal.SizeOf(tUserWorkCode));
-            this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tUserWorkCode), Marshal.SizeOf(tUserWorkCode), this.WaitTimeForACommand);
-            if (objvalue != 2000)
+            this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tUserWorkCode), Marshal.SizeOf(tUserWorkCode), this.WaitTimeForACommand);
+            if (command != 2000)
             {
                 this.m_LastError = -2;
                 return false;
@@ -205,14 +204,14 @@ namespace TalleVik
                 this.m_LastError = -1;
                 return false;
             }
-            ushort objvalue = 86;
-            TUserWorkCode obj = new TUserWorkCode();
-            obj.Pin = (uint)Pin;
-            obj.WorkCode = (uint)WorkCode;
-            byte[] array = new byte[Marshal.SizeOf(obj)];
-            Array.Copy(RawSerialize(obj), array, Marshal.SizeOf(obj));
-            this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(obj), Marshal.SizeOf(obj), this.WaitTimeForACommand);
-            if (objvalue != 2000)
+            ushort command = 86;
+            TUserWorkCode tUserWorkCode = new TUserWorkCode();
+            tUserWorkCode.Pin = (uint)Pin;
+            tUserWorkCode.WorkCode = (uint)WorkCode;
+            byte[] array = new byte[Marshal.SizeOf(tUserWorkCode)];
+            Array.Copy(RawSerialize(tUserWorkCode), array, Marshal.SizeOf(tUserWorkCode));
+            this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tUserWorkCode), Marshal.SizeOf(tUserWorkCode), this.WaitTimeForACommand);
+            if (command != 2000)
             {
                 this.m_LastError = -2;
                 return false;
@@ -235,12 +234,12 @@ namespace TalleVik
                 this.m_LastError = -1;
                 return false;
             }
-            ushort num = 14;
+            ushort command = 14;
             // Only the first byte of FCT_USERWORKCODE is sent, which selects the work-code table
             // for the clear command.
             byte[] bytes = BitConverter.GetBytes(FCT_USERWORKCODE);
-            this.myInterface.SendCmd(ref num, bytes, 1, 1, 3000 + this.WaitTimeForACommand);
-            if (num != 2000)
+            this.myInterface.SendCmd(ref command, bytes, 1, 1, 3000 + this.WaitTimeForACommand);
+            if (command != 2000)
             {
                 this.m_LastError = -2;
                 return false;
@@ -297,13 +296,13 @@ namespace TalleVik
         }
         public bool Z_GetSMS(int ID, ref int Tag, ref int ValidMinutes, ref int Year, ref int Month, ref int Day, ref int Hour, ref int Minute, ref int Second, byte[] Content)
         {
-            ushort num = CMD_SMS_RRQ;
-            ushort num2 = 0;
+            ushort command = CMD_SMS_RRQ;
+            ushort id = 0;
             // NewSmsFormat selects which record layout the terminal uses, TSmsNew or TSms. Each
             // layout has its own content size.
             if (this.NewSmsFormat != 0)
             {
-                num2 = (ushort)ID;
+                id = (ushort)ID;
                 TSmsNew tSmsNew = new TSmsNew();
                 // The request buffer is also the reply buffer. It is 2 bytes larger than the
                 // record, and only its first 2 bytes, the ID, are sent out.
@@ -313,18 +312,16 @@ namespace TalleVik
                     this.m_LastError = -1;
                     return false;
                 }
-                byte[] array2 = array;
-                byte[] bytes = BitConverter.GetBytes(num2);
-                Array.Copy(bytes, 0, array2, 0, 2);
-                this.myInterface.SendCmd(ref num, array2, Marshal.SizeOf(tSmsNew) + 2, 2, this.WaitTimeForACommand);
-                if (num != 2000)
+                Array.Copy(BitConverter.GetBytes(id), 0, array, 0, 2);
+                this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tSmsNew) + 2, 2, this.WaitTimeForACommand);
+                if (command != 2000)
                 {
                     this.m_LastError = -2;
                     return false;
                 }
                 // The reply is decoded from offset 0 of the same buffer, so it overwrites the ID
                 // that was sent.
-                tSmsNew = (TSmsNew)RawDeserialize(array2, 0, typeof(TSmsNew));
+                tSmsNew = (TSmsNew)RawDeserialize(array, 0, typeof(TSmsNew));
                 Tag = tSmsNew.Tag;
                 ValidMinutes = tSmsNew.ValidMinutes;
                 DateTime dateTime = default(DateTime);
@@ -342,7 +339,7 @@ namespace TalleVik
             }
             else
             {
-                num2 = (ushort)ID;
+                id = (ushort)ID;
                 TSms tSms = new TSms();
                 byte[] array = new byte[Marshal.SizeOf(tSms) + 2];
                 if (!this.Connected)
@@ -350,9 +347,9 @@ namespace TalleVik
                     this.m_LastError = -1;
                     return false;
                 }
-                Array.Copy(BitConverter.GetBytes(num2), 0, array, 0, 2);
-                this.myInterface.SendCmd(ref num, array, Marshal.SizeOf(tSms) + 2, 2, this.WaitTimeForACommand);
-                if (num != 2000)
+                Array.Copy(BitConverter.GetBytes(id), 0, array, 0, 2);
+                this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tSms) + 2, 2, this.WaitTimeForACommand);
+                if (command != 2000)
                 {
                     this.m_LastError = -1;
                     return false;
@@ -368,9 +365,7 @@ namespace TalleVik
                 Hour = dateTime.Hour;
                 Minute = dateTime.Minute;
                 Second = dateTime.Second;
-                byte[] content = tSms.Content;
-                byte[] array2 = Content;
-                Array.Copy(content, array2, MAX_SMS_CONTENT_SIZE);
+                Array.Copy(tSms.Content, Content, MAX_SMS_CONTENT_SIZE);
             }
             this.m_LastError = 1;
             return true;
@@ -389,13 +384,13 @@ namespace TalleVik
         }
         public bool Z_SetSMS(int ID, int Tag, int ValidMinutes, int Year, int Month, int Day, int Hour, int Minute, int Second, string Content)
         {
-            ushort objvalue = CMD_SMS_WRQ;
+            ushort command = CMD_SMS_WRQ;
             if (!this.Connected)
             {
                 this.m_LastError = -1;
                 return false;
             }
-            int num2;
+            int sent;
             if (this.NewSmsFormat != 0)
             {
                 TSmsNew tSmsNew = new TSmsNew();
@@ -413,7 +408,7 @@ namespace TalleVik
                 Array.Copy(bytes, content, Math.Min(bytes.Length, content.Length));
                 byte[] array = new byte[Marshal.SizeOf(tSmsNew)];
                 Array.Copy(RawSerialize(tSmsNew), array, Marshal.SizeOf(tSmsNew));
-                num2 = this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tSmsNew), Marshal.SizeOf(tSmsNew), this.WaitTimeForACommand);
+                sent = this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tSmsNew), Marshal.SizeOf(tSmsNew), this.WaitTimeForACommand);
             }
             else
             {
@@ -426,13 +421,12 @@ namespace TalleVik
                 byte[] bytes = Encoding.Default.GetBytes(Content);
                 Array.Copy(bytes, tSms.Content, Math.Min(bytes.Length, tSms.Content.Length));
                 byte[] array = new byte[Marshal.SizeOf(tSms)];
-                int num = Marshal.SizeOf(tSms);
-                Array.Copy(RawSerialize(tSms), array, num);
-                num2 = this.myInterface.SendCmd(ref objvalue, array, Marshal.SizeOf(tSms), Marshal.SizeOf(tSms), this.WaitTimeForACommand);
+                Array.Copy(RawSerialize(tSms), array, Marshal.SizeOf(tSms));
+                sent = this.myInterface.SendCmd(ref command, array, Marshal.SizeOf(tSms), Marshal.SizeOf(tSms), this.WaitTimeForACommand);
             }
             // Success here is judged by the SendCmd return value, not by the reply code as in the
             // other commands.
-            if (num2 > 0)
+            if (sent > 0)
             {
                 this.m_LastError = 1;
                 return true;
@@ -453,26 +447,26 @@ namespace TalleVik
         }
         public bool Z_DeleteSMS(int ID)
         {
-            ushort num = CMD_DELETE_SMS;
-            ushort num2 = 0;
+            ushort command = CMD_DELETE_SMS;
+            ushort id = 0;
             byte[] array = new byte[8];
             if (!this.Connected)
             {
                 this.m_LastError = -1;
                 return false;
             }
-            num2 = (ushort)ID;
-            array = BitConverter.GetBytes(num2);
+            id = (ushort)ID;
+            array = BitConverter.GetBytes(id);
             // The payload is the 2-byte ID.
-            int result = this.myInterface.SendCmd(ref num, array, 0, 2, this.WaitTimeForACommand);
+            int result = this.myInterface.SendCmd(ref command, array, 0, 2, this.WaitTimeForACommand);
             // Either a 2001 reply or a result of 2 is treated as "not found" and recorded as error
             // 0.
-            if (num == 2001 || result == 2)
+            if (command == 2001 || result == 2)
             {
                 this.m_LastError = 0;
                 return false;
             }
-            if (num != 2000)
+            if (command != 2000)
             {
                 this.m_LastError = -2;
                 return false;
@@ -482,19 +476,19 @@ namespace TalleVik
         }
         public bool SetUserSMS(int dwMachineNumber, int dwEnrollNumber, int SMSID)
         {
-            int num = 0;
-            int num2 = 0;
+            int pin = 0;
+            int pin2 = 0;
             // Enroll numbers go in the first argument when PIN width is 5 or less, otherwise in
             // the second; the unused one stays 0.
             if (this.m_PINWidth <= 5)
             {
-                num = dwEnrollNumber;
+                pin = dwEnrollNumber;
             }
             else
             {
-                num2 = dwEnrollNumber;
+                pin2 = dwEnrollNumber;
             }
-            if (!this.Z_SetUData(num, num2, SMSID))
+            if (!this.Z_SetUData(pin, pin2, SMSID))
             {
                 this.m_LastError = 0;
                 return false;
