@@ -52,7 +52,7 @@ namespace TalleVik
             return false;
         }
 
-        private bool Z_DelUserHoliday(int UserID, int HolisayIndex)
+        private bool Z_DelUserHoliday(int UserID, int HolidayIndex)
         {
             ushort command = 1722;
             int[] values = new int[2];
@@ -66,7 +66,7 @@ namespace TalleVik
             }
             // The user number and the low byte of the holiday index each go into a little-endian 4-byte slot.
             values[0] = UserID;
-            values[1] = (byte)HolisayIndex;
+            values[1] = (byte)HolidayIndex;
             System.Array.Copy(System.BitConverter.GetBytes(values[0]), 0, data, 0, 4);
             System.Array.Copy(System.BitConverter.GetBytes(values[1]), 0, data, 4, 4);
             // The reply code comes back through command, not through the return value. 2000 means
@@ -245,8 +245,7 @@ namespace TalleVik
                 }
                 return -2;
             }
-            object obj = RawSerializeObjectWithBidimensionalArray(buff, 0, typeof(THolidayTz));
-            holiday = (THolidayTz)obj;
+            holiday = (THolidayTz)RawSerializeObjectWithBidimensionalArray(buff, 0, typeof(THolidayTz));
             // HDate holds begin month, begin day, end month, end day and time zone, in that order.
             TZ = holiday.HDate[4];
             BeginMonth = holiday.HDate[0];
@@ -298,19 +297,16 @@ namespace TalleVik
             // TmpLength is set to the full buffer size before the call, so the read may fill
             // FACE_BUF_LEN bytes.
             TmpLength = FACE_BUF_LEN;
-            System.Text.Encoding @default = System.Text.Encoding.Default;
-            byte[] bytes = @default.GetBytes(dwEnrollNumber);
-            System.Array.Copy(bytes, enrollNumber, dwEnrollNumber.Length);
+            System.Array.Copy(System.Text.Encoding.Default.GetBytes(dwEnrollNumber), enrollNumber, dwEnrollNumber.Length);
             m_LastError = Z_GetUserFace(enrollNumber, dwFaceIndex, ref buff, ref TmpLength);
             if (m_LastError != 1)
             {
                 return false;
             }
             char[] chars = new char[FACE_BUF_LEN];
-            char[] outBuf = chars;
             // The raw template is encoded into characters. TmpLength becomes the encoded length,
             // and the returned string always holds FACE_BUF_LEN characters.
-            TmpLength = EncodeStr(outBuf, buff, TmpLength);
+            TmpLength = EncodeStr(chars, buff, TmpLength);
             TmpData = new string(chars);
             return true;
         }
@@ -323,11 +319,11 @@ namespace TalleVik
                 return -1;
             }
             // The first 28 bytes of faceBuf serve as the request header: the 24-byte enroll
-            // number, a zero byte at 24, then the face index at I_VThreshold. The caller's buffer
+            // number, a zero byte at 24, then the face index at 25. The caller's buffer
             // must therefore hold at least 28 bytes, and these bytes are overwritten by the read.
             System.Array.Copy(EnrollNumber, faceBuf, 24);
             faceBuf[24] = 0;
-            faceBuf[I_VThreshold] = (byte)FaceIndex;
+            faceBuf[25] = (byte)FaceIndex;
             // The read goes straight into faceBuf: TmpBufLength bytes at most, BlockSize bytes per
             // block. On return it holds the number of bytes received.
             TmpBufLength = myInterface.ZEMBPRO_READDATA(ref command, faceBuf, TmpBufLength, 28, BlockSize, WaitTimeFor1KData);
@@ -397,7 +393,7 @@ namespace TalleVik
             }
             System.Array.Copy(EnrollNumber, header, 24);
             header[24] = 0;
-            header[I_VThreshold] = (byte)FaceIndex;
+            header[25] = (byte)FaceIndex;
             // The template length is written as two little-endian bytes at offset 26, so only its
             // low 16 bits reach the terminal. For example, 30912 is sent as 0xC0 0x78.
             System.Array.Copy(System.BitConverter.GetBytes(length), 0, header, 26, 2);
@@ -448,7 +444,7 @@ namespace TalleVik
             }
             System.Array.Copy(EnrollNumber, data, 24);
             data[24] = 0;
-            data[I_VThreshold] = (byte)FaceIndex;
+            data[25] = (byte)FaceIndex;
             // Only the 28-byte header is sent; the face index chooses which template is deleted.
             int result = myInterface.SendCmd(ref command, data, 0, 28, 4000 + WaitTimeForACommand);
             // Result 2 together with a refusal is reported as 0. Any other non-success reply is

@@ -14,7 +14,7 @@ namespace TalleVik
         /// </summary>
         private int SSR_Z_DelUser(byte[] PIN)
         {
-            int nDataLength = 0;
+            int nPIN = 0;
             ushort nCmdID = 18;
             byte[] IntToBuf = new byte[2];
             SSR_TUser info = new SSR_TUser();
@@ -24,15 +24,14 @@ namespace TalleVik
             }
             // SSR_GetPIN1 returns -1 for an unknown enroll number. That case counts as "nothing to
             // delete" (0), not as a communication failure.
-            nDataLength = SSR_GetPIN1(PIN);
-            if (nDataLength == -1)
+            nPIN = SSR_GetPIN1(PIN);
+            if (nPIN == -1)
             {
                 return 0;
             }
             // The internal PIN goes out as a 2-byte little-endian value, so any value above 65535
             // is cut down to its low 16 bits.
-            byte[] IntToByte = BitConverter.GetBytes((ushort)nDataLength);
-            Array.Copy(IntToByte, IntToBuf, 2);
+            Array.Copy(BitConverter.GetBytes((ushort)nPIN), IntToBuf, 2);
 
             myInterface.SendCmd(ref nCmdID, IntToBuf, 0, 2, 2000 + WaitTimeForACommand);
             if (nCmdID == 2001)
@@ -79,7 +78,7 @@ namespace TalleVik
         #region Operating template data in "pri.dat"
 
         /// <summary>
-        /// dwBackupNumber selects the action. 12 deletes the whole user and I_STOPBIT deletes
+        /// dwBackupNumber selects the action. 12 deletes the whole user and 11 deletes
         /// fingers 0 to 9. 10 clears the card, and 0 to 9 delete a single finger. Any other value
         /// sets error 4. The method returns true only when m_LastError ends at 1.
         /// </summary>
@@ -99,7 +98,7 @@ namespace TalleVik
             {
                 m_LastError = SSR_Z_DelUser(PIN);
             }
-            else if (dwBackupNumber == I_STOPBIT)
+            else if (dwBackupNumber == 11)
             {
                 // Stops on the first real error. A 0 (finger absent) is treated as normal so the
                 // loop carries on to the remaining fingers. The result is success when any finger
@@ -223,7 +222,7 @@ namespace TalleVik
 
         /// <summary>
         /// Same dispatch as SSR_DeleteEnrollData, but it uses the Ext delete calls and adds an
-        /// I_FunNet case. That case passes I_FunNet itself as the finger index. The template
+        /// extra case, 13. That case passes 13 itself as the finger index. The template
         /// lookups still use the non-Ext SSR_Z_GetUserTmp.
         /// </summary>
         public bool SSR_DeleteEnrollDataExt(int dwMachineNumber, string dwEnrollNumber, int dwBackupNumber)
@@ -241,7 +240,7 @@ namespace TalleVik
             {
                 m_LastError = SSR_Z_DelUserExt(PIN);
             }
-            else if (dwBackupNumber == I_STOPBIT)
+            else if (dwBackupNumber == 11)
             {
                 bool Deleted = false;
                 for (dwBackupNumber = 0; dwBackupNumber < 10; dwBackupNumber++)
@@ -255,7 +254,7 @@ namespace TalleVik
                 if (Deleted && m_LastError == 0)
                     m_LastError = 1;
             }
-            else if (dwBackupNumber == I_FunNet)
+            else if (dwBackupNumber == 13)
             {
                 m_LastError = SSR_Z_DelUserTmpExt(PIN, dwBackupNumber);
                 if (m_LastError == 1)
@@ -599,13 +598,13 @@ namespace TalleVik
                     byte[] data = BitConverter.GetBytes(1);
                     Array.Copy(data, 0, TmpOpBuf, TmpOpBufLen, 1);
                 }
-                Array.Copy(buf2k, 0, TmpOpBuf, (int)TmpOpBufLen + 1, 2);
+                Array.Copy(buf2k, 0, TmpOpBuf, TmpOpBufLen + 1, 2);
                 byte[] data1 = BitConverter.GetBytes(FingerID);
-                Array.Copy(data1, 0, TmpOpBuf, (int)TmpOpBufLen + 3, 1);
-                Array.Copy(BitConverter.GetBytes(TmpsBufLen), 0, TmpOpBuf, (int)TmpOpBufLen + 4, 4);
+                Array.Copy(data1, 0, TmpOpBuf, TmpOpBufLen + 3, 1);
+                Array.Copy(BitConverter.GetBytes(TmpsBufLen), 0, TmpOpBuf, TmpOpBufLen + 4, 4);
                 TmpOpBufLen += 8;
-                Array.Copy(BitConverter.GetBytes((ushort)nRetLen), 0, TmpsBuf, (int)TmpsBufLen, 2);
-                Array.Copy(buf2k, 5, TmpsBuf, (int)TmpsBufLen + 2, nRetLen);
+                Array.Copy(BitConverter.GetBytes((ushort)nRetLen), 0, TmpsBuf, TmpsBufLen, 2);
+                Array.Copy(buf2k, 5, TmpsBuf, TmpsBufLen + 2, nRetLen);
                 TmpsBufLen += nRetLen + 2;
                 return 1;
             }

@@ -8,15 +8,15 @@ namespace TalleVik
     {
         public bool SSR_GetUserInfo(int dwMachineNumber, string dwEnrollNumber, ref string Name, ref string Password, ref int Privilege, ref bool Enabled)
         {
-            int iAuthorize = 0;
-            int iExistCard = 0;
+            int iPin = 0;
+            int iEnabled = 0;
             byte[] sName = new byte[24];
-            byte[] sPasswd = new byte[FCT_USERWORKCODE];
+            byte[] sPasswd = new byte[20];
             byte[] cEnrollNumber = new byte[24];
 
             Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), cEnrollNumber, dwEnrollNumber.Length);
             m_ValueSet = false;
-            m_LastError = SSR_Z_QueryUserInfo(cEnrollNumber, sName, ref Privilege, ref iExistCard, sPasswd, m_CardNumber, ref m_Group, m_TZs, ref iAuthorize);
+            m_LastError = SSR_Z_QueryUserInfo(cEnrollNumber, sName, ref Privilege, ref iEnabled, sPasswd, m_CardNumber, ref m_Group, m_TZs, ref iPin);
             if (1 == m_LastError)
             {
                 Name = Encoding.Default.GetString(sName);
@@ -29,8 +29,8 @@ namespace TalleVik
                 {
                     Password = Password.Remove(Password.IndexOf('\0'));
                 }
-                Enabled = iExistCard == 1 ? true : false;
-                m_SSRPin = iAuthorize;
+                Enabled = iEnabled == 1 ? true : false;
+                m_SSRPin = iPin;
                 m_ValueSet = false;
                 return true;
             }
@@ -77,13 +77,13 @@ namespace TalleVik
                 if (sEnrollNumber != null)
                 {
                     Array.Copy(tssr_user.PIN2, sEnrollNumber, PinCopyLength(tssr_user.PIN2, sEnrollNumber));
-                    sEnrollNumber[I_MThreshold] = 0;
+                    sEnrollNumber[23] = 0;
                 }
 
                 if (sName != null)
                 {
                     Array.Copy(tssr_user.Name, sName, 24);
-                    sName[I_MThreshold] = 0;
+                    sName[23] = 0;
                 }
 
 				// Map the stored privilege byte, shifted right one bit, to the caller's level: 7
@@ -130,16 +130,13 @@ namespace TalleVik
         public bool SSR_GetAllUserInfo(int dwMachineNumber, ref string dwEnrollNumber, ref string Name, ref string Password, ref int Privilege, ref bool Enabled)
         {
 
-            int dwPIN = 0;
-            int iAuthorize = 0;
+            int iEnabled = 0;
+            int iPin = 0;
             byte[] sName = new byte[24];
-            byte[] sPasswd = new byte[FCT_USERWORKCODE];
+            byte[] sPasswd = new byte[20];
             byte[] cEnrollNumber = new byte[24];
 
-            // The positional arguments do not line up with their names here. iAuthorize receives
-            // the PIN, and dwPIN receives the enabled flag. The assignments to Enabled and
-            // m_SSRPin below rely on this crossing.
-            if (!SSR_Z_GetUserInfo(ref iAuthorize, cEnrollNumber, sName, ref Privilege, ref dwPIN, sPasswd, m_CardNumber, ref m_Group, m_TZs))
+            if (!SSR_Z_GetUserInfo(ref iPin, cEnrollNumber, sName, ref Privilege, ref iEnabled, sPasswd, m_CardNumber, ref m_Group, m_TZs))
             {
                 return false;
             }
@@ -155,9 +152,7 @@ namespace TalleVik
             }
             dwEnrollNumber = dwEnrollNumber.Replace("\0", "").Replace("ÿÿÿE¥Pw", "");
 
-            string sTempName = Encoding.Default.GetString(sName);
-
-            Name = sTempName;
+            Name = Encoding.Default.GetString(sName);
             if (Name.IndexOf('\0') != -1)
             {
                 Name = Name.Remove(Name.IndexOf('\0'));
@@ -167,14 +162,12 @@ namespace TalleVik
             Password = Encoding.Default.GetString(sPasswd);
             if (Password.IndexOf('\0') != -1)
             {
-                string sPasswd_1 = Password;
-                string sPasswd_2 = Password;
-                Password = sPasswd_1.Remove(sPasswd_2.IndexOf('\0'));
+                Password = Password.Remove(Password.IndexOf('\0'));
             }
             Password = Password.Replace("\0", "").Replace("ÿÿÿE¥Pw", "");
 
-            Enabled = (dwPIN == 1 ? true : false);
-            m_SSRPin = iAuthorize;
+            Enabled = (iEnabled == 1 ? true : false);
+            m_SSRPin = iPin;
             m_ValueSet = false;
             return true;
         }
@@ -238,7 +231,7 @@ namespace TalleVik
 
         private int SSR_Z_SetUserInfo(byte[] sEnrollNumber, byte[] sName, int iPrivilege, int dwEnabled, byte[] sPwd, byte[] sCard, int iGroup, int[] iAuthorize)
         {
-            UInt16 iPackDataLen = 8;
+            UInt16 usCmdCode = 8;
             SSR_TUser tssr_user = new SSR_TUser();
 
             if (!Connected)
@@ -293,8 +286,7 @@ namespace TalleVik
             // The disabled flag goes into bit 0. For example, level 2 and disabled gives 6 | 1 =
             // 7.
             tssr_user.Privillege = ((byte)(iPrivilege | ((dwEnabled == 0 ? 1 : 0))));
-            // The group is masked with I_FunRS485 before it is cast to a byte.
-            tssr_user.Group = ((byte)(iGroup & I_FunRS485));
+            tssr_user.Group = ((byte)(iGroup & 15));
 
             if (iAuthorize != null)
             {
@@ -310,12 +302,10 @@ namespace TalleVik
             }
 
             byte[] DataBuffer = new byte[Marshal.SizeOf(tssr_user)];
-            byte[] TempBuffer = RawSerialize(tssr_user);
-            Array.Copy(TempBuffer, DataBuffer, Marshal.SizeOf(tssr_user));
-            myInterface.SendCmd(ref iPackDataLen, DataBuffer, Marshal.SizeOf(tssr_user), Marshal.SizeOf(tssr_user), 2000 + WaitTimeForACommand);
+            Array.Copy(RawSerialize(tssr_user), DataBuffer, Marshal.SizeOf(tssr_user));
+            myInterface.SendCmd(ref usCmdCode, DataBuffer, Marshal.SizeOf(tssr_user), Marshal.SizeOf(tssr_user), 2000 + WaitTimeForACommand);
             // The device answers 2000 on success, and any other reply code maps to -2.
-            // iPackDataLen carries the command code in and the reply code out.
-            if (iPackDataLen == 2000)
+            if (usCmdCode == 2000)
             {
                 // A new user joins the cached table, so a second write of the same number
                 // updates it instead of taking another internal ID.
@@ -332,15 +322,15 @@ namespace TalleVik
 
         public bool SSR_SetUserInfo(int dwMachineNumber, string dwEnrollNumber, string Name, string Password, int Privilege, bool Enabled)
         {
-            byte[] byDwEnrollNumber = new byte[24];
-            byte[] bPassword = new byte[FCT_USERWORKCODE];
-            byte[] byTemp = new byte[24];
+            byte[] byName = new byte[24];
+            byte[] bPassword = new byte[20];
+            byte[] byEnrollNumber = new byte[24];
 
             // The name is copied by its encoded byte count, cut to 24 bytes. The other two copies
             // count characters, so they assume one byte per character and throw past 24 and the
             // password's length.
-            Array.Copy(Encoding.Default.GetBytes(Name), byDwEnrollNumber, Math.Min(Encoding.Default.GetByteCount(Name), byDwEnrollNumber.Length));
-            Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), byTemp, dwEnrollNumber.Length);
+            Array.Copy(Encoding.Default.GetBytes(Name), byName, Math.Min(Encoding.Default.GetByteCount(Name), byName.Length));
+            Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), byEnrollNumber, dwEnrollNumber.Length);
             Array.Copy(Encoding.Default.GetBytes(Password), bPassword, Password.Length);
 
             // A password beginning with '-' (byte 45) is sent as all zeros.
@@ -353,11 +343,11 @@ namespace TalleVik
             // group is set to 1 and no time zones are written.
             if (m_ValueSet)
             {
-                m_LastError = SSR_Z_SetUserInfo(byTemp, byDwEnrollNumber, Privilege, Enabled ? 1 : 0, bPassword, m_CardNumber, m_Group, m_TZs);
+                m_LastError = SSR_Z_SetUserInfo(byEnrollNumber, byName, Privilege, Enabled ? 1 : 0, bPassword, m_CardNumber, m_Group, m_TZs);
             }
             else
             {
-                m_LastError = SSR_Z_SetUserInfo(byTemp, byDwEnrollNumber, Privilege, Enabled ? 1 : 0, bPassword, null, 1, null);
+                m_LastError = SSR_Z_SetUserInfo(byEnrollNumber, byName, Privilege, Enabled ? 1 : 0, bPassword, null, 1, null);
             }
 
             if (1 == m_LastError)
@@ -482,32 +472,32 @@ namespace TalleVik
 
         public bool SSR_EnableUser(int dwMachineNumber, string dwEnrollNumber, int bFlag)
         {
-            int iPackDataTotalLen = 0;
+            int iPrivilege = 0;
+            int iPin = 0;
             int iEnabled = 0;
-            int iExistCard = 0;
-            int iChange = 0;
-            byte[] cCard = new byte[10];
-            byte[] cBuf50 = new byte[50];
-            byte[] cBuf10 = new byte[10];
+            int iGroup = 0;
+            byte[] bPassword = new byte[10];
+            byte[] bName = new byte[50];
+            byte[] bCard = new byte[10];
             int[] iAuthorize = new int[5];
-            byte[] byTemp = new byte[24];
+            byte[] byEnrollNumber = new byte[24];
             if (dwEnrollNumber != "")
             {
-                Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), byTemp, dwEnrollNumber.Length);
+                Array.Copy(Encoding.Default.GetBytes(dwEnrollNumber), byEnrollNumber, dwEnrollNumber.Length);
             }
 
-            m_LastError = SSR_Z_QueryUserInfo(byTemp, cBuf50, ref iPackDataTotalLen, ref iExistCard, cCard, cBuf10, ref iChange, iAuthorize, ref iEnabled);
+            m_LastError = SSR_Z_QueryUserInfo(byEnrollNumber, bName, ref iPrivilege, ref iEnabled, bPassword, bCard, ref iGroup, iAuthorize, ref iPin);
             if (m_LastError == 1)
             {
                 // The user is rewritten only when the enabled state actually changes. If the state
                 // already matches, the call returns true without sending anything.
-                if ((iExistCard ^ bFlag) != 0)
+                if ((iEnabled ^ bFlag) != 0)
                 {
-                    if (cCard[0] == 45)
+                    if (bPassword[0] == 45)
                     {
-                        Array.Clear(cCard, 0, cCard.Length);
+                        Array.Clear(bPassword, 0, bPassword.Length);
                     }
-                    m_LastError = SSR_Z_SetUserInfo(byTemp, cBuf50, iPackDataTotalLen, bFlag, cCard, cBuf10, iChange, iAuthorize);
+                    m_LastError = SSR_Z_SetUserInfo(byEnrollNumber, bName, iPrivilege, bFlag, bPassword, bCard, iGroup, iAuthorize);
                     if (m_LastError == 1)
                     {
                         return true;
@@ -587,7 +577,7 @@ namespace TalleVik
             // The 28-byte payload holds the 24-byte enrollment number followed by the finger index
             // at byte 24.
             byData[24] = (byte)dwFingerIndex;
-            iResult = myInterface.SendCmd(ref usCmdCode, byData, 0, I_VThreshold, 4000 + WaitTimeForACommand);
+            iResult = myInterface.SendCmd(ref usCmdCode, byData, 0, 25, 4000 + WaitTimeForACommand);
             if (usCmdCode == 2001 && iResult == 2)
             {
                 return 0;
@@ -627,8 +617,7 @@ namespace TalleVik
                 }
                 else
                 {
-                    byte[] byTemp = BitConverter.GetBytes(pin3);
-                    Array.Copy(byTemp, sTmpData, 2);
+                    Array.Copy(BitConverter.GetBytes(pin3), sTmpData, 2);
                 }
             }
             else

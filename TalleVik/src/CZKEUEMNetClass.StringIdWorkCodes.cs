@@ -314,7 +314,7 @@ namespace TalleVik
             }
         }
 
-        private int Z_GetWorkCodeExValue(Int32 WorkCodeID, ref Int32 WorkCode, ref Int32 ConnInc, out string WorkDetail)
+        private int Z_GetWorkCodeExValue(Int32 WorkCodeID, ref Int32 WorkCode, ref Int32 FlagValue, out string WorkDetail)
         {
             UInt16 nCommand;
             TWORKCODEEX Result, TmpWorkCode;
@@ -348,7 +348,7 @@ namespace TalleVik
             // Return the data
             WorkCode = TmpWorkCode.WORKCODE;
             // The flag value travels in the first reserved byte, so only 0-255 round-trips.
-            ConnInc = TmpWorkCode.Reserver[0];
+            FlagValue = TmpWorkCode.Reserver[0];
             WorkDetail = Encoding.Default.GetString(TmpWorkCode.WorkDetail);
    
             return (int)ZKERROR.ZKERROR_OK;
@@ -376,7 +376,7 @@ namespace TalleVik
 
         }
 
-        private int Z_SetWorkCodeExValue(Int32 WorkCodeID, Int32 WorkCode, Int32 ConnInc, byte[] WorkDetail)
+        private int Z_SetWorkCodeExValue(Int32 WorkCodeID, Int32 WorkCode, Int32 FlagValue, byte[] WorkDetail)
         {
             UInt16 nCommand;
             TWORKCODEEX AExValue;
@@ -391,7 +391,7 @@ namespace TalleVik
             AExValue.WORKID = (UInt16)WorkCodeID;
             // Work codes above 65535 are cut to 16 bits.
             AExValue.WORKCODE = (UInt16)WorkCode;
-            AExValue.Reserver[0] = (byte)ConnInc;
+            AExValue.Reserver[0] = (byte)FlagValue;
             // The second reserved byte is always sent as zero.
             AExValue.Reserver[1] = 0;
 
@@ -511,9 +511,9 @@ namespace TalleVik
             if (!Connected)
                 return (int)ZKERROR.ZKERROR_NOT_CONNECT;
 
-            // The one-byte payload is I_MatchSpeed; the extra 3 seconds of timeout allow for
+            // The one-byte payload is 17; the extra 3 seconds of timeout allow for
             // clearing the whole table.
-            MsgBuf[0] = I_MatchSpeed;
+            MsgBuf[0] = 17;
 
             myInterface.SendCmd(ref nCommand, MsgBuf, 1, 1, 3000 + WaitTimeForACommand);
             if (nCommand != (UInt16)2000)

@@ -69,12 +69,12 @@ namespace TalleVik
             Year = (uint)((StartDateStr[0] - '0') * 1000 + (StartDateStr[1] - '0') * 100 + (StartDateStr[2] - '0') * 10 + (StartDateStr[3] - '0'));
             Month = (uint)(((StartDateStr[5] - '0') * 10) + (StartDateStr[6] - '0'));
             Day = (uint)(((StartDateStr[8] - '0') * 10) + (StartDateStr[9] - '0'));
-            Start = ((Year % 100) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice);
+            Start = ((Year % 100) << 25) | ((Month & 0x0F) << 21) | ((Day & 31) << 16);
 
             Year = (uint)((FinishDateStr[0] - '0') * 1000 + (FinishDateStr[1] - '0') * 100 + (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0'));
             Month = (uint)(((FinishDateStr[5] - '0') * 10) + (FinishDateStr[6] - '0'));
             Day = (uint)(((FinishDateStr[8] - '0') * 10) + (FinishDateStr[9] - '0'));
-            Finish = ((Year % 100) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice);
+            Finish = ((Year % 100) << 25) | ((Month & 0x0F) << 21) | ((Day & 31) << 16);
 
             // Slot 1 is passed, and Z_SetUserHoliday turns it into 0.
             if (Z_SetUserHoliday(UserNo, (int)Start, (int)Finish, 1))
@@ -108,14 +108,14 @@ namespace TalleVik
             iYear = (StartDateStr[0] - '0') * 1000 + (StartDateStr[1] - '0') * 100 + (StartDateStr[2] - '0') * 10 + (StartDateStr[3] - '0');
             iMon = ((StartDateStr[5] - '0') * 10) + (StartDateStr[6] - '0');
             iDay = ((StartDateStr[8] - '0') * 10) + (StartDateStr[9] - '0');
-            iStart = ((iYear % 100) << I_VThreshold) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << I_FunVoice);
+            iStart = ((iYear % 100) << 25) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << 16);
 
             iYear = (FinishDateStr[0] - '0') * 1000 + (FinishDateStr[1] - '0') * 100 + (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0');
             iMon = ((FinishDateStr[5] - '0') * 10) + (FinishDateStr[6] - '0');
             iDay = ((FinishDateStr[8] - '0') * 10) + (FinishDateStr[9] - '0');
-            iFinish = ((iYear % 100) << I_VThreshold) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << I_FunVoice);
+            iFinish = ((iYear % 100) << 25) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << 16);
 
-            if (Z_SetUserHoliday(UserNo, (int)iStart, (int)iFinish, 1))
+            if (Z_SetUserHoliday(UserNo, iStart, iFinish, 1))
             {
                 m_LastError = 1;
                 return true;
@@ -168,9 +168,9 @@ namespace TalleVik
             Minute = (StartDateStr[14] - '0') * 10 + (StartDateStr[15] - '0');
             Second = (StartDateStr[17] - '0') * 10 + (StartDateStr[18] - '0');
             // The field widths are year 8 bits, month 4, day 5, hour 5 and minute 6. Month 12 fits
-            // in 4 bits and minute 59 fits in 6. Day and hour positions depend on I_FunVoice and
-            // I_STOPBIT, so any decode must use the same shifts.
-            Start = ((Year & 0xFF) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice) | ((Hour & 31) << I_STOPBIT) | ((Minute & 63) << 5) | (Second & 31);
+            // in 4 bits and minute 59 fits in 6. Day and hour sit at bits 16 and
+            // 11, so any decode must use the same shifts.
+            Start = ((Year & 0xFF) << 25) | ((Month & 0x0F) << 21) | ((Day & 31) << 16) | ((Hour & 31) << 11) | ((Minute & 63) << 5) | (Second & 31);
 
             Year = (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0');
             Month = ((FinishDateStr[5] - '0') * 10) + (FinishDateStr[6] - '0');
@@ -178,7 +178,7 @@ namespace TalleVik
             Hour = (FinishDateStr[11] - '0') * 10 + (FinishDateStr[12] - '0');
             Minute = (FinishDateStr[14] - '0') * 10 + (FinishDateStr[15] - '0');
             Second = (FinishDateStr[17] - '0') * 10 + (FinishDateStr[18] - '0');
-            Finish = ((Year & 0xFF) << I_VThreshold) | ((Month & 0x0F) << 21) | ((Day & 31) << I_FunVoice) | ((Hour & 31) << I_STOPBIT) | ((Minute & 63) << 5) | (Second & 31);
+            Finish = ((Year & 0xFF) << 25) | ((Month & 0x0F) << 21) | ((Day & 31) << 16) | ((Hour & 31) << 11) | ((Minute & 63) << 5) | (Second & 31);
             
             if (Z_SetUserHoliday(UserNo, Start, Finish, HolidayIndex))
             {
@@ -213,7 +213,7 @@ namespace TalleVik
             iHour = (StartDateStr[11] - '0') * 10 + (StartDateStr[12] - '0');
             iMin = (StartDateStr[14] - '0') * 10 + (StartDateStr[15] - '0');
             iSec = (StartDateStr[17] - '0') * 10 + (StartDateStr[18] - '0');
-            Start = ((iYear & 0xFF) << I_VThreshold) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << I_FunVoice) | ((iHour & 31) << I_STOPBIT) | ((iMin & 63) << 5) | (iSec & 31);
+            Start = ((iYear & 0xFF) << 25) | ((iMon & 0x0F) << 21) | ((iDay & 0x1F) << 16) | ((iHour & 31) << 11) | ((iMin & 63) << 5) | (iSec & 31);
 
             iYear = (FinishDateStr[2] - '0') * 10 + (FinishDateStr[3] - '0');
             iMon = (FinishDateStr[5] - '0') * 10 + (FinishDateStr[6] - '0');
@@ -221,7 +221,7 @@ namespace TalleVik
             iHour = (FinishDateStr[11] - '0') * 10 + (FinishDateStr[12] - '0');
             iMin = (FinishDateStr[14] - '0') * 10 + (FinishDateStr[15] - '0');
             iSec = (FinishDateStr[17] - '0') * 10 + (FinishDateStr[18] - '0');
-            Finish = ((iYear & 0xFF) << I_VThreshold) | ((iMon & 0x0F) << 21) |  ((iDay & 0x1F) << I_FunVoice) |((iHour & 31) << I_STOPBIT) | ((iMin & 63) << 5) | (iSec & 31);
+            Finish = ((iYear & 0xFF) << 25) | ((iMon & 0x0F) << 21) |  ((iDay & 0x1F) << 16) |((iHour & 31) << 11) | ((iMin & 63) << 5) | (iSec & 31);
 
             if (Z_SetUserHoliday(UserNo, Start, Finish, HolidayIndex))
             {
@@ -299,20 +299,20 @@ namespace TalleVik
                 if ((Start > 0) && (Finish > 0))
                 {
                     //Start
-                    Year = ((Start >> I_VThreshold) & 0xFFFF) + 2000;
+                    Year = ((Start >> 25) & 0xFFFF) + 2000;
                     Month = (Start >> 21) & 0x0F;
                     Day = (Start >> 16) & 31;
-                    Hour = (Start >> I_STOPBIT) & 31;
+                    Hour = (Start >> 11) & 31;
                     Minute = (Start >> 5) & 63;
                     Second = Start & 31;
 
                     StartDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", Year, Month, Day, Hour, Minute, Second);
 
                     //Finish
-                    Year = ((Finish >> I_VThreshold) & 0xFFFF) + 2000;
+                    Year = ((Finish >> 25) & 0xFFFF) + 2000;
                     Month = ((Finish >> 21) & 0x0F);
                     Day = (Finish >> 16) & 31;
-                    Hour = ((Finish >> I_STOPBIT) & 31);
+                    Hour = ((Finish >> 11) & 31);
                     Minute = (Finish >> 5) & 63;
                     Second = Finish & 31;
 
@@ -354,19 +354,19 @@ namespace TalleVik
                 if ((iStart > 0) && (iFinish > 0))
                 {
                     // A stored year field of 15 decodes to 2015.
-                    iYear = ((iStart >> I_VThreshold) & 0xFFFF) + 2000;
+                    iYear = ((iStart >> 25) & 0xFFFF) + 2000;
                     iMon = (iStart >> 21) & 0x0F;
-                    iDay = (iStart >> I_FunVoice) & 0x1F;
-                    iHour = (iStart >> I_STOPBIT) & 31;
+                    iDay = (iStart >> 16) & 0x1F;
+                    iHour = (iStart >> 11) & 31;
                     iMin = (iStart >> 5) & 63;
                     iSec = iStart & 31;
 
                     StartDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", iYear, iMon, iDay, iHour, iMin, iSec);
 
-                    iYear = ((iFinish >> I_VThreshold) & 0xFFFF) + 2000;
+                    iYear = ((iFinish >> 25) & 0xFFFF) + 2000;
                     iMon = (iFinish >> 21) & 0x0F;
-                    iDay = (iFinish >> I_FunVoice) & 31;
-                    iHour = (iFinish >> I_STOPBIT) & 31;
+                    iDay = (iFinish >> 16) & 31;
+                    iHour = (iFinish >> 11) & 31;
                     iMin = (iFinish >> 5) & 63;
                     iSec = iFinish & 31;
 
@@ -405,20 +405,20 @@ namespace TalleVik
                 if ((Start > 0) && (Finish > 0))
                 {
                     //Start
-                    Year = ((Start >> I_VThreshold) & 0xFF)+2000;
+                    Year = ((Start >> 25) & 0xFF)+2000;
                     Month = (Start >> 21) & 0x0F;
                     Day = (Start >> 16) & 31;
-                    Hour = (Start >> I_STOPBIT) & 31;
+                    Hour = (Start >> 11) & 31;
                     Minute = (Start >> 5) & 63;
                     Second = Start & 31;
 
                     StartDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", Year, Month, Day, Hour, Minute, Second);
 
                     //Finish
-                    Year = ((Finish >> I_VThreshold) & 0xFFFF) + 2000;
+                    Year = ((Finish >> 25) & 0xFFFF) + 2000;
                     Month = ((Finish >> 21) & 0x0F);
                     Day = (Finish >> 16) & 31;
-                    Hour = ((Finish >> I_STOPBIT) & 31);
+                    Hour = ((Finish >> 11) & 31);
                     Minute = (Finish >> 5) & 63;
                     Second = Finish & 31;
 
@@ -453,19 +453,19 @@ namespace TalleVik
             {
                 if ((iStart > 0) && (iFinish > 0))
                 {
-                    iYear = ((iStart >> I_VThreshold) & 0xFF) + 2000;
+                    iYear = ((iStart >> 25) & 0xFF) + 2000;
                     iMon = (iStart >> 21) & 0x0F;
-                    iDay = (iStart >> I_FunVoice) & 31;
-                    iHour = (iStart >> I_STOPBIT) & 31;
+                    iDay = (iStart >> 16) & 31;
+                    iHour = (iStart >> 11) & 31;
                     iMin = (iStart >> 5) & 63;
                     iSec = iStart & 31;
 
                     StartDate = string.Format("{0:D4}-{1:D2}-{2:D2} {3:D2}:{4:D2}:{5:D2}", iYear, iMon, iDay, iHour, iMin, iSec);
 
-                    iYear = ((iFinish >> I_VThreshold) & 0xFFFF) + 2000;
+                    iYear = ((iFinish >> 25) & 0xFFFF) + 2000;
                     iMon = ((iFinish >> 21) & 0x0F);
-                    iDay = (iFinish >> I_FunVoice) & 31;
-                    iHour = ((iFinish >> I_STOPBIT) & 31);
+                    iDay = (iFinish >> 16) & 31;
+                    iHour = ((iFinish >> 11) & 31);
                     iMin = (iFinish >> 5) & 63;
                     iSec = iFinish & 31;
 
@@ -503,10 +503,10 @@ namespace TalleVik
                 return false;
             }
 
-            // Reads happen only while the slot counter is at most I_MThreshold. Past that, the
+            // Reads happen only while the slot counter is at most 23. Past that, the
             // counter goes back to 0 and false is returned with m_LastError 0, which ends an
             // enumeration started by Z_ReadUserHoliday.
-            if (this.HolidayIndex <= I_MThreshold)
+            if (this.HolidayIndex <= 23)
             {
                 HolidayBuf = new byte[size + 190];
                 System.Array.Copy(BitConverter.GetBytes(UserNo), HolidayBuf, 4);
