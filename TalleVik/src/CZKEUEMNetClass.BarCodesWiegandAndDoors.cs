@@ -18,7 +18,7 @@ namespace TalleVik
             byte[] buffer = new byte[Marshal.SizeOf(pdata) + 2];
             int i = 0;
             int k = 0;
-            int[] info = new int[I_VThreshold];
+            int[] info = new int[25];
             ushort CMDINDEX = 3006; //暂定3006
             if (Connected == false)
             {
@@ -33,7 +33,7 @@ namespace TalleVik
             System.Array.Copy(pdata.CodeName, CodeName, MAX_BARCODE_NAME_LEN);
             CodeName[MAX_BARCODE_NAME_LEN] = 0;
             int fun = pdata.CodeFun;
-            for (i = 0; i < I_FunVoice; i++)
+            for (i = 0; i < 16; i++)
             {
                 if ((fun & (1 << i)) != 0)
                 {
@@ -331,8 +331,7 @@ namespace TalleVik
                 sWiegandFmt = sWiegandFmt.Remove(sWiegandFmt.IndexOf("\0"));
             sWiegandFmt = sWiegandFmt.Replace("\0", "");
             sWiegandFmt = sWiegandFmt.Replace("ÿÿÿE¥çv", "");
-            string cmpstr = "u\u000C\u0090É\u0004\u00A0Ø‡";
-            sWiegandFmt = sWiegandFmt.Replace(cmpstr, "");
+            sWiegandFmt = sWiegandFmt.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
             sWiegandFmt = sWiegandFmt.Replace("¥", "");
             sWiegandFmt = sWiegandFmt.Replace("*v,", "");
             return true;
@@ -360,7 +359,7 @@ namespace TalleVik
             }
             else
             {
-                sWiegandFmt = Encoding.ASCII.GetString(_sWiegandFmt).Substring(I_STOPBIT);
+                sWiegandFmt = Encoding.ASCII.GetString(_sWiegandFmt).Substring(11);
                 return 1;
             }
         }
@@ -382,8 +381,7 @@ namespace TalleVik
             {
                 return -1;
             }
-            string underTest = ApiText.GetWiegandPrefix();
-            sWiegandFmt = underTest + sWiegandFmt;
+            sWiegandFmt = ApiText.GetWiegandPrefix() + sWiegandFmt;
             byte[] _cb = Encoding.Default.GetBytes(sWiegandFmt);
             System.Array.Copy(_cb, _sWiegandFmt, sWiegandFmt.Length);
             int ret = myInterface.SendCmd(ref CMDINDEX, _sWiegandFmt, _sWiegandFmt.Length, sWiegandFmt.Length+1, WaitTimeForACommand);
@@ -534,8 +532,7 @@ namespace TalleVik
             strVendor = strVendor.Replace("ÿÿÿE¥çv", "");
             strVendor = strVendor.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
             strVendor = strVendor.Replace("¥", "");
-            string innerVendor1 = "*v,";
-            strVendor = strVendor.Replace(innerVendor1, "");
+            strVendor = strVendor.Replace("*v,", "");
             return true;
         }
 

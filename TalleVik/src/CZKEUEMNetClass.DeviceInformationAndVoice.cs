@@ -9,7 +9,7 @@ namespace TalleVik
 	{
 		private int Z_GetVendor(ref string sMsg)
 		{
-			ushort num = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
@@ -18,17 +18,17 @@ namespace TalleVik
 			sMsg = StringTable.Get35();
 			byte[] bytes = Encoding.Default.GetBytes(sMsg);
 			Array.Copy(bytes, buffer, sMsg.Length);
-			this.myInterface.SendCmd(ref num, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
-			if (num == 2001)
+			this.myInterface.SendCmd(ref command, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
+			if (command == 2001)
 			{
 				sMsg = StringTable.Get34();
 				return 1;
 			}
-			if (num != 2000)
+			if (command != 2000)
 			{
 				return -2;
 			}
-			sMsg = Encoding.ASCII.GetString(buffer).Substring(I_STOPBIT);
+			sMsg = Encoding.ASCII.GetString(buffer).Substring(11);
 			return 1;
 		}
 
@@ -43,18 +43,13 @@ namespace TalleVik
 			{
 				lpszProductCode = lpszProductCode.Remove(lpszProductCode.IndexOf("\0"));
 			}
-			string text = lpszProductCode.Replace("\0", "");
-			string oldValue = "ÿÿÿE¥çv";
-			string text2 = text.Replace(oldValue, "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
-			string text3 = text2.Replace("¥", "");
-			string oldValue2 = "*v,";
-			lpszProductCode = text3.Replace(oldValue2, "");
+			lpszProductCode = lpszProductCode.Replace("\0", "").Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "").Replace("*v,", "");
 			return true;
 		}
 
 		private int Z_GetProductName(ref string sMsg)
 		{
-			ushort num = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
@@ -63,13 +58,13 @@ namespace TalleVik
 			sMsg = StringTable.Get37();
 			byte[] bytes = Encoding.Default.GetBytes(sMsg);
 			Array.Copy(bytes, buffer, sMsg.Length);
-			this.myInterface.SendCmd(ref num, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
-			if (num == 2001)
+			this.myInterface.SendCmd(ref command, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
+			if (command == 2001)
 			{
 				sMsg = StringTable.Get36();
 				return 1;
 			}
-			if (num != 2000)
+			if (command != 2000)
 			{
 				return -2;
 			}
@@ -89,30 +84,26 @@ namespace TalleVik
 			{
 				Platform = Platform.Remove(Platform.IndexOf("\0"));
 			}
-			string text = Platform.Replace("\0", "").Replace("ÿÿÿE¥çv", "");
-			string text2 = text.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "");
-			string text3 = "*v,";
-			Platform = text2.Replace(text3, "");
+			Platform = Platform.Replace("\0", "").Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "").Replace("*v,", "");
 			return true;
 		}
 
-		private int Z_GetSysOption(ref string sMsg, ref string szParName)
+		private int Z_GetSysOption(ref string sMsg, ref string value)
 		{
-			ushort num = I_STOPBIT;
-			byte[] array = new byte[100];
+			ushort command = 11;
+			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
 				return -1;
 			}
 			byte[] bytes = Encoding.Default.GetBytes(sMsg);
-			Array.Copy(bytes, array, sMsg.Length);
-			this.myInterface.SendCmd(ref num, array, 100, sMsg.Length + 1, this.WaitTimeForACommand);
-			if (num != 2000)
+			Array.Copy(bytes, buffer, sMsg.Length);
+			this.myInterface.SendCmd(ref command, buffer, 100, sMsg.Length + 1, this.WaitTimeForACommand);
+			if (command != 2000)
 			{
 				return -2;
 			}
-			string text = Encoding.ASCII.GetString(array);
-			szParName = text.Substring(sMsg.Length + 1);
+			value = Encoding.ASCII.GetString(buffer).Substring(sMsg.Length + 1);
 			return 1;
 		}
 
@@ -135,16 +126,16 @@ namespace TalleVik
 
 		private int Z_GetCardFun(ref int m_matchCard)
 		{
-			ushort num = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
 				return -1;
 			}
-			this.myInterface.SendCmd(ref num, buffer, 100, buffer.Length, this.WaitTimeForACommand);
-			if (num == 2000)
+			this.myInterface.SendCmd(ref command, buffer, 100, buffer.Length, this.WaitTimeForACommand);
+			if (command == 2000)
 			{
-				string speed = Encoding.ASCII.GetString(buffer).Substring(I_MatchSpeed);
+				string speed = Encoding.ASCII.GetString(buffer).Substring(17);
 				if (speed.IndexOf("\0") != -1)
 				{
 					speed = speed.Remove(speed.IndexOf("\0")).Trim();
@@ -162,15 +153,14 @@ namespace TalleVik
 					return 1;
 				}
 			}
-			num = I_STOPBIT;
+			command = 11;
 			Array.Copy(Encoding.Default.GetBytes(StringTable.Get38()), buffer, 9);
-			this.myInterface.SendCmd(ref num, buffer, 100, buffer.Length, this.WaitTimeForACommand);
-			if (num != 2000)
+			this.myInterface.SendCmd(ref command, buffer, 100, buffer.Length, this.WaitTimeForACommand);
+			if (command != 2000)
 			{
 				return -2;
 			}
-			string textstr = Encoding.ASCII.GetString(buffer).Substring(10);
-			m_matchCard = int.Parse(textstr);
+			m_matchCard = int.Parse(Encoding.ASCII.GetString(buffer).Substring(10));
 			if (m_matchCard == 1)
 			{
 				m_matchCard = 2;
@@ -189,34 +179,29 @@ namespace TalleVik
 			{
 				return false;
 			}
-			int num = IPAddr.IndexOf("\0");
-			if (num != -1)
+			if (IPAddr.IndexOf("\0") != -1)
 			{
 				IPAddr = IPAddr.Remove(IPAddr.IndexOf("\0"));
 			}
-			string text = IPAddr.Replace("\0", "").Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
-			string text2 = text.Replace("¥", "");
-			string oldValue = "*v,";
-			IPAddr = text2.Replace(oldValue, "");
+			IPAddr = IPAddr.Replace("\0", "").Replace("ÿÿÿE¥çv", "").Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "").Replace("¥", "").Replace("*v,", "");
 			return true;
 		}
 
 		private int Z_GetIPAddress(ref string sMsg)
 		{
-			ushort num = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
 				return -1;
 			}
 			Array.Copy(Encoding.Default.GetBytes(StringTable.Get18()), buffer, 9);
-			this.myInterface.SendCmd(ref num, buffer, 100, buffer.Length, this.WaitTimeForACommand);
-			if (num != 2000)
+			this.myInterface.SendCmd(ref command, buffer, 100, buffer.Length, this.WaitTimeForACommand);
+			if (command != 2000)
 			{
 				return -2;
 			}
-			string text = Encoding.ASCII.GetString(buffer).Substring(10);
-			sMsg = text;
+			sMsg = Encoding.ASCII.GetString(buffer).Substring(10);
 			return 1;
 		}
 
@@ -232,8 +217,7 @@ namespace TalleVik
 
 		private int Z_GetSDKVersion(ref string sMsg)
 		{
-			string sV = StringTable.Get39();
-			sMsg = sV;
+			sMsg = StringTable.Get39();
 			return 1;
 		}
 

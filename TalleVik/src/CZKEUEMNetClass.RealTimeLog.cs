@@ -239,8 +239,7 @@ namespace TalleVik
                         break;
                     case 8:
                         {
-                            byte[] TmpData = new byte[1024];
-                            byte[] Data = TmpData;
+                            byte[] Data = new byte[1024];
                             int TheSize = 0;
                             if (5 == m_PINWidth)
                             {
@@ -507,7 +506,7 @@ namespace TalleVik
             const int insize = 12;
             cmdOut = 3004;
             byte[] inBuf;
-            inBuf = new byte[MAX_TASK_NAME_LEN];
+            inBuf = new byte[30];
             if (false == Connected)
             {
                 return -1;

@@ -9,7 +9,7 @@ namespace TalleVik
     {
         private int Z_DelSsrUData(string pin, int smsId)
         {
-            ushort num = 74;
+            ushort command = 74;
             TUData tudata = default(TUData);
             if (!Connected)
             {
@@ -19,23 +19,23 @@ namespace TalleVik
             {
                 Z_ReadUserInfo();
             }
-            byte[] array = new byte[24];
-            Array.Copy(Encoding.Default.GetBytes(pin), array, pin.Length);
-            SSR_TUser ssr_TUser = SSR_SearchPIN2(UserBuffer, UserSize, array);
+            byte[] pinBytes = new byte[24];
+            Array.Copy(Encoding.Default.GetBytes(pin), pinBytes, pin.Length);
+            SSR_TUser ssr_TUser = SSR_SearchPIN2(UserBuffer, UserSize, pinBytes);
             if (ssr_TUser == null) { return 0; }
             tudata.PIN = ssr_TUser.PIN;
             tudata.SMSID = (ushort)smsId;
-            byte[] array2 = new byte[Marshal.SizeOf(tudata)];
-            Array.Copy(RawSerialize(tudata), array2, Marshal.SizeOf(tudata));
-            int num2 = myInterface.SendCmd(ref num, array2, 0, Marshal.SizeOf(tudata), 4000 + WaitTimeForACommand);
-            if (num == 2001)
+            byte[] buffer = new byte[Marshal.SizeOf(tudata)];
+            Array.Copy(RawSerialize(tudata), buffer, Marshal.SizeOf(tudata));
+            int result = myInterface.SendCmd(ref command, buffer, 0, Marshal.SizeOf(tudata), 4000 + WaitTimeForACommand);
+            if (command == 2001)
             {
-                if (num2 == 2)
+                if (result == 2)
                 {
                     return 0;
                 }
             }
-            if (num != 2000) { return -2; }
+            if (command != 2000) { return -2; }
             return 1;
         }
 
@@ -165,17 +165,17 @@ namespace TalleVik
             {
                 return -1;
             }
-            ushort num = 61;
-            byte[] array = new byte[30];
-            int num2 = 24;
-            Array.Copy(Encoding.Default.GetBytes(aPIN), array, aPIN.Length);
-            Array.Copy(BitConverter.GetBytes(aFingerID), 0, array, 24, aFingerID.ToString().Length);
-            int num3 = myInterface.SendCmd(ref num, array, 30, num2 + 1, WaitTimeForACommand);
-            if (num == 2000)
+            ushort command = 61;
+            byte[] buffer = new byte[30];
+            int pinSize = 24;
+            Array.Copy(Encoding.Default.GetBytes(aPIN), buffer, aPIN.Length);
+            Array.Copy(BitConverter.GetBytes(aFingerID), 0, buffer, 24, aFingerID.ToString().Length);
+            int result = myInterface.SendCmd(ref command, buffer, 30, pinSize + 1, WaitTimeForACommand);
+            if (command == 2000)
             {
                 return 1;
             }
-            return num3;
+            return result;
         }
 
         public bool ClearAccessConfig_Spa(int dwMachineNumber)
@@ -250,19 +250,16 @@ namespace TalleVik
         private int Z_SetNightFlag(int aPIN, int aFlag)
         {
             ushort nOutLen = 1761;
-            int num = 0;
             TNightFlag t = new TNightFlag();
             if (!Connected)
             {
                 return -1;
             }
-            num = aFlag;
             t.UserID = (uint)aPIN;
-            TNightFlag tnightFlag = t;
-            tnightFlag.Flag = (byte)num;
-            byte[] array = new byte[Marshal.SizeOf(tnightFlag)];
-            Array.Copy(RawSerialize(t), array, Marshal.SizeOf(t));
-            myInterface.SendCmd(ref nOutLen, array, Marshal.SizeOf(t), Marshal.SizeOf(t), WaitTimeForACommand);
+            t.Flag = (byte)aFlag;
+            byte[] buffer = new byte[Marshal.SizeOf(t)];
+            Array.Copy(RawSerialize(t), buffer, Marshal.SizeOf(t));
+            myInterface.SendCmd(ref nOutLen, buffer, Marshal.SizeOf(t), Marshal.SizeOf(t), WaitTimeForACommand);
             if (nOutLen != 2000)
             {
                 return -2;
@@ -283,24 +280,24 @@ namespace TalleVik
 
         private int Z_ReadPhoto(string aFileName, string sSavePath)
         {
-            ushort num = 1600;
-            byte[] array = new byte[MAXSIZE];
-            int num2 = 0;
+            ushort command = 1600;
+            byte[] buffer = new byte[MAXSIZE];
+            int dataSize = 0;
             if (!Connected)
             {
                 return -1;
             }
-            if (array == null)
+            if (buffer == null)
             {
                 return -4;
             }
-            Array.Copy(Encoding.Default.GetBytes(aFileName), array, aFileName.Length);
-            num2 = myInterface.ZEMBPRO_READDATA(ref num, array, MAXSIZE, aFileName.Length + 1, BlockSize, 2000 + WaitTimeFor1KData);
-            if (num != 2000)
+            Array.Copy(Encoding.Default.GetBytes(aFileName), buffer, aFileName.Length);
+            dataSize = myInterface.ZEMBPRO_READDATA(ref command, buffer, MAXSIZE, aFileName.Length + 1, BlockSize, 2000 + WaitTimeFor1KData);
+            if (command != 2000)
             {
                 return -2;
             }
-            if (num2 < 0 || num2 > array.Length - 1)
+            if (dataSize < 0 || dataSize > buffer.Length - 1)
             {
                 return -2;
             }
@@ -316,7 +313,7 @@ namespace TalleVik
             {
                 return -2;
             }
-            fileStream.Write(array, 0, num2);
+            fileStream.Write(buffer, 0, dataSize);
             fileStream.Close();
             return 1;
         }
@@ -334,10 +331,10 @@ namespace TalleVik
 
         private int Z_SendPhoto(string aPIN)
         {
-            ushort num = 110;
+            ushort command = 110;
             byte[] pathName = new byte[40];
-            byte[] array = new byte[1048576];
-            int num2 = 0;
+            byte[] buffer = new byte[1048576];
+            int fileSize = 0;
             FileStream fileStream;
             if (aPIN.Trim() == "")
             {
@@ -356,7 +353,7 @@ namespace TalleVik
                 aPIN = aPIN.Replace("\\", "");
                 Array.Copy(Encoding.Default.GetBytes(aPIN), 0, pathName, 4, aPIN.Length);
             }
-            if (array == null)
+            if (buffer == null)
             {
                 return -4;
             }
@@ -365,12 +362,12 @@ namespace TalleVik
             {
                 return -2;
             }
-            num2 = int.Parse(fileStream.Length.ToString());
+            fileSize = int.Parse(fileStream.Length.ToString());
             fileStream.Seek(0L, SeekOrigin.Begin);
-            fileStream.Read(array, 0, (int)fileStream.Length);
-            myInterface.ZEMBPRO_SENDCMDDATA(ref num, array, num2, pathName, aPIN.Length + 4 + 1, 4 * WaitTimeForACommand);
+            fileStream.Read(buffer, 0, (int)fileStream.Length);
+            myInterface.ZEMBPRO_SENDCMDDATA(ref command, buffer, fileSize, pathName, aPIN.Length + 4 + 1, 4 * WaitTimeForACommand);
             fileStream.Close();
-            if (num != 2000)
+            if (command != 2000)
             {
                 return -2;
             }
@@ -394,7 +391,7 @@ namespace TalleVik
             {
                 return -1;
             }
-            int num = myInterface.SendCmd(ref nOutLen, null, 0, 0, WaitTimeForACommand);
+            myInterface.SendCmd(ref nOutLen, null, 0, 0, WaitTimeForACommand);
             if (nOutLen != 2000)
                 return -2;
             return 1;

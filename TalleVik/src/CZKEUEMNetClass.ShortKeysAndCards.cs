@@ -41,9 +41,9 @@ namespace TalleVik
                 Min6 = int.Parse(pSplit[11]);
                 Hour7 = int.Parse(pSplit[12]);
                 Min7 = int.Parse(pSplit[13]);
-                // Hours may not exceed I_MThreshold and minutes may not exceed 59. Any negative
+                // Hours may not exceed 23 and minutes may not exceed 59. Any negative
                 // value rejects the whole key before anything is read from or sent to the device.
-                if (Hour1 < 0 || Hour1 > I_MThreshold || Min1 < 0 || Min1 > 59 || Hour2 < 0 || Hour2 > I_MThreshold || Min2 < 0 || Min2 > 59 || Hour3 < 0 || Hour3 > I_MThreshold || Min3 < 0 || Min3 > 59 || Hour4 < 0 || Hour4 > I_MThreshold || Min4 < 0 || Min4 > 59 || Hour5 < 0 || Hour5 > I_MThreshold || Min5 < 0 || Min5 > 59 || Hour6 < 0 || Hour6 > I_MThreshold || Min6 < 0 || Min6 > 59 || Hour7 < 0 || Hour7 > I_MThreshold || Min7 < 0 || Min7 > 59)
+                if (Hour1 < 0 || Hour1 > 23 || Min1 < 0 || Min1 > 59 || Hour2 < 0 || Hour2 > 23 || Min2 < 0 || Min2 > 59 || Hour3 < 0 || Hour3 > 23 || Min3 < 0 || Min3 > 59 || Hour4 < 0 || Hour4 > 23 || Min4 < 0 || Min4 > 59 || Hour5 < 0 || Hour5 > 23 || Min5 < 0 || Min5 > 59 || Hour6 < 0 || Hour6 > 23 || Min6 < 0 || Min6 > 59 || Hour7 < 0 || Hour7 > 23 || Min7 < 0 || Min7 > 59)
                     return (int)Return.DB_PARAERROR;
 
                 ShortKeyTable.keyID = (byte)iKeyID;
@@ -144,7 +144,7 @@ namespace TalleVik
                 Min6 = int.Parse(pSplit[11]);
                 Hour7 = int.Parse(pSplit[12]);
                 Min7 = int.Parse(pSplit[13]);
-                if (Hour1 < 0 || Hour1 > I_MThreshold || Min1 < 0 || Min1 > 59 || Hour2 < 0 || Hour2 > I_MThreshold || Min2 < 0 || Min2 > 59 || Hour3 < 0 || Hour3 > I_MThreshold || Min3 < 0 || Min3 > 59 || Hour4 < 0 || Hour4 > I_MThreshold || Min4 < 0 || Min4 > 59 || Hour5 < 0 || Hour5 > I_MThreshold || Min5 < 0 || Min5 > 59 || Hour6 < 0 || Hour6 > I_MThreshold || Min6 < 0 || Min6 > 59 || Hour7 < 0 || Hour7 > I_MThreshold || Min7 < 0 || Min7 > 59)
+                if (Hour1 < 0 || Hour1 > 23 || Min1 < 0 || Min1 > 59 || Hour2 < 0 || Hour2 > 23 || Min2 < 0 || Min2 > 59 || Hour3 < 0 || Hour3 > 23 || Min3 < 0 || Min3 > 59 || Hour4 < 0 || Hour4 > 23 || Min4 < 0 || Min4 > 59 || Hour5 < 0 || Hour5 > 23 || Min5 < 0 || Min5 > 59 || Hour6 < 0 || Hour6 > 23 || Min6 < 0 || Min6 > 59 || Hour7 < 0 || Hour7 > 23 || Min7 < 0 || Min7 > 59)
                     return (int)Return.DB_PARAERROR;
 
                 ShortKeyTable.keyID = (byte)iKeyID;
@@ -307,34 +307,34 @@ namespace TalleVik
                 return false;
             }
             iMonth = int.Parse(Time.Substring(5, 2));
-            iHour = int.Parse(Time.Substring(8, 2));
-            iDay = int.Parse(Time.Substring(11, 2));
-            iSecond = int.Parse(Time.Substring(14, 2));
-            iMinute = int.Parse(Time.Substring(17, 2));
+            iDay = int.Parse(Time.Substring(8, 2));
+            iHour = int.Parse(Time.Substring(11, 2));
+            iMinute = int.Parse(Time.Substring(14, 2));
+            iSecond = int.Parse(Time.Substring(17, 2));
             iYear = int.Parse(Time.Substring(0, 4));
 
             // The year must be between 1900 and 2100 and the date must exist. Failures are reported
             // through m_LastError with a false return, not by throwing.
-            if (iMinute > 59 || iSecond > 59 || iDay > 23 || iMonth < 1 || iMonth > 12 || iYear < 1900 || iYear > 2100 || iHour < 1 || iHour > DateTime.DaysInMonth(iYear, iMonth))
+            if (iSecond > 59 || iMinute > 59 || iHour > 23 || iMonth < 1 || iMonth > 12 || iYear < 1900 || iYear > 2100 || iDay < 1 || iDay > DateTime.DaysInMonth(iYear, iMonth))
             {
                 m_LastError = (int)Return.DB_PARAERROR;
                 return false;
             }
-            m_LastError = Z_SSR_DelLogByTime(iYear, iMonth, iHour, iDay, iSecond, iMinute);
+            m_LastError = Z_SSR_DelLogByTime(iYear, iMonth, iDay, iHour, iMinute, iSecond);
             if (m_LastError != (int)Return.DB_SUCCESS)
                 return false;
             return true;
 
         }
 
-        private int Z_SSR_DelLogByTime(int iYear, int iMonth, int iHour, int iDay, int iSecond, int iMinute)
+        private int Z_SSR_DelLogByTime(int iYear, int iMonth, int iDay, int iHour, int iMinute, int iSecond)
         {
             ushort Command;
             DateTime ConvertTime;
             Command = (ushort)IResultCmd.CMD_SSR_DELLOGBYTIME;
             if (Connected)
             {
-                ConvertTime = new DateTime(iYear, iMonth, iHour, iDay, iSecond, iMinute);
+                ConvertTime = new DateTime(iYear, iMonth, iDay, iHour, iMinute, iSecond);
                 // The time is sent as a 4-byte device-encoded value, copied in machine byte order.
                 uint iEncodeTime = EncodeTime(ConvertTime);
                 byte[] data = new byte[4];
