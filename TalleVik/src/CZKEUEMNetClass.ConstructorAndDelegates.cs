@@ -29,11 +29,9 @@ namespace TalleVik
             MAXTZNO = 50;
             FACE_BUF_LEN = 131072;
             RTLOGSIZE = 14;
-            // The value is copied from FCT_PROJECT and is read only at construction time.
-            TFTRTLOGSIZE = FCT_PROJECT;
+            TFTRTLOGSIZE = 36;
             DataBuffer = new byte[8192];
-            // The value is copied from I_FunRS485 at construction time.
-            ZKFPV10_FINGER_INDEX = I_FunRS485;
+            ZKFPV10_FINGER_INDEX = 15;
             TMP_BUF_LEN = 32768;
             MAX_BARCODE_NAME_LEN = 24;
             STATE_NAME_LEN = 14;
@@ -171,8 +169,7 @@ namespace TalleVik
         private int Z_WriteTFT(ref byte[] hWndbuf)
         {
             int len = 0;
-            ushort cmd = (ushort)0;
-            ushort tmpTimeout;
+            ushort cmd = 0;
             byte[] Buf = new byte[100];
             if (!Connected) return -1;
             // The buffer is zero-filled, so removing the NULs leaves the text, whose encoded byte
@@ -189,13 +186,11 @@ namespace TalleVik
             // bytes are sent.
             System.Array.Copy(BitConverter.GetBytes(len), Buf, 4);
             System.Array.Copy(hWndbuf, 0, Buf, 4, len);
-            len = System.Convert.ToInt32(len) + 4;
-            // tmpTimeout carries the command code 3000 into SendCmd. Through ref, it then carries
+            len = len + 4;
+            // cmd carries the command code 3000 into SendCmd. Through ref, it then carries
             // back the terminal's reply code.
-            tmpTimeout = 3000;
-            myInterface.SendCmd(ref tmpTimeout, Buf, 100, len, WaitTimeForACommand);
-
-            cmd = tmpTimeout;
+            cmd = 3000;
+            myInterface.SendCmd(ref cmd, Buf, 100, len, WaitTimeForACommand);
 
             // A reply code of 2000 is the only one treated as success.
             if (cmd != 2000)

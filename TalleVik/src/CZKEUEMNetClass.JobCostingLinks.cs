@@ -99,9 +99,8 @@ namespace TalleVik
             byte[] Sec;
 			TRELPROJECTJOBNUMBERS projectjobnumber;
 			
-			int FCT_RELATEDPROJECTWWORKERS = 104;  //get all worker info based on project.
 
-			cmd = (ushort)FCT_RELATEDPROJECTWWORKERS;
+			cmd = 104;
 			
 			projectjobnumber = new TRELPROJECTJOBNUMBERS();
 
@@ -116,19 +115,17 @@ namespace TalleVik
 			
 			byte[] bytprojectcode = System.Text.Encoding.Default.GetBytes(ProjectCode.ToString());
 
-			int hello = 0;
 			// The project code starts at offset 1 and the job number at offset 10. Length counts
 			// characters, which matches the byte count only for digit strings, and these always
 			// are digits here because they come from long.ToString().
-			Array.Copy(bytprojectcode ,hello, Sec, 1, ProjectCode.ToString().Length);
+			Array.Copy(bytprojectcode ,0, Sec, 1, ProjectCode.ToString().Length);
 				
 			byte[] bytjobnumbcode = System.Text.Encoding.Default.GetBytes(JobNumberCode.ToString());
 				
 			Array.Copy(bytjobnumbcode , 0, Sec , 10 , JobNumberCode.ToString().Length);
 			
-			IMyInterface menu3 = myInterface ;
 
-				menu3.SendCmd(ref cmd, Sec, Marshal.SizeOf(projectjobnumber) + 21, 22 , this.WaitTimeForACommand);
+				myInterface.SendCmd(ref cmd, Sec, Marshal.SizeOf(projectjobnumber) + 21, 22 , this.WaitTimeForACommand);
 
 			// Any reply code other than 2000 is treated as a failure.
 			if (cmd != 2000 )
@@ -152,10 +149,8 @@ namespace TalleVik
 				if ((ProjectCode != string.Empty)&&(ProjectCode != "0")&&(ProjectCode.Length <= 8) && (JobNumberCode != string.Empty)&&(JobNumberCode != "0")&& (JobNumberCode.Length <= 12) && long.TryParse(ProjectCode, out _) && long.TryParse(JobNumberCode, out _))
 				{
 					this.m_LastError = this.Z_SSR_SetJobNumberFromProject(long.Parse(ProjectCode), long.Parse(JobNumberCode));
-					int RUC = 1;
-					int result = m_LastError ; 
 					
-					if(RUC == result)
+					if(1 == m_LastError)
 					    return true;
 					
 					return false;
@@ -170,12 +165,10 @@ namespace TalleVik
 		private int Z_SSR_SetJobNumberFromProject(long ProjectCode, long JobNumberCode)
 		{            
 			ushort cmd;
-			byte[] TSec , TSecZC ;
-			int returnint;
+			byte[] projectBytes;
 			
 			cmd = 105;
-			TSec = new byte[10];
-            TSecZC = TSec;
+			projectBytes = new byte[10];
 			
 			byte[] sJob = new byte[14];
 
@@ -191,9 +184,9 @@ namespace TalleVik
 			// The ten-byte scratch buffer is then cut down to the CodeProject length. A nine-digit
 			// value cannot reach this point, because the caller limits the project code to 8
 			// characters.
-			Array.Copy(System.Text.Encoding.Default.GetBytes(ProjectCode.ToString()), TSecZC , ProjectCode.ToString().Length);
+			Array.Copy(System.Text.Encoding.Default.GetBytes(ProjectCode.ToString()), projectBytes , ProjectCode.ToString().Length);
 
-			Array.Copy( TSecZC, projectjobnumber.CodeProject, projectjobnumber.CodeProject.Length );
+			Array.Copy( projectBytes, projectjobnumber.CodeProject, projectjobnumber.CodeProject.Length );
 
 			string JobCode = JobNumberCode.ToString();
 
@@ -207,10 +200,9 @@ namespace TalleVik
 			
 			Array.Copy(RawSerialize(projectjobnumber), Sec, Marshal.SizeOf(projectjobnumber));
 			
-			IMyInterface menu3 = myInterface ;
 			
 			// The request and the reply length are both one serialized record.
-			returnint = menu3.SendCmd(ref cmd , Sec , Marshal.SizeOf(projectjobnumber) , Marshal.SizeOf(projectjobnumber), this.WaitTimeForACommand);
+			myInterface.SendCmd(ref cmd , Sec , Marshal.SizeOf(projectjobnumber) , Marshal.SizeOf(projectjobnumber), this.WaitTimeForACommand);
 
             if (2000 != cmd)
             {
@@ -230,9 +222,7 @@ namespace TalleVik
                 {
 					this.m_LastError = this.Z_SSR_DelJobNumberFromProject(long.Parse(ProjectCode), long.Parse(JobNumbCode));
 
-                    int RU = 1;
-
-                    if (RU == this.m_LastError)
+                    if (1 == this.m_LastError)
                     {
                         return  true;
                     }
@@ -249,7 +239,7 @@ namespace TalleVik
 		{
 			ushort cmd;
 			byte[] sec;
-			int returnint = 0;
+			int reply = 0;
 			
 			cmd = 106;
 
@@ -266,15 +256,14 @@ namespace TalleVik
 				
 			Array.Copy( System.Text.Encoding.Default.GetBytes(JobNumberCode.ToString()), 0, sec, 9, JobNumberCode.ToString().Length);
 
-			IMyInterface InterFace = myInterface;
 			
-			returnint = InterFace.SendCmd(ref cmd , sec , 22 , 22 ,this.WaitTimeForACommand );
+			reply = myInterface.SendCmd(ref cmd , sec , 22 , 22 ,this.WaitTimeForACommand );
 
 			// Reply 2001 together with return value 2 is mapped to 0 rather than to the -2 error.
 			// This lets the caller tell that case apart from a real failure.
 			if (cmd == 2001)
 			{
-				if (returnint == 2)
+				if (reply == 2)
 				{
 					return 0;
 				}
@@ -334,10 +323,9 @@ namespace TalleVik
 				// only the first byte, so the FCT id must fit in one byte.
 				command = BitConverter.GetBytes(FCT);
 				
-				IMyInterface InterFace = myInterface;
 				
 				// The extra 3000 in the timeout allows for the longer time a bulk clear can take.
-				InterFace.SendCmd(ref cmd, command, slen, slen, 3000 + this.WaitTimeForACommand);
+				myInterface.SendCmd(ref cmd, command, slen, slen, 3000 + this.WaitTimeForACommand);
 
                 //data cleared
                 if (cmd == 2000)
@@ -366,7 +354,7 @@ namespace TalleVik
 		{
 			int len = 0;
 			int totalRetrun = 0;
-			ushort FCT;
+			ushort cmd;
 
 			while(true)
 			{
@@ -387,15 +375,14 @@ namespace TalleVik
                     this.RelJobNumbTaskBuffer = new byte[this.RelJobNumbTaskBufferLen];
 				}
 				
-				FCT = 44;
+				cmd = 44;
 				this.RelJobNumbTaskBuffer[0] = FCT_RELJOBNUMBTASKS;
-				IMyInterface InterFace = myInterface;
 				
 				// On a good read (reply 2000), the first 4 bytes hold the record count or size, so
 				// parsing starts at offset 4.
-				len = InterFace.ZEMBPRO_READDATA2(ref FCT, this.RelJobNumbTaskBuffer , this.RelJobNumbTaskBufferLen , 1, this.BlockSize, this.WaitTimeFor1KData);
+				len = myInterface.ZEMBPRO_READDATA2(ref cmd, this.RelJobNumbTaskBuffer , this.RelJobNumbTaskBufferLen , 1, this.BlockSize, this.WaitTimeFor1KData);
 				
-                if(FCT == 2000 && len>0)
+                if(cmd == 2000 && len>0)
                 {
 					this.RelJobNumbTaskSize = BitConverter.ToInt32(this.RelJobNumbTaskBuffer, 0);
 					this.cRelJobNumbTaskBuffer = 4;
@@ -406,7 +393,7 @@ namespace TalleVik
 				{
 					// Reply 2001 with no data means the table is empty. This returns 0, so it is
 					// not treated as an error.
-					if (FCT == 2001)
+					if (cmd == 2001)
 					{
 						if (len == 0)
 						{
@@ -421,8 +408,8 @@ namespace TalleVik
 				// Command 7 is the fallback read. totalRetrun is set from a buffer length that is
 				// never zero at this point, so the success branch below cannot run and this path
 				// ends with -2.
-				FCT = 7;	
-				len = InterFace.ZEMBPRO_READDATA2(ref FCT, RelJobNumbTaskBuffer, RelJobNumbTaskBufferLen, 1, this.BlockSize, 1000);
+				cmd = 7;	
+				len = myInterface.ZEMBPRO_READDATA2(ref cmd, RelJobNumbTaskBuffer, RelJobNumbTaskBufferLen, 1, this.BlockSize, 1000);
 				
 				if (len > 0 && totalRetrun == 0)
 				{
@@ -450,7 +437,7 @@ namespace TalleVik
 			{
                 // JobNumb needs at least 13 bytes, because the reader writes a terminator at index
                 // 12.
-                JobNumb = new byte[I_FunNet];
+                JobNumb = new byte[13];
                 TaskCod = new byte[6];
                 TaskNam = new byte[31];
                 TaskStd = new byte[8];
@@ -620,7 +607,7 @@ namespace TalleVik
 
             while (true)
             {
-				cmd = Z_ERROR_MEMORY;
+				cmd = 101;
 				projectjobtask = new TRELJOBNUMBTASKS();
 
 				TSec = new byte[Marshal.SizeOf(projectjobtask)+2];
@@ -634,9 +621,7 @@ namespace TalleVik
 				// bytes).
 				Array.Copy(Encoding.Default.GetBytes(JobNumberCode.ToString()), 0, TSec, 1, JobNumberCode.ToString().Length);
 
-				byte[] czT = new byte[10];
-
-				byte[] sTask = czT;
+				byte[] sTask = new byte[10];
 				
 				Array.Copy(Encoding.Default.GetBytes(TaskCode.ToString()) , sTask , TaskCode.ToString().Length );
 				
@@ -645,10 +630,7 @@ namespace TalleVik
 				// 15.
 				long StaskValue = BitConverter.ToInt64(sTask , 0);
 				
-				long tasklong;
-				tasklong = StaskValue;
-				
-                Array.Copy(BitConverter.GetBytes(tasklong), 0 , TSec , 14 , 6);
+                Array.Copy(BitConverter.GetBytes(StaskValue), 0 , TSec , 14 , 6);
 				
 				this.myInterface.SendCmd(ref cmd , TSec , Marshal.SizeOf(projectjobtask)+2, 19 , this.WaitTimeForACommand );
 				
@@ -733,11 +715,7 @@ namespace TalleVik
 
                 this.m_LastError = this.Z_SSR_SetTaskFromJobNumber(long.Parse(JobNumberCode), TaskCode, NameTask, Std);
 
-				int FTR = 1;
-
-				int RT = this.m_LastError;
-                
-                if (FTR == RT)
+                if (1 == this.m_LastError)
                 {	
                     return true;
                 }

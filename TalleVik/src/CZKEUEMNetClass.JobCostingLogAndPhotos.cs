@@ -14,24 +14,23 @@ namespace TalleVik
 			}
 			else
 			{
-				TRELJOBNUMBTASKS tRELJOBNUMBTASKS = new TRELJOBNUMBTASKS();
-				tRELJOBNUMBTASKS.PIN = 0;
-				System.Text.Encoding @default = System.Text.Encoding.Default;
-				byte[] array = new byte[14];
-				System.Array.Copy(@default.GetBytes(jobNumber.ToString()), array, jobNumber.ToString().Length);
-				System.Array.Copy(array, tRELJOBNUMBTASKS.CodeJobNumber, tRELJOBNUMBTASKS.CodeJobNumber.Length);
-				string value = taskCode.ToString();
-				byte[] bytes = System.Text.Encoding.Default.GetBytes(value);
-				byte[] array2 = new byte[7];
-				System.Array.Copy(bytes, array2, value.Length);
-				System.Array.Copy(array2, tRELJOBNUMBTASKS.CodeTask, tRELJOBNUMBTASKS.CodeTask.Length);
-				System.Array.Copy(taskName, tRELJOBNUMBTASKS.RelNameTask, tRELJOBNUMBTASKS.RelNameTask.Length);
-				System.Array.Copy(taskTime, 0, tRELJOBNUMBTASKS.RelHour, 0, 4);
-				System.Array.Copy(taskTime, 4, tRELJOBNUMBTASKS.RelMinutes, 0, 2);
-				System.Array.Copy(taskTime, 6, tRELJOBNUMBTASKS.RelSeconds, 0, 2);
-				byte[] array3 = new byte[System.Runtime.InteropServices.Marshal.SizeOf(tRELJOBNUMBTASKS)];
-				System.Array.Copy(RawSerialize(tRELJOBNUMBTASKS), array3, System.Runtime.InteropServices.Marshal.SizeOf(tRELJOBNUMBTASKS));
-				myInterface.SendCmd(ref command, array3, System.Runtime.InteropServices.Marshal.SizeOf(tRELJOBNUMBTASKS), System.Runtime.InteropServices.Marshal.SizeOf(tRELJOBNUMBTASKS), WaitTimeForACommand);
+				TRELJOBNUMBTASKS record = new TRELJOBNUMBTASKS();
+				record.PIN = 0;
+				byte[] jobBytes = new byte[14];
+				System.Array.Copy(System.Text.Encoding.Default.GetBytes(jobNumber.ToString()), jobBytes, jobNumber.ToString().Length);
+				System.Array.Copy(jobBytes, record.CodeJobNumber, record.CodeJobNumber.Length);
+				string taskText = taskCode.ToString();
+				byte[] bytes = System.Text.Encoding.Default.GetBytes(taskText);
+				byte[] taskBytes = new byte[7];
+				System.Array.Copy(bytes, taskBytes, taskText.Length);
+				System.Array.Copy(taskBytes, record.CodeTask, record.CodeTask.Length);
+				System.Array.Copy(taskName, record.RelNameTask, record.RelNameTask.Length);
+				System.Array.Copy(taskTime, 0, record.RelHour, 0, 4);
+				System.Array.Copy(taskTime, 4, record.RelMinutes, 0, 2);
+				System.Array.Copy(taskTime, 6, record.RelSeconds, 0, 2);
+				byte[] data = new byte[System.Runtime.InteropServices.Marshal.SizeOf(record)];
+				System.Array.Copy(RawSerialize(record), data, System.Runtime.InteropServices.Marshal.SizeOf(record));
+				myInterface.SendCmd(ref command, data, System.Runtime.InteropServices.Marshal.SizeOf(record), System.Runtime.InteropServices.Marshal.SizeOf(record), WaitTimeForACommand);
 				if (command != 2000)
 				{
 					result = -2;
@@ -55,8 +54,7 @@ namespace TalleVik
 			else
 			{
 				m_LastError = Z_SSR_DelTaskFromJobNumber(long.Parse(JobNumbCode), TaskCode);
-				int num = 1;
-				if (num == m_LastError)
+				if (1 == m_LastError)
 				{
 					result = true;
 				}
@@ -72,7 +70,7 @@ namespace TalleVik
 		{
 			int result;
 			ushort command = 103;
-			byte[] data = new byte[FCT_USERWORKCODE];
+			byte[] data = new byte[20];
 			int reply = 0;
 			if (!Connected)
 			{
@@ -81,11 +79,11 @@ namespace TalleVik
 			else
 			{
 				System.Array.Copy(System.Text.Encoding.Default.GetBytes(jobNumber.ToString()), data, jobNumber.ToString().Length);
-				string value = taskCode.ToString();
+				string taskText = taskCode.ToString();
 				byte[] taskBytes = new byte[10];
-				System.Array.Copy(System.Text.Encoding.Default.GetBytes(value), taskBytes, value.Length);
+				System.Array.Copy(System.Text.Encoding.Default.GetBytes(taskText), taskBytes, taskText.Length);
 				long taskValue = System.BitConverter.ToInt64(taskBytes, 0);
-				System.Array.Copy(System.BitConverter.GetBytes(taskValue), 0, data, I_FunNet, 5);
+				System.Array.Copy(System.BitConverter.GetBytes(taskValue), 0, data, 13, 5);
 				reply = myInterface.SendCmd(ref command, data, 19, 19, WaitTimeForACommand);
 				if (command == 2001 && reply == 2)
 				{
@@ -149,7 +147,7 @@ namespace TalleVik
 		public bool SSR_GetGeneralLogData_JC(ref string dwEnrollNumber, ref int dwVerifyMode, ref int dwInOutMode, ref int dwYear, ref int dwMonth, ref int dwDay, ref int dwHour, ref int dwMinute, ref int dwSecond, ref int dwUnits, ref int dwOtherUnits, ref string dwProject, ref string dwJobNumber, ref int dwTask)
 		{
 			bool result;
-			byte[] array = new byte[24];
+			byte[] pin = new byte[24];
 			byte verifyMode = 0;
 			byte statusMode = 0;
 			int year = 0;
@@ -163,10 +161,10 @@ namespace TalleVik
 			int task = 0;
 			long project = 0L;
 			long jobNumber = 0L;
-			if (Z_SSR_GetLog_JC(array, ref verifyMode, ref statusMode, ref year, ref month, ref day, ref hour, ref minute, ref second, ref units, ref otherUnits, ref project, ref jobNumber, ref task))
+			if (Z_SSR_GetLog_JC(pin, ref verifyMode, ref statusMode, ref year, ref month, ref day, ref hour, ref minute, ref second, ref units, ref otherUnits, ref project, ref jobNumber, ref task))
 			{
-				array[m_PINWidth] = 0;
-				dwEnrollNumber = System.Text.Encoding.Default.GetString(array).Replace(StringTable.Get45(), "").Replace("u\f\u0090\u00c9\u0004\u00a0Ø‡", "")
+				pin[m_PINWidth] = 0;
+				dwEnrollNumber = System.Text.Encoding.Default.GetString(pin).Replace(StringTable.Get45(), "").Replace("u\f\u0090\u00c9\u0004\u00a0Ø‡", "")
 					.Replace("¥", "")
 					.Replace("*v,", "");
 				if (dwEnrollNumber.IndexOf("\0") != -1)
@@ -241,8 +239,8 @@ namespace TalleVik
 			dwSecond = time.Second;
 			Units = log.Units;
 			otherUnits = log.OtherUnits;
-			Project = (long)log.Project;
-			JobNumber = (long)log.JobNumber;
+			Project = log.Project;
+			JobNumber = log.JobNumber;
 			task = log.Task;
 			m_LastError = 1;
 			return true;
@@ -320,24 +318,24 @@ namespace TalleVik
 			int hour = 0;
 			int minute = 0;
 			int second = 0;
-			int[] array = new int[4];
-			byte[] array2 = new byte[24];
-			if (!Z_GetOpLogEx(ref admin, ref manipulation, ref array, ref year, ref month, ref day, ref hour, ref minute, ref second, ref array2))
+			int[] parameters = new int[4];
+			byte[] pin = new byte[24];
+			if (!Z_GetOpLogEx(ref admin, ref manipulation, ref parameters, ref year, ref month, ref day, ref hour, ref minute, ref second, ref pin))
 			{
 				result = false;
 			}
 			else
 			{
-				EnrollNumber = System.Text.Encoding.Default.GetString(array2);
+				EnrollNumber = System.Text.Encoding.Default.GetString(pin);
 				if (EnrollNumber.IndexOf("\0") != -1)
 				{
 					EnrollNumber = EnrollNumber.Remove(EnrollNumber.IndexOf("\0"));
 				}
 				dwManipulation = manipulation;
-				Params3 = array[2];
-				Params1 = array[0];
-				Params2 = array[1];
-				Params4 = array[3];
+				Params3 = parameters[2];
+				Params1 = parameters[0];
+				Params2 = parameters[1];
+				Params4 = parameters[3];
 				dwYear = year;
 				dwMonth = month;
 				dwDay = day;

@@ -54,10 +54,9 @@ namespace TalleVik
             Array.Copy(BitConverter.GetBytes(stimes), 0, temp, 4, 4);
             UInt32 etimes = EncodeTime(eTime);
             Array.Copy(BitConverter.GetBytes(etimes), 0, temp, 8, 4);
-            byte[] Buffer = temp;
             ushort bRecieveCommand = 2015;
             // This and the photo count command allow 3000 ms more than the usual command timeout.
-            myInterface.SendCmd(ref bRecieveCommand, Buffer, 12, 12, WaitTimeForACommand + 3000);
+            myInterface.SendCmd(ref bRecieveCommand, temp, 12, 12, WaitTimeForACommand + 3000);
             if (bRecieveCommand == 2000)
             {
                 return 1;
@@ -156,9 +155,9 @@ namespace TalleVik
             string[] Concepts = AllConcepts.Split(new char[] { '#' });
             if (Concepts != null)
             {
-                // More than FCT_USERWORKCODE concepts, or any concept longer than 50 characters,
+                // More than 20 concepts, or any concept longer than 50 characters,
                 // is rejected with error 4 before sending.
-                if (Concepts.Length > FCT_USERWORKCODE)
+                if (Concepts.Length > 20)
                 {
                     m_LastError = 4;
                     return false;
@@ -191,7 +190,7 @@ namespace TalleVik
         {
             if (Concepts != null)
             {
-                if (Concepts.Length > FCT_USERWORKCODE)
+                if (Concepts.Length > 20)
                 {
                     m_LastError = 4;
                     return false;
@@ -235,8 +234,7 @@ namespace TalleVik
             temps = temps.Remove(temps.Length - 1, 1);
             // The buffer length is the encoded byte count, so multibyte concepts are sent whole.
             byte[] temp = new byte[System.Text.Encoding.Default.GetByteCount(temps)];
-            byte[] tempss = System.Text.Encoding.Default.GetBytes(temps);
-            Array.Copy(tempss, temp, temp.Length);
+            Array.Copy(System.Text.Encoding.Default.GetBytes(temps), temp, temp.Length);
             myInterface.SendCmd(ref bRecieveCommand, temp, temp.Length, temp.Length, WaitTimeForACommand);
             if (bRecieveCommand == 2000)
             {
@@ -280,10 +278,10 @@ namespace TalleVik
                 byte[] temp = new byte[6];
                 int index = 0;
                 // Each work-code slot takes 10 bytes: a 4-byte value, then 6 bytes of which only
-                // the first 4 are read as an integer. For FCT_USERWORKCODE slots the output has
+                // the first 4 are read as an integer. For 20 slots the output has
                 // the form "value:count,value:count", and the trailing comma is dropped at the
                 // end.
-                for (int i = 0; i < FCT_USERWORKCODE; i++)
+                for (int i = 0; i < 20; i++)
                 {
                     Array.Copy(UserBalances, index, temp, 0, 4);
                     // UserBalance is appended to rather than reset, so any text the caller passes
@@ -324,8 +322,7 @@ namespace TalleVik
             {
                 userbalance = (USERBALANCE)RawDeserialize(temp, 0,
                     typeof(USERBALANCE));
-                USERBALANCE ub = userbalance;
-                Date = ub.Date;
+                Date = userbalance.Date;
                 UserBalance = new byte[1024];
                 // The balance entries start at byte 44 of the reply, after the record header, and
                 // 980 bytes are copied out, leaving the rest of the 1024-byte array zero.
@@ -376,10 +373,10 @@ namespace TalleVik
             if (UserBalance.Length != 0)
             {
                 UserBalances = UserBalance.Split(',');
-                // This loop always reads FCT_USERWORKCODE entries, so a non-empty UserBalance
+                // This loop always reads 20 entries, so a non-empty UserBalance
                 // needs at least that many comma-separated "a:b" pairs. Fewer pairs throw
                 // IndexOutOfRangeException, and non-numeric parts throw FormatException.
-                for (int i = 0; i < FCT_USERWORKCODE; i++)
+                for (int i = 0; i < 20; i++)
                 {
                     long DTime = long.Parse(UserBalances[i].Split(':')[0]);
                     // Only the low 4 bytes of the long are sent. For example, 4294967297 is sent
@@ -387,8 +384,7 @@ namespace TalleVik
                     Array.Copy(BitConverter.GetBytes(DTime), 0, Buffer, index, 4);
                     index = index + 4;
                     int NWinCount = int.Parse(UserBalances[i].Split(':')[1]);
-                    byte[] NWindowCount = BitConverter.GetBytes(NWinCount);
-                    Array.Copy(NWindowCount, 0, Buffer, index, 2);
+                    Array.Copy(BitConverter.GetBytes(NWinCount), 0, Buffer, index, 2);
                     index = index + 6;
                 }
             }
@@ -410,8 +406,7 @@ namespace TalleVik
                 m_LastError = 4;
                 return false;
             }
-            System.Text.Encoding temp = System.Text.Encoding.Default;
-            Array.Copy(temp.GetBytes(UserID), UserIDBuf, UserID.Length);
+            Array.Copy(System.Text.Encoding.Default.GetBytes(UserID), UserIDBuf, UserID.Length);
             m_LastError = Z_SSR_DeleteUserBalance(UserIDBuf);
             if (1 == m_LastError)
             {
