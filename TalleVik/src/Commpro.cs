@@ -414,8 +414,7 @@ namespace TalleVik
                     // Checksum calculate
                     if (chksum != in_chksum(Buffer, len - 8))
                     {
-                        string sCommErr = StringTable.Get4();
-                        Console.WriteLine(sCommErr);
+                        Console.WriteLine(StringTable.Get4());
                     }
 
                     else if (cmdHeader.Command == 500)
@@ -1197,7 +1196,7 @@ namespace TalleVik
             byte[] CmdBuf, int SendLen, int TimeOutMS)
         {
 
-            int num;
+            int ret;
             UInt32 chksum;
             UInt16 cmd;
             byte[] tmpBuf;
@@ -1213,7 +1212,7 @@ namespace TalleVik
             tmpBuf = new byte[4];
             var rchksum = (UInt32)0;
 
-            num = SendCmd(ref cmd, tmpBuf, 4, 0, TimeOutMS);
+            ret = SendCmd(ref cmd, tmpBuf, 4, 0, TimeOutMS);
             rchksum = BitConverter.ToUInt32(tmpBuf, 0);
 
             if ((cmd != 2000 || rchksum != chksum) && cmd != 65535)
@@ -1221,21 +1220,21 @@ namespace TalleVik
                 return 0;
             }
 
-            num = SendCmd(ref Cmd, CmdBuf, 0, SendLen, TimeOutMS * 4);
+            ret = SendCmd(ref Cmd, CmdBuf, 0, SendLen, TimeOutMS * 4);
             if (Cmd != 2000 && Cmd != 2004)
             {
-                return num;
+                return ret;
             }
 
             Cmd = 1502;
-            num = SendCmd(ref Cmd, new byte[0], 0, 0, 1000);
+            ret = SendCmd(ref Cmd, new byte[0], 0, 0, 1000);
             if (Cmd != 2000)
             {
                 Cmd = 1502;
-                num = SendCmd(ref Cmd, null, 0, 0, 1000);
+                ret = SendCmd(ref Cmd, null, 0, 0, 1000);
             }
             Cmd = 2000;
-            return num;
+            return ret;
       
         }
 
@@ -1252,7 +1251,6 @@ namespace TalleVik
           int CommKey, int ConnectionTimeOutMS)
         {
             // Start UDP socket
-            int num = Port;
             IPHostEntry ipHostInfo = null;
             try
             {
@@ -1268,7 +1266,7 @@ namespace TalleVik
 
   
             ipeSrc = new IPEndPoint(IPAddress.Any, 0);
-            endPointDst = new IPEndPoint(ipaddr, num);
+            endPointDst = new IPEndPoint(ipaddr, Port);
             sock = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
             sock.ReceiveBufferSize = 262144;
             try
@@ -1355,11 +1353,11 @@ namespace TalleVik
         public int READDATA_PICE_BY_PICE(ref UInt16 Cmd, byte[] SendBuf, int SendLen,
           byte[] Buf, int BufLen, bool CheckData, int TimeOutMS, ref int RecLen)
         {
-            byte[] sndBuf;
+            byte[] pieceBuf;
             int len, ret, noRep;
             int tries, failed, totalLen, offset, blockLen, recvOffset;
 
-            sndBuf = new byte[409600];
+            pieceBuf = new byte[409600];
             failed = 0;
             totalLen = 0;
             offset = 0;
@@ -1387,10 +1385,10 @@ namespace TalleVik
 
                     for (tries = 0; tries < 3; tries++)
                     {
-                        len = ReadBlock_LargeTmp(sndBuf, offset, blockLen, 100000);
+                        len = ReadBlock_LargeTmp(pieceBuf, offset, blockLen, 100000);
                         if (len > 0)
                         {
-                            Array.Copy(sndBuf, 0, Buf, recvOffset, len);
+                            Array.Copy(pieceBuf, 0, Buf, recvOffset, len);
                             recvOffset += len;
                             failed = 0;
                             offset += blockLen;

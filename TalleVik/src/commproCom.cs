@@ -292,8 +292,7 @@ namespace TalleVik
                     cmdHeader.Command = 2000;
                     cmdHeader.SessionID = SessionID;
                     cmdHeader.CheckSum = 0;
-                    ushort cs = in_chksum(RawSerialize(cmdHeader), CmdHeaderSize);
-                    cmdHeader.CheckSum = cs;
+                    cmdHeader.CheckSum = in_chksum(RawSerialize(cmdHeader), CmdHeaderSize);
                     for (int cn = 0; cn < 2; cn++)
                     {
                         rscmdHeader.HeaderTag[cn] = 0x1;
@@ -307,8 +306,7 @@ namespace TalleVik
                     Array.Copy(RawSerialize(rscmdHeader), 0, ackBuf, 0, Marshal.SizeOf(rscmdHeader));
                     Array.Copy(RawSerialize(cmdHeader), 0, ackBuf, Marshal.SizeOf(cmdHeader), 8);
                     rscmdHeader.CheckSum = in_chksum(ackBuf, 8 + Marshal.SizeOf(rscmdHeader));
-                    byte[] cq = RawSerialize(rscmdHeader);
-                    Array.Copy(cq, 0, ackBuf, 0, Marshal.SizeOf(this.rscmdHeader));
+                    Array.Copy(RawSerialize(rscmdHeader), 0, ackBuf, 0, Marshal.SizeOf(this.rscmdHeader));
                     _serialPort.Write(ackBuf, 0, 16);
                     Thread.Sleep(50);
                     continue;
@@ -380,8 +378,7 @@ namespace TalleVik
                 Array.Copy(Buf, 0, packet, Marshal.SizeOf(cmdHeader), SendLen);
             }
             cmdHeader.CheckSum = in_chksum(packet, packetLen);
-            byte[] cq = RawSerialize(cmdHeader);
-            Array.Copy(cq, 0, packet, 0, CmdHeaderSize);
+            Array.Copy(RawSerialize(cmdHeader), 0, packet, 0, CmdHeaderSize);
 
             for (cn = 0; cn < 2; cn++) {
                 rscmdHeader.HeaderTag[cn] = 0x1;
@@ -523,62 +520,60 @@ namespace TalleVik
         }
 
         /// <summary>
-        /// Retries READDATA until it returns 2000 or 2001. It makes 1 try, or 6 when lastpkt is
+        /// Retries READDATA until it returns 2000 or 2001. It makes 1 try, or 6 when CheckData is
         /// set. Cmd becomes 65534 when the tries run out.
         /// </summary>
-        private int ZEMBPRO_READDATA1(ref ushort Cmd, byte[] Buf, int BufLen, int SendLen, bool lastpkt, int timeoutms)
+        private int ZEMBPRO_READDATA1(ref ushort Cmd, byte[] Buf, int BufLen, int SendLen, bool CheckData, int TimeOutMS)
         {
             int recv;
-            int cq;
-            int blocksize;
-            byte[] cs;
-            byte[] ct;
-            byte[] cu;
+            int retry;
+            byte[] sendBuf;
+            byte[] saveBuf;
+            byte[] marks;
             int recvLen;
-            ushort cr;
+            ushort cmd;
             recv = 0;
-            cq = 1;
-            cr = Cmd;
-            cs = new byte[MinBlockSize];
-            ct = new byte[MinBlockSize];
-            blocksize = 2048;
-            cu = new byte[blocksize];
+            retry = 1;
+            cmd = Cmd;
+            sendBuf = new byte[MinBlockSize];
+            saveBuf = new byte[MinBlockSize];
+            marks = new byte[2048];
             recvLen = 0;
             if (SendLen > 0) {
-                Array.Copy(Buf, 0, cs, 0, SendLen);
-                Array.Copy(Buf, 0, ct, 0, SendLen);
+                Array.Copy(Buf, 0, sendBuf, 0, SendLen);
+                Array.Copy(Buf, 0, saveBuf, 0, SendLen);
             }
 
-            if (lastpkt) {
-                cq = 6;
+            if (CheckData) {
+                retry = 6;
             }
 
-            while (cq > 0) {
-                cr = Cmd;
+            while (retry > 0) {
+                cmd = Cmd;
                 if (SendLen > 0) {
-                    // The request is restored from ct on every try, because READDATA can overwrite
-                    // cs.
-                    Array.Copy(ct, cs, SendLen);
+                    // The request is restored from saveBuf on every try, because READDATA can overwrite
+                    // sendBuf.
+                    Array.Copy(saveBuf, sendBuf, SendLen);
                 }
-                recv = READDATA(ref cr, cs, SendLen, Buf, BufLen, lastpkt, timeoutms, ref recvLen, cu);
-                if (cr == 2001)
+                recv = READDATA(ref cmd, sendBuf, SendLen, Buf, BufLen, CheckData, TimeOutMS, ref recvLen, marks);
+                if (cmd == 2001)
                     break;
                 if (recv >= 0)
                 {
-                    if (cr == 2000)
+                    if (cmd == 2000)
                         break;
                 }
 
-                cq = cq - 1;
+                retry = retry - 1;
             }
 
-            if ((cq <= 0) && (cr == 2000) && lastpkt)
+            if ((retry <= 0) && (cmd == 2000) && CheckData)
             {
                 Cmd = 65534;
             }
             else
             {
-                Cmd = cr;
+                Cmd = cmd;
             }
 
             return recv;
@@ -591,13 +586,13 @@ namespace TalleVik
         /// fails, then 128 resets to 1024 and uses a retry. The retry count is restored after each
         /// good block. Returns the bytes read, -2, or -3.
         /// </summary>
-        private int ZEMBPRO_READMEMORY(ushort Cmd, uint iOffset, uint Length, uint blockSize, int TimeoutMS, byte[] dwRetData)
+        private int ZEMBPRO_READMEMORY(ushort Cmd, uint iOffset, uint Length, uint blockSize, int Retries, byte[] dwRetData)
         {
             uint RetLen;
             uint retries;
             uint dataOffset;
             byte[] data;
-            int ex;
+            int ret;
 
             retries = 10;
             dataOffset = 0;
@@ -609,9 +604,9 @@ namespace TalleVik
                     RetLen = Length;
                 }
 
-                ex = ReadBlock(Cmd, iOffset, RetLen, TimeoutMS, data);
+                ret = ReadBlock(Cmd, iOffset, RetLen, Retries, data);
 
-                if (ex == 0) {
+                if (ret == 0) {
                     Length = Length - RetLen;
                     iOffset = iOffset + RetLen;
                     Array.Copy(data, 0, dwRetData, dataOffset, RetLen);
@@ -620,7 +615,7 @@ namespace TalleVik
                     continue;
                 }
 
-                if (ex == -2) {
+                if (ret == -2) {
                     return -2;
                 }
 
@@ -638,15 +633,15 @@ namespace TalleVik
         }
 
         /// <summary>
-        /// The request is 8 bytes in host byte order: offset, then length. TimeoutMS is used as an
-        /// attempt count here, not as time. 65531, 1501 and 65533 are retried. Any other non-2000
+        /// The request is 8 bytes in host byte order: offset, then length.
+        /// 65531, 1501 and 65533 are retried. Any other non-2000
         /// reply ends the read with -2.
         /// </summary>
-        private int ReadBlock(ushort Cmd, uint iOffset, uint Len, int TimeoutMS, byte[] rtData)
+        private int ReadBlock(ushort Cmd, uint iOffset, uint Len, int Retries, byte[] rtData)
         {
             ushort replyCmd;
 
-            while (TimeoutMS-- != 0) {
+            while (Retries-- != 0) {
                 Array.Copy(BitConverter.GetBytes(iOffset), rtData, 4);
                 Array.Copy(BitConverter.GetBytes(Len), 0, rtData, 4, 4);
                 replyCmd = Cmd;
@@ -696,7 +691,7 @@ namespace TalleVik
             }
 
             Cmd = 1503;
-            read = SendCmd(ref Cmd, ReqBuffer, 1048, FCT_SYSTEM, 4 + TimeOutMS);
+            read = SendCmd(ref Cmd, ReqBuffer, 1048, 11, 4 + TimeOutMS);
 
             // A 1501 reply carries the data inline. It is copied from after the 8-byte command
             // header, and no hash check is done.
@@ -785,7 +780,7 @@ namespace TalleVik
             ushort tmpCmd = Cmd;
 
             if (!(tmpCmd == 7 || tmpCmd == 111 || tmpCmd == 13 || tmpCmd == 34 ||
-                tmpCmd == 9 || tmpCmd == 120 || tmpCmd == FCT_SYSTEM))
+                tmpCmd == 9 || tmpCmd == 120 || tmpCmd == 11))
             {
                 return ZEMBPRO_READDATA1(ref Cmd, Buf, BufLen, SendLen, true, TimeOutMS);
             }
@@ -892,10 +887,10 @@ namespace TalleVik
             {
                 ushort checkCmd = 119;
                 CmdBuffer = new byte[4];
-                uint sent = 0;
+                uint checkHash = 0;
                 status = SendCmd(ref checkCmd, CmdBuffer, 4, 0, TimeOutMS);
-                sent = (uint)BitConverter.ToInt32(CmdBuffer, 0);
-                if ((checkCmd == 2000 && sent == Checksum) || checkCmd == 65535)
+                checkHash = (uint)BitConverter.ToInt32(CmdBuffer, 0);
+                if ((checkCmd == 2000 && checkHash == Checksum) || checkCmd == 65535)
                 {
                     status = SendCmd(ref Cmd, CmdBuf, 0, SendLen, 4 * TimeOutMS);
                     if (Cmd == 2000 || Cmd == 2004)
@@ -928,7 +923,7 @@ namespace TalleVik
         /// </summary>
         public int Init(string strIPAddress, int Port, ReadCallBack CallBack, int CommKey, int ConnectionTimeOutMS)
         {
-            int reqLen;
+            int ret;
 
             try
             {
@@ -964,16 +959,13 @@ namespace TalleVik
 
             ReadThread = new Thread(new ThreadStart(this.ReadThreadFunc));
             ReadThread.Start();
-            ushort ReqBuf = 1000;
-            byte[] dataBuf;
-            int dataLen = 0;
-            dataBuf = null;
+            ushort Cmd = 1000;
 
-            reqLen = SendCmd(ref ReqBuf, dataBuf, dataLen, 0, ConnectionTimeOutMS);
+            ret = SendCmd(ref Cmd, null, 0, 0, ConnectionTimeOutMS);
 
-            if (ReqBuf == 2000)
+            if (Cmd == 2000)
             {
-                SessionID = (ushort)reqLen;
+                SessionID = (ushort)ret;
                 return 0;
             }
             else
@@ -1011,52 +1003,52 @@ namespace TalleVik
         public int READDATA_PICE_BY_PICE(ref ushort Cmd, byte[] SendBuf, int SendLen, byte[] Buf, int BufLen, bool CheckData, int TimeOutMS, ref int RecLen)
         {
             int retValue;
-            byte[] bytearray;
+            byte[] pieceBuf;
             int failed;
             int totalLen;
-            int k;
-            int j;
+            int offset;
+            int blockLen;
             int Size;
             int received;
-            int rl;
+            int noRep;
 
-            bytearray = new byte[409600];
+            pieceBuf = new byte[409600];
             failed = 0;
             totalLen = 0;
-            k = 0;
-            j = 0;
+            offset = 0;
+            blockLen = 0;
             Size = 0;
             received = 0;
             retValue = 0;
-            rl = 0;
+            noRep = 0;
 
-            sendcmd(ref Cmd, SendBuf, MAX_BUFFER_LEN, 0, TimeOutMS, true, ref rl);
+            sendcmd(ref Cmd, SendBuf, MAX_BUFFER_LEN, 0, TimeOutMS, true, ref noRep);
 
             if (Cmd == 2000)
             {
                 totalLen = BitConverter.ToInt32(SendBuf, 0);
 
-                while (k < totalLen)
+                while (offset < totalLen)
                 {
-                    if ((totalLen - k) > 200)
+                    if ((totalLen - offset) > 200)
                     {
-                        j = 200;
+                        blockLen = 200;
                     }
                     else
                     {
-                        j = totalLen - k;
+                        blockLen = totalLen - offset;
                     }
 
                     for (int retry = 0; retry < 3; retry++)
                     {
-                        Size = ReadBlock_LargeTmp(bytearray, k, j, 100000);
+                        Size = ReadBlock_LargeTmp(pieceBuf, offset, blockLen, 100000);
 
                         if (Size > 0)
                         {
-                            Array.Copy(bytearray, 0, Buf, received, Size);
+                            Array.Copy(pieceBuf, 0, Buf, received, Size);
                             received = received + Size;
                             failed = 0;
-                            k = k + j;
+                            offset = offset + blockLen;
                             break;
                         }
                         failed = 1;
@@ -1067,7 +1059,7 @@ namespace TalleVik
                 }
 
                 Cmd = 2019;
-                sendcmd(ref Cmd, SendBuf, MAX_BUFFER_LEN, 0, TimeOutMS, true, ref rl);
+                sendcmd(ref Cmd, SendBuf, MAX_BUFFER_LEN, 0, TimeOutMS, true, ref noRep);
             }
 
             if (failed > 0)
@@ -1096,18 +1088,18 @@ namespace TalleVik
             int length;
             int expected;
             int received;
-            int crc;
-            ushort DataType;
+            int failed;
+            ushort cmd;
             ushort checkSum;
             int noRep;
 
             ret = 0;
-            DataType = 0;
+            cmd = 0;
             expected = 0;
             length = 0;
             received = 0;
             checkSum = 0;
-            crc = 0;
+            failed = 0;
             array = new byte[MAX_BUFFER_LEN_TCP];
 
             cmdHeader = (TCmdHeader)RawDeserialize(array, typeof(TCmdHeader));
@@ -1115,10 +1107,10 @@ namespace TalleVik
             Array.Copy(BitConverter.GetBytes(offset), buf, 4);
             Array.Copy(BitConverter.GetBytes(size), 0, buf, 4, 4);
 
-            DataType = 2018;
+            cmd = 2018;
             noRep = 0;
-            ret = sendcmd(ref DataType, buf, MAX_BUFFER_LEN, 8, timeout, true, ref noRep);
-            if (DataType == 1500)
+            ret = sendcmd(ref cmd, buf, MAX_BUFFER_LEN, 8, timeout, true, ref noRep);
+            if (cmd == 1500)
             {
                 expected = BitConverter.ToInt32(buf, 0);
                 checkSum = BitConverter.ToUInt16(buf, 4);
@@ -1129,20 +1121,20 @@ namespace TalleVik
 
                     if (length <= 0)
                     {
-                        crc = 1;
+                        failed = 1;
                         break;
                     }
 
                     cmdHeader = (TCmdHeader)RawDeserialize(array, typeof(TCmdHeader));
-                    DataType = cmdHeader.Command;
-                    if (DataType == 1501)
+                    cmd = cmdHeader.Command;
+                    if (cmd == 1501)
                     {
                         ushort recvCheckSum = cmdHeader.CheckSum;
                         cmdHeader.CheckSum = 0;
                         Array.Copy(RawSerialize(cmdHeader), 0, array, 0, CmdHeaderSize);
                         if (recvCheckSum != in_chksum(array, length))
                         {
-                            crc = 1;
+                            failed = 1;
                             break;
                         }
                         Array.Copy(array, Marshal.SizeOf(cmdHeader), buf, received, (length - Marshal.SizeOf(cmdHeader)));
@@ -1150,7 +1142,7 @@ namespace TalleVik
                         continue;
                     }
 
-                    if (DataType != 2000) { crc = 1; }
+                    if (cmd != 2000) { failed = 1; }
                     break;
                 }
                 WaitReadBigDateFinish.Set();
@@ -1159,9 +1151,9 @@ namespace TalleVik
             if (checkSum == in_chksum(buf, received))
                 ret = received;
             else
-                crc = 1;
+                failed = 1;
 
-            if ((crc > 0) || (expected != received))
+            if ((failed > 0) || (expected != received))
                 ret = -1;
 
             return ret;

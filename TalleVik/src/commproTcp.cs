@@ -244,7 +244,7 @@ namespace TalleVik
         {
             int retlen;
             int cs;
-            int oldcs = -1;
+            int lastReplyID = -1;
             TCmdHeader cmdHeader;
 
             this.WaitThreadEndEvent.Reset();
@@ -282,10 +282,10 @@ namespace TalleVik
 
                 if (cmdHeader.Command == 500)
                 {
-                    if ((this.ReadCallBackFunc != null) && (oldcs != cmdHeader.ReplyID || oldcs == 0))
+                    if ((this.ReadCallBackFunc != null) && (lastReplyID != cmdHeader.ReplyID || lastReplyID == 0))
                     {
                         this.ReadCallBackFunc(cmdHeader.SessionID, (retlen - CmdHeaderSize), this.Buffer);
-                        oldcs = cmdHeader.ReplyID;
+                        lastReplyID = cmdHeader.ReplyID;
                     }
 
                     cmdHeader.Command = ConstantsNetZKEUEM.CMD_ACK_OK;
@@ -313,10 +313,10 @@ namespace TalleVik
         {
             int retlen;
             int cs;
-            int oldcs = -1;
+            int lastReplyID = -1;
 
             this.WaitThreadEndEvent.Reset();
-            Byte[] ToCom = new byte[(1024 * 2)];
+            Byte[] recvBuf = new byte[(1024 * 2)];
 
             while (1 != 0)
             {
@@ -329,7 +329,7 @@ namespace TalleVik
                 this.WaitReadFinishEvent.Reset();
                 Console.WriteLine(ConstantsNetZKEUEM.MES_READ_START);
 
-                retlen = this.EMBUDP_READ_COM(ToCom, MAX_BUFFER_LEN, 200);
+                retlen = this.EMBUDP_READ_COM(recvBuf, MAX_BUFFER_LEN, 200);
 
                 if (retlen > 0)
                 {
@@ -344,7 +344,7 @@ namespace TalleVik
                 if ((retlen - 8) <= 0)
                     continue;
 
-                Array.Copy(ToCom, 8, this.Buffer, 0, (retlen - 8));
+                Array.Copy(recvBuf, 8, this.Buffer, 0, (retlen - 8));
                 this.cmdHeader = (TCmdHeader)RawDeserialize(this.Buffer, typeof(TCmdHeader));
                 cs = this.cmdHeader.CheckSum;
                 this.cmdHeader.CheckSum = 0;
@@ -360,10 +360,10 @@ namespace TalleVik
                 {
                     if (this.ReadCallBackFunc != null)
                     {
-                        if ((oldcs != this.cmdHeader.ReplyID) || (oldcs == 0))
+                        if ((lastReplyID != this.cmdHeader.ReplyID) || (lastReplyID == 0))
                         {
                             this.ReadCallBackFunc(this.cmdHeader.SessionID, (retlen - this.CmdHeaderSize - 8), this.Buffer);
-                            oldcs = this.cmdHeader.ReplyID;
+                            lastReplyID = this.cmdHeader.ReplyID;
                         }
                     }
 
@@ -807,7 +807,7 @@ namespace TalleVik
             }
 
             Cmd = 1503;
-            retLen = SendCmd(ref Cmd, cmdBuf, 1048, FCT_SYSTEM, 4 + TimeOutMS);
+            retLen = SendCmd(ref Cmd, cmdBuf, 1048, 11, 4 + TimeOutMS);
 
             if (1501 == Cmd)
             {
@@ -885,7 +885,7 @@ namespace TalleVik
                 case 34:
                 case 111:
                 case 120:
-                case FCT_SYSTEM:
+                case 11:
                     break;
                 default:
                     return ZEMBPRO_READDATA1(ref Cmd, Buf, BufLen, SendLen, true, TimeOutMS);
@@ -989,7 +989,7 @@ namespace TalleVik
 
         public int READDATA_PICE_BY_PICE(ref ushort Cmd, byte[] SendBuf, int SendLen, byte[] Buf, int BufLen, bool CheckData, int TimeOutMS, ref int RecLen)
         {
-            byte[] ReadCmd = new byte[409600];
+            byte[] pieceBuf = new byte[409600];
             int error = 0;
             int total = 0;
             int start = 0;
@@ -1014,11 +1014,11 @@ namespace TalleVik
 
                     for (int i = 0; i < 3; i++)
                     {
-                        retLen = ReadBlock_LargeTmp(ReadCmd, start, count, 100000);
+                        retLen = ReadBlock_LargeTmp(pieceBuf, start, count, 100000);
 
                         if (retLen > 0)
                         {
-                            Array.Copy(ReadCmd, 0, Buf, len, retLen);
+                            Array.Copy(pieceBuf, 0, Buf, len, retLen);
                             len += retLen;
                             error = 0;
                             start += count;
@@ -1194,12 +1194,12 @@ namespace TalleVik
             }
             else if (Cmd == ConstantsNetZKEUEM.CMD_ACK_UNAUTH)
             {
-                byte[] CkLen = new byte[4];
+                byte[] keyBuf = new byte[4];
                 this.SessionID = (ushort)retlen;
                 Cmd = ConstantsNetZKEUEM.CMD_AUTH;
                 CommKey = Commpro.MakeKey(CommKey, this.SessionID);
-                Array.Copy(BitConverter.GetBytes(CommKey), CkLen, 4);
-                retlen = this.SendCmd(ref Cmd, CkLen, 4, 4, ConnectionTimeOutMS);
+                Array.Copy(BitConverter.GetBytes(CommKey), keyBuf, 4);
+                retlen = this.SendCmd(ref Cmd, keyBuf, 4, 4, ConnectionTimeOutMS);
             }
 
             if (Cmd == ConstantsNetZKEUEM.CMD_ACK_OK)
