@@ -100,8 +100,8 @@ namespace TalleVik
 				Array.Copy(Encoding.Default.GetBytes(AUserID), userId, AUserID.ToString().Length);
 				// Padding zeros are stripped so int.Parse sees only the digits; a non-numeric ID
 				// throws FormatException.
-				string text = Encoding.ASCII.GetString(userId, 0, 24).Replace("\0", "");
-				this.Z_QueryUserTempEx(int.Parse(text), dwFingerIndex, ref Flag, ref template, ref TmpLength);
+				string digits = Encoding.ASCII.GetString(userId, 0, 24).Replace("\0", "");
+				this.Z_QueryUserTempEx(int.Parse(digits), dwFingerIndex, ref Flag, ref template, ref TmpLength);
 				if (1 != this.m_LastError)
 				{
 					return false;
@@ -364,7 +364,7 @@ namespace TalleVik
 
 		private bool Z_GetSerialNumber(byte[] SerialNumber)
 		{
-			ushort command = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{
@@ -414,7 +414,7 @@ namespace TalleVik
 
 		private int Z_GetSensorSN(ref byte[] sn)
 		{
-			ushort command = I_STOPBIT;
+			ushort command = 11;
 			byte[] buffer = new byte[100];
 			if (!this.Connected)
 			{

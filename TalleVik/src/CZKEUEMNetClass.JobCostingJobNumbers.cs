@@ -128,10 +128,10 @@ namespace TalleVik {
                 JobNumberBufferLen = 0x600000;
                 JobNumberBuffer = new byte[JobNumberBufferLen];
             }
-            command = FCT_RELPROJECTJOBNUMBERS;
+            command = 41;
             // Byte 0 of the buffer carries the requested table id into the read call.
             JobNumberBuffer[0] = FCT_JOBNUMBER;
-            readCount = myInterface.ZEMBPRO_READDATA2(ref command, JobNumberBuffer, JobNumberBufferLen, 1, BlockSize * I_FunVoice, WaitTimeFor1KData);
+            readCount = myInterface.ZEMBPRO_READDATA2(ref command, JobNumberBuffer, JobNumberBufferLen, 1, BlockSize * 16, WaitTimeFor1KData);
             if (command == 2000 && readCount > 0) {
                 // The reply starts with a 4-byte size, and records follow at offset 4. That is why
                 // the cursor starts at 4 and is compared against JobNumberSize.
@@ -146,7 +146,6 @@ namespace TalleVik {
                 m_LastError = 0;
                 return false;
             }
-            int bufferLength = JobNumberBufferLen;
             // Fallback read with command 7. On this path records start at offset 0, with no size
             // prefix.
             command = 7;

@@ -6,25 +6,23 @@ namespace TalleVik
 {
     public partial class CZKEUEMNetClass
     {
-        private int Z_SSR_DeleteProfStateRule(int nUserID, int nStateID)
+        private int Z_SSR_DeleteProfStateRule(int shortKeyID, int nStateID)
         {
             int nRes;
-            UInt16 nReturnCMD;
             if (!Connected) return -1;
             UInt16 CMD_COMMAND = 0xbcd;
             int index = 0;
-            int UserIDLength = 0;
+            int keyNumber = 0;
             int datalen = 128;
             byte[] TESData = new byte[datalen];
-            UserIDLength = nUserID + 1;
+            keyNumber = shortKeyID + 1;
             index = nStateID;
-            System.Array.Copy(BitConverter.GetBytes(UserIDLength), 0, TESData, 0, 4);
+            System.Array.Copy(BitConverter.GetBytes(keyNumber), 0, TESData, 0, 4);
             System.Array.Copy(BitConverter.GetBytes(index), 0, TESData, 4, 4);
-            // The 8-byte payload holds nUserID + 1 at offset 0 and nStateID at offset 4, both as
+            // The 8-byte payload holds shortKeyID + 1 at offset 0 and nStateID at offset 4, both as
             // little-endian Int32. Only reply 0x7d0 counts as success; nRes is not checked.
             nRes = myInterface.SendCmd(ref CMD_COMMAND, TESData, 128, 8, 3000 + WaitTimeForACommand);
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD != 0x7d0)
+            if (CMD_COMMAND != 0x7d0)
             {
                 return -2;
             }
@@ -46,20 +44,17 @@ namespace TalleVik
         private int Z_SSR_DeleteProfShortKey(int nID)
         {
             int nRes;
-            UInt16 nReturnCMD;
             if (!Connected) return -1;
             UInt16 CMD_COMMAND = 0xbc3;
             // The terminal's key ids are one-based, so 0 here is sent as 1.
             nRes = myInterface.SendCmd(ref CMD_COMMAND, BitConverter.GetBytes(nID + 1), 0, 4, 4000 + WaitTimeForACommand);
-            nReturnCMD = CMD_COMMAND;
             // Reply 0x7d1 with nRes == 2 is reported as 0 rather than -2, so the public wrapper
             // returns false with m_LastError 0.
-            if (nReturnCMD == 0x7d1 && nRes == 2)
+            if (CMD_COMMAND == 0x7d1 && nRes == 2)
             {
                 return 0;
             }
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD != 0x7d0)
+            if (CMD_COMMAND != 0x7d0)
             {
                 return -2;
             }
@@ -79,20 +74,17 @@ namespace TalleVik
         private int Z_SSR_DeleteJobCostShortKey(int nID)
         {
             int nRes;
-            UInt16 nReturnCMD;
             UInt16 CMD_COMMAND;
             byte[] ShortkeyIDBuffer;
             if (!Connected) return -1;
             CMD_COMMAND = 0xbd0;
             ShortkeyIDBuffer = BitConverter.GetBytes(nID + 1);
             nRes = myInterface.SendCmd(ref CMD_COMMAND, ShortkeyIDBuffer, 0, 4, 4000 + WaitTimeForACommand);
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD == 0x7d1 && nRes == 2)
+            if (CMD_COMMAND == 0x7d1 && nRes == 2)
             {
                 return 0;
             }
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD != 0x7d0)
+            if (CMD_COMMAND != 0x7d0)
             {
                 return -2;
             }
@@ -107,7 +99,6 @@ namespace TalleVik
         private int Z_SSR_ClearProfShortKey()
         {
             int nRes;
-            UInt16 nReturnCMD;
             if (!Connected) return -1;
             UInt16 CMD_COMMAND = 0xbc4;
             byte[] Buffer = new byte[1];
@@ -115,8 +106,7 @@ namespace TalleVik
             // command sends the same byte.
             Buffer[0] = 0x33;
             nRes = myInterface.SendCmd(ref CMD_COMMAND, Buffer, 1, 1, 3000 + WaitTimeForACommand);
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD != 0x7d0)
+            if (CMD_COMMAND != 0x7d0)
             {
                 return -2;
             }
@@ -131,14 +121,12 @@ namespace TalleVik
         private int Z_SSR_ClearJobCostShortKey()
         {
             int nRes;
-            UInt16 nReturnCMD;
             if (!Connected) return -1;
             UInt16 CMD_COMMAND = 0xbd1;
             byte[] Buffer = new byte[1];
             Buffer[0] = 0x33;
             nRes = myInterface.SendCmd(ref CMD_COMMAND, Buffer, 1, 1, 3000 + WaitTimeForACommand);
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD != 0x7d0)
+            if (CMD_COMMAND != 0x7d0)
             {
                 return -2;
             }
@@ -151,8 +139,6 @@ namespace TalleVik
         public bool Z_ReadProjectInfo()
         {
             int nRes;
-            int WaitTime;
-            UInt16 nReturnCMD;
             if (!Connected)
             {
                 m_LastError = -1;
@@ -168,8 +154,7 @@ namespace TalleVik
             ProjectBuffer[0] = FCT_PROJECT;
             UInt16 CMD_COMMAND = 0x28;
             nRes = myInterface.ZEMBPRO_READDATA2(ref CMD_COMMAND, ProjectBuffer, ProjectBufferLen, 1, BlockSize, WaitTimeFor1KData);
-            nReturnCMD = CMD_COMMAND;
-            if (nReturnCMD == 0x7d0 && nRes > 0)
+            if (CMD_COMMAND == 0x7d0 && nRes > 0)
             {
                 // On success the first 4 bytes of the buffer hold the total size as a
                 // little-endian Int32, and records start at offset 4. cProjectBuffer is the read
@@ -179,15 +164,13 @@ namespace TalleVik
                 m_LastError = 1;
                 return true;
             }
-            nReturnCMD = CMD_COMMAND;
             // Reply 0x7d1 with no bytes read is reported as 0 (nothing to return) instead of -2.
-            if (nReturnCMD == 0x7d1 && nRes == 0)
+            if (CMD_COMMAND == 0x7d1 && nRes == 0)
             {
                 m_LastError = 0;
                 return false;
             }
             // Fallback read with command 7: records start at offset 0, with no size prefix.
-            WaitTime = ProjectBufferLen;
             CMD_COMMAND = 7;
             nRes = myInterface.ZEMBPRO_READDATA2(ref CMD_COMMAND, ProjectBuffer, ProjectBufferLen, 1, BlockSize, 1000);
             if (nRes > 0)
@@ -218,9 +201,9 @@ namespace TalleVik
             int index;
 
             bCode = new byte[9];
-            bName = new byte[FCT_RELPROJECTJOBNUMBERS];
-            bStartDate = new byte[I_STOPBIT];
-            bFinishDate = new byte[I_STOPBIT];
+            bName = new byte[41];
+            bStartDate = new byte[11];
+            bFinishDate = new byte[11];
             if (SSR_Z_GetProjectInfo(bCode, bName, bStartDate, bFinishDate))
             {
                 // Text is decoded with the machine's ANSI code page and cut at the first NUL, so
@@ -305,9 +288,9 @@ namespace TalleVik
         public bool SSR_GetProject_JC(string ProjectCode, ref string ProjectName, ref string StartDate, ref string FinishDate)
         {
             byte[] bName, bStartDate, bFinishDate;
-            bName = new byte[FCT_RELPROJECTJOBNUMBERS];
-            bStartDate = new byte[I_STOPBIT];
-            bFinishDate = new byte[I_STOPBIT];
+            bName = new byte[41];
+            bStartDate = new byte[11];
+            bFinishDate = new byte[11];
 
             // Codes longer than 8 characters or not a number are rejected before long.Parse.
             if (ProjectCode.Length > 8 || !long.TryParse(ProjectCode, out _))
@@ -347,15 +330,15 @@ namespace TalleVik
             if (!Connected) return -1;
             CMD_COMMAND = 0x6b;
             TPROJECT MyProject = new TPROJECT();
-            byte[] TABLEID = new byte[Marshal.SizeOf(MyProject) + CMD_SMS_WRQ];
+            byte[] buffer = new byte[Marshal.SizeOf(MyProject) + 70];
             // The code is sent as decimal ASCII starting at offset 1 of the request. Byte 0 and
             // the rest stay zero.
-            System.Array.Copy(Encoding.Default.GetBytes(ProjectCode.ToString()), 0, TABLEID, 1, ProjectCode.ToString().Length);
-            myInterface.SendCmd(ref CMD_COMMAND, TABLEID, Marshal.SizeOf(MyProject) + CMD_SMS_WRQ, 0x4e, WaitTimeForACommand);
+            System.Array.Copy(Encoding.Default.GetBytes(ProjectCode.ToString()), 0, buffer, 1, ProjectCode.ToString().Length);
+            myInterface.SendCmd(ref CMD_COMMAND, buffer, Marshal.SizeOf(MyProject) + 70, 0x4e, WaitTimeForACommand);
             if (CMD_COMMAND != 0x7d0) return -2;
             // The reply overwrites the request buffer in place, so the record is deserialized from
             // offset 0 of that same array.
-            MyProject = (TPROJECT)RawDeserialize(TABLEID, 0, typeof(TPROJECT));
+            MyProject = (TPROJECT)RawDeserialize(buffer, 0, typeof(TPROJECT));
             Array.Copy(MyProject.Name, bName, 0x28);
             bName[40] = 0;
             Array.Copy(MyProject.StartDate, bStartDate, 10);
@@ -370,9 +353,9 @@ namespace TalleVik
             byte[] bStartDate;
             byte[] bFinishDate;
 
-            bName = new byte[FCT_RELPROJECTJOBNUMBERS];
-            bStartDate = new byte[I_STOPBIT];
-            bFinishDate = new byte[I_STOPBIT];
+            bName = new byte[41];
+            bStartDate = new byte[11];
+            bFinishDate = new byte[11];
             // An empty code, "0", more than 8 characters or not a number is rejected with
             // m_LastError 0. A null code throws on Length.
             if (((ProjectCode == string.Empty) || (ProjectCode == "0")) || (ProjectCode.Length > 8) || !long.TryParse(ProjectCode, out _))

@@ -76,8 +76,8 @@ namespace TalleVik
                     m_LastError = ER_NOT_CONNECTED;
                     return false;
                 }
-                UInt16 Cmd = FCT_JOBNUMBER;
-                CommandBuffer = BitConverter.GetBytes(Cmd);
+                UInt16 table = FCT_JOBNUMBER;
+                CommandBuffer = BitConverter.GetBytes(table);
                 // The timeout is extended by 3000 ms because clearing a whole table can take
                 // longer than a single-record command.
                 myInterface.SendCmd(ref Command2, CommandBuffer, 1, 1, 3000 + WaitTimeForACommand);
@@ -290,9 +290,9 @@ namespace TalleVik
             // Only the first five code bytes are copied and byte 5 is forced to zero, so the
             // six-byte caller buffer always ends in a terminator.
             System.Buffer.BlockCopy(aux.Code, 0, TaskCodeBuf, 0, 5);
-            TaskCodeBuf[5] = (byte)0;
+            TaskCodeBuf[5] = 0;
             System.Buffer.BlockCopy(aux.Name, 0, TaskNameBuf, 0, MAX_TASK_NAME_LEN);
-            TaskNameBuf[MAX_TASK_NAME_LEN] = (byte)0;
+            TaskNameBuf[MAX_TASK_NAME_LEN] = 0;
             // The standard time is rebuilt as six ASCII digits HHMMSS, for example "013000" for
             // one hour thirty minutes.
             System.Buffer.BlockCopy(aux.Hour, 0, TimeBuf, 0, 2);
@@ -391,7 +391,7 @@ namespace TalleVik
 
                 System.Buffer.BlockCopy(aux2.Name, 0, TaskName, 0, MAX_TASK_NAME_LEN);
 
-                TaskName[MAX_TASK_NAME_LEN] = (byte)0;
+                TaskName[MAX_TASK_NAME_LEN] = 0;
                 System.Buffer.BlockCopy(aux2.Hour, 0, Time, 0, 2);
                 System.Buffer.BlockCopy(aux2.Minutes, 0, Time, 2, 2);
                 System.Buffer.BlockCopy(aux2.Seconds, 0, Time, 4, 2);
@@ -590,8 +590,8 @@ namespace TalleVik
                 m_LastError = ER_NOT_CONNECTED;
                 return false;
             }
-            UInt16 Cmd2 = FCT_TASK;
-            CommandBuffer2 = BitConverter.GetBytes(Cmd2);
+            UInt16 table = FCT_TASK;
+            CommandBuffer2 = BitConverter.GetBytes(table);
             myInterface.SendCmd(ref Command2, CommandBuffer2, 1, 1, 3000 + WaitTimeForACommand);
 
             if (Command2 == SD.ACK_OK)

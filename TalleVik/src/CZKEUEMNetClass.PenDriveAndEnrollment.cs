@@ -114,22 +114,22 @@ namespace TalleVik
         private int Z_SSR_SetPendrive(int filemode, byte[] file_fixed_name, int deleteatt, int seplit_type, int seplit_value, byte[] field, byte[] field_fixed)
         {
             ushort commandType = 0xbce;
-            TUSBSet obj = new TUSBSet();
+            TUSBSet usbSet = new TUSBSet();
             if (!this.Connected)
             {
                 return -1;
             }
-            obj.deleteatt = deleteatt;
-            Array.Copy(field, obj.@field, field.Length);
-            Array.Copy(field_fixed, obj.field_fixed, field_fixed.Length);
-            Array.Copy(file_fixed_name, obj.file_fixed_name, file_fixed_name.Length);
-            obj.filemode = filemode;
-            obj.seplit_type = seplit_type;
-            obj.seplit_value = seplit_value;
-            int length = Convert.ToInt32(Marshal.SizeOf(obj));
+            usbSet.deleteatt = deleteatt;
+            Array.Copy(field, usbSet.@field, field.Length);
+            Array.Copy(field_fixed, usbSet.field_fixed, field_fixed.Length);
+            Array.Copy(file_fixed_name, usbSet.file_fixed_name, file_fixed_name.Length);
+            usbSet.filemode = filemode;
+            usbSet.seplit_type = seplit_type;
+            usbSet.seplit_value = seplit_value;
+            int length = Marshal.SizeOf(usbSet);
             byte[] buffer = new byte[length];
-            Array.Copy(RawSerialize(obj), buffer, length);
-            this.myInterface.SendCmd(ref commandType, buffer, Marshal.SizeOf(obj), Marshal.SizeOf(obj), this.WaitTimeForACommand);
+            Array.Copy(RawSerialize(usbSet), buffer, length);
+            this.myInterface.SendCmd(ref commandType, buffer, Marshal.SizeOf(usbSet), Marshal.SizeOf(usbSet), this.WaitTimeForACommand);
             if (commandType != 0x7d0)
             {
                 return -2;
@@ -269,7 +269,7 @@ namespace TalleVik
 
         private int Z_StartEnrollEx(string UserID, int FingerID, int Flag)
         {
-            int num2;
+            int result;
             if (!this.Connected)
             {
                 return -1;
@@ -303,10 +303,10 @@ namespace TalleVik
                 Array.Copy(BitConverter.GetBytes(Flag), 0, data, 3, Flag.ToString().Length);
                 length = 4;
             }
-            num2 = this.myInterface.SendCmd(ref commandType, data, 30, length, this.WaitTimeForACommand);
+            result = this.myInterface.SendCmd(ref commandType, data, 30, length, this.WaitTimeForACommand);
             if (commandType != 0x7d0)
             {
-                return num2;
+                return result;
             }
             return 1;
         }
@@ -335,10 +335,10 @@ namespace TalleVik
             {
                 return -1;
             }
-            int num2 = this.myInterface.SendCmd(ref commandType, null, 0, 0, this.WaitTimeForACommand);
+            int result = this.myInterface.SendCmd(ref commandType, null, 0, 0, this.WaitTimeForACommand);
             if (commandType != 0x7d0)
             {
-                return num2;
+                return result;
             }
             return 1;
         }
@@ -393,9 +393,7 @@ namespace TalleVik
         {
             if (this.HIDEvent == 1)
             {
-                byte[] buffer = this.ENVENT_CardNumver;
-                ulong num2 = BitConverter.ToUInt32(buffer, 0);
-                strHIDEventCardNum = num2.ToString();
+                strHIDEventCardNum = BitConverter.ToUInt32(this.ENVENT_CardNumver, 0).ToString();
                 return true;
             }
             return false;

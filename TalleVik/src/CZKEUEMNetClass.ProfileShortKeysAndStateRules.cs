@@ -155,8 +155,7 @@ namespace TalleVik
 
             //Init the sends command
             int nInt = ShortKeyID + 1;
-            byte[] mbytes = BitConverter.GetBytes(nInt);
-            Array.Copy(mbytes, DataPack, sizeof(int));
+            Array.Copy(BitConverter.GetBytes(nInt), DataPack, sizeof(int));
 
             CMD = 3022;
 
@@ -246,10 +245,8 @@ namespace TalleVik
 
             //Init the sends command
             int nInt = ShortKeyID + 1;
-            byte[] mbytes = BitConverter.GetBytes(nInt);
             
-	        int BufferEx_1 = 4;
-			Array.Copy(mbytes, 0, DataPack, 0, BufferEx_1);
+			Array.Copy(BitConverter.GetBytes(nInt), 0, DataPack, 0, 4);
 
             Array.Copy(ShortKeyFun, 0, DataPack, sizeof(UInt32), ShortKeyFun.Length);
             Array.Copy(ShortKeyCustomName, 0, DataPack, MAX_TASK_NAME_LEN + sizeof(UInt32), ShortKeyCustomName.Length);
@@ -267,13 +264,11 @@ namespace TalleVik
         #region Profile StateRule and Day Quantum
         public bool SSR_GetProfStateRule(int ShortKeyID, int FirstRule, ref int StateRuleID, ref int Weekday, ref string StartTime, ref string EndTime, ref int StateCode, ref int WorkCode, ref string StateName, ref int SetDefault, ref int AllowPunch)
         {
-            string Work1 = "";
-            string Work2 = "";
-            string Work3 = "";
+            string startText = "";
+            string endText = "";
+            string nameText = "";
 
-            int Time_w = 0;
-            int ID_w = 0;
-            int RuleID_w = 0;
+            int ruleID = 0;
 
             if (ShortKeyID < 0)
             {
@@ -281,15 +276,12 @@ namespace TalleVik
                 return false;
             }
 
-            Time_w = ShortKeyID;
-            ID_w = FirstRule;
-
-            m_LastError = Z_SSR_GetProfStateRule(Time_w, ID_w, ref RuleID_w, ref Weekday, ref Work1, ref Work2, ref StateCode, ref WorkCode, ref Work3, ref SetDefault, ref AllowPunch);
+            m_LastError = Z_SSR_GetProfStateRule(ShortKeyID, FirstRule, ref ruleID, ref Weekday, ref startText, ref endText, ref StateCode, ref WorkCode, ref nameText, ref SetDefault, ref AllowPunch);
 
             if (1 == m_LastError)
             {
-                StateRuleID = RuleID_w;
-                StateName = Work3.Replace("\0?", "");
+                StateRuleID = ruleID;
+                StateName = nameText.Replace("\0?", "");
                 StateName = StateName.Replace("ÿÿÿE¥çv", "");
                 StateName = StateName.Replace("u\u000C\u0090É\u0004\u00A0Ø‡", "");
                 StateName = StateName.Replace("¥", "");
@@ -300,8 +292,8 @@ namespace TalleVik
                     StateName = StateName.Remove(StateName.IndexOf('\0'));
                 }
 
-                StartTime = Work1;
-                EndTime = Work2;
+                StartTime = startText;
+                EndTime = endText;
                 return true;
             }
             return false;
@@ -335,12 +327,12 @@ namespace TalleVik
             Work = (_eu_shortkey)RawDeserialize(DataPack, 0, typeof(_eu_shortkey));
             StateRuleID = Work.id;
 
-            int from_time_h = Work.from_time / MAX_SMS_CONTENT_SIZE;
-            int from_time_m = Work.from_time - from_time_h * MAX_SMS_CONTENT_SIZE;
+            int from_time_h = Work.from_time / 60;
+            int from_time_m = Work.from_time - from_time_h * 60;
             StartTime = from_time_h + ":" + from_time_m;
 
-            int to_time_h = Work.to_time / MAX_SMS_CONTENT_SIZE;
-            int to_time_m = Work.to_time - to_time_h * MAX_SMS_CONTENT_SIZE;
+            int to_time_h = Work.to_time / 60;
+            int to_time_m = Work.to_time - to_time_h * 60;
             EndTime = to_time_h + ":" + to_time_m;
 
             StateName = Encoding.Default.GetString(Work.showtext, 0, Work.showtext.Length);
@@ -401,7 +393,7 @@ namespace TalleVik
 			catch
 			{
 			}
-			if ((from_time_h < 0) || (from_time_h > I_MThreshold) || (from_time_m < 0) || (from_time_m > 59))
+			if ((from_time_h < 0) || (from_time_h > 23) || (from_time_m < 0) || (from_time_m > 59))
 			{
 				return 4;
 			}
@@ -415,7 +407,7 @@ namespace TalleVik
 			catch
 			{
 			}
-			if ((to_time_h < 0) || (to_time_h > I_MThreshold) || (to_time_m < 0) || (to_time_m > 59))
+			if ((to_time_h < 0) || (to_time_h > 23) || (to_time_m < 0) || (to_time_m > 59))
 			{
 				return 4;
 			}
@@ -424,8 +416,8 @@ namespace TalleVik
 			Work.id = nID;
 			Work.active_weekday = Weekday;
 
-			Work.from_time = from_time_h * MAX_SMS_CONTENT_SIZE + from_time_m;
-			Work.to_time = to_time_h * MAX_SMS_CONTENT_SIZE + to_time_m;
+			Work.from_time = from_time_h * 60 + from_time_m;
+			Work.to_time = to_time_h * 60 + to_time_m;
 
 			Work.att_code = (uint)StateCode;
 			Work.workcode_code = WorkCode;
@@ -435,9 +427,7 @@ namespace TalleVik
 			Work.set_default = SetDefault;
 			Work.allow_punch = AllowPunch;
 
-			byte[] WorkPack = RawSerialize(Work);
-
-			Array.Copy(WorkPack, 0, DataPack, 8, Marshal.SizeOf(Work));
+			Array.Copy(RawSerialize(Work), 0, DataPack, 8, Marshal.SizeOf(Work));
 
 			CMD = 3020;
 

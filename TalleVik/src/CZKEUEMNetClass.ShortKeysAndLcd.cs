@@ -28,10 +28,10 @@ namespace TalleVik
                 m_LastError = -1;
                 return false;
             }
-            ushort revData = (int)CmdHandle.CMD_WRITE_NETPARAM1;
+            ushort command = (int)CmdHandle.CMD_WRITE_NETPARAM1;
 
-            myInterface.SendCmd(ref revData, buffer, 0, 4 + sMAC.Length, WaitTimeForACommand);
-            return (revData == (int)CmdReturnValues.RUN_SUCCESS);
+            myInterface.SendCmd(ref command, buffer, 0, 4 + sMAC.Length, WaitTimeForACommand);
+            return (command == (int)CmdReturnValues.RUN_SUCCESS);
         }
 
         #endregion
@@ -83,7 +83,7 @@ namespace TalleVik
 
             // Unlike SSR_SetShortkey this accepts ID 0, which would give a negative offset in the
             // record lookup.
-            if ((ShortKeyID < 0) || (ShortKeyID > I_FunRS485))
+            if ((ShortKeyID < 0) || (ShortKeyID > 15))
             {
                 m_LastError = (int)OpResult.OR_PARAM_ERR;
                 return false;
@@ -100,11 +100,11 @@ namespace TalleVik
                     StateName = StateName.Remove(StateName.IndexOf("\0"));
                 }
                 AutoChangeTime = System.Text.Encoding.Default.GetString(AutoChangeTimearr);
-                int vlindex = 0;
+                int nulIndex = 0;
                 // Remove cuts everything from the first NUL, so the loop ends after one pass.
-                while ((vlindex = AutoChangeTime.IndexOf("\0")) != -1)
+                while ((nulIndex = AutoChangeTime.IndexOf("\0")) != -1)
                 {
-                    AutoChangeTime = AutoChangeTime.Remove(vlindex);
+                    AutoChangeTime = AutoChangeTime.Remove(nulIndex);
                 }
                 return true;
             }
@@ -202,9 +202,9 @@ namespace TalleVik
 
         public bool SSR_SetShortkey(int ShortKeyID, int ShortKeyFun, int StateCode, string StateName, int StateAutoChange, string StateAutoChangeTime)
         {
-            // Setting needs an ID from 1 to I_FunRS485 and a function code from 0 to 3; state code
+            // Setting needs an ID from 1 to 15 and a function code from 0 to 3; state code
             // and name are checked only when the function is 1.
-            if ((ShortKeyID < 1) || (ShortKeyID > I_FunRS485) || (ShortKeyFun < 0) || (ShortKeyFun > 3))
+            if ((ShortKeyID < 1) || (ShortKeyID > 15) || (ShortKeyFun < 0) || (ShortKeyFun > 3))
             {
                 m_LastError = (int)OpResult.OR_PARAM_ERR;
                 return false;
