@@ -20,7 +20,7 @@ namespace TalleVik
             m_BaudRate = 115200;
             m_comport = "";
             ENVENT_CardNumver = new byte[8];
-            MINHOLIDAYNO = 24;
+            MAXHOLIDAYNO = 24;
             HTZ_END = 1;
             HTZ_DAY = 1;
             HTZID = 103;

@@ -34,11 +34,11 @@ namespace TalleVik
                     // twice per event.
                     OnConnectedEvent combined = (OnConnectedEvent)Delegate.Combine(onConnectedEvent2, value);
                     // CompareExchange stores combined only if this.onConnected still holds the
-                    // snapshot taken on line 22, and returns whatever this.onConnected held at that
+                    // snapshot onConnectedEvent2, and returns whatever this.onConnected held at that
                     // moment. If another thread added or removed a handler in between, the return
                     // differs from the snapshot, the loop repeats with the fresher list, and
-                    // neither change is lost. No lock is taken, so a handler may run on any thread without
-                    // deadlocking against a subscription.
+                    // neither change is lost. No lock is taken, so a handler may run on any thread
+                    // without deadlocking against a subscription.
                     onConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnConnectedEvent>(ref this.onConnected, combined, onConnectedEvent2);
                 }
                 while (onConnectedEvent != onConnectedEvent2);
@@ -73,7 +73,7 @@ namespace TalleVik
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
                     OnDisConnectedEvent combined = (OnDisConnectedEvent)Delegate.Combine(onDisConnectedEvent2, value);
-                    // Same rule as line 24, applied to onDisConnected.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onDisConnected.
                     onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, combined, onDisConnectedEvent2);
                 }
                 while (onDisConnectedEvent != onDisConnectedEvent2);
@@ -85,7 +85,7 @@ namespace TalleVik
                 do
                 {
                     onDisConnectedEvent2 = onDisConnectedEvent;
-                    // Same last-occurrence rule as line 35, applied to onDisConnected.
+                    // Same last-occurrence rule as in OnConnected's remove, applied to onDisConnected.
                     OnDisConnectedEvent removed = (OnDisConnectedEvent)Delegate.Remove(onDisConnectedEvent2, value);
                     onDisConnectedEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDisConnectedEvent>(ref this.onDisConnected, removed, onDisConnectedEvent2);
                 }
@@ -103,7 +103,7 @@ namespace TalleVik
                 {
                     onVerifyEvent2 = onVerifyEvent;
                     OnVerifyEvent combined = (OnVerifyEvent)Delegate.Combine(onVerifyEvent2, value);
-                    // Same rule as line 24, applied to onVerify.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onVerify.
                     onVerifyEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnVerifyEvent>(ref this.onVerify, combined, onVerifyEvent2);
                 }
                 while (onVerifyEvent != onVerifyEvent2);
@@ -132,7 +132,7 @@ namespace TalleVik
                 {
                     onFingerFeatureEvent2 = onFingerFeatureEvent;
                     OnFingerFeatureEvent combined = (OnFingerFeatureEvent)Delegate.Combine(onFingerFeatureEvent2, value);
-                    // Same rule as line 24, applied to onFingerFeature.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onFingerFeature.
                     onFingerFeatureEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnFingerFeatureEvent>(ref this.onFingerFeature, combined, onFingerFeatureEvent2);
                 }
                 while (onFingerFeatureEvent != onFingerFeatureEvent2);
@@ -161,7 +161,7 @@ namespace TalleVik
                 {
                     onHIDNumEvent2 = onHIDNumEvent;
                     OnHIDNumEvent combined = (OnHIDNumEvent)Delegate.Combine(onHIDNumEvent2, value);
-                    // Same rule as line 24, applied to onHIDNum.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onHIDNum.
                     onHIDNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnHIDNumEvent>(ref this.onHIDNum, combined, onHIDNumEvent2);
                 }
                 while (onHIDNumEvent != onHIDNumEvent2);
@@ -190,7 +190,7 @@ namespace TalleVik
                 {
                     onDoorEvent2 = onDoorEvent;
                     OnDoorEvent combined = (OnDoorEvent)Delegate.Combine(onDoorEvent2, value);
-                    // Same rule as line 24, applied to onDoor.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onDoor.
                     onDoorEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDoorEvent>(ref this.onDoor, combined, onDoorEvent2);
                 }
                 while (onDoorEvent != onDoorEvent2);
@@ -219,7 +219,7 @@ namespace TalleVik
                 {
                     onAlarmEvent2 = onAlarmEvent;
                     OnAlarmEvent combined = (OnAlarmEvent)Delegate.Combine(onAlarmEvent2, value);
-                    // Same rule as line 24, applied to onAlarm.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onAlarm.
                     onAlarmEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnAlarmEvent>(ref this.onAlarm, combined, onAlarmEvent2);
                 }
                 while (onAlarmEvent != onAlarmEvent2);
@@ -248,7 +248,7 @@ namespace TalleVik
                 {
                     onWriteCardEvent2 = onWriteCardEvent;
                     OnWriteCardEvent combined = (OnWriteCardEvent)Delegate.Combine(onWriteCardEvent2, value);
-                    // Same rule as line 24, applied to onWriteCard.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onWriteCard.
                     onWriteCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnWriteCardEvent>(ref this.onWriteCard, combined, onWriteCardEvent2);
                 }
                 while (onWriteCardEvent != onWriteCardEvent2);
@@ -277,7 +277,7 @@ namespace TalleVik
                 {
                     onEmptyCardEvent2 = onEmptyCardEvent;
                     OnEmptyCardEvent combined = (OnEmptyCardEvent)Delegate.Combine(onEmptyCardEvent2, value);
-                    // Same rule as line 24, applied to onEmptyCard.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onEmptyCard.
                     onEmptyCardEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEmptyCardEvent>(ref this.onEmptyCard, combined, onEmptyCardEvent2);
                 }
                 while (onEmptyCardEvent != onEmptyCardEvent2);
@@ -306,7 +306,7 @@ namespace TalleVik
                 {
                     onDeleteTemplateEvent2 = onDeleteTemplateEvent;
                     OnDeleteTemplateEvent combined = (OnDeleteTemplateEvent)Delegate.Combine(onDeleteTemplateEvent2, value);
-                    // Same rule as line 24, applied to onDeleteTemplate.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onDeleteTemplate.
                     onDeleteTemplateEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnDeleteTemplateEvent>(ref this.onDeleteTemplate, combined, onDeleteTemplateEvent2);
                 }
                 while (onDeleteTemplateEvent != onDeleteTemplateEvent2);
@@ -335,7 +335,7 @@ namespace TalleVik
                 {
                     onEnterMenuEvent2 = onEnterMenuEvent;
                     OnEnterMenuEvent combined = (OnEnterMenuEvent)Delegate.Combine(onEnterMenuEvent2, value);
-                    // Same rule as line 24, applied to onEnterMenu.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onEnterMenu.
                     onEnterMenuEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEnterMenuEvent>(ref this.onEnterMenu, combined, onEnterMenuEvent2);
                 }
                 while (onEnterMenuEvent != onEnterMenuEvent2);
@@ -364,7 +364,7 @@ namespace TalleVik
                 {
                     onEventNumEvent2 = onEventNumEvent;
                     OnEventNumEvent combined = (OnEventNumEvent)Delegate.Combine(onEventNumEvent2, value);
-                    // Same rule as line 24, applied to onEventNum.
+                    // Same CompareExchange rule as in OnConnected's add, applied to onEventNum.
                     onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, combined, onEventNumEvent2);
                 }
                 while (onEventNumEvent != onEventNumEvent2);
@@ -376,7 +376,7 @@ namespace TalleVik
                 do
                 {
                     onEventNumEvent2 = onEventNumEvent;
-                    // Same last-occurrence rule as line 35, applied to onEventNum.
+                    // Same last-occurrence rule as in OnConnected's remove, applied to onEventNum.
                     OnEventNumEvent removed = (OnEventNumEvent)Delegate.Remove(onEventNumEvent2, value);
                     onEventNumEvent = Interlocked.CompareExchange<CZKEUEMNetClass.OnEventNumEvent>(ref this.onEventNum, removed, onEventNumEvent2);
                 }

@@ -223,9 +223,9 @@ namespace TalleVik
             {
                 return -1;
             }
-            // Valid holiday IDs run from 1 to MINHOLIDAYNO inclusive. Anything outside that range
+            // Valid holiday IDs run from 1 to MAXHOLIDAYNO inclusive. Anything outside that range
             // returns 4 (bad argument) before the request is sent.
-            if (HolidayID < 1 || HolidayID > MINHOLIDAYNO)
+            if (HolidayID < 1 || HolidayID > MAXHOLIDAYNO)
             {
                 return 4;
             }

@@ -182,7 +182,7 @@ namespace TalleVik
 			return (m_LastError==1);
 		}
 		// The int index in the reply to 50 of each status item, from item 1 on.
-		static readonly int[] tail = new int[]{12, 4, 6, 13, 10, 8, 14, 15, 16, 17, 18, 
+		static readonly int[] statusItemIndexes = new int[]{12, 4, 6, 13, 10, 8, 14, 15, 16, 17, 18, 
 										   19, 0, 1, 2, 3, 5, 7, 9, 11};
 		public bool GetDeviceStatus(int dwMachineNumber, int StatusItem, ref int Value)
 		{
@@ -203,7 +203,7 @@ namespace TalleVik
 			ret=myInterface.SendCmd(ref retGetDeviceStatus, ResponseData,ResponseData.Length, 0, WaitTimeForACommand);
 			if (retGetDeviceStatus == 2000)
 			{
-				Value = BitConverter.ToInt32 (ResponseData, tail[StatusItem] * 4);
+				Value = BitConverter.ToInt32 (ResponseData, statusItemIndexes[StatusItem] * 4);
 				m_LastError=1 ;
 				return true;
 			}

@@ -82,7 +82,7 @@ namespace TalleVik
             dcLog = buf[8];
             dcTmp = buf[6];
             dcUser = buf[4];
-            Value = BitConverter.ToInt32(buf, tail[Status - 1] * 4);
+            Value = BitConverter.ToInt32(buf, statusItemIndexes[Status - 1] * 4);
             m_LastError = 1;
             return (m_LastError == 1);
         }

@@ -258,7 +258,7 @@ namespace TalleVik
 
             // Month and day are checked only against upper bounds, so zero or negative values pass
             // and are truncated to a byte.
-            if ((Num > MINHOLIDAYNO) || (Mon > 12) || (EMon > 12) || (Day > 31) || (EDay > 31) || (Num < 1))
+            if ((Num > MAXHOLIDAYNO) || (Mon > 12) || (EMon > 12) || (Day > 31) || (EDay > 31) || (Num < 1))
             {
                 return 4;
             }

@@ -556,7 +556,7 @@ namespace TalleVik
         private byte[] ENVENT_CardNumver = new byte[50];
         private byte[] HolidayBuf = new byte[2048];
         private int HolidayIndex = 0;
-        private int MINHOLIDAYNO = 4096;
+        private int MAXHOLIDAYNO = 4096;
         private int HTZ_START = 4;//值范围0000--2359
         private int HTZ_END = 4;//值范围0000--2359
         private int HTZ_MONTH = 1;//值范围1--12
