@@ -309,8 +309,9 @@ namespace TalleVik
                             return false;
                     }
                 default:
-                    // An out-of-range index is refused before the OptionStrs lookup below.
-                    if (nIndex < 1 || nIndex > OptionCount)
+                    // An index below 1, or past OptionCount + 1 (the last item OptionStrs names), is refused
+                    // before the OptionStrs lookup below.
+                    if (nIndex < 1 || nIndex > OptionCount + 1)
                     {
                         m_LastError = 4;
                         return false;
@@ -501,7 +502,7 @@ namespace TalleVik
                     m_LastError = 1;
                     return (m_LastError == 1);
                 default:
-                    if (nIndex < 1 || nIndex > OptionCount)
+                    if (nIndex < 1 || nIndex > OptionCount + 1)
                     {
                         m_LastError = 4;
                         return false;

@@ -146,6 +146,9 @@ namespace TalleVik.Tests
             Assert.True(zk.SetDeviceInfo(1, 9, 5));
             Assert.True(zk.GetDeviceInfo(1, 9, ref v));
             Assert.Equal(5, v);
+            Assert.True(zk.SetDeviceInfo(1, 69, 3));
+            Assert.True(zk.GetDeviceInfo(1, 69, ref v));
+            Assert.Equal(3, v);
             Assert.True(zk.SetDeviceInfo(1, 8999, 0x12345678));
             Assert.True(zk.GetDeviceInfo(1, 8999, ref v));
             Assert.Equal(0x12345678, v);
