@@ -309,8 +309,8 @@ namespace TalleVik
                             return false;
                     }
                 default:
-                    // An index below 1, or past OptionCount + 1 (the last item OptionStrs names), is refused
-                    // before the OptionStrs lookup below.
+                    // An index below 1, or past OptionCount + 1 (the last item OptionStrs
+                    // names), is refused before the OptionStrs lookup below.
                     if (nIndex < 1 || nIndex > OptionCount + 1)
                     {
                         m_LastError = 4;
