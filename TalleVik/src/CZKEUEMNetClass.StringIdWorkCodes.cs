@@ -265,20 +265,7 @@ namespace TalleVik
 
         public bool SSR_SetWorkCode_Spa(Int32 AWorkCode, string Name)
         {
-            if (AWorkCode.ToString().Length <= 9 && AWorkCode != 0 && Name != null)
-            {
-                byte[] bArrName = new byte[25];
-                System.Array.Copy(Encoding.Default.GetBytes(Name), bArrName, Math.Min(Encoding.Default.GetByteCount(Name), bArrName.Length));
-                m_LastError = Z_SSR_SetWorkCode(AWorkCode, bArrName);
-                if (ZKERROR.ZKERROR_OK == (ZKERROR)m_LastError)
-                {
-                    return true;
-                }
-                return false;
-            }
-
-            m_LastError = (int)ZKERROR.ZKERROR_NODATA;
-            return false;
+            return SSR_SetWorkCode(AWorkCode, Name);
         }
 
 
