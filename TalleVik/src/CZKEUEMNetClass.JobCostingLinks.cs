@@ -677,9 +677,9 @@ namespace TalleVik
                 // for 1 h 30 m 15 s. Hours can be 0 to 9999, and minutes and seconds 0 to 59. A
                 // blank value means zero time.
                 StdTime = StdTime.Trim();
-                if (StdTime.Trim() != "")
+                if (StdTime != "")
                 {
-					if(StdTime.Trim().Length != 8)
+					if(StdTime.Length != 8)
 					{
                         this.m_LastError = 0;
                         return false;

@@ -20,9 +20,7 @@ namespace TalleVik
             set
             {
                 this.CardID = value;
-                byte[] bytes = new byte[8];
-                bytes = BitConverter.GetBytes(this.CardID);
-                Array.Copy(bytes, 0, this.m_CardNumber, 0, 4);
+                Array.Copy(BitConverter.GetBytes(this.CardID), 0, this.m_CardNumber, 0, 4);
             }
         }
         public int ConnectionTimeOutMS

@@ -104,10 +104,8 @@ namespace TalleVik
                 high = hash & 0xF0000000;
                 if (high != 0)
                 {
-                    int highValue = (int)high;
                     hash ^= high >> 24;
-                    int mixed = (int)hash ^ highValue;
-                    hash = (uint)mixed;
+                    hash ^= high;
                 }
             }
             return hash % PRIME_TBLSIZ;
