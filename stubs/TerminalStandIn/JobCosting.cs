@@ -27,12 +27,9 @@ namespace TerminalStandIn
             // Project (9) at 1 and job number (13) at 10; job number (13) at 1 and task (6) at 14.
             JobTable(104, 105, 106, 43, 41, ProjectJobNumbers, d => Key(d, 1, 9) + "/" + Key(d, 10, 13), d => Key(d, 0, 9) + "/" + Key(d, 9, 13));
             JobTable(101, 102, 103, 44, 39, JobNumberTasks, d => Key(d, 1, 13) + "/" + Key(d, 14, 6), d => Key(d, 0, 13) + "/" + Key(d, 13, 6));
-            // Started with READ7=1 it is a terminal without these tables' own bulk reads (40 to 44):
-            // it refuses them as any read it does not know, and the tables come by the generic read 7.
-            var prepare = Handlers[1503];
-            Handlers[1503] = (s, r, d) => {
-                if (Options.ContainsKey("READ7") && d.Length >= 11 && d[2] == 0 && d[1] >= 40 && d[1] <= 44) Reply(s, r, 65535);
-                else prepare(s, r, d); };
+            // Older firmware (READ7=1) has none of these tables' own bulk reads (40 to 44): the tables
+            // come by the generic read 7.
+            OlderFirmwareLacks(d => d[2] == 0 && d[1] >= 40 && d[1] <= 44);
         }
 
         static void JobTable(ushort get, ushort set, ushort delete, ushort read, byte table, List<byte[]> store,

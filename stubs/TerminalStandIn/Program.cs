@@ -199,6 +199,16 @@ namespace TerminalStandIn
             Reply(s, r, 2000, info);
         }
 
+        /// <summary>A terminal started with READ7=1 is older firmware: it refuses the bulk reads (1503)
+        /// that read names as any read it does not know.</summary>
+        static void OlderFirmwareLacks(Func<byte[], bool> read)
+        {
+            var prepare = Handlers[1503];
+            Handlers[1503] = (s, r, d) => {
+                if (Options.ContainsKey("READ7") && d.Length >= 11 && read(d)) Reply(s, r, 65535);
+                else prepare(s, r, d); };
+        }
+
         /// <summary>A table as the library reads it: u32 byte count of the records, then the records.</summary>
         static byte[] Table(List<byte[]> records)
         {

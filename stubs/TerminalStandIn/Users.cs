@@ -144,12 +144,8 @@ namespace TerminalStandIn
             // finger: that template.
             Func<byte[], byte[]> users = Tables[9];
             Tables[9] = p => p[0] == 5 && p[1] == 0 && p[2] == 0 ? users(p) : Templates.TryGetValue(Tuple.Create(Pin(p), p[2]), out byte[] tmp) ? tmp : null;
-            // A terminal started with READ7=1 (older firmware) does not know the user read of 9:
-            // it answers it as an unknown command, and gives its users through 7 only.
-            Action<Session, ushort, byte[]> prepare = Handlers[1503];
-            Handlers[1503] = (s, r, d) => {
-                if (Options.ContainsKey("READ7") && d.Length >= 11 && BitConverter.ToUInt16(d, 1) == 9 && d[3] == 5 && d[4] == 0 && d[5] == 0) Reply(s, r, 65535);
-                else prepare(s, r, d); };
+            // Older firmware (READ7=1) does not know the user read of 9 and gives its users through 7 only.
+            OlderFirmwareLacks(d => BitConverter.ToUInt16(d, 1) == 9 && d[3] == 5 && d[4] == 0 && d[5] == 0);
             // 151: a face template sent before (1500/1501), u16 length at 26; 150: read it back
             // as a bulk read; 152: delete it.
             Handlers[151] = (s, r, d) => {
