@@ -353,7 +353,6 @@ namespace TalleVik
 		public bool Z_ReadRelJobNumberTaskInfo()
 		{
 			int len = 0;
-			int totalRetrun = 0;
 			ushort cmd;
 
 			while(true)
@@ -403,15 +402,11 @@ namespace TalleVik
 					}
 				}
 
-				totalRetrun = RelJobNumbTaskBufferLen;
-				
-				// Command 7 is the fallback read. totalRetrun is set from a buffer length that is
-				// never zero at this point, so the success branch below cannot run and this path
-				// ends with -2.
+				// Command 7 is the fallback read: records start at offset 0, with no size prefix.
 				cmd = 7;	
 				len = myInterface.ZEMBPRO_READDATA2(ref cmd, RelJobNumbTaskBuffer, RelJobNumbTaskBufferLen, 1, this.BlockSize, 1000);
 				
-				if (len > 0 && totalRetrun == 0)
+				if (len > 0)
 				{
                     this.RelJobNumbTaskSize = len;
                     this.cRelJobNumbTaskBuffer = 0;

@@ -154,14 +154,12 @@ namespace TalleVik
                 return false;
             }
 
-            // The retry reads again with command 7 and a fixed 1000 ms wait; l holds the buffer
-            // length, which is nonzero after the allocation above, so the two success branches
-            // below are reached only when TaskBufferLen was already zero on entry to this step.
-            int l = TaskBufferLen;
+            // The retry reads again with command 7 and a fixed 1000 ms wait: records start at
+            // offset 0, with no size prefix.
             Command = 7;
             ret = myInterface.ZEMBPRO_READDATA2(ref Command, TaskBuffer, TaskBufferLen, 1, BlockSize, 1000);
 
-            if (ret > 0 && l == 0)
+            if (ret > 0)
             {
                 TaskSize = ret;
 
@@ -170,7 +168,7 @@ namespace TalleVik
                 m_LastError = ER_OK;
                 return true;
             }
-            if (ret == 0 && l == 0)
+            if (ret == 0)
             {
                 m_LastError = ER_NO_DATA_FOUND;
                 return false;
@@ -646,14 +644,13 @@ namespace TalleVik
             }
 
             // The fallback here mirrors Z_ReadTaskInfo: command 7 is retried with a 1000 ms wait,
-            // and l is the buffer length checked afterwards.
-            int l = RelProjJobNumbBufferLen;
+            // and its records start at offset 0.
             Command = 7;
             controlSize = myInterface.ZEMBPRO_READDATA2(ref Command, RelProjJobNumbBuffer, RelProjJobNumbBufferLen, 1, BlockSize, 1000);
 
             int ret = controlSize;
 
-            if (ret > 0 && l == 0)
+            if (ret > 0)
             {
                 RelProjJobNumbSize = ret;
 
@@ -662,7 +659,7 @@ namespace TalleVik
                 m_LastError = ER_OK;
                 return true;
             }
-            if (ret == 0 && l == 0)
+            if (ret == 0)
             {
 
                 m_LastError = ER_NO_DATA_FOUND;
