@@ -52,7 +52,7 @@ namespace TalleVik.Tests
         public void ListsProjectsJobNumbersTasksAndLinksThroughTheGenericRead()
         {
             Connect("READ7=1");
-            string code = "", name = "", start = "", finish = "";
+            string code = "", name = "", start = "", finish = "", job = "", time = "";
             int units = 0, task = 0;
             Assert.True(zk.SSR_SetProject_JC("1001", "Bridge", "", "") && zk.SSR_SetJobNumber_JC("2001", "Pour", "10", "", ""));
             Assert.True(zk.ReadAllProjectID_JC());
@@ -64,14 +64,14 @@ namespace TalleVik.Tests
             Assert.True(zk.SSR_SetTask_JC(11, "Weld", "013000") && zk.SSR_SetJobNumberFromProject_JC("1001", "2001")
                 && zk.SSR_SetTaskFromJobNumber_JC("2001", 11, "Weld", "00013000"));
             Assert.True(zk.ReadAllTaskID_JC());
-            Assert.True(zk.SSR_GetAllTaskInfo_JC(ref task, ref name, ref start));
-            Assert.Equal("11 Weld 013000", task + " " + name + " " + start);
+            Assert.True(zk.SSR_GetAllTaskInfo_JC(ref task, ref name, ref time));
+            Assert.Equal("11 Weld 013000", task + " " + name + " " + time);
             Assert.True(zk.ReadAllRelProjectJobNumberID_JC());
-            Assert.True(zk.SSR_GetAllRelProjectJobNumberInfo_JC(ref code, ref finish));
-            Assert.Equal("1001/2001", code + "/" + finish);
+            Assert.True(zk.SSR_GetAllRelProjectJobNumberInfo_JC(ref code, ref job));
+            Assert.Equal("1001/2001", code + "/" + job);
             Assert.True(zk.ReadAllRelJobNumberTaskID_JC());
-            Assert.True(zk.SSR_GetAllRelJobNumberTaskInfo_JC(ref code, ref task, ref name, ref start));
-            Assert.Equal("2001/11 Weld 00013000", code + "/" + task + " " + name + " " + start);
+            Assert.True(zk.SSR_GetAllRelJobNumberTaskInfo_JC(ref job, ref task, ref name, ref time));
+            Assert.Equal("2001/11 Weld 00013000", job + "/" + task + " " + name + " " + time);
         }
 
         [Fact]
